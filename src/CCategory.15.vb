@@ -352,10 +352,6 @@ Partial Public Class CCategory
         CostInfo.MaterialStdCost(CurrCostTable, SelMonth, SelYear, ShopID, objCnn)
         CostInfo.MaterialStdCost(PrevCostTable, SelMonthPrev, SelYearPrev, ShopID, objCnn)
 
-        CostingTypeID = CostInfo.ChkCostingType(objCnn)
-        If CostingTypeID <> pRoMiSeConfiguration.CostingType.POSNoneCosting Then
-        End If
-
         ' Materials with no cost row get 0 for price and amount instead of NULL.
         strSQL = "select a.*,b.*,b.ProductID As MaterialID,m.MaterialCode,m.MaterialName,IF(std.TotalPrice is NULL,0,std.TotalPrice) As TotalPrice, IF(std.TotalAmount is NULL,0,std.TotalAmount) As TotalAmount, IF(std2.TotalPrice is NULL,0,std2.TotalPrice) As TotalPricePrevious,IF(std2.TotalAmount is NULL,0,std2.TotalAmount) As TotalAmountPrevious " & _
                  "from document a left outer join DocDetail b ON a.DocumentID=b.DocumentID AND a.ShopID=b.ShopID " & _

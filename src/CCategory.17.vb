@@ -436,8 +436,8 @@ Partial Public Class CCategory
                         s = "Delete/ Add ComputerAccess"
                         ' Delete then add, so the new computer ends up with exactly one access row
                         ' for the new shop.
-                        DelComputerAccess(NewCompanyID, NewRFShopID, objCnn, objTrans)
-                        AddComputerAccess(NewCompanyID, NewRFShopID, objCnn, objTrans)
+                        getProp.DelComputerAccess(NewCompanyID, NewRFShopID, objCnn, objTrans)
+                        getProp.AddComputerAccess(NewCompanyID, NewRFShopID, objCnn, objTrans)
                     Next
 
                     ' This advances only after a shop was actually created.

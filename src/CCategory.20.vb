@@ -25,7 +25,7 @@ Partial Public Class CCategory
         If Trim(ProductPrice2) <> "" Then
             'Selling Price 1
             objDB.sqlExecute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,PrepaidPrice,MainPrice,FromDate,ToDate) values (" & ProductPriceID.ToString & _
-                                    "," & LoadProductID.ToString & "," & Val(Replace(ProductPrice2, ",", "")).ToString(Globalization.CultureInfo.InvariantCulture) & "," & "NULL,2," & PriceBeginDate & _
+                                    "," & LoadProductID.ToString & "," & Val(Replace(ProductPrice2, ",", "")).ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & "NULL,2," & PriceBeginDate & _
                                     "," & PriceEndDate & ")", objCnn)
             ' The ID advances only after a price is actually written, so the new rows take
             ' consecutive IDs with no gaps for skipped prices.
@@ -35,7 +35,7 @@ Partial Public Class CCategory
         If Trim(ProductPrice3) <> "" Then
             'Selling Price 2
             objDB.sqlExecute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,PrepaidPrice,MainPrice,FromDate,ToDate) values (" & ProductPriceID.ToString & _
-                                    "," & LoadProductID.ToString & "," & Val(Replace(ProductPrice3, ",", "")).ToString(Globalization.CultureInfo.InvariantCulture) & "," & "NULL,3," & PriceBeginDate & _
+                                    "," & LoadProductID.ToString & "," & Val(Replace(ProductPrice3, ",", "")).ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & "NULL,3," & PriceBeginDate & _
                                     "," & PriceEndDate & ")", objCnn)
             ProductPriceID += 1
         End If
@@ -43,7 +43,7 @@ Partial Public Class CCategory
         If Trim(ProductPrice4) <> "" Then
             'Selling Price 3
             objDB.sqlExecute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,PrepaidPrice,MainPrice,FromDate,ToDate) values (" & ProductPriceID.ToString & _
-                                    "," & LoadProductID.ToString & "," & Val(Replace(ProductPrice4, ",", "")).ToString(Globalization.CultureInfo.InvariantCulture) & "," & "NULL,4," & PriceBeginDate & _
+                                    "," & LoadProductID.ToString & "," & Val(Replace(ProductPrice4, ",", "")).ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & "NULL,4," & PriceBeginDate & _
                                     "," & PriceEndDate & ")", objCnn)
             ProductPriceID += 1
         End If
@@ -51,7 +51,7 @@ Partial Public Class CCategory
         If Trim(ProductPrice5) <> "" Then
             'Selling Price 4
             objDB.sqlExecute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,PrepaidPrice,MainPrice,FromDate,ToDate) values (" & ProductPriceID.ToString & _
-                                    "," & LoadProductID.ToString & "," & Val(Replace(ProductPrice5, ",", "")).ToString(Globalization.CultureInfo.InvariantCulture) & "," & "NULL,5," & PriceBeginDate & _
+                                    "," & LoadProductID.ToString & "," & Val(Replace(ProductPrice5, ",", "")).ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & "NULL,5," & PriceBeginDate & _
                                     "," & PriceEndDate & ")", objCnn)
             ProductPriceID += 1
         End If

@@ -30,7 +30,7 @@ Partial Public Class CCategory
         strStrings = Request.Form
 
         AllKeys = strStrings.AllKeys()
-        strUpdateDate = CurrentDateTime()
+        strUpdateDate = DateTimeUtil.CurrentDateTime()
         strPIDList = "0"
 
         ' Menu items are kept in step only when this preference is 1 and the menuitem table

@@ -133,14 +133,6 @@ Partial Public Class CPreferences
         Return "Success"
     End Function
 
-    ''' <summary>
-    ''' This throws on non-numeric input and always writes with a "." decimal separator, so
-    ''' "12.50" becomes "12.5".
-    ''' </summary>
-    Private Function SqlNumber(ByVal Value As String) As String
-        Return CDbl(Value).ToString(System.Globalization.CultureInfo.InvariantCulture)
-    End Function
-
     Private Sub ExecuteWithText(ByVal Sql As String, ByVal TextValue As String, ByVal objCnn As MySqlConnection)
         ' The connection is opened here if needed, and only @UDVText is bound as a parameter.
         If objCnn.State <> ConnectionState.Open Then objCnn.Open()

@@ -48,17 +48,17 @@ Partial Public Class CPromotions
                                      ByVal SelPercent As Boolean, ByVal SelAmount As Boolean, ByVal SelRedeem As Boolean, _
                                      ByVal SelEach As Boolean, ByVal PercentDiscount As String, _
                                      ByVal DiscountAmount As String, ByVal OverPrice As String, _
-                                     ByVal CouponGroup, ByVal VoucherGroup, _
+                                     ByVal CouponGroup As Object, ByVal VoucherGroup As Object, _
                                      ByVal PercentDiscount_C As String, ByVal DiscountAmount_V As String, _
-                                     ByVal MemberGroup, ByVal StaffGroup, _
+                                     ByVal MemberGroup As Object, ByVal StaffGroup As Object, _
                                      ByVal RadioPage9_1 As Boolean, ByVal RadioPage9_2 As Boolean, _
                                      ByVal RadioPage9_3 As Boolean, ByVal RadioPage9_4 As Boolean, _
                                      ByVal RadioPage9_1_1 As Boolean, ByVal RadioPage9_1_2 As Boolean, _
                                      ByVal RadioPage9_2_1 As Boolean, ByVal RadioPage9_2_2 As Boolean, _
                                      ByVal EveryN As String, ByVal MorethanN As String, _
                                      ByVal EveryB As String, ByVal MorethanB As String, ByVal Page9Discount As String,
-                                     ByVal PercentUnit, ByVal NAmount As String, ByVal NDiscount As String, _
-                                     ByVal PercentUnitN, ByVal objCnn As MySqlConnection) As Boolean
+                                     ByVal PercentUnit As Object, ByVal NAmount As String, ByVal NDiscount As String, _
+                                     ByVal PercentUnitN As Object, ByVal objCnn As MySqlConnection) As Boolean
         Dim ActionSQL As String = ""
         Dim Universal As Boolean = True
         Dim ReturnSuccess As Boolean

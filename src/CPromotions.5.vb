@@ -64,7 +64,7 @@ Partial Public Class CPromotions
                     dblAmOrPr = CDbl(Request.Form(strTemp))
                     ' Written with the invariant culture so the SQL gets a dot decimal separator
                     ' whatever the server locale.
-                    strAmOrPr = dblAmOrPr.ToString(Globalization.CultureInfo.InvariantCulture)
+                    strAmOrPr = dblAmOrPr.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     CompareLocation = ""
                     ' Category 1 filters by group, 2 by department and 3 by product. Any other
                     ' value adds no filter, so every product is matched.

@@ -374,12 +374,4 @@ Partial Public Class CPromotions
         Return "'" & MySqlHelper.EscapeString(Value) & "'"
     End Function
 
-    Private Function ToIDList(ByVal IDList As String) As String
-        Dim items() As String = IDList.Split(","c)
-        For i As Integer = 0 To items.Length - 1
-            items(i) = Integer.Parse(Trim(items(i)), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture)
-        Next
-        Return String.Join(",", items)
-    End Function
-
 End Class

@@ -98,8 +98,8 @@ Partial Public Class SynData
             sqlWhere = sqlWhere & " AND a.ProductLevelID=" & ProductLevelID.ToString
         End If
 
-        If Trim(ProductCode) <> "" Then
-            sqlWhere = sqlWhere & " AND d.ProductCode='" & MySqlHelper.EscapeString(Trim(ProductCode)) & "'"
+        If Strings.Trim(ProductCode) <> "" Then
+            sqlWhere = sqlWhere & " AND d.ProductCode='" & MySqlHelper.EscapeString(Strings.Trim(ProductCode)) & "'"
         End If
 
         If ProductLevelID < 0 And ProductGroupID < 0 And ProductDeptID < 0 Then
