@@ -497,7 +497,7 @@ Public Class CStaffRole
         End If
 
         If Type = 1 Then
-            sSQL = "SELECT " & strSort & ",* FROM Staffs a LEFT OUTER JOIN StaffRole b ON a.StaffRoleID=b.StaffRoleID WHERE a.Deleted=0 AND b.Deleted=0 AND b.StaffRoleID>1" & sSQLs & " ORDER BY " & OrderByParam
+            sSQL = "SELECT " & strSort & ",a.*,b.* FROM Staffs a LEFT OUTER JOIN StaffRole b ON a.StaffRoleID=b.StaffRoleID WHERE a.Deleted=0 AND b.Deleted=0 AND b.StaffRoleID>1" & sSQLs & " ORDER BY " & OrderByParam
         ElseIf Type = 2 Then        'list all staff
             sSQL = "SELECT * FROM StaffRole b LEFT OUTER JOIN StaffRoleProp c ON b.StaffRoleID=c.StaffRoleID LEFT OUTER JOIN ProductLevel d ON c.StaffShopID=d.ProductLevelID WHERE b.Deleted=0" & sSQLs & " ORDER BY " & OrderByParam
         ElseIf Type = 3 Then        'list all staffroleprop with inner join --> for export

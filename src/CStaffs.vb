@@ -163,9 +163,8 @@ Public Class CStaffs
 
         Try
             objDB.sqlExecute(sqlExec, objCnn)
-            If Request.Form("StaffID") = 0 Then
-                If Request.Form("StaffSetPassword") <> "" Then
-                End If
+            If strMode = "Add" AndAlso addAtShopID > 0 Then
+                StaffShopUpdate(0, addAtShopID, objCnn)
             End If
         Catch ex As Exception
             Return sqlExec & vbLf & ": " & ex.ToString
@@ -241,7 +240,7 @@ Public Class CStaffs
         End If
 
         If ShopID > 0 And IsNumeric(ShopID) Then
-            tmpWhere = tmpWhere & " AND ShopID=" & ShopID.ToString
+            tmpWhere = tmpWhere & " AND ProductLevelID=" & ShopID.ToString
         End If
 
         sqlGet = "SELECT * FROM StaffShopData WHERE 0=0" & tmpWhere
@@ -262,6 +261,6 @@ Public Class CStaffs
         objDB.sqlExecute("DELETE FROM StaffShopData WHERE StaffID=" & ReturnID.ToString, objCnn)
 
         objDB.sqlExecute("INSERT INTO StaffShopData (StaffID,ProductLevelID) values (" & ReturnID.ToString & "," & ShopID.ToString & ")", objCnn)
-
+        Return True
     End Function
 End Class
