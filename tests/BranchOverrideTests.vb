@@ -1,0 +1,89 @@
+Public Class BranchOverrideTests
+    ' A master level 1 with shops 2 and 3; groups 10, 11; departments 20, 21 (group 10) and 22 (group 11);
+    ' products 100, 101 (dept 20) and 102 (dept 21); open sale-mode-1 prices 50 and 60.
+    Private Shared Sub Seed(db As TestDatabase)
+        db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, ProductLevelName, ProductLevelOrder, MasterShop, MasterShopLink, IsShop) VALUES (1,'HQ','Head office',1,1,0,0),(2,'S1','Shop one',2,0,1,1),(3,'S2','Shop two',3,0,1,1)")
+        db.Execute("INSERT INTO SaleMode (SaleModeID, SaleModeName) VALUES (1,'Eat in'),(2,'Take away')")
+        db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductGroupCode, ProductGroupName, ProductLevelID) VALUES (10,'G10','Drinks',1),(11,'G11','Food',1)")
+        db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductGroupID, ProductDeptCode, ProductDeptName) VALUES (20,10,'D20','Hot'),(21,10,'D21','Cold'),(22,11,'D22','Rice')")
+        db.Execute("INSERT INTO Products (ProductID, ProductCode, ProductName, ProductDeptID, ProductDesp) VALUES (100,'P100','Tea',20,'Green tea'),(101,'P101','Coffee',20,''),(102,'P102','Juice',21,'')")
+        db.Execute("INSERT INTO ProductPrice (ProductPriceID, ProductID, ProductPrice, MainPrice, SaleMode, FromDate, ToDate) VALUES (1,100,50,1,1,'2020-01-01','9999-01-01'),(2,101,60,1,1,'2020-01-01','9999-01-01')")
+    End Sub
+
+    Private Shared Function Col(table As DataTable, column As String) As String()
+        Return table.AsEnumerable().Select(Function(r) r(column).ToString()).ToArray()
+    End Function
+
+    Private Shared Function Req(query As String(), ParamArray fields() As String) As FakeRequest
+        Dim r As New FakeRequest(fields)
+        For i As Integer = 0 To query.Length - 2 Step 2
+            r.QueryString(query(i)) = query(i + 1)
+        Next
+        Return r
+    End Function
+
+    <Fact>
+    Public Sub J1_BranchPrices_OverrideOnlyWhatDiffers()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim c As New CCategory, shops As DataTable = Nothing, products As DataTable = Nothing, prices As DataTable = Nothing, shopList As String = "", pidList As String = ""
+            Assert.Equal("Success", c.PriceSetUp(shops, products, prices, shopList, pidList, "1", "", "", "", 1, db.Connection))
+            Assert.Equal("0,1,2,3", shopList)
+            Assert.Equal("0,100,101,102", pidList)
+            Assert.Equal({"100", "101"}, Col(prices, "ProductID"))
+            Dim r = Req({}, "PIDList", "100,101", "Price:2:1:100", "55.5", "Price:3:2:101", "60", "Price:3:1:100", "abc", "Price:2:9:100", "70")
+            Assert.Equal("Success", c.PriceBranchUpdate(r, 1, db.Connection))
+            Dim ow = db.Query("SELECT ProductLevelID, ProductPriceID, ProductPrice, ToDate FROM ProductPriceOverwrite")
+            Assert.Equal(1, ow.Rows.Count)
+            Assert.Equal(55.5D, CDec(ow.Rows(0)("ProductPrice")))
+            Assert.Equal(New Date(9999, 1, 1), CDate(ow.Rows(0)("ToDate")))
+            c.PriceSetUp(shops, products, prices, shopList, pidList, "1", "10", "20", "", 1, db.Connection)
+            Assert.Equal("0,100,101", pidList)
+            Assert.Equal({"1:50.0000", "1:60.0000", "2:55.5000"}, prices.AsEnumerable().Select(Function(x) x("ProductLevelID").ToString() & ":" & x("ProductPrice").ToString()).OrderBy(Function(s) s).ToArray())
+            ' Posting the master's price again removes the override.
+            c.PriceBranchUpdate(Req({}, "PIDList", "100", "Price:2:1:100", "50"), 1, db.Connection)
+            Assert.Equal(0, db.Query("SELECT * FROM ProductPriceOverwrite").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J2_GroupActivationByBranch()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim c As New CCategory, shops As DataTable = Nothing, groups As DataTable = Nothing, ow As DataTable = Nothing, shopList As String = "", pidList As String = ""
+            Assert.Equal("Success", c.ProductGroupByBranch(shops, groups, ow, shopList, pidList, "1", "", db.Connection))
+            Assert.Equal("1,2,3", shopList)
+            Assert.Equal("10,11", pidList)
+            Dim r = Req({"ProductLevelID", "1"}, "PIDList", "10,11", "ShopIDList", "1,2,3", "AV:1:10", "0", "AV:2:10", "1", "AV:2:11", "0", "AV:3:10", "x", "AV:3:11", "1")
+            Assert.Equal("Success", c.ProductGroupByBranchUpdate(r, db.Connection))
+            c.ProductGroupByBranch(shops, groups, ow, shopList, pidList, "1", "", db.Connection)
+            Assert.Equal({"2:11:0", "3:10:0"}, ow.AsEnumerable().Select(Function(x) x("ProductLevelID").ToString() & ":" & x("ProductGroupID").ToString() & ":" & x("ProductGroupActivate").ToString()).OrderBy(Function(s) s).ToArray())
+            Assert.Equal("Drinks", db.Query("SELECT ProductGroupName FROM ProductGroupOverwrite WHERE ProductLevelID=3").Rows(0)(0))
+            ' Without the base shop in the query string the save rolls back and returns the message.
+            Assert.NotEqual("Success", c.ProductGroupByBranchUpdate(Req({}, "PIDList", "10", "ShopIDList", "2", "AV:2:10", "1"), db.Connection))
+            Assert.Equal(2, db.Query("SELECT * FROM ProductGroupOverwrite").Rows.Count)
+            ' An unknown group lists no group and no override.
+            Assert.Equal("Success", c.ProductGroupByBranch(shops, groups, ow, shopList, pidList, "1", "99", db.Connection))
+            Assert.Equal(0, ow.Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J3_DeptActivationByBranch()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim c As New CCategory, shops As DataTable = Nothing, depts As DataTable = Nothing, ow As DataTable = Nothing, shopList As String = "", pidList As String = ""
+            Assert.Equal("Success", c.ProductDeptByBranch(shops, depts, ow, shopList, pidList, "1", "", db.Connection))
+            Assert.Equal("20,21,22", pidList)
+            Dim r = Req({"ProductLevelID", "1"}, "PIDList", "20,21", "ShopIDList", "1,2,3", "AV:2:20", "1", "AV:3:21", "1")
+            Assert.Equal("Success", c.ProductDeptByBranchUpdate(r, db.Connection))
+            c.ProductDeptByBranch(shops, depts, ow, shopList, pidList, "1", "", db.Connection)
+            Assert.Equal({"2:21", "3:20"}, ow.AsEnumerable().Select(Function(x) x("ProductLevelID").ToString() & ":" & x("ProductDeptID").ToString()).OrderBy(Function(s) s).ToArray())
+            ' A non-numeric AV value is ignored, so the copy keeps its switched-off state; an unknown department lists nothing.
+            Assert.Equal("Success", c.ProductDeptByBranchUpdate(Req({"ProductLevelID", "1"}, "PIDList", "20", "ShopIDList", "2", "AV:2:20", "yes"), db.Connection))
+            Assert.Equal(0, CInt(db.Query("SELECT ProductDeptActivate FROM ProductDeptOverwrite WHERE ProductLevelID=2 AND ProductDeptID=20").Rows(0)(0)))
+            Assert.Equal("Success", c.ProductDeptByBranch(shops, depts, ow, shopList, pidList, "1", "99", db.Connection))
+            Assert.Equal(0, ow.Rows.Count)
+        End Using
+    End Sub
+End Class
