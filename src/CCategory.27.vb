@@ -34,6 +34,7 @@ Partial Public Class CCategory
         If Request.Form("PIDList") Is Nothing = False Then
             NowStep = "Get PIDList"
             tmpProductList = GetNumericIDList(Request.Form("PIDList"))
+            If tmpProductList = "" Then tmpProductList = "0"
             ProductIDArray = Split(tmpProductList, ",")
         End If
 

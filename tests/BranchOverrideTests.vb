@@ -86,4 +86,37 @@ Public Class BranchOverrideTests
             Assert.Equal(0, ow.Rows.Count)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J4_ProductSettingsByBranch()
+        Using db As New TestDatabase
+            Seed(db)
+            db.Execute("UPDATE Products SET PrinterID='1'")
+            Dim c As New CCategory, shops As DataTable = Nothing, products As DataTable = Nothing, ow As DataTable = Nothing, shopList As String = "", pidList As String = ""
+            Assert.Equal("Success", c.ProductByBranch(shops, products, ow, shopList, pidList, "1", "", "", "", db.Connection))
+            Assert.Equal("1,2,3", shopList)
+            Assert.Equal("100,101,102", pidList)
+            Dim r = Req({"ProductLevelID", "1"}, "PIDList", "100,101", "ShopIDList", "1,2,3")
+            For Each pid As String In {"100", "101"}
+                For Each key As String In {"RT", "PT", "VT", "SC", "AV", "EI", "TW", "DV", "DS", "S5"}
+                    r.Form(key & ":2:" & pid) = If(key = "RT", "1", If(key = "PT" OrElse key = "SC" OrElse (key = "VT" AndAlso pid = "100"), "0", If(key = "VT", "2", "1")))
+                Next
+            Next
+            r.Form("SaleMode2:2:101") = "0"
+            Assert.Equal("Success", c.ProductByBranchUpdate(r, db.Connection))
+            c.ProductByBranch(shops, products, ow, shopList, pidList, "1", "10", "20", "100,101", db.Connection)
+            Assert.Equal({"2:101:2:1:0:1", "3:100:0:0:0:0", "3:101:0:0:0:0"}, ow.AsEnumerable().Select(Function(x) String.Join(":", x("ProductLevelID"), x("ProductID"), x("VATType"), x("SaleMode1"), x("SaleMode2"), x("ProductActivate"))).OrderBy(Function(t) t).ToArray())
+            Assert.Equal("-1", db.Query("SELECT PrinterID FROM ProductShopOverwrite WHERE ProductLevelID=3 AND ProductID=100").Rows(0)(0))
+            ' An empty department lists nothing, and a posted empty PIDList saves nothing.
+            Assert.Equal("Success", c.ProductByBranch(shops, products, ow, shopList, pidList, "1", "11", "22", "", db.Connection))
+            Assert.Equal("", pidList)
+            Assert.Equal(0, ow.Rows.Count)
+            Assert.Equal("Success", c.ProductByBranchUpdate(Req({"ProductLevelID", "1"}, "PIDList", pidList, "ShopIDList", "2,3"), db.Connection))
+            Assert.Equal(3, db.Query("SELECT * FROM ProductShopOverwrite").Rows.Count)
+            ' Without the base shop in the query string it rolls back, logs the error and returns the message.
+            Assert.NotEqual("Success", c.ProductByBranchUpdate(Req({}, "PIDList", "100", "ShopIDList", "2,3"), db.Connection))
+            Assert.Equal(3, db.Query("SELECT * FROM ProductShopOverwrite").Rows.Count)
+            Assert.Equal(1, db.Query("SELECT * FROM ErrorDetail").Rows.Count)
+        End Using
+    End Sub
 End Class
