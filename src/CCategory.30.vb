@@ -64,12 +64,13 @@ Partial Public Class CCategory
                 objDB.sqlExecute("delete from menuitem where MenuItemID=" & IDValue.ToString, objCnn)
 
                 objDB.sqlExecute("insert into menuitem (MenuItemID,ProductID,MenuDeptID,MenuGroupID,ProductLevelID,MenuName_0,MenuName_1,MenuDesc_0,MenuDesc_1,MenuImageLink,MenuItemOrdering,UpdateDate,Activate) " &
-                "select p.ProductID,p.ProductID,pd.ProductDeptID,pg.ProductGroupID,pg.ProductLevelID,p.ProductName,p.ProductName,CAST(p.ProductDesp AS CHAR(100))CAST(p.ProductDesp AS CHAR(100)),p.ProductPictureServer,p.ProductOrdering," & UpdateDateTime & "," & Activate.ToString() &
-                 " from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND pd.ProductDeptID=" & IDValue.ToString(), objCnn)
+                "select p.ProductID,p.ProductID,pd.ProductDeptID,pg.ProductGroupID,pg.ProductLevelID,p.ProductName,p.ProductName,CAST(p.ProductDesp AS CHAR(100)),CAST(p.ProductDesp AS CHAR(100)),p.ProductPictureServer,p.ProductOrdering," & UpdateDateTime & "," & Activate.ToString() &
+                 " from Products p, ProductDept pd, ProductGroup pg WHERE p.ProductDeptID=pd.ProductDeptID AND pd.ProductGroupID=pg.ProductGroupID AND p.ProductID=" & IDValue.ToString(), objCnn)
 
             End If
         End If
 
+        Return CheckTableComponentExist
     End Function
 
 

@@ -119,4 +119,44 @@ Public Class BranchOverrideTests
             Assert.Equal(1, db.Query("SELECT * FROM ErrorDetail").Rows.Count)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J5_BulkEditOfCentralProducts()
+        Using db As New TestDatabase
+            Seed(db)
+            db.Execute("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (2,10,1,1)")
+            db.Execute("INSERT INTO MenuItem (MenuItemID, ProductID, Activate) VALUES (100,100,0),(101,101,1)")
+            Dim c As New CCategory, products As DataTable = Nothing, depts As DataTable = Nothing, prices As DataTable = Nothing, pidList As String = ""
+            Assert.Equal("Success", c.MultiProductData(products, depts, prices, pidList, "1", "-1", "-1", "", db.Connection))
+            Assert.Equal("100,101,102", pidList)
+            Assert.Equal({"20:2", "21:1"}, depts.AsEnumerable().Select(Function(x) x("ProductDeptID").ToString() & ":" & x(0).ToString()).ToArray())
+            Assert.Equal({"100", "101"}, Col(prices, "ProductID"))
+            Dim r = Req({"ProductLevelID", "1"}, "PIDList", "100,101", "AV:1:100", "1", "VT:1:100", "7", "PT:1:100", "x", "EI:1:100", "1", "PP:1:100:1", "52.5", "RT:1:101", "P2")
+            Assert.Equal("Success", c.MultiProductDataUpdate(r, db.Connection))
+            Dim p = db.Query("SELECT ProductID, ProductActivate, VATType, PrintGroup, SaleMode1, SaleMode2, PrinterID FROM Products ORDER BY ProductID")
+            Assert.Equal({"100:1:7:0:1:0:-1", "101:0:0:0:0:0:P2", "102:1:0:0:1:1:"}, p.AsEnumerable().Select(Function(x) String.Join(":", x.ItemArray)).ToArray())
+            Assert.Equal({"1", "0"}, Col(db.Query("SELECT Activate FROM MenuItem ORDER BY ProductID"), "Activate"))
+            Assert.Equal(52.5D, CDec(db.Query("SELECT ProductPrice FROM ProductPrice WHERE ProductPriceID=1").Rows(0)(0)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J6_TabletMenuSync()
+        Using db As New TestDatabase
+            Seed(db)
+            db.Execute("INSERT INTO MenuItem (MenuItemID, ProductID, MenuName_0) VALUES (100,100,'Old')")
+            Dim c As New CCategory
+            Assert.True(c.iPadManager("ProductGroup", 10, 1, db.Connection))
+            Assert.True(c.iPadManager("ProductDept", 21, 0, db.Connection))
+            Assert.True(c.iPadManager("Products", 100, 1, db.Connection))
+            Assert.True(c.iPadManager("Products", 102, 0, db.Connection))
+            Assert.Equal("10:1:Drinks", String.Join(":", db.Query("SELECT MenuGroupID, ProductLevelID, MenuGroupName_1 FROM MenuGroup").Rows(0).ItemArray))
+            Assert.Equal("21:10:Cold:0", String.Join(":", db.Query("SELECT MenuDeptID, MenuGroupID, MenuDeptName_0, Activate FROM MenuDept").Rows(0).ItemArray))
+            Assert.Equal({"100:20:10:Tea:Green tea:1", "102:21:10:Juice::0"}, db.Query("SELECT ProductID, MenuDeptID, MenuGroupID, MenuName_0, MenuDesc_1, Activate FROM MenuItem ORDER BY ProductID").AsEnumerable().Select(Function(x) String.Join(":", x.ItemArray)).ToArray())
+            ' Another table name, or no tablet table, changes nothing and gives False.
+            Assert.False(c.iPadManager("Materials", 1, 1, db.Connection))
+            db.Execute("DROP TABLE MenuGroup")
+            Assert.False(c.iPadManager("ProductGroup", 10, 1, db.Connection))
+        End Using
+    End Sub
 End Class
