@@ -189,7 +189,7 @@ Partial Public Class CCategory
 
         Dim sbSubShop2 As New StringBuilder()
 
-        SQL = "Select * from ProductComponentOverwrite Where ProductLevelID IN (" & subShopList & ") " & sqlAdd
+        SQL = "Select * from ProductComponentOverwrite Where ProductLevelID IN (" & If(subShopList = "", "0", subShopList) & ") " & sqlAdd
         ProductShopData = objDB.List(SQL, objCnn)
         ShopIDL = subShopList
         Return "Success"

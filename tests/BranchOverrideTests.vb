@@ -159,4 +159,67 @@ Public Class BranchOverrideTests
             Assert.False(c.iPadManager("ProductGroup", 10, 1, db.Connection))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J7_SaleModePropertiesPerShop()
+        Using db As New TestDatabase
+            Seed(db)
+            db.Execute("INSERT INTO SaleMode (SaleModeID, SaleModeName, Deleted) VALUES (3,'Delivery',0),(4,'Old',1)")
+            ' The caller's property columns.
+            db.Execute("ALTER TABLE SaleModeProductLevelProperty ADD Rate decimal(18,4) NOT NULL DEFAULT 0, ADD Note varchar(50) NOT NULL DEFAULT ''")
+            Dim cols As New DataTable
+            cols.Columns.Add("ColumnName") : cols.Columns.Add("ColumnDataType")
+            cols.Rows.Add("Rate", "numeric") : cols.Rows.Add("Note", "text")
+            Dim r As New FakeRequest("SM_Rate|2:2", "5.5", "SM_Note|2:2", "O'Neil", "SM_Rate|3:2", "abc", "SM_Rate|2:3", "9")
+            Assert.Equal("Success", New CCategory().UpdateSaleModeProp(2, r, cols, db.Connection))
+            Assert.Equal({"2:2:5.5000:O'Neil", "3:2:0.0000:"}, db.Query("SELECT SaleMode, ProductLevelID, Rate, Note FROM SaleModeProductLevelProperty ORDER BY SaleMode").AsEnumerable().Select(Function(x) String.Join(":", x.ItemArray)).ToArray())
+        End Using
+    End Sub
+
+    ' Product 103 (type 7: material components) has open auto group 1 and closed group 3; product 104 (type 8:
+    ' product components) has open group 2.
+    Private Shared Sub SeedComponents(db As TestDatabase)
+        db.Execute("INSERT INTO Products (ProductID, ProductCode, ProductName, ProductDeptID, ProductSet) VALUES (103,'P103','Set A',21,7),(104,'P104','Set B',21,8)")
+        db.Execute("INSERT INTO ProductType (ProductTypeID, ComponentLevel) VALUES (7,1),(8,0)")
+        db.Execute("INSERT INTO Materials (MaterialID, MaterialCode, MaterialName) VALUES (500,'M500','Sugar'),(501,'M501','Milk')")
+        db.Execute("INSERT INTO UnitSmall (UnitSmallID, UnitSmallName) VALUES (1,'g')")
+        db.Execute("INSERT INTO PComponentGroup (PGroupID, ProductID, SetGroupNo, EndDate) VALUES (1,103,-1,NULL),(2,104,0,NULL),(3,103,-1,'2020-01-01')")
+        db.Execute("INSERT INTO ProductComponent (PGroupID, ProductID, SaleMode, MaterialID, UnitSmallID, Ordering, FlexibleProductIncludePrice, FlexibleProductPrice) VALUES " &
+                   "(1,103,1,500,1,1,1,10),(1,103,1,501,1,2,1,12),(1,103,2,500,1,1,0,5),(2,104,1,100,0,1,0,0),(3,103,1,500,1,1,1,10)")
+    End Sub
+
+    <Fact>
+    Public Sub J8_FlexibleProductComponents()
+        Using db As New TestDatabase
+            Seed(db)
+            SeedComponents(db)
+            Dim c As New CCategory
+            Dim list = c.ProductComponent(1, 0, 0, 12, 2024, db.Connection)
+            Assert.Equal({"1:103:1:500:Sugar:g", "1:103:1:501:Milk:g", "2:104:1:100:Tea:-"}, list.AsEnumerable().Select(Function(x) x("PComponentID").ToString() & ":" & x("MaterialName").ToString() & ":" & x("UnitSmallName").ToString()).OrderBy(Function(t) t).ToArray())
+            Assert.Equal(3, c.ProductComponent(0, 0, 103, 0, 0, db.Connection).Rows.Count)
+            Assert.Equal({"1:103:1:500", "1:103:1:501", "1:103:2:500"}, Col(c.ProductComponentForAutoMaterialInFlexibleProduct(0, 0, 0, 0, db.Connection), "PComponentID").OrderBy(Function(t) t).ToArray())
+            Assert.Equal(0, c.ProductComponentForAutoMaterialInFlexibleProduct(1, 0, 104, 0, db.Connection).Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J9_ComponentPricesByBranch()
+        Using db As New TestDatabase
+            Seed(db)
+            SeedComponents(db)
+            Dim c As New CCategory, shops As DataTable = Nothing, ow As DataTable = Nothing, shopList As String = ""
+            Dim r = Req({"ProductID", "103", "SubProductID", "500", "PGroupID", "1"}, "ShopIDList", "2,3", "Price:2:1:103:500:1", "1,250.50", "Price:3:1:103:500:1", "10", "Price:2:1:103:500:2", "x", "Price:3:1:103:500:2", "7")
+            Assert.Equal("Success", c.PriceComponentByBranchUpdate(r, db.Connection))
+            Assert.Equal("Success", c.PriceComponentByBranch(shops, ow, shopList, 1, 1, 103, 0, db.Connection))
+            Assert.Equal("2,3", shopList)
+            Assert.Equal({"2:1:500:1250.5000", "3:2:500:7.0000"}, ow.AsEnumerable().Select(Function(x) String.Join(":", x("ProductLevelID"), x("SaleMode"), x("MaterialID"), x("FlexibleProductPrice"))).OrderBy(Function(t) t).ToArray())
+            ' Sale mode 2 only: its overrides are rebuilt, sale mode 1's stay.
+            Assert.Equal("Success", c.PriceComponentByBranchUpdate(Req({"ProductID", "103", "SubProductID", "500", "PGroupID", "1"}, "ShopIDList", "2,3"), 2, db.Connection))
+            Assert.Equal({"2"}, Col(db.Query("SELECT ProductLevelID FROM ProductComponentOverwrite"), "ProductLevelID"))
+            ' A master with no shops lists none.
+            db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, MasterShop) VALUES (4,'HQ2',4)")
+            Assert.Equal("Success", c.PriceComponentByBranch(shops, ow, shopList, 4, 0, 0, 0, db.Connection))
+            Assert.Equal(0, ow.Rows.Count)
+        End Using
+    End Sub
 End Class
