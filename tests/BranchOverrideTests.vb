@@ -222,4 +222,67 @@ Public Class BranchOverrideTests
             Assert.Equal(0, ow.Rows.Count)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J10_GroupShopAccess()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim c As New CCategory
+            Assert.True(c.AddAccessShopData(0, 10, "2, x,0,3", db.Connection))
+            Assert.True(c.AddAccessShopData(0, 11, "1", db.Connection))
+            Assert.Equal(",2,3,", c.AccessShopData(0, 10, 0, db.Connection))
+            Assert.Equal(",3,", c.AccessShopData(0, 10, 3, db.Connection))
+            db.Execute("UPDATE ProductLevel SET Deleted=1 WHERE ProductLevelID=3")
+            Assert.Equal(",2,", c.AccessShopData(0, 10, 0, db.Connection))
+            Assert.True(c.AddAccessShopData(0, 10, "", db.Connection))
+            Assert.Equal(",,", c.AccessShopData(0, 10, 0, db.Connection))
+            Assert.False(c.AddAccessShopData(0, 0, "2", db.Connection))
+            Assert.Equal(1, db.Query("SELECT * FROM ProductLevelLinkProductGroup").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J11_CostTransferAndMinimumStockGroupLinks()
+        Using db As New TestDatabase
+            For Each t As String In {"MaterialCostGroup (MaterialCostGroupID", "ProductCostGroup (ProductCostGroupID", "MaterialMinimumStockGroup (MinimumStockGroupID", "MaterialTransferPriceGroup (MaterialCostGroupID"}
+                db.Execute("INSERT INTO " & t & ") VALUES (1),(2)")
+            Next
+            Dim c As New CCategory
+            For Each type As Integer In {1, 2, 10, 5}
+                Assert.True(c.AddCostGroupLink(type, 1, "2,3,x,-1", db.Connection))
+                Assert.True(c.AddCostGroupLink(type, 2, "9", db.Connection))
+                Assert.Equal(",2,3,", c.CostGroupData(type, 1, db.Connection))
+                Assert.True(c.AddCostGroupLink(type, 1, "4", db.Connection))
+                Assert.Equal(",4,", c.CostGroupData(type, 1, db.Connection))
+                Assert.Equal(",9,", c.CostGroupData(type, 2, db.Connection))
+                Assert.False(c.AddCostGroupLink(type, 0, "4", db.Connection))
+            Next
+            For Each t As String In {"MaterialCostGroup", "ProductCostGroup", "MaterialMinimumStockGroup", "MaterialTransferPriceGroup"}
+                Assert.Equal(0, db.Query("SELECT * FROM " & t & " WHERE UpdateDate IS NULL").Rows.Count)
+            Next
+            Assert.Equal(",,", c.CostGroupData(1, 3, db.Connection))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J12_RegionalPriceGroups()
+        Using db As New TestDatabase
+            Seed(db)
+            db.Execute("INSERT INTO ProductPriceGroup (PriceGroupID, Deleted) VALUES (1,0),(2,0),(3,1)")
+            db.Execute("INSERT INTO ProductPriceGroupDate (PriceGroupDateID, FromDate, ToDate) VALUES (1,'2024-01-01','2024-12-31'),(2,'2025-01-01','2025-06-30')")
+            Dim c As New CCategory
+            Dim r As New FakeRequest("Price:1:1:0:100:1", "45", "Price:1:2:0:100:1", "46", "Price:2:1:7:101:1", "x", "PrepaidPrice", "1")
+            Assert.Equal("Success", c.PriceRegionUpdate(r, 1, db.Connection))
+            Dim groups As DataTable = Nothing, dates As DataTable = Nothing, prices As DataTable = Nothing
+            Dim result = c.PriceGroupProduct(groups, dates, prices, 100, db.Connection)
+            Assert.Same(prices, result)
+            Assert.Equal({"1", "2"}, Col(groups, "PriceGroupID"))
+            Assert.Equal({"01/01/2024", "01/01/2025"}, Col(dates, "FromDateText"))
+            Assert.Equal({"1:1:45.0000", "2:2:46.0000"}, prices.AsEnumerable().Select(Function(x) String.Join(":", x("ProductPriceID"), x("PriceGroupID"), x("ProductPrice"))).OrderBy(Function(t) t).ToArray())
+            Assert.Equal("Success", c.PriceRegionUpdate(New FakeRequest("Price:1:1:1:100:1", "47.25"), 1, db.Connection))
+            c.PriceGroupProduct(groups, dates, prices, 100, db.Connection)
+            Assert.Equal({"1:1:47.2500", "2:2:46.0000"}, prices.AsEnumerable().Select(Function(x) String.Join(":", x("ProductPriceID"), x("PriceGroupID"), x("ProductPrice"))).OrderBy(Function(t) t).ToArray())
+            Assert.Equal(0, c.PriceGroupProduct(groups, dates, prices, 101, db.Connection).Rows.Count)
+        End Using
+    End Sub
 End Class
