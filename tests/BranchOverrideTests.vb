@@ -271,7 +271,7 @@ Public Class BranchOverrideTests
             db.Execute("INSERT INTO ProductPriceGroup (PriceGroupID, Deleted) VALUES (1,0),(2,0),(3,1)")
             db.Execute("INSERT INTO ProductPriceGroupDate (PriceGroupDateID, FromDate, ToDate) VALUES (1,'2024-01-01','2024-12-31'),(2,'2025-01-01','2025-06-30')")
             Dim c As New CCategory
-            Dim r As New FakeRequest("Price:1:1:0:100:1", "45", "Price:1:2:0:100:1", "46", "Price:2:1:7:101:1", "x", "PrepaidPrice", "1")
+            Dim r As New FakeRequest("Price:1:1:0:100:1", "45", "Price:1:2:0:100:1", "46", "Price:2:1:7:101:1", "x")
             Assert.Equal("Success", c.PriceRegionUpdate(r, 1, db.Connection))
             Dim groups As DataTable = Nothing, dates As DataTable = Nothing, prices As DataTable = Nothing
             Dim result = c.PriceGroupProduct(groups, dates, prices, 100, db.Connection)
@@ -283,6 +283,29 @@ Public Class BranchOverrideTests
             c.PriceGroupProduct(groups, dates, prices, 100, db.Connection)
             Assert.Equal({"1:1:47.2500", "2:2:46.0000"}, prices.AsEnumerable().Select(Function(x) String.Join(":", x("ProductPriceID"), x("PriceGroupID"), x("ProductPrice"))).OrderBy(Function(t) t).ToArray())
             Assert.Equal(0, c.PriceGroupProduct(groups, dates, prices, 101, db.Connection).Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J13_CentralProductPrices()
+        Using db As New TestDatabase
+            Seed(db)
+            db.Execute("INSERT INTO IDRange (ProductLevelID, IDRangeTypeID, MinID, MaxID) VALUES (1,3,1,1000)")
+            Dim c As New CCategory
+            Assert.Equal("Success", c.UpdateProductPrice(100, 55D, "", db.Connection))
+            Assert.Equal("Success", c.UpdateProductPrice(100, {1, 2}, {"56", "30"}, "5", db.Connection))
+            Assert.Equal("Success", c.UpdateProductPrice(102, 2, 20D, "", db.Connection))
+            Dim open = c.GetProductPriceInfo(0, 0, 0, 1, db.Connection)
+            Assert.Equal({"1:100:1:56.0000:5.0000:2020-01-01", "2:101:1:60.0000:0.0000:2020-01-01", "3:100:2:30.0000:5.0000:2020-01-01", "4:102:2:20.0000:0.0000:2000-01-01"},
+                         open.AsEnumerable().Select(Function(x) String.Join(":", x("ProductPriceID"), x("ProductID"), x("SaleMode"), x("ProductPrice"), x("PrepaidPrice"), CDate(x("FromDate")).ToString("yyyy-MM-dd"))).OrderBy(Function(t) t).ToArray())
+            Assert.Equal({"3"}, Col(c.GetProductPriceInfo(100, 2, 0, 1, db.Connection), "ProductPriceID"))
+            Assert.Equal({"9999"}, Col(c.GetProductPriceInfo(100, 3, db.Connection), "YearToDate"))
+            Assert.Equal({"3", "1"}, Col(c.GetProductPriceInfo(100, 0, 1, db.Connection), "ProductPriceID"))
+            Assert.Equal("Success", c.DelProductPrice(100, 2, 1, db.Connection))
+            Assert.Equal({"1"}, Col(c.GetProductPriceInfo(100, 0, 0, 0, db.Connection), "ProductPriceID"))
+            Assert.Equal("Success", c.UpdateProductPrice_Old(101, 1, 61.5D, "", db.Connection))
+            Assert.Equal("Success", c.UpdateProductPrice_Old(101, 2, 40D, "1,000.5", db.Connection))
+            Assert.Equal({"2:61.5000:0.0000", "5:40.0000:1000.5000"}, c.GetProductPriceInfo(101, 0, 0, 0, db.Connection).AsEnumerable().Select(Function(x) String.Join(":", x("ProductPriceID"), x("ProductPrice"), x("PrepaidPrice"))).OrderBy(Function(t) t).ToArray())
         End Using
     End Sub
 End Class
