@@ -386,9 +386,8 @@ Partial Public Class CCategory
             ' "LicCode:12".
             Dim LicCode As String = "LicCode:" & dtL.Rows(i).Item("ShopID").ToString
             Dim RegCode As String = "RegCode:" & dtL.Rows(i).Item("ShopID").ToString
-            ' This holds the shop's DeviceCode, so each shop needs one here; a DBNull value cannot
-            ' be assigned to a String.
-            Dim UUID As String = dtL.Rows(i).Item("DeviceCode")
+            ' This holds the shop's DeviceCode; a shop without one is checked with "" and refused.
+            Dim UUID As String = dtL.Rows(i).Item("DeviceCode").ToString
             Dim getLicCode As String = ""
             Dim getRegCode As String = ""
 
@@ -420,6 +419,7 @@ Partial Public Class CCategory
             End If
         Next
 
+        ResultTable = GetShopLicense(objCnn)
         Return "Success"
     End Function
 #End Region

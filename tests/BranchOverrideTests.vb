@@ -308,4 +308,34 @@ Public Class BranchOverrideTests
             Assert.Equal({"2:61.5000:0.0000", "5:40.0000:1000.5000"}, c.GetProductPriceInfo(101, 0, 0, 0, db.Connection).AsEnumerable().Select(Function(x) String.Join(":", x("ProductPriceID"), x("ProductPrice"), x("PrepaidPrice"))).OrderBy(Function(t) t).ToArray())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J14_ShopLicencesStayRefused()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim c As New CCategory, result As DataTable = Nothing
+            ' Gate off: nothing happens, and a save on shops without device codes still refuses them all.
+            Assert.False(c.CheckShopLicense(db.Connection))
+            Assert.Equal(0, db.Query("SELECT * FROM ShopExtData").Rows.Count)
+            Assert.Equal("Success", c.ShopLicense_Update(result, New FakeRequest("LicCode:2", "", "RegCode:2", ""), db.Connection))
+            Assert.Equal(2, result.Rows.Count)
+            ' Gate on: missing columns come back in order, and each shop gets a UUID and a device code once.
+            db.Execute("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (2,9999,1,1)")
+            db.Execute("ALTER TABLE ShopExtData DROP COLUMN DeviceCode, DROP COLUMN LicenseStatus")
+            db.Execute("INSERT INTO ShopExtData (ShopID) VALUES (2)")
+            Assert.True(c.CheckShopLicense(db.Connection))
+            Assert.Equal({"ShopID", "UUID", "DeviceCode", "LicenseCode", "RegisterCode", "LicenseExpireDate", "LicenseStatus"}, Col(db.Query("DESCRIBE ShopExtData"), "Field"))
+            Dim codes = db.Query("SELECT ShopID, UUID, DeviceCode FROM ShopExtData ORDER BY ShopID")
+            Assert.Equal({"2", "3"}, Col(codes, "ShopID"))
+            Assert.All(codes.AsEnumerable(), Sub(x) Assert.Matches("^[0-9a-f]{32}$", x("UUID").ToString()))
+            Assert.All(codes.AsEnumerable(), Sub(x) Assert.NotEqual("", x("DeviceCode").ToString()))
+            Assert.True(c.CheckShopLicense(db.Connection))
+            Assert.Equal(Col(codes, "UUID"), Col(db.Query("SELECT UUID FROM ShopExtData ORDER BY ShopID"), "UUID"))
+            ' Any posted code is refused: every shop ends at status 0 with its codes cleared.
+            db.Execute("UPDATE ShopExtData SET LicenseCode='L', RegisterCode='R', LicenseStatus=1")
+            db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, IsShop) VALUES (4,'S4',1)")
+            Assert.Equal("Success", c.ShopLicense_Update(result, New FakeRequest("LicCode:2", "L", "RegCode:2", "R", "LicCode:3", "", "RegCode:3", ""), db.Connection))
+            Assert.Equal({"2:::0", "3:::0", "4:::"}, result.AsEnumerable().Select(Function(x) String.Join(":", x("ShopID"), x("LicenseCode"), x("RegisterCode"), x("LicenseStatus"))).OrderBy(Function(t) t).ToArray())
+        End Using
+    End Sub
 End Class
