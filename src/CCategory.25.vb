@@ -280,7 +280,7 @@ Partial Public Class CCategory
         PID = ""
         PID = strBuilderID3.ToString
 
-        query_PS = "select * from ProductGroupOverwrite where Deleted=0 AND ProductLevelID IN (" & If(query2 = "", "0", query2) & ") AND ProductGroupID IN (" & If(PID = "", "0", PID) & ")"
+        query_PS = "select * from ProductGroupOverwrite where Deleted=0 AND ProductLevelID IN (" & query2 & ") AND ProductGroupID IN (" & If(PID = "", "0", PID) & ")"
 
         ProductShopData = objDB.List(query_PS, objCnn)
 

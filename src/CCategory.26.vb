@@ -178,7 +178,7 @@ Partial Public Class CCategory
         PIDL = ""
         PIDL = StrPIDL.ToString()
 
-        SQL = "select * from ProductDeptOverwrite where Deleted=0 AND ProductLevelID IN (" & If(SIDL = "", "0", SIDL) & ") AND ProductDeptID IN (" & If(PIDL = "", "0", PIDL) & ")"
+        SQL = "select * from ProductDeptOverwrite where Deleted=0 AND ProductLevelID IN (" & SIDL & ") AND ProductDeptID IN (" & If(PIDL = "", "0", PIDL) & ")"
         ProductShopData = objDB.List(SQL, objCnn)
 
         ' Comma-separated without spaces, the format the update splits.

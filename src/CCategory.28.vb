@@ -128,7 +128,7 @@ Partial Public Class CCategory
 
 
         'Get the ProductPrice for each Shop
-        sSQL = "select * from ProductShopOverwrite where Deleted=0 AND ProductLevelID IN (" & If(sShopIDList = "", "0", sShopIDList) & ") AND ProductID IN (" & If(sPIDList = "", "0", sPIDList) & ")"
+        sSQL = "select * from ProductShopOverwrite where Deleted=0 AND ProductLevelID IN (" & sShopIDList & ") AND ProductID IN (" & If(sPIDList = "", "0", sPIDList) & ")"
         ' Only overrides for the shops and products just loaded are fetched.
         ProductShopData = objDB.List(sSQL, objCnn)
         ' The ID lists are handed back only after all queries have run.

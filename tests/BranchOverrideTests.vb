@@ -338,4 +338,31 @@ Public Class BranchOverrideTests
             Assert.Equal({"2:::0", "3:::0", "4:::"}, result.AsEnumerable().Select(Function(x) String.Join(":", x("ShopID"), x("LicenseCode"), x("RegisterCode"), x("LicenseStatus"))).OrderBy(Function(t) t).ToArray())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J15_MaterialMinimumStock()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO MaterialGroup (MaterialGroupID) VALUES (1)")
+            db.Execute("INSERT INTO MaterialDept (MaterialDeptID, MaterialGroupID) VALUES (1,1)")
+            db.Execute("INSERT INTO Materials (MaterialID, MaterialCode, MaterialName, MaterialDeptID, Deleted) VALUES (500,'M500','Sugar',1,0),(501,'M501','Milk',1,0),(502,'M502','Salt',1,1)")
+            db.Execute("INSERT INTO UnitLarge (UnitLargeID, UnitLargeName) VALUES (1,'Box')")
+            db.Execute("INSERT INTO UnitRatio (UnitLargeID, UnitSmallID, UnitSmallRatio) VALUES (1,3,12)")
+            Dim c As New CCategory
+            Assert.Equal(1, c.AddUpdateMaterialMinimumStockGroup(-1, "Main", 7, db.Connection))
+            Assert.Equal(1, c.AddUpdateMaterialMinimumStockGroup(-1, "Baker's", 7, db.Connection))
+            Assert.Equal(1, c.AddUpdateMaterialMinimumStockGroup(1, "Main store", 8, db.Connection))
+            Assert.Equal(1, c.DeleteMaterialMinimumStockGroup(2, 9, db.Connection))
+            Assert.Equal({"1:Main store:7:8"}, c.GetMaterialMinimumStockGroup(0, db.Connection).AsEnumerable().Select(Function(x) String.Join(":", x("MinimumStockGroupID"), x("MinimumStockGroupName"), x("InsertStaffID"), x("UpdateStaffID"))).ToArray())
+            Assert.Equal("Baker's", db.Query("SELECT MinimumStockGroupName FROM MaterialMinimumStockGroup WHERE Deleted=1").Rows(0)(0))
+            Dim r As New FakeRequest("MinimumStockGroupIDUpdate", "1", "MaterialID:500", "1,200", "MaterialUnit:500", "1", "MaterialID:501", "3", "MaterialUnit:501", "1", "MaterialID:502", "x", "MaterialUnit:502", "1")
+            Assert.Equal("", c.AddUpdateMaterialMinimumStock(5, r, db.Connection))
+            Assert.Equal("", c.AddUpdateMaterialMinimumStock(6, New FakeRequest("MinimumStockGroupIDUpdate", "1", "MaterialID:500", "4", "MaterialUnit:500", "1"), db.Connection))
+            Dim stock = c.GetMaterialMinimumStock(1, 1, 1, 0, "", "", db.Connection)
+            Assert.Equal({"500:4.0000:Box", "501:3.0000:Box"}, stock.AsEnumerable().Select(Function(x) String.Join(":", x("MaterialID"), x("MinimumStockAmount"), x("UnitLargeName"))).ToArray())
+            Assert.Equal({"3:12.0000"}, db.Query("SELECT DISTINCT UnitSmallID, UnitSmallRatio FROM MaterialMinimumStockTable").AsEnumerable().Select(Function(x) String.Join(":", x.ItemArray)).ToArray())
+            Assert.Equal({"501"}, Col(c.GetMaterialMinimumStock(1, 0, 0, 0, "Mil", "a.MaterialName", db.Connection), "MaterialID"))
+            Assert.Equal({"", ""}, Col(c.GetMaterialMinimumStock(2, 0, 0, 0, "", "", db.Connection), "MinimumStockAmount"))
+            Assert.Equal(6, CInt(db.Query("SELECT UpdateStaffID FROM MaterialMinimumStockGroup WHERE MinimumStockGroupID=1").Rows(0)(0)))
+        End Using
+    End Sub
 End Class
