@@ -31,8 +31,12 @@ Public Class BranchOverrideTests
             Assert.Equal("0,1,2,3", shopList)
             Assert.Equal("0,100,101,102", pidList)
             Assert.Equal({"100", "101"}, Col(prices, "ProductID"))
+            ' An older open override of shop 2 is closed the day before the master price starts.
+            db.Execute("INSERT INTO ProductPriceOverwrite (ProductLevelID, ProductPriceID, ProductID, ProductPrice, SaleMode, FromDate, ToDate) VALUES (2,9,100,40,1,'2019-01-01','9999-01-01')")
             Dim r = Req({}, "PIDList", "100,101", "Price:2:1:100", "55.5", "Price:3:2:101", "60", "Price:3:1:100", "abc", "Price:2:9:100", "70")
             Assert.Equal("Success", c.PriceBranchUpdate(r, 1, db.Connection))
+            Assert.Equal(New Date(2019, 12, 31), CDate(db.Query("SELECT ToDate FROM ProductPriceOverwrite WHERE ProductPriceID=9").Rows(0)(0)))
+            db.Execute("DELETE FROM ProductPriceOverwrite WHERE ProductPriceID=9")
             Dim ow = db.Query("SELECT ProductLevelID, ProductPriceID, ProductPrice, ToDate FROM ProductPriceOverwrite")
             Assert.Equal(1, ow.Rows.Count)
             Assert.Equal(55.5D, CDec(ow.Rows(0)("ProductPrice")))
