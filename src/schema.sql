@@ -252,6 +252,8 @@ CREATE TABLE PrinterByTableZone (
   PrinterProperty varchar(255) NOT NULL DEFAULT '',
   PrinterStatus tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (ZoneID, PrinterID)
+) ENGINE=InnoDB;
+
 -- Area D: per-branch overrides, bulk edit, tablet menu, price groups, licences and minimum stock.
 -- Each *Overwrite table holds ProductLevelID plus every column of its source table (copied by name).
 
