@@ -1,0 +1,90 @@
+' Area B: stock documents, costing, exports, product links and inventory access (CCategory parts 9 to 16).
+Public Class StockDocumentTests
+    Private Const Day1 As String = "{ d '2026-03-10' }"
+    Private ReadOnly cat As New CCategory
+
+    ' Levels 1 (HQ), 2 and 3, a vendor, a staff member, two materials with units, document types of shop 2.
+    Private Shared Sub Seed(db As TestDatabase)
+        db.Execute("INSERT INTO ProductLevel (ProductLevelID,ProductLevelCode,ProductLevelName,IsShop,IsInv,DatabaseName,IPAddress) VALUES (1,'HQ','Head',0,1,'d1','h1'),(2,'S2','Shop 2',1,1,'d2','h2'),(3,'S3','Shop 3',1,1,'d3','h3')")
+        db.Execute("INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,DocumentTypeName,DocumentTypeHeader,ShowOnSearch,MovementInStock,CalculateInProfitLoss,CalculateStandardProfitLoss) VALUES (1,1,2,'Receive','S2RC',1,1,1,1),(3,1,2,'Transfer','S2TR',0,-1,0,0),(7,1,2,'Count','S2CT',1,0,0,0)")
+        db.Execute("INSERT INTO Vendors (VendorID,ShopID,VendorCode,VendorName) VALUES (1,2,'V1','Acme Foods'),(2,2,'V2','Best Meat')")
+        db.Execute("INSERT INTO StaffRole (StaffRoleID,StaffRoleName) VALUES (1,'Clerk'),(2,'Cook')")
+        db.Execute("INSERT INTO Staffs (StaffID,StaffRoleID,StaffFirstName,StaffLastName) VALUES (5,1,'Ann','Lee'),(6,2,'Bob','Ray'),(7,2,'Cy','Dee')")
+        db.Execute("INSERT INTO UnitSmall VALUES (1,'g')")
+        db.Execute("INSERT INTO UnitLarge VALUES (2,'kg')")
+        db.Execute("INSERT INTO UnitRatio VALUES (2,1,1000,1)")
+        db.Execute("INSERT INTO MaterialGroup (MaterialGroupID,MaterialGroupName) VALUES (1,'Dry')")
+        db.Execute("INSERT INTO MaterialDept (MaterialDeptID,MaterialGroupID,MaterialDeptName) VALUES (1,1,'Baking')")
+        db.Execute("INSERT INTO Materials (MaterialID,MaterialDeptID,MaterialCode,MaterialName,UnitSmallID,UnitLargeID) VALUES (11,1,'M11','Flour',1,2),(12,1,'M12','Sugar',1,2)")
+    End Sub
+
+    Private Shared Sub TempLine(db As TestDatabase, id As Integer, type As Integer, docID As Integer, staff As Integer, product As Integer, amount As Decimal, price As Decimal)
+        db.Execute("INSERT INTO DocDetailTemp (DocDetailID,DocumentTypeID,DocumentID,StaffID,ShopID,ProductID,ProductUnit,ProductAmount,ProductPricePerUnit,UnitName,UnitSmallAmount,UnitID) VALUES (@p0,@p1,@p2,@p3,2,@p4,1,@p5,@p6,'g',@p5,1)", id, type, docID, staff, product, amount, price)
+    End Sub
+
+    Private Shared Function Scalar(db As TestDatabase, sql As String) As String
+        Return db.Query(sql).Rows(0)(0).ToString()
+    End Function
+
+    Private Function Doc(action As String, docID As Integer, vendor As Integer, type As Integer, status As Integer, ref As Integer, ParamArray extra() As String) As String
+        Return cat.AddUpdateDocument(action, 2, docID, vendor, 2, type, Day1, 5, 6, status, 0, "INV-1", ref, 2, extra, Nothing)
+    End Function
+
+    <Fact>
+    Public Sub J1_Documents_CreateEditSetStatusDelete()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim c = db.Connection
+            TempLine(db, 1, 1, 0, 5, 11, 2, 30) : TempLine(db, 2, 1, 0, 5, 12, 3, 10) : TempLine(db, 3, 1, 0, 9, 12, 1, 1)
+            Assert.Equal("1", cat.AddUpdateDocument("Add", 2, 0, 1, 2, 1, Day1, 5, 5, 0, 0, "INV-1", 0, 2, {"it's new", "NULL", "2", "30"}, c))
+            Assert.Equal("1|1|0|it's new|2|30|INV-1", String.Join("|", db.Query("SELECT DocumentNumber,VendorID,DocumentStatus,Remark,TermOfPayment,CreditDay,InvoiceRef FROM Document").Rows(0).ItemArray))
+            Assert.Equal("11:2.0000:30.0000,12:3.0000:10.0000", Scalar(db, "SELECT GROUP_CONCAT(ProductID,':',ProductAmount,':',ProductPricePerUnit ORDER BY DocDetailID) FROM DocDetail WHERE DocumentID=1"))
+            Assert.Equal("9", Scalar(db, "SELECT GROUP_CONCAT(StaffID) FROM DocDetailTemp"))
+            Assert.Equal("Success", cat.AddUpdateDocument("Update", 2, 1, 2, 2, 1, Day1, 5, 6, 0, 0, "", 0, 2, {"", "{ d '2026-04-01' }", "NULL", "NULL"}, c))
+            Assert.Equal("2|6|2026-04-01", String.Join("|", db.Query("SELECT VendorID,UpdateBy,DATE_FORMAT(DueDate,'%Y-%m-%d') FROM Document").Rows(0).ItemArray))
+            For Each s In {"1|6|0|0", "0|0|0|0", "99|0|6|0", "2|6|6|6"}
+                Assert.Equal("Success", cat.AddUpdateDocument("SetStatus", 2, 1, 0, 0, 1, Day1, 5, 6, CInt(s.Split("|"c)(0)), 0, "", 0, 2, {""}, c))
+                Assert.Equal(s, String.Join("|", db.Query("SELECT DocumentStatus,ApproveBy,VoidBy,ReceiveBy FROM Document").Rows(0).ItemArray))
+            Next
+            ' Transfer and modify keep the source inventory and small units; a number per type and year.
+            TempLine(db, 4, 3, 0, 5, 11, 1, 0) : TempLine(db, 5, 3, 0, 6, 12, 4, 0)
+            Assert.Equal("2", cat.AddUpdateDocument("AddTransfer", 2, 0, 3, 0, 3, Day1, 5, 5, 0, 0, "", 0, 2, {""}, c))
+            TempLine(db, 6, 3, 0, 5, 11, 1, 0)
+            Assert.Equal("3", cat.AddUpdateDocument("AddModify", 2, 0, 3, 0, 3, Day1, 5, 5, 0, 0, "", 0, 2, {"", "'HDR'"}, c))
+            Assert.Equal("1|3|1|2,3|2|1|HDR", String.Join("|", db.Query("SELECT MIN(DocumentNumber),MAX(FromInvID),MIN(IsSmallUnit),GROUP_CONCAT(DocumentID),(SELECT COUNT(*) FROM DocDetail WHERE DocumentID=2),(SELECT COUNT(*) FROM DocDetail WHERE DocumentID=3),MAX(DocumentHeader) FROM Document WHERE DocumentTypeID=3").Rows(0).ItemArray))
+            ' Receiving against document 2 finishes both; UpdateRec saves the non-zero lines as finished.
+            TempLine(db, 7, 3, 2, 5, 11, 1, 0) : TempLine(db, 8, 3, 2, 6, 12, 4, 0)
+            Assert.Equal("4", cat.AddUpdateDocument("AddRec", 2, 0, 0, 0, 3, Day1, 5, 5, 0, 0, "", 2, 2, {""}, c))
+            Assert.Equal("2:2,3:0,4:2", Scalar(db, "SELECT GROUP_CONCAT(DocumentID,':',DocumentStatus ORDER BY DocumentID) FROM Document WHERE DocumentTypeID=3"))
+            TempLine(db, 9, 7, 0, 5, 11, 5, 0) : TempLine(db, 10, 7, 0, 5, 12, 0, 0)
+            Assert.Equal("Success", cat.AddUpdateDocument("UpdateRec", 2, 0, 0, 0, 7, Day1, 5, 5, 0, 0, "", 0, 2, {""}, c))
+            Assert.Equal("2|1|0", String.Join("|", db.Query("SELECT DocumentStatus,(SELECT COUNT(*) FROM DocDetail d WHERE d.DocumentID=Document.DocumentID),(SELECT COUNT(*) FROM DocDetailTemp WHERE DocumentTypeID=7) FROM Document WHERE DocumentTypeID=7").Rows(0).ItemArray))
+            Assert.Equal(2, cat.GetAmountDiff(4, 2, 12, c).Rows(0)("DocumentIDRef"))
+            Assert.Equal(3, cat.GetDocTypeID(2, 2, c).Rows(0)("DocumentTypeID"))
+            ' The older form: Modify inserts and writes the lines from the "<MaterialID>_ID" form keys.
+            Dim req As New FakeRequest("11_ID", "2.5", "12_ID", "1")
+            Assert.Equal("6", cat.AddUpdateDocument1("Modify", 0, 3, 5, Day1, 5, 5, 0, 0, "", 0, 2, {"r", "'M'"}, req, c))
+            Assert.Equal("11:2.5000,12:1.0000", Scalar(db, "SELECT GROUP_CONCAT(ProductID,':',ProductAmount ORDER BY ProductID) FROM DocDetail WHERE DocumentID=6"))
+            req = New FakeRequest("11_ID", "4")
+            Assert.Equal("Success", cat.AddUpdateDocument1("Update", 6, 3, 5, Day1, 5, 7, 0, 0, "", 0, 3, {"", "NULL"}, req, c))
+            Assert.Equal("3|7|4.0000", String.Join("|", db.Query("SELECT ProductLevelID,UpdateBy,(SELECT ProductAmount FROM DocDetail WHERE DocumentID=6 AND ProductID=11) FROM Document WHERE DocumentID=6").Rows(0).ItemArray))
+            Assert.Equal("Success", cat.DelDocument(6, "DocDetail", "DocumentID", 0, c))
+            Assert.Equal("Success", cat.DelDocument(6, "Document", "DocumentID", 0, c))
+            Assert.Equal("0", Scalar(db, "SELECT COUNT(*) FROM Document WHERE DocumentID=6"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J1_Documents_BadInputChangesNothing()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim c = db.Connection
+            Assert.Equal("Invalid Param", cat.AddUpdateDocument("Remove", 2, 1, 0, 0, 1, Day1, 5, 5, 0, 0, "", 0, 2, {""}, c))
+            ' A blank in place of a NULL literal fails and rolls back: no header, the lines stay.
+            TempLine(db, 1, 1, 0, 5, 11, 2, 30)
+            Assert.Contains("Exception", cat.AddUpdateDocument("Add", 2, 0, 1, 2, 1, Day1, 5, 5, 0, 0, "", 0, 2, {"", "", "NULL", "NULL"}, c))
+            Assert.Equal("0|1", String.Join("|", db.Query("SELECT (SELECT COUNT(*) FROM Document),(SELECT COUNT(*) FROM DocDetailTemp)").Rows(0).ItemArray))
+            Assert.Contains("Exception", cat.DelDocument(1, "NoSuchTable", "DocumentID", 2, c))
+        End Using
+    End Sub
+End Class
