@@ -140,7 +140,7 @@ Partial Public Class CCategory
             strSearch += " AND DocumentDate BETWEEN " & DateFrom & " AND " & DateTo
         End If
 
-        If Trim(ExtraVar(0)) <> "" Then
+        If Trim(ExtraVar(0)) <> "" AndAlso Not (DocumentTypeID = 3 OrElse DocumentTypeID = 5 OrElse DocumentTypeID = 6 OrElse DocumentTypeID = 7) Then
             Dim strKeyword As String = MySqlHelper.EscapeString(ExtraVar(0))
             strSearch += " AND (VendorName LIKE '%" & strKeyword & "%' OR VendorCode LIKE '%" & strKeyword & "%' OR VendorFirstName LIKE '%" & strKeyword & "%' OR VendorLastName LIKE '%" & strKeyword & "%' OR VendorAddress1 LIKE '%" & strKeyword & "%' OR VendorAddress2 LIKE '%" & strKeyword & "%')"
         End If

@@ -87,4 +87,62 @@ Public Class StockDocumentTests
             Assert.Contains("Exception", cat.DelDocument(1, "NoSuchTable", "DocumentID", 2, c))
         End Using
     End Sub
+
+    ' Documents 1 and 2 (receive, vendors 1 and 2), 3 (transfer) and 4 (count), all of shop and level 2.
+    Private Shared Sub SeedDocs(db As TestDatabase)
+        db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentYear,DocumentMonth,DocumentNumber,DocumentDate,VendorID,VendorShopID,FromInvID,ProductLevelID,DocumentStatus,InputBy,ApproveBy,DocumentIDRef,DocIDRefShopID) VALUES " &
+                   "(1,2,1,2026,3,1,'2026-03-02',1,2,0,2,0,5,0,0,0),(2,2,1,2026,3,2,'2026-03-20',2,2,0,2,2,5,6,0,0),(3,2,3,2026,3,1,'2026-03-05',0,0,3,2,1,6,0,1,2),(4,2,7,2026,3,1,'2026-03-06',0,0,0,2,2,5,5,0,0)")
+        db.Execute("INSERT INTO DocDetail (DocDetailID,DocumentID,ShopID,ProductID,ProductUnit,ProductAmount,ProductPricePerUnit,ProductTax,UnitSmallAmount) VALUES " &
+                   "(1,1,2,11,1,2,30,1,2000),(2,1,2,12,1,3,10,0,3000),(3,2,2,11,1,4,20,0,4000),(4,3,2,12,1,1,0,0,1000),(5,4,2,11,1,6,0,0,6000)")
+    End Sub
+
+    <Fact>
+    Public Sub J2_CopyDocumentLines()
+        Using db As New TestDatabase
+            Seed(db) : SeedDocs(db)
+            Assert.Equal("Success", cat.CopyDocument(0, 1, 1, db.Connection))
+            Assert.Equal("1:11:2.0000:30.0000:1.0000,1:12:3.0000:10.0000:0.0000", Scalar(db, "SELECT GROUP_CONCAT(DocumentID,':',ProductID,':',ProductAmount,':',ProductPricePerUnit,':',ProductTax ORDER BY DocDetailID) FROM DocDetailTemp WHERE DocumentTypeID=1"))
+            ' Another type copies product and unit only, and replaces the lines copied before.
+            Assert.Equal("Success", cat.CopyDocument(1, 1, 2, db.Connection))
+            Assert.Equal("2:11:1:0.0000", Scalar(db, "SELECT GROUP_CONCAT(DocumentID,':',ProductID,':',ProductUnit,':',ProductAmount) FROM DocDetailTemp"))
+        End Using
+    End Sub
+
+    Private Function Search(type As Integer, status As String, Optional keyword As String = "", Optional status2 As String = "", Optional level As String = "", Optional dateFrom As String = "") As String
+        Dim dt = cat.SearchDocument(2, type, 0, 0, 0, 0, status, dateFrom, If(dateFrom = "", "", "{ d '2026-03-31' }"), {keyword, status2, level}, 1, cn)
+        Return String.Join(",", dt.AsEnumerable().Select(Function(r) r("DocumentID").ToString()))
+    End Function
+    Private cn As MySqlConnection
+
+    <Fact>
+    Public Sub J3_SearchDocumentsAndListTypes()
+        Using db As New TestDatabase
+            Seed(db) : SeedDocs(db) : cn = db.Connection
+            Assert.Equal("1,2", Search(1, "-1"))
+            Assert.Equal("1", Search(1, "0, 1", "acme"))
+            Assert.Equal("2", Search(1, "", "", "2", "2", "{ d '2026-03-10' }"))
+            Assert.Equal("", Search(1, "", "", "", "3"))
+            ' A vendor keyword on a type without vendors is ignored (it failed with "Unknown column 'VendorName'").
+            Assert.Equal("3", Search(3, "", "Acme"))
+            Assert.Equal("", Search(2, "-1"))
+            Assert.Equal("Count,Receive", String.Join(",", cat.GetDocType(0, "", 1, cn).AsEnumerable().Select(Function(r) r("DocumentTypeName"))))
+            Assert.Equal(3, cat.GetDocType(1, 0, "3", 1, cn).Rows(0)("DocumentTypeID"))
+            Assert.Equal(0, cat.GetDocType(1, 4, "", 1, cn).Rows.Count)
+            Assert.Equal(3, cat.GetDocFrontType(2, "", 1, cn).Rows.Count)
+            Assert.Equal(0, cat.GetDocFrontType(3, "0", 1, cn).Rows.Count)
+            db.Execute("INSERT INTO DocTypeRI VALUES (1,'Receive',0,0),(2,'Count',0,0),(3,'Consign',1,0),(4,'Old',0,1)")
+            Assert.Equal("Count,Receive|Consign|Receive", String.Join("|", {cat.GetDocTypeRI(0, "", cn), cat.GetDocTypeRI(5, "", cn), cat.GetDocTypeRI(0, "1", cn)}.Select(Function(t) String.Join(",", t.AsEnumerable().Select(Function(r) r("DocTypeName"))))))
+            db.Execute("INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,DocumentTypeName) VALUES (8,1,2,'Hidden'),(1,2,2,'Receive 2')")
+            Assert.Equal("1,3,7", String.Join(",", cat.DocumentInfo(2, 1, cn).AsEnumerable().Select(Function(r) r("DocumentTypeID"))))
+            Assert.Equal(0, cat.DocumentInfo(0, 1, cn).Rows.Count + cat.DocumentInfo(2, 0, cn).Rows.Count)
+            ' Edition 1 lists only grouped types that have a language row.
+            db.Execute("UPDATE Property SET SystemEditionID=1")
+            db.Execute("INSERT INTO Language VALUES (1,'English')")
+            db.Execute("INSERT INTO DocumentTypeGroup VALUES (1,'In',1),(2,'Out',2)")
+            db.Execute("INSERT INTO DocumentTypeGroupValue VALUES (1,1),(2,3)")
+            Assert.Equal("1,3", String.Join(",", cat.DocumentInfo(2, 1, cn).AsEnumerable().Select(Function(r) r("DocumentTypeID"))))
+            Assert.Equal("2|Out", cat.DocumentTypeGroup(0, cn).Rows.Count & "|" & cat.DocumentTypeGroup(2, cn).Rows(0)("DocumentTypeGroupName").ToString)
+            Assert.Equal("1|0", cat.CheckTRStock(2, 3, 2026, cn).Rows(0)(0).ToString & "|" & cat.CheckTRStock(2, 4, 2026, cn).Rows(0)(0).ToString)
+        End Using
+    End Sub
 End Class
