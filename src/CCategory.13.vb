@@ -82,7 +82,7 @@ Partial Public Class CCategory
         ' Anti-join: keeps level 1 rows, minus types 8 and 11, that have no row with the same
         ' DocumentTypeID and LangID at the target level. Only missing rows are inserted, and
         ' existing headers are never changed.
-        myDebugString = "Select dt.* From DocumentType dt LEFT OUTER JOIN DocumentType dt1 ON dt.DocumentTypeID = dt1.DocumentTypeID AND dt.LangID = dt1.LangID AND  dt.ShopID = 1 AND dt.DocumentTypeID NOT IN (8,11) AND dt1.ShopID = " & shopid & " Where dt.ShopID = 1 AND dt.DocumentTypeID NOT IN (8,11) AND dt1.DocumentTypeHeader IS NULL "
+        myDebugString = "Select dt.* From DocumentType dt LEFT OUTER JOIN DocumentType dt1 ON dt.DocumentTypeID = dt1.DocumentTypeID AND dt.LangID = dt1.LangID AND  dt.ShopID = 1 AND dt.DocumentTypeID NOT IN (8,11) AND dt1.ShopID = " & shopid & " Where dt.ShopID = 1 AND dt.DocumentTypeID NOT IN (8,11) AND dt1.DocumentTypeID IS NULL "
         ds = objDB.List(myDebugString, objCnn)
         Counter = 0
 
@@ -179,7 +179,7 @@ Partial Public Class CCategory
         dsProductLvl = objDB.List(myDebugString, objcnn, objTrans)
         myDebugString = "select * from ProductLevel where ProductLevelID=" & shopid.ToString
         drProductLvl = objDB.List(myDebugString, objcnn, objTrans)
-        myDebugString = "Select dt.* From DocumentType dt LEFT OUTER JOIN DocumentType dt1 ON dt.DocumentTypeID = dt1.DocumentTypeID AND dt.LangID = dt1.LangID AND  dt.ShopID = 1 AND dt.DocumentTypeID NOT IN (8,11) AND dt1.ShopID = " & shopid & " Where dt.ShopID = 1 AND dt.DocumentTypeID NOT IN (8,11) AND dt1.DocumentTypeHeader IS NULL "
+        myDebugString = "Select dt.* From DocumentType dt LEFT OUTER JOIN DocumentType dt1 ON dt.DocumentTypeID = dt1.DocumentTypeID AND dt.LangID = dt1.LangID AND  dt.ShopID = 1 AND dt.DocumentTypeID NOT IN (8,11) AND dt1.ShopID = " & shopid & " Where dt.ShopID = 1 AND dt.DocumentTypeID NOT IN (8,11) AND dt1.DocumentTypeID IS NULL "
         ds = objDB.List(myDebugString, objcnn, objTrans)
         Counter = 0
 

@@ -145,4 +145,31 @@ Public Class StockDocumentTests
             Assert.Equal("1|0", cat.CheckTRStock(2, 3, 2026, cn).Rows(0)(0).ToString & "|" & cat.CheckTRStock(2, 4, 2026, cn).Rows(0)(0).ToString)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J4_DocumentTypesPerLevelAndHeaders()
+        Using db As New TestDatabase
+            Seed(db) : cn = db.Connection
+            db.Execute("INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,DocumentTypeName,DocumentTypeHeader,MovementInStock) VALUES (1,1,1,'Receive','HQRC',1),(3,1,1,'Transfer','HQTR',-1),(8,1,1,'Eight','HQ8',0),(9,1,1,'Nine','HQ9',0),(1,2,1,'Receive 2','HQRC',1)")
+            Dim types = Function(level As Integer) String.Join(",", db.Query("SELECT CONCAT(DocumentTypeID,'/',LangID,':',IFNULL(DocumentTypeHeader,'-'),':',MovementInStock) FROM DocumentType WHERE ShopID=" & level & " ORDER BY DocumentTypeID,LangID").AsEnumerable().Select(Function(r) r(0).ToString()))
+            ' Level 0 means the highest level; headers are copied as they are, and types 8, 9 and 11 are left out.
+            Assert.Equal("Success", cat.UpdateDocType(0, cn))
+            Assert.Equal("1/1:HQRC:1,1/2:HQRC:1,3/1:HQTR:-1", types(3))
+            ' The renaming forms put the level's code in place of the head office's, and leave
+            ' alone a type the level has, even with no header (it was inserted again and failed).
+            db.Execute("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE ShopID=2 AND DocumentTypeID=3")
+            Assert.Equal("Success", cat.UpdateDocType(0, 2, "", cn))
+            Assert.Equal("1/1:S2RC:1,1/2:S2RC:1,3/1:-:-1,7/1:S2CT:0,9/1:S29:0", types(2))
+            Dim tr = cn.BeginTransaction()
+            Assert.Equal("Success", cat.UpdateDocType(0, 3, "", cn, tr))
+            tr.Commit()
+            Assert.Equal("1/1:HQRC:1,1/2:HQRC:1,3/1:HQTR:-1,9/1:S39:0", types(3))
+            Dim req As New FakeRequest("H_ID:2:1:a", " NEW'RC ", "H_ID:2:7:a", " ", "Other", "x")
+            req.QueryString("ProductLevelID") = "2"
+            Assert.Equal("Success", cat.UpdateDocHeader(req, cn))
+            Assert.Equal("1/1:NEW'RC:1,1/2:NEW'RC:1,3/1:-:-1,7/1:S2CT:0,9/1:S29:0", types(2))
+            req.QueryString("ProductLevelID") = "x"
+            Assert.Equal("Invalid Shop ID", cat.UpdateDocHeader(New FakeRequest("H_ID:2:7:a", "Z"), cn))
+        End Using
+    End Sub
 End Class
