@@ -320,6 +320,7 @@ Partial Public Class CCategory
         If DocumentID > 0 Then
             strSQL = strSQL & " AND a.DocumentID=" & DocumentID.ToString
         End If
+        strCmmSort = strSQL
 
         Dim dtDocInfo As DataTable = objDB.List("select * from document where DocumentID=" & DocumentID.ToString & " AND ShopID=" & ShopID.ToString, objCnn)
 
@@ -381,7 +382,7 @@ Partial Public Class CCategory
                   " left outer join ProductLevel p1 ON a.FromInvID=p1.ProductLevelID " & _
                   " left outer join Provinces pv ON v.VendorProvince=pv.ProvinceID AND pv.LangID=" & LangID.ToString & _
                   " left outer join document dc ON a.DocumentIDRef=dc.DocumentID AND a.DocIDRefShopID=dc.ShopID " & _
-                  " Where 0=0 " & strSQL
+                  " Where 0=0 " & strCmmSort
 
         VendorData = objDB.List(strSQL, objCnn)
 
@@ -412,8 +413,8 @@ Partial Public Class CCategory
         End If
 
 
-        strSQL = "select m.MaterialID,m.MaterialCode,m.MaterialName,a.*,b.* from document a, docdetail b left outer join materials m ON b.ProductID=m.MaterialID where a.documentid=b.documentid and a.shopid=b.shopid " & strSQL2 & " Order By a.DocumentID,b.DocDetailID"
-        DocumentDataPreFinish = objDB.List(strSQL, objCnn)
+        strSQL2 = "select m.MaterialID,m.MaterialCode,m.MaterialName,a.*,b.* from document a, docdetail b left outer join materials m ON b.ProductID=m.MaterialID where a.documentid=b.documentid and a.shopid=b.shopid " & strSQL2 & " Order By a.DocumentID,b.DocDetailID"
+        DocumentDataPreFinish = objDB.List(strSQL2, objCnn)
 
         strSQL = "select a.*,v.*,CONCAT(s1.StaffFirstName, ' ', s1.StaffLastName) AS InputStaff,CONCAT(s2.StaffFirstName, ' ', s2.StaffLastName) AS UpdateStaff," & _
                   "CONCAT(s3.StaffFirstName, ' ', s3.StaffLastName) AS ApproveStaff,CONCAT(s4.StaffFirstName, ' ', s4.StaffLastName) AS VoidStaff," & _

@@ -172,4 +172,29 @@ Public Class StockDocumentTests
             Assert.Equal("Invalid Shop ID", cat.UpdateDocHeader(New FakeRequest("H_ID:2:7:a", "Z"), cn))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J5_DocumentViewData()
+        Using db As New TestDatabase
+            Seed(db) : SeedDocs(db) : cn = db.Connection
+            db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentYear,DocumentMonth,DocumentDate,DocumentStatus) VALUES (5,2,1,2026,2,'2026-02-10',2)")
+            db.Execute("INSERT INTO DocDetail (DocDetailID,DocumentID,ShopID,ProductID,ProductAmount,ProductPricePerUnit) VALUES (6,5,2,12,2,5)")
+            db.Execute("UPDATE Document SET TermOfPayment=1 WHERE DocumentID=1")
+            db.Execute("UPDATE Vendors SET VendorProvince=4")
+            db.Execute("INSERT INTO DocumentStatus VALUES (0,'Draft'),(1,'Approved')")
+            db.Execute("INSERT INTO TermOfPayment VALUES (1,1,'Cash')")
+            db.Execute("INSERT INTO Provinces VALUES (4,1,'North')")
+            Dim vd As DataTable = Nothing
+            ' Costs of the document's month (finished documents 2 and 4) and of the month before (document 5).
+            Dim lines = cat.DocumentData(vd, 0, 1, 2, 1, cn)
+            Assert.Equal("11:Flour:80:10:0:0,12:Sugar:0:0:10:2", String.Join(",", lines.AsEnumerable().Select(Function(r) String.Join(":", r("MaterialID"), r("MaterialName"), CDbl(r("TotalPrice")), CDbl(r("TotalAmount")), CDbl(r("TotalPricePrevious")), CDbl(r("TotalAmountPrevious"))))))
+            Assert.Equal("Acme Foods|Ann Lee|Receive|S2RC|Draft|Cash|North|Shop 2", String.Join("|", {"VendorName", "InputStaff", "DocumentTypeName", "DocumentTypeHeader", "DocumentStatusText", "TermOfPaymentText", "ProvinceName", "ToInvName"}.Select(Function(k) vd.Rows(0)(k).ToString())))
+            Assert.Equal(0, db.Query("SHOW TABLES LIKE 'StandardCost%'").Rows.Count)
+            cat.DocumentData(vd, 0, 3, 2, 1, cn)
+            Assert.Equal("Shop 3|1|Bob Ray|Approved", String.Join("|", {"FromInvName", "DocumentTypeIDRef", "InputStaff", "DocumentStatusText"}.Select(Function(k) vd.Rows(0)(k).ToString())))
+            ' Before finishing: the lines of the documents that refer to this one.
+            lines = cat.DocumentDataPreFinish(vd, 0, 1, 2, 1, cn)
+            Assert.Equal("3:12:Sugar|1:Receive", String.Join(",", lines.AsEnumerable().Select(Function(r) r("DocumentID") & ":" & r("MaterialID") & ":" & r("MaterialName").ToString())) & "|" & vd.Rows(0)("DocumentID") & ":" & vd.Rows(0)("DocumentTypeName").ToString())
+        End Using
+    End Sub
 End Class
