@@ -197,4 +197,61 @@ Public Class StockDocumentTests
             Assert.Equal("3:12:Sugar|1:Receive", String.Join(",", lines.AsEnumerable().Select(Function(r) r("DocumentID") & ":" & r("MaterialID") & ":" & r("MaterialName").ToString())) & "|" & vd.Rows(0)("DocumentID") & ":" & vd.Rows(0)("DocumentTypeName").ToString())
         End Using
     End Sub
+
+    ' Product 100 (set 0) uses materials 11 and 12; 200 (set 1) holds two of 100; 700 (set 7) holds one 200.
+    ' In March 2026 the finished documents cost material 11 at 80/10 and material 12 at 10/2.
+    Private Shared Sub SeedProducts(db As TestDatabase)
+        db.Execute("INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductGroupName,ProductLevelID) VALUES (1,'G1','Food',2),(2,'G2','Drink',2)")
+        db.Execute("INSERT INTO ProductDept (ProductDeptID,ProductGroupID,ProductDeptName) VALUES (1,1,'Bread'),(2,1,'Cake'),(3,2,'Tea')")
+        db.Execute("INSERT INTO Products (ProductID,ProductDeptID,ProductCode,ProductName,ProductSet) VALUES (100,1,'P100','Bun',0),(200,1,'P200','Two buns',1),(700,2,'P700','Set',7),(300,3,'P300','Tea',0),(301,3,'P301','Old tea',0),(302,3,'P302','Voucher',2)")
+        db.Execute("UPDATE Products SET Deleted=1 WHERE ProductID=301")
+        db.Execute("INSERT INTO PComponentGroup VALUES (1,100,NULL),(1,200,NULL),(2,200,'2025-01-01'),(1,700,NULL)")
+        db.Execute("INSERT INTO ProductComponent (PGroupID,ProductID,SaleMode,MaterialID,MaterialAmount,UnitSmallID,Ordering) VALUES (1,100,1,11,0.2,1,1),(1,100,1,12,0.05,1,2),(1,200,1,100,2,0,1),(2,200,1,12,7,1,1),(1,700,1,200,1,0,1)")
+        db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentYear,DocumentMonth,DocumentDate,DocumentStatus,ProductLevelID) VALUES (6,2,1,2026,3,'2026-03-15',2,2)")
+        db.Execute("INSERT INTO DocDetail (DocDetailID,DocumentID,ShopID,ProductID,ProductUnit,ProductAmount,ProductPricePerUnit,UnitSmallAmount) VALUES (7,6,2,12,1,2,5,2000)")
+    End Sub
+
+    Private Shared Function Rows(t As DataTable, ParamArray cols() As String) As String
+        Return String.Join(",", t.AsEnumerable().Select(Function(r) String.Join(":", cols.Select(Function(k) If(TypeOf r(k) Is Decimal OrElse TypeOf r(k) Is Double, CDbl(r(k)).ToString(Globalization.CultureInfo.InvariantCulture), r(k).ToString())))))
+    End Function
+
+    <Fact>
+    Public Sub J6_ProductCostFromBillOfMaterials()
+        Using db As New TestDatabase
+            Seed(db) : SeedDocs(db) : SeedProducts(db) : cn = db.Connection
+            Assert.Equal("11:0.2:80:10:Flour,12:0.05:10:2:Sugar", Rows(cat.ProductUnitCost(2, 100, 3, 2026, cn), "MaterialID", "MaterialAmount", "TotalPrice", "TotalAmount", "MaterialName"))
+            ' Set 1 goes through its sub-product; the ended component group is left out.
+            Assert.Equal({"11:0.4:Bun", "12:0.1:Bun"}, Rows(cat.ProductUnitCost(2, 200, 3, 2026, cn), "MaterialID", "MaterialAmount", "SubProductName").Split(","c).OrderBy(Function(x) x))
+            ' Set 7 gives one cost a sub-product: 1 x 2 x (0.2 x 8 + 0.05 x 5).
+            Assert.Equal("P200:3.7", Rows(cat.ProductUnitCost(2, 700, 3, 2026, cn), "ProductCode", "TotalCost"))
+            Assert.Equal("2|0", cat.ProductUnitCost(2, 100, 3, 2026, 1, cn).Rows.Count & "|" & cat.ProductUnitCost(2, 100, 3, 2026, 2, cn).Rows.Count)
+            Assert.Equal(0, db.Query("SHOW TABLES LIKE 'Dummy%'").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J7_MaterialReportsForAMonth()
+        Using db As New TestDatabase
+            Seed(db) : SeedDocs(db) : SeedProducts(db) : cn = db.Connection
+            db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentYear,DocumentMonth,DocumentDate,DocumentStatus,ProductLevelID,FromInvID) VALUES (7,2,1,2026,4,'2026-04-01',2,2,0),(8,2,25,2026,3,'2026-03-09',2,2,3),(9,2,10,2026,3,'2026-03-09',2,2,0)")
+            db.Execute("INSERT INTO DocDetail (DocDetailID,DocumentID,ShopID,ProductID,ProductAmount,UnitSmallAmount,ProductPricePerUnit) VALUES (8,7,2,11,1,1000,0),(9,8,2,12,1,1000,5),(10,9,2,11,1,500,8)")
+            db.Execute("INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,DocumentTypeName,MovementInStock) VALUES (25,1,2,'Out',-1),(10,1,2,'Repack',1)")
+            db.Execute("UPDATE Document SET FromTemplateID=1,FromTemplateShopID=2 WHERE DocumentID=2")
+            db.Execute("INSERT INTO DocumentTemplate VALUES (1,2,'TPL')")
+            db.Execute("INSERT INTO DocumentTypeGroup VALUES (1,'In',-2),(2,'Out',1)")
+            db.Execute("INSERT INTO DocumentTypeGroupValue VALUES (1,1),(2,25)")
+            Assert.Equal("6:12:Sugar::,2:11:Flour:Best Meat:Bob Ray", Rows(cat.MaterialAvgStdCost(2, 0, 3, 2026, 1, cn), "DocumentID", "ProductID", "MaterialName", "VendorName", "ApproveStaff"))
+            ' A level that takes its costs from another level reports that level's documents.
+            db.Execute("UPDATE ProductLevel SET CalculateCostType=2 WHERE ProductLevelID=3")
+            Assert.Equal("6:12", Rows(cat.MaterialAvgStdCost(3, 12, 3, 2026, 0, cn), "DocumentID", "ProductID"))
+            Assert.Equal("9:11::0,8:12::1,6:12::20000,2:11:TPL:20000", Rows(cat.MaterialMovement(2, 0, 3, 2026, 1, cn), "DocumentID", "ProductID", "TemplateCode", "Ordering"))
+            Assert.Equal("7:11", Rows(cat.MaterialMovement(2, 11, 4, 2026, 1, cn), "DocumentID", "ProductID"))
+            Assert.Equal("2:11,6:12|8:12|8:12", String.Join("|", {1, 2, 9999}.Select(Function(g) Rows(cat.MaterialDocument(2, g, 0, 3, 2026, 1, cn), "DocumentID", "ProductID"))))
+            ' Value of each document at the month's standard cost: 4000 x 8 and 2000 x 5; group 0 is type 10.
+            Assert.Equal("2:32000,6:10000|9:4000", Rows(cat.MaterialTypeGroupDocument(2, 1, 3, 2026, 1, " ORDER BY b.DocumentID", cn), "DocumentID", "TotalDocPrice") & "|" & Rows(cat.MaterialTypeGroupDocument(2, 0, 3, 2026, 1, "", cn), "DocumentID", "TotalDocPrice"))
+            Assert.Equal(0, db.Query("SHOW TABLES LIKE 'Dummy%'").Rows.Count)
+            ' Real cost lines of finished profit-and-loss types (it failed with "Unknown column 'b.VendorID'").
+            Assert.Equal({"2:11:Best Meat", "6:12:"}, Rows(cat.MaterialAvgRealCost(2, 0, 3, 2026, 1, cn), "DocumentID", "ProductID", "VendorName").Split(","c).OrderBy(Function(x) x))
+        End Using
+    End Sub
 End Class
