@@ -254,4 +254,58 @@ Public Class StockDocumentTests
             Assert.Equal({"2:11:Best Meat", "6:12:"}, Rows(cat.MaterialAvgRealCost(2, 0, 3, 2026, 1, cn), "DocumentID", "ProductID", "VendorName").Split(","c).OrderBy(Function(x) x))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J8_ClearCostingWorkTables()
+        Using db As New TestDatabase
+            db.Execute("CREATE TABLE DummyProducts_Costing_Temp (a int)")
+            db.Execute("CREATE TABLE DummyFlexibleProducts_2 (a int)")
+            Assert.Equal("Success", cat.ClearCostingTemp(db.Connection))
+            Assert.Equal(0, db.Query("SHOW TABLES LIKE 'Dummy%'").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J9_MaterialStandardCostEntry()
+        Using db As New TestDatabase
+            Seed(db) : cn = db.Connection
+            ' Material 12's unit is not a number, so only 11 is saved; commas are taken out of the price.
+            Dim req As New FakeRequest("MaterialID:11", "1,250.50", "MaterialUnit:11", "2", "MaterialID:12", "3", "MaterialUnit:12", "", "MaterialID:x", "1", "Note", "y")
+            Assert.Equal("Success", cat.UpdateMaterialCost(req, cn))
+            Assert.Equal("11:2:1250.5000:1:1000.0000", Scalar(db, "SELECT GROUP_CONCAT(MaterialID,':',SelectUnitLargeID,':',MaterialPrice,':',UnitSmallID,':',UnitSmallRatio) FROM MaterialCostTable"))
+            Assert.Equal("Success", cat.UpdateMaterialCost(New FakeRequest("MaterialID:11", "9", "MaterialUnit:11", "2", "MaterialID:12", "3", "MaterialUnit:12", "2"), cn))
+            Assert.Equal("11:9.0000,12:3.0000", Scalar(db, "SELECT GROUP_CONCAT(MaterialID,':',MaterialPrice ORDER BY MaterialID) FROM MaterialCostTable"))
+            Assert.Equal("11:9:kg,12:3:kg", Rows(cat.SetMaterialCost(0, 0, 0, "", "", cn), "MaterialID", "MaterialPrice", "UnitLargeName"))
+            Assert.Equal("12|12,11|11,12|12|", String.Join("|", Rows(cat.SetMaterialCost(1, 1, 0, "sug", "", cn), "MaterialID"), Rows(cat.SetMaterialCost(0, 0, 0, "", "a.MaterialCode DESC", cn), "MaterialID"), Rows(cat.SetMaterialCost(0, 0, 0, "", "1; DROP TABLE Materials", cn), "MaterialID"), Rows(cat.SetMaterialCost(0, 0, 0, 12, "", "", cn), "MaterialID"), Rows(cat.SetMaterialCost(5, 0, 0, 0, "", "", cn), "MaterialID")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J10_MaterialChecks()
+        Using db As New TestDatabase
+            Seed(db) : SeedDocs(db) : SeedProducts(db) : cn = db.Connection
+            db.Execute("INSERT INTO ProductComponent (PGroupID,ProductID,MaterialID,MaterialAmount) VALUES (1,300,13,1)")
+            Assert.Equal("False|False|True", String.Join("|", cat.CheckUnit(11, cn), cat.CheckUnit(13, cn), cat.CheckUnit(99, cn)))
+            db.Execute("UPDATE Products SET ProductSet=1 WHERE ProductID=300")
+            Assert.True(cat.CheckUnit(13, cn))
+            db.Execute("INSERT INTO MaterialComponent VALUES (11,12),(11,13)")
+            Assert.Equal("1|0", cat.DelSelMaterial(11, 12, cn) & "|" & cat.DelSelMaterial(11, 99, cn))
+            Assert.Equal("13", Scalar(db, "SELECT GROUP_CONCAT(SelMaterialID) FROM MaterialComponent"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J11_ExportLists()
+        Using db As New TestDatabase
+            Seed(db) : SeedProducts(db) : cn = db.Connection
+            db.Execute("INSERT INTO ProductPrice (ProductID,ProductPrice,MainPrice) VALUES (100,5,1),(100,4,0),(300,2,1)")
+            db.Execute("INSERT INTO ProductType VALUES (0,'Normal'),(7,'Set')")
+            Assert.Equal("P100:5:Normal,P200::,P300:2:Normal,P302::,P700::Set", Rows(cat.ExportProductData("2", 0, 0, 0, "", "", "p.ProductCode", cn), "ProductCode", "ProductPrice", "ProductTypeName"))
+            Assert.Equal("P300,P302|P100,P200|P100|", String.Join("|", Rows(cat.ExportProductData("2,3", 2, 3, 0, "", "", "", cn), "ProductCode"), Rows(cat.ExportProductData("2", 1, 0, 0, "", "P", "p.ProductCode", "7,2,x", cn), "ProductCode"), Rows(cat.ExportProductData("2", 0, 0, 100, "bun", "", "", cn), "ProductCode"), Rows(cat.ExportProductData("3", 0, 0, 0, "", "", "", cn), "ProductCode")))
+            db.Execute("INSERT INTO MaterialPrice VALUES (11,7)")
+            db.Execute("INSERT INTO MaterialType VALUES (0,1,'Raw'),(0,2,'Roh')")
+            Assert.Equal("M11:Flour:7:Raw:g:Baking,M12:Sugar::Raw:g:Baking", Rows(cat.ExportMaterialData(0, 0, 0, "", "", "", 1, cn), "MaterialCode", "MaterialName", "MaterialPrice", "MaterialTypeName", "UnitSmallName", "MaterialDeptName"))
+            Assert.Equal("M12|", Rows(cat.ExportMaterialData(1, 1, 0, "sugar", "M1", "m.MaterialCode", 2, cn), "MaterialCode") & "|" & Rows(cat.ExportMaterialData(2, 0, 0, "", "", "", 1, cn), "MaterialCode"))
+        End Using
+    End Sub
 End Class
