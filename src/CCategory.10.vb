@@ -263,6 +263,7 @@ Partial Public Class CCategory
         objDB.sqlExecute(strSql, objCnn)
         strSql = "Delete From ProductNotOrderTogether Where ProductID = " & notTogetherProductID & " AND NotTogetherProductID = " & productID
         objDB.sqlExecute(strSql, objCnn)
+        Return 1
     End Function
 
     Public Function AddNewProductNotOrderTogether(ByVal productID As Integer, ByVal notTogetherProductID As Integer, ByVal objCnn As MySqlConnection) As Integer
@@ -272,6 +273,7 @@ Partial Public Class CCategory
         "(" & notTogetherProductID & ", " & productID & "); "
 
         objDB.sqlExecute(strSql, objCnn)
+        Return 1
     End Function
 
     Public Function ListProductNotOrderTogether(ByVal objCnn As MySqlConnection, ByVal productID As Integer) As DataTable

@@ -107,6 +107,7 @@ Partial Public Class CCategory
             strsql = "SELECT * FROM favoriteProducts where   productlevelid=" & SelectedLevelID.ToString & " and productID=" & ProductID.ToString
         ElseIf Type = 3 Then
             Dim strIds As String = objDB.GetDBList("SELECT productid FROM favoriteProducts where   productlevelid=" & SelectedLevelID.ToString, "ProductID", objCnn)
+            If strIds = "" Then strIds = "0"
             strsql = "SELECT * FROM products where deleted=0 and productdeptid =" & ProductDeptID.ToString & " and productid not in (" & strIds & ")"
         ElseIf Type = 4 Then
             strsql = "SELECT * FROM favoriteproducts,products where products.deleted=0 and favoriteproducts.productid=products.productid and productlevelid=" & SelectedLevelID.ToString & " order by buttonorder"
@@ -532,6 +533,7 @@ Partial Public Class CCategory
                 cmd.ExecuteNonQuery()
             End Using
         End If
+        Return True
     End Function
 
     ''' <summary>
@@ -547,6 +549,7 @@ Partial Public Class CCategory
                 cmd.ExecuteNonQuery()
             End Using
         End If
+        Return True
     End Function
 
 

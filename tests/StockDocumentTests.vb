@@ -215,6 +215,10 @@ Public Class StockDocumentTests
         Return String.Join(",", t.AsEnumerable().Select(Function(r) String.Join(":", cols.Select(Function(k) If(TypeOf r(k) Is Decimal OrElse TypeOf r(k) Is Double, CDbl(r(k)).ToString(Globalization.CultureInfo.InvariantCulture), r(k).ToString())))))
     End Function
 
+    Private Shared Function Sorted(list As String) As String
+        Return String.Join(",", list.Split(","c).OrderBy(Function(x) x))
+    End Function
+
     <Fact>
     Public Sub J6_ProductCostFromBillOfMaterials()
         Using db As New TestDatabase
@@ -306,6 +310,101 @@ Public Class StockDocumentTests
             db.Execute("INSERT INTO MaterialType VALUES (0,1,'Raw'),(0,2,'Roh')")
             Assert.Equal("M11:Flour:7:Raw:g:Baking,M12:Sugar::Raw:g:Baking", Rows(cat.ExportMaterialData(0, 0, 0, "", "", "", 1, cn), "MaterialCode", "MaterialName", "MaterialPrice", "MaterialTypeName", "UnitSmallName", "MaterialDeptName"))
             Assert.Equal("M12|", Rows(cat.ExportMaterialData(1, 1, 0, "sugar", "M1", "m.MaterialCode", 2, cn), "MaterialCode") & "|" & Rows(cat.ExportMaterialData(2, 0, 0, "", "", "", 1, cn), "MaterialCode"))
+        End Using
+    End Sub
+
+    ' Level 2 holds group 1 (dept 1: 100, 200; dept 2: 700) and group 2 (dept 3: 300, deleted 301, set-2 302).
+    <Fact>
+    Public Sub J12_LinkSelectedProductsByLevelGroupDept()
+        Using db As New TestDatabase
+            Seed(db) : SeedProducts(db) : cn = db.Connection
+            Dim linked = Function() Scalar(db, "SELECT IFNULL(GROUP_CONCAT(ProductID ORDER BY ProductID),'') FROM CommissionProducts WHERE CommissionID=50")
+            ' Listed groups, departments or products are linked; those dropped from the list are unlinked.
+            For Each c In {"1|1|100,200,700", "1|2|300", "2|1,2|100,200,300,700", "2|2|300,700", "3|100|100,300,700"}
+                Dim p = c.Split("|"c)
+                Assert.Equal("Success", cat.AddUpdateSelectedProduct(If(p(0) = "1", 2, If(p(0) = "2", 1, 1)), 7, 50, CInt(p(0)), p(1), cn))
+                Assert.Equal(p(2), linked())
+            Next
+            Assert.Equal("Success", cat.AddUpdateSelectedProduct(1, 7, 50, 3, "", cn))
+            Assert.Equal("300,700", linked())
+            ' Each TypeID writes its own table, and GetPromoProduct reads the same one back.
+            For Each t In {"7:CommissionProducts", "6:PromotionBonusProduct", "2:PromotionDiscount", "99:SpaProductStaff", "999:SpaProductRoom", "10:RewardProducts"}
+                Dim type = CInt(t.Split(":"c)(0))
+                Assert.Equal("Success", cat.AddUpdateSelectedProduct(1, type, 60, 3, "200, x,100", cn))
+                Assert.Equal("2", Scalar(db, "SELECT COUNT(*) FROM " & t.Split(":"c)(1) & " WHERE ProductID IN (100,200)"))
+                Assert.Equal("100,200", Sorted(Rows(cat.GetPromoProduct(1, type, 60, 3, cn), "ProductID")))
+                Assert.Equal(0, cat.GetPromoProduct(3, type, 60, 2, cn).Rows.Count)
+            Next
+            Assert.Equal("300,700|", Sorted(Rows(cat.GetPromoProduct(2, 7, 50, 1, cn), "ProductID")) & "|" & Rows(cat.GetPromoProduct(3, 7, 50, 1, cn), "ProductID"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J12_LinkPromotionProductsOutsideTheList()
+        Using db As New TestDatabase
+            Seed(db) : SeedProducts(db) : cn = db.Connection
+            Dim linked = Function() Scalar(db, "SELECT IFNULL(GROUP_CONCAT(ProductID ORDER BY ProductID),'') FROM PromotionDiscount WHERE PriceGroupID=9")
+            ' The list names what stays unlinked: all live products at first, then group 2 is taken out.
+            Assert.Equal("Success", cat.AddUpdatePromoProduct(2, 2, 9, 1, "", cn))
+            Assert.Equal("100,200,300,302,700", linked())
+            Assert.Equal("Success", cat.AddUpdatePromoProduct(2, 2, 9, 1, "2", cn))
+            Assert.Equal("100,200,700", linked())
+            Assert.Equal("Success", cat.AddUpdatePromoProduct(1, 2, 9, 2, "1", cn))
+            Assert.Equal("700", linked())
+            Assert.Equal("Success", cat.AddUpdatePromoProduct(2, 2, 9, 2, "", cn))
+            Assert.Equal("300,302,700", linked())
+            Assert.Equal("Success", cat.AddUpdatePromoProduct(1, 2, 9, 3, "200", cn))
+            Assert.Equal("100,300,302,700", linked())
+            Assert.Equal("100,300,700", Sorted(Rows(cat.GetPromoProduct(2, 2, 9, 1, cn), "ProductID")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J13_SpaStaffAndRoomsPerProduct()
+        Using db As New TestDatabase
+            Seed(db) : SeedProducts(db) : cn = db.Connection
+            db.Execute("INSERT INTO TableZone (ZoneID,ZoneName) VALUES (1,'Z1'),(2,'Z2')")
+            db.Execute("INSERT INTO TableNo (TableID,ZoneID,TableName) VALUES (1,1,'R1'),(2,2,'R2'),(3,2,'R3')")
+            db.Execute("INSERT INTO SpaProductStaff VALUES (300,6)")
+            ' Category 1 lists roles (zones), category 2 the staff of role (rooms of zone) SelectID, any other relinks all.
+            For Each c In {"1|0|2|6,7", "1|0|1|5", "2|2|7|5,7", "0|0||5,6,7"}
+                Dim p = c.Split("|"c)
+                Assert.Equal("Success", cat.AddUpdateStaffProduct(CInt(p(1)), 99, 100, CInt(p(0)), p(2), cn))
+                Assert.Equal(p(3), Scalar(db, "SELECT GROUP_CONCAT(StaffID ORDER BY StaffID) FROM SpaProductStaff WHERE ProductID=100"))
+                Assert.Equal("Success", cat.AddUpdateRoomProduct(CInt(p(1)), 999, 100, CInt(p(0)), p(2).Replace("7", "3").Replace("6", "2").Replace("5", "1"), cn))
+                Assert.Equal(p(3).Replace("7", "3").Replace("6", "2").Replace("5", "1"), Scalar(db, "SELECT GROUP_CONCAT(RoomID ORDER BY RoomID) FROM SpaProductRoom WHERE ProductID=100"))
+            Next
+            Assert.Equal("6", Scalar(db, "SELECT GROUP_CONCAT(StaffID) FROM SpaProductStaff WHERE ProductID=300"))
+            db.Execute("UPDATE Staffs SET Activated=0 WHERE StaffID=5")
+            Assert.Equal("6:100,7:100|6:300|7:100", String.Join("|", Rows(cat.GetSpaProductStaff(2, "0", 100, cn), "StaffID", "ProductID"), Rows(cat.GetSpaProductStaff(0, "6", 300, cn), "StaffID", "ProductID"), Rows(cat.GetSpaProductStaff(0, "7", 0, cn), "StaffID", "ProductID")))
+            Assert.Equal("2:R2,3:R3|1:R1", Rows(cat.GetSpaProductRoom(2, "0", 100, cn), "TableID", "TableName") & "|" & Rows(cat.GetSpaProductRoom(0, "1", 0, cn), "TableID", "TableName"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J14_FavouriteButtons()
+        Using db As New TestDatabase
+            Seed(db) : SeedProducts(db) : cn = db.Connection
+            Assert.True(cat.FavoriteProductAction(2, 200, 2, 2, cn) And cat.FavoriteProductAction(2, 100, 2, 1, cn))
+            Assert.Equal("2|1|P100,P200", cat.FavoriteProduct(1, 2, 0, 0, cn).Rows(0)("maxsortorder").ToString & "|" & cat.FavoriteProduct(2, 2, 100, 0, cn).Rows.Count & "|" & Rows(cat.FavoriteProduct(4, 2, 0, 0, cn), "ProductCode"))
+            Assert.Equal("", Rows(cat.FavoriteProduct(3, 2, 0, 1, cn), "ProductCode"))
+            ' A level with no favourites lists the whole department (it failed on "not in ()").
+            Assert.Equal("P100,P200", Rows(cat.FavoriteProduct(3, 3, 0, 1, cn), "ProductCode"))
+            Assert.False(cat.FavoriteProductAction(1, 0, 2, 0, cn) OrElse cat.FavoriteProductAction(3, 100, 2, 0, cn))
+            Assert.True(cat.FavoriteProductAction(1, 200, 2, 0, cn))
+            Assert.Equal("P200|1", Rows(cat.FavoriteProduct(3, 2, 0, 1, cn), "ProductCode") & "|" & cat.FavoriteProduct(9, 2, 0, 0, cn).Rows(0)(0).ToString)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J15_ProductsNotOrderedTogether()
+        Using db As New TestDatabase
+            Seed(db) : SeedProducts(db) : cn = db.Connection
+            Assert.Equal(1, cat.AddNewProductNotOrderTogether(100, 200, cn))
+            Assert.Equal(1, cat.AddNewProductNotOrderTogether(100, 300, cn))
+            Assert.Equal("P200,P300|P100", Rows(cat.ListProductNotOrderTogether(cn, 100), "ProductCode") & "|" & Rows(cat.ListProductNotOrderTogether(cn, 200), "ProductCode"))
+            Assert.Equal(1, cat.DeleteProductNotOrderTogether(200, 100, cn))
+            Assert.Equal("P300|", Rows(cat.ListProductNotOrderTogether(cn, 100), "ProductCode") & "|" & Rows(cat.ListProductNotOrderTogether(cn, 200), "ProductCode"))
         End Using
     End Sub
 End Class
