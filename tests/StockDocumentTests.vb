@@ -250,7 +250,7 @@ Public Class StockDocumentTests
             Assert.Equal("6:12", Rows(cat.MaterialAvgStdCost(3, 12, 3, 2026, 0, cn), "DocumentID", "ProductID"))
             Assert.Equal("9:11::0,8:12::1,6:12::20000,2:11:TPL:20000", Rows(cat.MaterialMovement(2, 0, 3, 2026, 1, cn), "DocumentID", "ProductID", "TemplateCode", "Ordering"))
             Assert.Equal("7:11", Rows(cat.MaterialMovement(2, 11, 4, 2026, 1, cn), "DocumentID", "ProductID"))
-            Assert.Equal("2:11,6:12|8:12|8:12", String.Join("|", {1, 2, 9999}.Select(Function(g) Rows(cat.MaterialDocument(2, g, 0, 3, 2026, 1, cn), "DocumentID", "ProductID"))))
+            Assert.Equal("2:11,6:12|8:12|8:12", String.Join("|", {1, 2, 9999}.Select(Function(g) Sorted(Rows(cat.MaterialDocument(2, g, 0, 3, 2026, 1, cn), "DocumentID", "ProductID")))))
             ' Value of each document at the month's standard cost: 4000 x 8 and 2000 x 5; group 0 is type 10.
             Assert.Equal("2:32000,6:10000|9:4000", Rows(cat.MaterialTypeGroupDocument(2, 1, 3, 2026, 1, " ORDER BY b.DocumentID", cn), "DocumentID", "TotalDocPrice") & "|" & Rows(cat.MaterialTypeGroupDocument(2, 0, 3, 2026, 1, "", cn), "DocumentID", "TotalDocPrice"))
             Assert.Equal(0, db.Query("SHOW TABLES LIKE 'Dummy%'").Rows.Count)
@@ -376,8 +376,8 @@ Public Class StockDocumentTests
             Next
             Assert.Equal("6", Scalar(db, "SELECT GROUP_CONCAT(StaffID) FROM SpaProductStaff WHERE ProductID=300"))
             db.Execute("UPDATE Staffs SET Activated=0 WHERE StaffID=5")
-            Assert.Equal("6:100,7:100|6:300|7:100", String.Join("|", Rows(cat.GetSpaProductStaff(2, "0", 100, cn), "StaffID", "ProductID"), Rows(cat.GetSpaProductStaff(0, "6", 300, cn), "StaffID", "ProductID"), Rows(cat.GetSpaProductStaff(0, "7", 0, cn), "StaffID", "ProductID")))
-            Assert.Equal("2:R2,3:R3|1:R1", Rows(cat.GetSpaProductRoom(2, "0", 100, cn), "TableID", "TableName") & "|" & Rows(cat.GetSpaProductRoom(0, "1", 0, cn), "TableID", "TableName"))
+            Assert.Equal("6:100,7:100|6:300|7:100", String.Join("|", Sorted(Rows(cat.GetSpaProductStaff(2, "0", 100, cn), "StaffID", "ProductID")), Rows(cat.GetSpaProductStaff(0, "6", 300, cn), "StaffID", "ProductID"), Rows(cat.GetSpaProductStaff(0, "7", 0, cn), "StaffID", "ProductID")))
+            Assert.Equal("2:R2,3:R3|1:R1", Sorted(Rows(cat.GetSpaProductRoom(2, "0", 100, cn), "TableID", "TableName")) & "|" & Rows(cat.GetSpaProductRoom(0, "1", 0, cn), "TableID", "TableName"))
         End Using
     End Sub
 
@@ -389,7 +389,7 @@ Public Class StockDocumentTests
             Assert.Equal("2|1|P100,P200", cat.FavoriteProduct(1, 2, 0, 0, cn).Rows(0)("maxsortorder").ToString & "|" & cat.FavoriteProduct(2, 2, 100, 0, cn).Rows.Count & "|" & Rows(cat.FavoriteProduct(4, 2, 0, 0, cn), "ProductCode"))
             Assert.Equal("", Rows(cat.FavoriteProduct(3, 2, 0, 1, cn), "ProductCode"))
             ' A level with no favourites lists the whole department (it failed on "not in ()").
-            Assert.Equal("P100,P200", Rows(cat.FavoriteProduct(3, 3, 0, 1, cn), "ProductCode"))
+            Assert.Equal("P100,P200", Sorted(Rows(cat.FavoriteProduct(3, 3, 0, 1, cn), "ProductCode")))
             Assert.False(cat.FavoriteProductAction(1, 0, 2, 0, cn) OrElse cat.FavoriteProductAction(3, 100, 2, 0, cn))
             Assert.True(cat.FavoriteProductAction(1, 200, 2, 0, cn))
             Assert.Equal("P200|1", Rows(cat.FavoriteProduct(3, 2, 0, 1, cn), "ProductCode") & "|" & cat.FavoriteProduct(9, 2, 0, 0, cn).Rows(0)(0).ToString)
@@ -405,6 +405,101 @@ Public Class StockDocumentTests
             Assert.Equal("P200,P300|P100", Rows(cat.ListProductNotOrderTogether(cn, 100), "ProductCode") & "|" & Rows(cat.ListProductNotOrderTogether(cn, 200), "ProductCode"))
             Assert.Equal(1, cat.DeleteProductNotOrderTogether(200, 100, cn))
             Assert.Equal("P300|", Rows(cat.ListProductNotOrderTogether(cn, 100), "ProductCode") & "|" & Rows(cat.ListProductNotOrderTogether(cn, 200), "ProductCode"))
+        End Using
+    End Sub
+
+    ' Bill 1 of computer 1: two "other food" lines, a product line (discount detail) and a voided line; bill 2 one line.
+    Private Shared Sub SeedBills(db As TestDatabase)
+        db.Execute("INSERT INTO OrderTransaction VALUES (1,1,'2026-03-10'),(2,1,'2026-03-11'),(1,2,'2026-03-10')")
+        db.Execute("INSERT INTO OrderDetail VALUES (1,1,1,0,1,'Fish soup'),(2,1,1,0,1,'Crab'),(3,1,1,100,1,''),(4,1,1,0,2,'Fish pie'),(1,2,1,0,1,'Fish cake'),(1,1,2,300,1,'')")
+        db.Execute("INSERT INTO OrderBookRecord (OrderDetailID,TransactionID,ComputerID,BookName) VALUES (2,1,1,'Book A')")
+        db.Execute("INSERT INTO OrderDiscountDetail VALUES (3,1,1,5,5),(1,1,2,2,2)")
+    End Sub
+
+    <Fact>
+    Public Sub J16_OtherFoodLines()
+        Using db As New TestDatabase
+            Seed(db) : SeedProducts(db) : SeedBills(db) : cn = db.Connection
+            Dim find = Function(dFrom As String, name As String, items As String, order As String) Rows(cat.SearchOtherFood(dFrom, If(dFrom = "", "", "{ d '2026-03-31' }"), {name, items}, 1, order, cn), "OtherFoodName", "BookName")
+            Assert.Equal("Fish cake:,Fish soup:", find("{ d '2026-03-01' }", "fish", "", ""))
+            Assert.Equal("Crab:Book A,Fish soup:", find("", "", "2:1:1, 1:1:1", "b.OrderDetailID DESC"))
+            Assert.Equal("", find("", "", "", ""))
+            Assert.Equal("Success", cat.MoveOtherFood("1:1:1,1:2:1", 300, cn))
+            Assert.Equal("Crab:Book A", find("{ d '2026-03-01' }", "", "", ""))
+            Assert.Equal("300,0,300", Scalar(db, "SELECT GROUP_CONCAT(ProductID ORDER BY TransactionID,OrderDetailID) FROM OrderDetail WHERE ComputerID=1 AND OrderDetailID IN (1,2)"))
+            Assert.Equal("Invalid Param", cat.MoveOtherFood(" ", 300, cn))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J17_BillLookups()
+        Using db As New TestDatabase
+            Seed(db) : SeedProducts(db) : SeedBills(db) : cn = db.Connection
+            db.Execute("INSERT INTO PayByCreditMoney (TransactionID,ComputerID,PaidStaffID,Amount,InsertDate) VALUES (1,1,9,3,'2026-03-10 10:00'),(1,1,5,2,'2026-03-10 09:00'),(1,2,5,1,NULL)")
+            db.Execute("INSERT INTO PayType (TypeID,PayType) VALUES (1,'Cash'),(2,'Card')")
+            db.Execute("INSERT INTO PayDetail (TransactionID,ComputerID,PayTypeID,PayAmount) VALUES (1,1,2,4),(1,1,1,3),(1,1,8,1),(2,1,1,9)")
+            Assert.Equal("3:P100:5|1:P300,3:P100", Rows(cat.BillDetails(1, "1", cn), "OrderDetailID", "ProductCode", "SalePrice") & "|" & Sorted(Rows(cat.BillDetails(0, "0", cn), "OrderDetailID", "ProductCode")))
+            Assert.Equal("2:Ann,3:|1:Ann", Rows(cat.GetPayDetail(1, "1", cn), "Amount", "StaffFirstName") & "|" & Rows(cat.GetPayDetail(2, "0", cn), "Amount", "StaffFirstName"))
+            Assert.Equal("8:,1:Cash,2:Card|1:Cash", Rows(cat.GetPayType(1, "1", cn), "PayTypeID", "PayType") & "|" & Rows(cat.GetPayType(0, "2", cn), "PayTypeID", "PayType"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J18_PackageAndVoucherCodes()
+        Using db As New TestDatabase
+            Seed(db) : SeedProducts(db) : SeedBills(db) : cn = db.Connection
+            db.Execute("INSERT INTO PackageDetail (PackageID,ProductLevelID,ProductCode,OrderDetailID,TransactionID,ComputerID,Deleted) VALUES (1,2,'P100',3,1,1,0),(2,2,'P100',3,1,1,1),(3,3,'P100',0,0,0,0)")
+            db.Execute("INSERT INTO PackageHistory (PackageID,ProductLevelID,ProductCode,PackageStatus) VALUES (1,2,'P100',1),(1,2,'P100',0),(9,2,'GV1',0),(9,2,'GV1',1)")
+            Assert.Equal("False|True|False|False|True|True", String.Join("|", cat.CheckModifyProduct(1, "0", " P100 ", 2, cn), cat.CheckModifyProduct(1, "0", "PX", 2, cn), cat.CheckModifyProduct(1, "100", "", 0, cn), cat.CheckModifyProduct(2, "0", "P100", 2, cn), cat.CheckModifyProduct(2, "0", "GV1", 2, cn), cat.CheckModifyProduct(3, "0", "P100", 4, cn)))
+            ' A package is outstanding while it has unused history rows; a voucher while a row has status 0.
+            Assert.Equal("True|True|False", String.Join("|", cat.ChkPackage(8, "P100", cn), cat.ChkPackage(9, "GV1", cn), cat.ChkPackage(3, "P100", cn)))
+            Assert.True(cat.UpdatePackageDetail(" P100", "P101 ", 2, cn) And cat.UpdatePackageHistory("P100", "P101", 2, cn))
+            Assert.Equal("P101,P101,P100|P101,P101", Scalar(db, "SELECT GROUP_CONCAT(ProductCode ORDER BY PackageID) FROM PackageDetail") & "|" & Scalar(db, "SELECT GROUP_CONCAT(ProductCode) FROM PackageHistory WHERE PackageID=1"))
+            Assert.True(cat.UpdatePackage(8, "P101", "P'2", cn) And cat.UpdatePackage(9, "GV1", "GV2", cn))
+            Assert.False(cat.UpdatePackage(1, "P'2", "P3", cn))
+            Assert.Equal("P'2,P101,P100|GV2,GV1", Scalar(db, "SELECT GROUP_CONCAT(ProductCode ORDER BY PackageID) FROM PackageDetail") & "|" & Scalar(db, "SELECT GROUP_CONCAT(ProductCode ORDER BY PackageStatus) FROM PackageHistory WHERE PackageID=9"))
+            Assert.False(cat.ChkPackage(9, "GV1", cn))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J19_StaffRoleInventoryAccess()
+        Using db As New TestDatabase
+            Seed(db) : cn = db.Connection
+            Assert.True(cat.AddStaffAccessInv(1, 2, cn) And cat.AddStaffAccessInv(1, 3, cn) And cat.AddStaffAccess(2, 2, cn) And cat.AddStaffAccess(1, 3, cn))
+            Assert.False(cat.AddStaffAccessInv(0, 2, cn) OrElse cat.AddStaffAccess(1, 0, cn) OrElse cat.DelStaffAccessInv(1, 0, cn) OrElse cat.DelStaffAccess(0, 1, cn))
+            Assert.Equal("Shop 2,Shop 3|Clerk|Clerk:Shop 3,Cook:Shop 2", Sorted(Rows(cat.StaffAccessInvInfo(1, 0, cn), "ProductLevelName")) & "|" & Rows(cat.StaffAccessInvInfo(0, 3, cn), "StaffRoleName") & "|" & Sorted(Rows(cat.StaffAccessInfo(0, 0, cn), "StaffRoleName", "ProductLevelName")))
+            Assert.True(cat.DelStaffAccessInv(1, 2, cn) And cat.DelStaffAccess(2, 2, cn))
+            Assert.Equal(",3,|,3,", cat.StaffAccessInvData(0, 1, 0, cn) & "|" & cat.StaffAccessInfo(0, 0, cn).Rows(0)("ProductLevelID").ToString.Replace("3", ",3,"))
+            ' The whole set is replaced: access (type 0) or view grants of the given type; bad entries are skipped.
+            db.Execute("UPDATE ProductLevel SET IsInv=0 WHERE ProductLevelID=1")
+            Assert.True(cat.AddStaffAccessInv2(0, 1, "1,2, x,0", cn) And cat.AddStaffAccessInv2(2, 1, "3", cn) And cat.AddStaffAccessInv2(4, 1, "2,3", cn))
+            Assert.Equal(",2,|,3,|,2,3,|,,", String.Join("|", cat.StaffAccessInvData(0, 1, 0, cn), cat.StaffAccessInvData(2, 1, 0, cn), cat.StaffAccessInvData(4, 0, 0, cn), cat.StaffAccessInvData(4, 1, 1, cn)))
+            Assert.True(cat.AddStaffAccessInv2(2, 1, " ", cn))
+            Assert.Equal(",,|1", cat.StaffAccessInvData(2, 1, 0, cn) & "|" & Scalar(db, "SELECT COUNT(*) FROM StaffRoleAccessInventory WHERE ProductLevelID=1"))
+            Assert.False(cat.AddStaffAccessInv2(0, 0, "2", cn))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J20_InventoryViewGrants()
+        Using db As New TestDatabase
+            Seed(db) : cn = db.Connection
+            db.Execute("UPDATE ProductLevel SET ProductLevelName='Shop ''3' WHERE ProductLevelID=3")
+            Assert.True(cat.AddInventoryView(2, 1, cn) And cat.AddInventoryView(2, 3, cn))
+            Assert.False(cat.AddInventoryView(2, 9, cn) OrElse cat.AddInventoryView(0, 1, cn) OrElse cat.DelInventoryView(2, 0, cn))
+            Dim tr = cn.BeginTransaction()
+            Assert.True(cat.AddInventoryView(3, 2, cn, tr))
+            tr.Commit()
+            Assert.Equal("1:Head:d1:h1,3:Shop '3:d3:h3|2:Shop 2", Rows(cat.InventoryViewInfo(2, 0, cn), "InventoryID", "InventoryName", "DatabaseName", "IPAddress") & "|" & Rows(cat.InventoryViewInfo(0, 2, cn), "InventoryID", "InventoryName"))
+            Assert.True(cat.DelInventoryView(2, 1, cn))
+            Assert.Equal(",3,", cat.InventoryViewData(1, 2, cn))
+            ' The set is replaced: type 1 in InventoryView, any other as staff-role view type 3.
+            Assert.True(cat.AddInventoryView2(1, 2, "1, x,9,0,2", cn) And cat.AddInventoryView2(2, 2, "3", cn))
+            Assert.Equal(",1,2,|,3,|3", cat.InventoryViewData(1, 2, cn) & "|" & cat.InventoryViewData(5, 2, cn) & "|" & Scalar(db, "SELECT ViewType FROM InventoryViewForStaffRoleView"))
+            Assert.True(cat.AddInventoryView2(1, 2, "", cn))
+            Assert.Equal(",,|,2,", cat.InventoryViewData(1, 2, cn) & "|" & cat.InventoryViewData(1, 3, cn))
+            Assert.False(cat.AddInventoryView2(1, 0, "2", cn))
         End Using
     End Sub
 End Class
