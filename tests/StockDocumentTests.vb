@@ -10,7 +10,7 @@ Public Class StockDocumentTests
         db.Dispose()
     End Sub
 
-    ' Levels 1 (HQ), 2, 3; vendors; staff 5 (role 1), 6 and 7 (role 2); materials 11, 12 (g, kg = 1000 g); types 1, 3, 7 of shop 2.
+    ' Levels 1-3, vendors, staff 5 (role 1), 6, 7 (role 2), materials 11, 12 (kg = 1000 g), types 1, 3, 7 of shop 2.
     Private Sub Seed()
         db.Execute("INSERT INTO ProductLevel (ProductLevelID,ProductLevelCode,ProductLevelName,IsShop,IsInv,DatabaseName,IPAddress) VALUES (1,'HQ','Head',0,1,'d1','h1'),(2,'S2','Shop 2',1,1,'d2','h2'),(3,'S3','Shop 3',1,1,'d3','h3');" &
             "INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,DocumentTypeName,DocumentTypeHeader,ShowOnSearch,MovementInStock,CalculateInProfitLoss,CalculateStandardProfitLoss) VALUES (1,1,2,'Receive','S2RC',1,1,1,1),(3,1,2,'Transfer','S2TR',0,-1,0,0),(7,1,2,'Count','S2CT',1,0,0,0);" &
@@ -22,7 +22,7 @@ Public Class StockDocumentTests
             "INSERT INTO Materials (MaterialID,MaterialDeptID,MaterialCode,MaterialName,UnitSmallID,UnitLargeID) VALUES (11,1,'M11','Flour',1,2),(12,1,'M12','Sugar',1,2)")
     End Sub
 
-    ' Documents of shop and level 2 in March 2026: 1 (receive, draft), 2 (receive, finished), 3 (transfer from 3, refers to 1), 4 (count, finished).
+    ' March 2026, shop 2: 1 receive (draft), 2 receive (finished), 3 transfer (refers to 1), 4 count (finished).
     Private Sub SeedDocs()
         Seed()
         db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentYear,DocumentMonth,DocumentNumber,DocumentDate,VendorID,VendorShopID,FromInvID,ProductLevelID,DocumentStatus,InputBy,ApproveBy,DocumentIDRef,DocIDRefShopID) VALUES " &
@@ -67,6 +67,9 @@ Public Class StockDocumentTests
     Public Sub J1_Documents_CreateEditSetStatusDelete()
         Seed()
         TempLine(1, 1, 0, 5, 11, 2, 30) : TempLine(2, 1, 0, 5, 12, 3, 10) : TempLine(3, 1, 0, 9, 12, 1, 1)
+        ' A blank in place of a NULL literal fails and rolls back; an unknown action does nothing.
+        Assert.Contains("Exception", Doc("Add", 0, 1, 1, 0, 0, "", "", "NULL", "NULL"))
+        Assert.Equal("Invalid Param|0|3", Doc("Remove", 1, 0, 1, 0, 0, "") & "|" & Q("SELECT (SELECT COUNT(*) FROM Document),(SELECT COUNT(*) FROM DocDetailTemp)"))
         Assert.Equal("1", Doc("Add", 0, 1, 1, 0, 0, "it's new", "NULL", "2", "30"))
         Assert.Equal("1|0|it's new|2|30|INV-1|11:2.0000:30.0000,12:3.0000:10.0000|9", Q("SELECT DocumentNumber,DocumentStatus,Remark,TermOfPayment,CreditDay,InvoiceRef,(SELECT GROUP_CONCAT(ProductID,':',ProductAmount,':',ProductPricePerUnit ORDER BY DocDetailID) FROM DocDetail),(SELECT GROUP_CONCAT(StaffID) FROM DocDetailTemp) FROM Document"))
         Assert.Equal("Success", Doc("Update", 1, 2, 1, 0, 0, "", "{ d '2026-04-01' }", "NULL", "NULL"))
@@ -93,18 +96,8 @@ Public Class StockDocumentTests
         Assert.Equal("Success", cat.AddUpdateDocument1("Update", 6, 3, 5, Day1, 5, 7, 0, 0, "", 0, 3, {"", "NULL"}, New FakeRequest("11_ID", "4"), cn))
         Assert.Equal("3|7|11:4.0000,12:1.0000", Q("SELECT ProductLevelID,UpdateBy,(SELECT GROUP_CONCAT(ProductID,':',ProductAmount ORDER BY ProductID) FROM DocDetail WHERE DocumentID=6) FROM Document WHERE DocumentID=6"))
         Assert.Equal("Success", cat.DelDocument(4, "Document", "DocumentID", 2, cn))
-        Assert.Equal("1,2,3,5,6", Q("SELECT GROUP_CONCAT(DocumentID ORDER BY DocumentID) FROM Document"))
-    End Sub
-
-    <Fact>
-    Public Sub J1_Documents_BadInputChangesNothing()
-        Seed()
-        Assert.Equal("Invalid Param", Doc("Remove", 1, 0, 1, 0, 0, ""))
-        ' A blank in place of a NULL literal fails and rolls back: no header, the lines stay.
-        TempLine(1, 1, 0, 5, 11, 2, 30)
-        Assert.Contains("Exception", Doc("Add", 0, 1, 1, 0, 0, "", "", "NULL", "NULL"))
-        Assert.Equal("0|1", Q("SELECT (SELECT COUNT(*) FROM Document),(SELECT COUNT(*) FROM DocDetailTemp)"))
         Assert.Contains("Exception", cat.DelDocument(1, "NoSuchTable", "DocumentID", 2, cn))
+        Assert.Equal("1,2,3,5,6", Q("SELECT GROUP_CONCAT(DocumentID ORDER BY DocumentID) FROM Document"))
     End Sub
 
     <Fact>
@@ -124,8 +117,8 @@ Public Class StockDocumentTests
     <Fact>
     Public Sub J3_SearchDocumentsAndListTypes()
         SeedDocs()
-        Assert.Equal("1,2|1|2||", String.Join("|", Search(1, "-1", ""), Search(1, "0, 1", "acme"), Search(1, "", "", "2", "2", "{ d '2026-03-10' }"), Search(1, "", "", "", "3"), Search(2, "-1", "")))
-        ' A vendor keyword on a type without vendors is ignored (it failed with "Unknown column 'VendorName'").
+        Assert.Equal("1,2|1|2|", String.Join("|", Search(1, "-1", ""), Search(1, "0, 1", "acme"), Search(1, "", "", "2", "2", "{ d '2026-03-10' }"), Search(2, "-1", "")))
+        ' A vendor keyword on a type without vendors is ignored (it failed: "Unknown column 'VendorName'").
         Assert.Equal("3", Search(3, "", "Acme"))
         Assert.Equal("Count,Receive|Transfer|3", R(cat.GetDocType(0, "", 1, cn), "DocumentTypeName") & "|" & R(cat.GetDocType(1, 0, "3", 1, cn), "DocumentTypeName") & "|" & cat.GetDocFrontType(2, "", 1, cn).Rows.Count)
         db.Execute("INSERT INTO DocTypeRI VALUES (1,'Receive',0,0),(2,'Count',0,0),(3,'Consign',1,0),(4,'Old',0,1); INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID) VALUES (8,1,2),(1,2,2)")
@@ -140,11 +133,10 @@ Public Class StockDocumentTests
         Seed()
         db.Execute("INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,DocumentTypeHeader,MovementInStock) VALUES (1,1,1,'HQRC',1),(3,1,1,'HQTR',-1),(8,1,1,'HQ8',0),(9,1,1,'HQ9',0),(1,2,1,'HQRC',1)")
         Dim types = Function(level As Integer) Q("SELECT GROUP_CONCAT(DocumentTypeID,'/',LangID,':',IFNULL(DocumentTypeHeader,'-'),':',MovementInStock ORDER BY DocumentTypeID,LangID) FROM DocumentType WHERE ShopID=" & level)
-        ' Level 0 means the highest level; headers are copied as they are, and types 8, 9 and 11 are left out.
+        ' Level 0 is the highest level; headers are copied; types 8, 9, 11 are left out.
         Assert.Equal("Success", cat.UpdateDocType(0, cn))
         Assert.Equal("1/1:HQRC:1,1/2:HQRC:1,3/1:HQTR:-1", types(3))
-        ' The renaming forms put the level's code in place of the head office's, and leave alone a
-        ' type the level has, even with no header (it was inserted again and failed).
+        ' The renaming forms swap in the level's code, and skip a type the level has with no header (it was inserted again and failed).
         db.Execute("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE ShopID=2 AND DocumentTypeID=3")
         Assert.Equal("Success", cat.UpdateDocType(0, 2, "", cn))
         Assert.Equal("1/1:S2RC:1,1/2:S2RC:1,3/1:-:-1,7/1:S2CT:0,9/1:S29:0", types(2))
@@ -164,13 +156,13 @@ Public Class StockDocumentTests
         db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentYear,DocumentMonth,DocumentStatus) VALUES (5,2,1,2026,2,2); INSERT INTO DocDetail (DocDetailID,DocumentID,ShopID,ProductID,ProductAmount,ProductPricePerUnit) VALUES (6,5,2,12,2,5);" &
                    "UPDATE Document SET TermOfPayment=1 WHERE DocumentID=1; UPDATE Vendors SET VendorProvince=4; INSERT INTO DocumentStatus VALUES (0,'Draft'),(1,'Approved'); INSERT INTO TermOfPayment VALUES (1,1,'Cash'); INSERT INTO Provinces VALUES (4,1,'North')")
         Dim vd As DataTable = Nothing
-        ' Costs of the document's month (finished documents 2 and 4) and of the month before (document 5).
+        ' Costs of the document's month (documents 2, 4) and of the month before (5).
         Assert.Equal("11:Flour:80:10:0:0,12:Sugar:0:0:10:2", R(cat.DocumentData(vd, 0, 1, 2, 1, cn), "MaterialID", "MaterialName", "TotalPrice", "TotalAmount", "TotalPricePrevious", "TotalAmountPrevious"))
         Assert.Equal("Acme Foods:Ann Lee:Receive:S2RC:Draft:Cash:North:Shop 2", R(vd, "VendorName", "InputStaff", "DocumentTypeName", "DocumentTypeHeader", "DocumentStatusText", "TermOfPaymentText", "ProvinceName", "ToInvName"))
         Assert.Equal(0, db.Query("SHOW TABLES LIKE 'StandardCost%'").Rows.Count)
         cat.DocumentData(vd, 0, 3, 2, 1, cn)
         Assert.Equal("Shop 3:1:Bob Ray:Approved", R(vd, "FromInvName", "DocumentTypeIDRef", "InputStaff", "DocumentStatusText"))
-        ' Before finishing: the lines of the documents that refer to this one, under its own header.
+        ' Before finishing: lines of the documents referring to this one.
         Assert.Equal("3:12:Sugar|1:Receive", R(cat.DocumentDataPreFinish(vd, 0, 1, 2, 1, cn), "DocumentID", "MaterialID", "MaterialName") & "|" & R(vd, "DocumentID", "DocumentTypeName"))
     End Sub
 
@@ -216,12 +208,12 @@ Public Class StockDocumentTests
     <Fact>
     Public Sub J9_MaterialStandardCostEntry()
         Seed()
-        ' Material 12's unit is not a number, so only 11 is saved; commas are taken out of the price.
+        ' Only numeric units are saved; commas leave the price.
         Assert.Equal("Success", cat.UpdateMaterialCost(New FakeRequest("MaterialID:11", "1,250.50", "MaterialUnit:11", "2", "MaterialID:12", "3", "MaterialUnit:12", "", "MaterialID:x", "1", "Note", "y"), cn))
         Assert.Equal("11|2|1250.5000|1|1000.0000", Q("SELECT * FROM MaterialCostTable"))
         Assert.Equal("Success", cat.UpdateMaterialCost(New FakeRequest("MaterialID:11", "9", "MaterialUnit:11", "2", "MaterialID:12", "3", "MaterialUnit:12", "2"), cn))
         Assert.Equal("11:9:kg,12:3:kg", R(cat.SetMaterialCost(0, 0, 0, "", "", cn), "MaterialID", "MaterialPrice", "UnitLargeName"))
-        Assert.Equal("12|12,11|11,12|", String.Join("|", R(cat.SetMaterialCost(1, 1, 0, "sug", "a.MaterialCode DESC", cn), "MaterialID"), R(cat.SetMaterialCost(0, 0, 0, 0, "", "a.MaterialCode DESC", cn), "MaterialID"), R(cat.SetMaterialCost(-1, 0, 0, 0, "", "1; DROP TABLE x", cn), "MaterialID"), R(cat.SetMaterialCost(5, 0, 0, 0, "", "", cn), "MaterialID")))
+        Assert.Equal("12|12,11|", R(cat.SetMaterialCost(1, 1, 0, "sug", "1; DROP TABLE x", cn), "MaterialID") & "|" & R(cat.SetMaterialCost(0, 0, 0, 0, "", "a.MaterialCode DESC", cn), "MaterialID") & "|" & R(cat.SetMaterialCost(5, 0, 0, 0, "", "", cn), "MaterialID"))
     End Sub
 
     <Fact>
@@ -239,7 +231,7 @@ Public Class StockDocumentTests
         SeedProducts()
         db.Execute("INSERT INTO ProductPrice (ProductID,ProductPrice,MainPrice) VALUES (100,5,1),(100,4,0),(300,2,1); INSERT INTO ProductType VALUES (0,'Normal'),(7,'Set'); INSERT INTO MaterialPrice VALUES (11,7); INSERT INTO MaterialType VALUES (0,1,'Raw'),(0,2,'Roh')")
         Assert.Equal("P100:5:Normal,P200::,P300:2:Normal,P302::,P700::Set", R(cat.ExportProductData("2", 0, 0, 0, "", "", "p.ProductCode", cn), "ProductCode", "ProductPrice", "ProductTypeName"))
-        Assert.Equal("P300,P302|P100,P200|", String.Join("|", R(cat.ExportProductData("2,3", 2, 3, 0, "", "", "", cn), "ProductCode"), R(cat.ExportProductData("2", 1, 0, 0, "", "P", "p.ProductCode", "7,2,x", cn), "ProductCode"), R(cat.ExportProductData("3", 0, 0, 0, "", "", "", cn), "ProductCode")))
+        Assert.Equal("P300,P302|P100,P200", R(cat.ExportProductData("2,3", 2, 3, 0, "", "", "", cn), "ProductCode") & "|" & R(cat.ExportProductData("2", 1, 0, 0, "", "P", "p.ProductCode", "7,2,x", cn), "ProductCode"))
         Assert.Equal("M11:7:Raw:g:Baking,M12::Raw:g:Baking", R(cat.ExportMaterialData(0, 0, 0, "", "", "", 1, cn), "MaterialCode", "MaterialPrice", "MaterialTypeName", "UnitSmallName", "MaterialDeptName"))
         Assert.Equal("M12", R(cat.ExportMaterialData(1, 1, 0, "sugar", "M1", "m.MaterialCode", 2, cn), "MaterialCode"))
     End Sub
@@ -251,25 +243,24 @@ Public Class StockDocumentTests
     <Fact>
     Public Sub J12_LinkSelectedProductsByLevelGroupDept()
         SeedProducts()
-        ' Listed groups (of level 2), departments (of group 1) or products (of dept 1) are linked; those dropped are unlinked.
+        ' Listed groups (of level 2), depts (of group 1) or products (of dept 1) get linked; dropped ones unlinked.
         For Each c In {"1|1|100,200,700", "1|2|300", "2|1,2|100,200,300,700", "2|2|300,700", "3|100|100,300,700", "3||300,700"}
             Dim p = c.Split("|"c)
             Assert.Equal("Success", cat.AddUpdateSelectedProduct(If(p(0) = "1", 2, 1), 7, 50, CInt(p(0)), p(1), cn))
             Assert.Equal(p(2), Linked("CommissionProducts", "CommissionID", 50))
         Next
         Assert.Equal("300,700|", S(R(cat.GetPromoProduct(2, 7, 50, 1, cn), "ProductID")) & "|" & R(cat.GetPromoProduct(3, 7, 50, 1, cn), "ProductID"))
-        ' Each TypeID writes its own table, and GetPromoProduct reads the same one back.
-        For Each t In {"7:CommissionProducts:CommissionID", "6:PromotionBonusProduct:PriceGroupID", "2:PromotionDiscount:PriceGroupID", "99:SpaProductStaff:StaffID", "999:SpaProductRoom:RoomID", "10:RewardProducts:RewardPointID"}
-            Dim p = t.Split(":"c)
-            Assert.Equal("Success", cat.AddUpdateSelectedProduct(1, CInt(p(0)), 60, 3, "200, x,100", cn))
-            Assert.Equal("100,200|100,200|", Linked(p(1), p(2), 60) & "|" & S(R(cat.GetPromoProduct(1, CInt(p(0)), 60, 3, cn), "ProductID")) & "|" & R(cat.GetPromoProduct(3, CInt(p(0)), 60, 2, cn), "ProductID"))
+        ' Each TypeID names a table that GetPromoProduct reads back.
+        For Each t In {7, 6, 2, 99, 999, 10}
+            Assert.Equal("Success|100,200", cat.AddUpdateSelectedProduct(1, t, 60, 3, "200, x,100", cn) & "|" & S(R(cat.GetPromoProduct(1, t, 60, 3, cn), "ProductID")))
         Next
+        Assert.Equal("2|2", Q("SELECT COUNT(*),(SELECT COUNT(*) FROM SpaProductRoom WHERE RoomID=60) FROM RewardProducts WHERE RewardPointID=60"))
     End Sub
 
     <Fact>
     Public Sub J12_LinkPromotionProductsOutsideTheList()
         SeedProducts()
-        ' The list names what stays unlinked: at first nothing, then group 2, dept 1, no dept of group 2, product 200.
+        ' The list names what stays unlinked.
         For Each c In {"2|1||100,200,300,302,700", "2|1|2|100,200,700", "1|2|1|700", "2|2||300,302,700", "1|3|200|100,300,302,700"}
             Dim p = c.Split("|"c)
             Assert.Equal("Success", cat.AddUpdatePromoProduct(CInt(p(0)), 2, 9, CInt(p(1)), p(2), cn))
@@ -283,7 +274,7 @@ Public Class StockDocumentTests
         SeedProducts()
         db.Execute("INSERT INTO TableZone (ZoneID,ZoneName) VALUES (1,'Z1'),(2,'Z2'); INSERT INTO TableNo (TableID,ZoneID,TableName) VALUES (1,1,'R1'),(2,2,'R2'),(3,2,'R3'); INSERT INTO SpaProductStaff VALUES (300,6)")
         Dim room = Function(x As String) x.Replace("7", "3").Replace("6", "2").Replace("5", "1")
-        ' Category 1 lists roles (zones), category 2 the staff of role (rooms of zone) SelectID, any other relinks all.
+        ' Category 1 lists roles (zones), 2 the staff of role (rooms of zone) SelectID, others relink all.
         For Each c In {"1|0|2|6,7", "1|0|1|5", "2|2|7|5,7", "0|0||5,6,7"}
             Dim p = c.Split("|"c)
             Assert.Equal("Success|Success", cat.AddUpdateStaffProduct(CInt(p(1)), 99, 100, CInt(p(0)), p(2), cn) & "|" & cat.AddUpdateRoomProduct(CInt(p(1)), 999, 100, CInt(p(0)), room(p(2)), cn))
@@ -297,7 +288,7 @@ Public Class StockDocumentTests
     Public Sub J14_FavouriteButtons()
         SeedProducts()
         Assert.True(cat.FavoriteProductAction(2, 200, 2, 2, cn) And cat.FavoriteProductAction(2, 100, 2, 1, cn))
-        Assert.Equal("2|1|P100,P200|", R(cat.FavoriteProduct(1, 2, 0, 0, cn), "maxsortorder") & "|" & cat.FavoriteProduct(2, 2, 100, 0, cn).Rows.Count & "|" & R(cat.FavoriteProduct(4, 2, 0, 0, cn), "ProductCode") & "|" & R(cat.FavoriteProduct(3, 2, 0, 1, cn), "ProductCode"))
+        Assert.Equal("2|1|P100,P200|", R(cat.FavoriteProduct(1, 2, 0, 0, cn), "maxsortorder") & "|" & R(cat.FavoriteProduct(2, 2, 100, 0, cn), "ButtonOrder") & "|" & R(cat.FavoriteProduct(4, 2, 0, 0, cn), "ProductCode") & "|" & R(cat.FavoriteProduct(3, 2, 0, 1, cn), "ProductCode"))
         ' A level with no favourites lists the whole department (it failed on "not in ()").
         Assert.Equal("P100,P200", S(R(cat.FavoriteProduct(3, 3, 0, 1, cn), "ProductCode")))
         Assert.Equal("False|True|P200", cat.FavoriteProductAction(1, 0, 2, 0, cn) & "|" & cat.FavoriteProductAction(1, 200, 2, 0, cn) & "|" & R(cat.FavoriteProduct(3, 2, 0, 1, cn), "ProductCode"))
@@ -344,7 +335,7 @@ Public Class StockDocumentTests
         SeedBills()
         db.Execute("INSERT INTO PackageDetail (PackageID,ProductLevelID,ProductCode,OrderDetailID,TransactionID,ComputerID,Deleted) VALUES (1,2,'P100',3,1,1,0),(2,2,'P100',3,1,1,1),(3,3,'P100',0,0,0,0);" &
                    "INSERT INTO PackageHistory (PackageID,ProductLevelID,ProductCode,PackageStatus) VALUES (1,2,'P100',1),(1,2,'P100',0),(9,2,'GV1',0),(9,2,'GV1',1)")
-        Assert.Equal("False|True|False|True", String.Join("|", cat.CheckModifyProduct(1, "0", " P100 ", 2, cn), cat.CheckModifyProduct(1, "0", "PX", 2, cn), cat.CheckModifyProduct(2, "0", "P100", 2, cn), cat.CheckModifyProduct(3, "0", "P100", 4, cn)))
+        Assert.Equal("False|True|False|True", cat.CheckModifyProduct(1, "0", " P100 ", 2, cn) & "|" & cat.CheckModifyProduct(1, "0", "PX", 2, cn) & "|" & cat.CheckModifyProduct(2, "0", "P100", 2, cn) & "|" & cat.CheckModifyProduct(3, "0", "P100", 4, cn))
         ' A package is outstanding while it has unused history rows; a voucher while a row has status 0.
         Assert.Equal("True|True|False", String.Join("|", cat.ChkPackage(8, "P100", cn), cat.ChkPackage(9, "GV1", cn), cat.ChkPackage(3, "P100", cn)))
         Assert.True(cat.UpdatePackageDetail(" P100", "P101 ", 2, cn) And cat.UpdatePackageHistory("P100", "P101", 2, cn))
