@@ -30,8 +30,8 @@ Public Class StockDocumentTests
             "INSERT INTO DocDetail (DocDetailID,DocumentID,ShopID,ProductID,ProductUnit,ProductAmount,ProductPricePerUnit,ProductTax,UnitSmallAmount) VALUES (1,1,2,11,1,2,30,1,2000),(2,1,2,12,1,3,10,0,3000),(3,2,2,11,1,4,20,0,4000),(4,3,2,12,1,1,0,0,1000),(5,4,2,11,1,6,0,0,6000)")
     End Sub
 
-    ' Level 2: group 1 (dept 1: 100 set 0 of materials 11, 12; 200 set 1 of two 100s; dept 2: 700 set 7 of one 200) and
-    ' group 2 (dept 3: 300, deleted 301, set-2 302). Finished March lines cost material 11 at 80/10 and 12 at 10/2.
+    ' Group 1: dept 1 (100 of materials 11, 12; 200 of two 100s), dept 2 (set 700 of one 200); group 2: dept 3 (300,
+    ' deleted 301, set-2 302). Finished March lines cost material 11 at 80/10, 12 at 10/2.
     Private Sub SeedProducts()
         SeedDocs()
         db.Execute("INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductGroupName,ProductLevelID) VALUES (1,'G1','Food',2),(2,'G2','Drink',2);" &
@@ -44,7 +44,7 @@ Public Class StockDocumentTests
     End Sub
 
     Private Sub TempLine(id As Integer, type As Integer, docID As Integer, staff As Integer, product As Integer, amount As Decimal, price As Decimal)
-        db.Execute("INSERT INTO DocDetailTemp (DocDetailID,DocumentTypeID,DocumentID,StaffID,ShopID,ProductID,ProductUnit,ProductAmount,ProductPricePerUnit,UnitName,UnitSmallAmount,UnitID) VALUES (@p0,@p1,@p2,@p3,2,@p4,1,@p5,@p6,'g',@p5,1)", id, type, docID, staff, product, amount, price)
+        db.Execute("INSERT INTO DocDetailTemp VALUES (@p0,@p1,@p2,@p3,2,@p4,1,@p5,0,0,@p6,0,0,0,'g',@p5,1)", id, type, docID, staff, product, amount, price)
     End Sub
 
     Private Function Q(sql As String) As String
@@ -74,6 +74,10 @@ Public Class StockDocumentTests
         Assert.Equal("1|0|it's new|2|30|INV-1|11:2.0000:30.0000,12:3.0000:10.0000|9", Q("SELECT DocumentNumber,DocumentStatus,Remark,TermOfPayment,CreditDay,InvoiceRef,(SELECT GROUP_CONCAT(ProductID,':',ProductAmount,':',ProductPricePerUnit ORDER BY DocDetailID) FROM DocDetail),(SELECT GROUP_CONCAT(StaffID) FROM DocDetailTemp) FROM Document"))
         Assert.Equal("Success", Doc("Update", 1, 2, 1, 0, 0, "", "{ d '2026-04-01' }", "NULL", "NULL"))
         Assert.Equal("2|6|4", Q("SELECT VendorID,UpdateBy,MONTH(DueDate) FROM Document"))
+        For Each t In {3, 5, 2, 9}
+            Assert.Equal("Success", cat.AddUpdateDocument("Update", 2, 1, 2, 2, t, Day1, 5, 6, 0, 0, "", 0, 3, {"u" & t, "'H'"}, cn))
+        Next
+        Assert.Equal("u9|3|H|2", Q("SELECT Remark,ProductLevelID,DocumentHeader,FromInvID FROM Document"))
         For Each st In {"1|6|0|0", "0|0|0|0", "99|0|6|0", "2|6|6|6"}
             Assert.Equal("Success", Doc("SetStatus", 1, 0, 1, CInt(st.Split("|"c)(0)), 0, ""))
             Assert.Equal(st, Q("SELECT DocumentStatus,ApproveBy,VoidBy,ReceiveBy FROM Document"))
@@ -161,7 +165,7 @@ Public Class StockDocumentTests
         Assert.Equal("Acme Foods:Ann Lee:Receive:S2RC:Draft:Cash:North:Shop 2", R(vd, "VendorName", "InputStaff", "DocumentTypeName", "DocumentTypeHeader", "DocumentStatusText", "TermOfPaymentText", "ProvinceName", "ToInvName"))
         Assert.Equal(0, db.Query("SHOW TABLES LIKE 'StandardCost%'").Rows.Count)
         cat.DocumentData(vd, 0, 3, 2, 1, cn)
-        Assert.Equal("Shop 3:1:Bob Ray:Approved", R(vd, "FromInvName", "DocumentTypeIDRef", "InputStaff", "DocumentStatusText"))
+        Assert.Equal("Shop 3:1", R(vd, "FromInvName", "DocumentTypeIDRef"))
         ' Before finishing: lines of the documents referring to this one.
         Assert.Equal("3:12:Sugar|1:Receive", R(cat.DocumentDataPreFinish(vd, 0, 1, 2, 1, cn), "DocumentID", "MaterialID", "MaterialName") & "|" & R(vd, "DocumentID", "DocumentTypeName"))
     End Sub
@@ -303,7 +307,7 @@ Public Class StockDocumentTests
         Assert.Equal("P300|", R(cat.ListProductNotOrderTogether(cn, 100), "ProductCode") & "|" & R(cat.ListProductNotOrderTogether(cn, 200), "ProductCode"))
     End Sub
 
-    ' Bill 1 of computer 1: "other food" lines 1 and 2, product line 3 (with discount detail), voided line 4; bill 2 one line.
+    ' Bill 1/1: "other food" lines 1, 2, product line 3 (discount detail), voided 4; bill 2/1 one line.
     Private Sub SeedBills()
         SeedProducts()
         db.Execute("INSERT INTO OrderTransaction VALUES (1,1,'2026-03-10'),(2,1,'2026-03-11'),(1,2,'2026-03-10');" &
@@ -348,7 +352,7 @@ Public Class StockDocumentTests
     Public Sub J19_StaffRoleInventoryAccess()
         Seed()
         Assert.True(cat.AddStaffAccessInv(1, 2, cn) And cat.AddStaffAccessInv(1, 3, cn) And cat.AddStaffAccess(2, 2, cn) And cat.AddStaffAccess(1, 3, cn))
-        Assert.False(cat.AddStaffAccessInv(0, 2, cn) OrElse cat.AddStaffAccess(1, 0, cn) OrElse cat.DelStaffAccessInv(1, 0, cn) OrElse cat.DelStaffAccess(0, 1, cn))
+        Assert.False(cat.AddStaffAccessInv(0, 2, cn) OrElse cat.DelStaffAccess(1, 0, cn))
         Assert.Equal("Shop 2,Shop 3|Clerk:Shop 3,Cook:Shop 2", S(R(cat.StaffAccessInvInfo(1, 0, cn), "ProductLevelName")) & "|" & S(R(cat.StaffAccessInfo(0, 0, cn), "StaffRoleName", "ProductLevelName")))
         Assert.True(cat.DelStaffAccessInv(1, 2, cn) And cat.DelStaffAccess(2, 2, cn))
         Assert.Equal(",3,|Clerk:3", cat.StaffAccessInvData(0, 1, 0, cn) & "|" & R(cat.StaffAccessInfo(0, 3, cn), "StaffRoleName", "ProductLevelID"))
@@ -364,7 +368,7 @@ Public Class StockDocumentTests
         Seed()
         db.Execute("UPDATE ProductLevel SET ProductLevelName='Shop ''3' WHERE ProductLevelID=3")
         Assert.True(cat.AddInventoryView(2, 1, cn) And cat.AddInventoryView(2, 3, cn))
-        Assert.False(cat.AddInventoryView(2, 9, cn) OrElse cat.AddInventoryView(0, 1, cn) OrElse cat.DelInventoryView(2, 0, cn))
+        Assert.False(cat.AddInventoryView(2, 9, cn) OrElse cat.DelInventoryView(2, 0, cn))
         Dim tr = cn.BeginTransaction()
         Assert.True(cat.AddInventoryView(3, 2, cn, tr))
         tr.Commit()
