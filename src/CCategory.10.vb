@@ -140,7 +140,7 @@ Partial Public Class CCategory
             strSearch += " AND DocumentDate BETWEEN " & DateFrom & " AND " & DateTo
         End If
 
-        If Trim(ExtraVar(0)) <> "" Then
+        If Trim(ExtraVar(0)) <> "" AndAlso Not (DocumentTypeID = 3 OrElse DocumentTypeID = 5 OrElse DocumentTypeID = 6 OrElse DocumentTypeID = 7) Then
             Dim strKeyword As String = MySqlHelper.EscapeString(ExtraVar(0))
             strSearch += " AND (VendorName LIKE '%" & strKeyword & "%' OR VendorCode LIKE '%" & strKeyword & "%' OR VendorFirstName LIKE '%" & strKeyword & "%' OR VendorLastName LIKE '%" & strKeyword & "%' OR VendorAddress1 LIKE '%" & strKeyword & "%' OR VendorAddress2 LIKE '%" & strKeyword & "%')"
         End If
@@ -263,6 +263,7 @@ Partial Public Class CCategory
         objDB.sqlExecute(strSql, objCnn)
         strSql = "Delete From ProductNotOrderTogether Where ProductID = " & notTogetherProductID & " AND NotTogetherProductID = " & productID
         objDB.sqlExecute(strSql, objCnn)
+        Return 1
     End Function
 
     Public Function AddNewProductNotOrderTogether(ByVal productID As Integer, ByVal notTogetherProductID As Integer, ByVal objCnn As MySqlConnection) As Integer
@@ -272,6 +273,7 @@ Partial Public Class CCategory
         "(" & notTogetherProductID & ", " & productID & "); "
 
         objDB.sqlExecute(strSql, objCnn)
+        Return 1
     End Function
 
     Public Function ListProductNotOrderTogether(ByVal objCnn As MySqlConnection, ByVal productID As Integer) As DataTable

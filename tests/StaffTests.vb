@@ -116,7 +116,7 @@ Public Class StaffTests
             SeedStaff(db)
             db.Execute("INSERT INTO StaffRoleAccessUser VALUES (2,2),(2,3)")
             db.Execute("INSERT INTO StaffShopData VALUES (4,2)")
-            db.Execute("INSERT INTO Property (ID, HeadOrBranch) VALUES (1,1)")
+            db.Execute("UPDATE Property SET HeadOrBranch=1 WHERE ID=1")
             Dim staffs As New CStaffs
             Assert.Equal({"Admin", "Ann", "Bob", "Cid"}, Column(staffs.GetStaffs(1, 0, db.Connection), "StaffFirstName"))
             Assert.Equal({"Bob", "Cid"}, Column(staffs.GetStaffs(2, 3, db.Connection), "StaffFirstName"))
