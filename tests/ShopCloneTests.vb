@@ -1,0 +1,71 @@
+Public Class ShopCloneTests
+    Private ReadOnly category As New CCategory
+
+    Private Shared Function Column(ByVal table As DataTable, ByVal name As String) As String()
+        Return table.AsEnumerable().Select(Function(r) r(name).ToString()).ToArray()
+    End Function
+
+    ' Head office 1 (code HQ), master shop 2 (S01) and its member shop 3 (S09), two languages.
+    Private Shared Sub SeedShops(ByVal db As TestDatabase)
+        db.Execute("INSERT INTO ProductLevel (ProductLevelID,ProductLevelCode,ProductLevelName,IsShop,IsInv,ShowInReport,MasterShop,MasterShopLink,ProductLevelOrder) VALUES " &
+                   "(1,'HQ','Head office',1,1,1,0,0,10),(2,'S01','Shop one',1,1,1,2,0,20),(3,'S09','Shop nine',1,0,1,0,2,30);" &
+                   "INSERT INTO Language (LangID,LangName) VALUES (1,'English'),(2,'Thai')")
+    End Sub
+
+    <Fact>
+    Public Sub J1_SaveAsProductLevel_ClonesTwoShopsWithTerminal()
+        Using db As New TestDatabase
+            SeedShops(db)
+            db.Execute("INSERT INTO CompanyProfile (CompanyID,CompanyProvince,CompanyVAT) VALUES (2,'Bangkok',7);" &
+                "INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,ComputerID,DocumentTypeHeader,DocumentTypeName,MovementInStock) VALUES " &
+                "(1,1,1,0,'HQPO','Purchase',-1),(1,2,1,0,'HQPO','Purchase TH',-1),(8,1,0,10,'S01R','Receipt',0),(11,1,0,10,'S01F','Full tax',0);" &
+                "INSERT INTO StaffPermission VALUES (5,15053);INSERT INTO StaffAccess VALUES (3,2),(4,3);INSERT INTO StaffShopData VALUES (7,3);" &
+                "INSERT INTO SaleModeProductLevelProperty VALUES (2,1,5);" &
+                "INSERT INTO ProgramProperty (ProgramTypeID,PropertyID,KeyTypeID) VALUES (2,20,2),(2,21,2),(1,5,3);" &
+                "INSERT INTO ProgramPropertyValue (ProgramTypeID,PropertyID,KeyID,PropertyValue,PropertyTextValue) VALUES (2,21,2,7,'x'),(1,5,10,3,'t');" &
+                "INSERT INTO IDRangeType VALUES (3,'ProductPrice'),(4,'UnitSmall');" &
+                "INSERT INTO ReceiptHeaderFooterDescription (LineType,AutoGen,Deleted) VALUES (0,0,0),(5,1,0),(6,0,0);" &
+                "INSERT INTO ReceiptHeaderFooter VALUES (1,'Head',0,1,2),(2,'Auto',5,2,2),(3,'Other',6,3,2);" &
+                "INSERT INTO PromotionPriceGroup VALUES (1,0),(2,1);INSERT INTO PromotionShopLink VALUES (1,3),(2,2);" &
+                "INSERT INTO RewardPointSetting VALUES (1,0);INSERT INTO RewardPointShopLink VALUES (1,2);" &
+                "INSERT INTO RedeemPointSetting VALUES (1,0);INSERT INTO RedeemPointShopLink VALUES (1,3);" &
+                "INSERT INTO QRSurvey_ShopLink VALUES (9,2);INSERT INTO KDS_SaleModePropertySetting VALUES (2,1);INSERT INTO KDS_ProductSetting VALUES (2,100);" &
+                "INSERT INTO ComputerName VALUES (10,'POS1','R1','10.0.0.1',2,0);INSERT INTO ComputerAccess VALUES (10,2,2);" &
+                "INSERT INTO CheckerAccessPrinter VALUES (10,4);INSERT INTO ProductGroupByComputer VALUES (10,'G1')")
+            Dim request As New FakeRequest("ProductLevelID", "2", "ProductLevelName1", "New A", "ProductLevelCode1", "S02", "IPAddress1", "1.2.3.4",
+                                           "ProductLevelName2", " ", "ProductLevelName3", "New B", "ProductLevelCode3", "S03")
+            Assert.Equal("Success", category.SaveAsProductLevel(request, 3, 1, db.Connection))
+            Dim shops As DataTable = db.Query("SELECT * FROM ProductLevel WHERE ProductLevelID>3 ORDER BY ProductLevelID")
+            Assert.Equal({"4", "5"}, Column(shops, "ProductLevelID"))
+            Assert.Equal({"S02", "S03"}, Column(shops, "ProductLevelCode"))
+            Assert.Equal({"35", "40"}, Column(shops, "ProductLevelOrder"))
+            Assert.Equal({"2", "2"}, Column(shops, "MasterShopLink"))
+            Assert.Equal({"0", "0"}, Column(shops, "MasterShop"))
+            Assert.Equal({"1", "1"}, Column(shops, "IsInv"))
+            Assert.Equal({"Bangkok", "Bangkok"}, Column(db.Query("SELECT * FROM CompanyProfile WHERE CompanyID>3"), "CompanyProvince"))
+            Assert.Equal({"S02PO|-1", "S02PO|-1"}, Column(db.Query("SELECT CONCAT(DocumentTypeHeader,'|',MovementInStock) h FROM DocumentType WHERE ShopID=4"), "h"))
+            Assert.Equal(6, db.Query("SELECT * FROM InventoryView").Rows.Count)
+            Assert.Equal({"3", "4"}, Column(db.Query("SELECT StaffRoleID FROM StaffAccess WHERE ProductLevelID=5 ORDER BY 1"), "StaffRoleID"))
+            Assert.Equal(3, db.Query("SELECT * FROM StaffRoleViewInventory WHERE StaffRoleID=5 AND ProductLevelID=4").Rows.Count)
+            Assert.Equal({"7"}, Column(db.Query("SELECT StaffID FROM StaffShopData WHERE ProductLevelID=4"), "StaffID"))
+            Assert.Equal({"4|New A|1.2.3.4|1"}, Column(db.Query("SELECT CONCAT(RegionID,'|',RegionName,'|',IP_Connection,'|',AutoSend) r FROM ProductRegion WHERE ProductLevelID=4"), "r"))
+            Assert.Equal({"5"}, Column(db.Query("SELECT PropertyValue FROM SaleModeProductLevelProperty WHERE ProductLevelID=5"), "PropertyValue"))
+            Assert.Equal({"0", "7"}, Column(db.Query("SELECT CAST(PropertyValue AS SIGNED) v FROM ProgramPropertyValue WHERE ProgramTypeID=2 AND KeyID=4 ORDER BY PropertyID"), "v"))
+            Assert.Equal({"400001-500000", "400001-500000"}, Column(db.Query("SELECT CONCAT(MinID,'-',MaxID) r FROM IDRange WHERE ProductLevelID=4"), "r"))
+            Assert.Equal({"Head", "Auto"}, Column(db.Query("SELECT TextInLine FROM ReceiptHeaderFooter WHERE ProductLevelID=5 ORDER BY ID"), "TextInLine"))
+            Assert.Equal({"1"}, Column(db.Query("SELECT PriceGroupID FROM PromotionShopLink WHERE ShopID=4"), "PriceGroupID"))
+            Assert.Equal(1, db.Query("SELECT * FROM RewardPointShopLink WHERE ShopID=5").Rows.Count)
+            Assert.Equal(1, db.Query("SELECT * FROM RedeemPointShopLink WHERE ShopID=5").Rows.Count)
+            Assert.Equal(1, db.Query("SELECT * FROM QRSurvey_ShopLink WHERE ProductLevelID=5").Rows.Count)
+            Assert.Equal(1, db.Query("SELECT * FROM KDS_ProductSetting WHERE ProductLevelID=5").Rows.Count)
+            Assert.Equal(1, db.Query("SELECT * FROM KDS_SaleModePropertySetting WHERE ProductLevelID=5").Rows.Count)
+            ' One cloned terminal for each new shop, with its access, receipt headers and settings.
+            Assert.Equal({"11|POS1||4", "12|POS1||5"}, Column(db.Query("SELECT CONCAT(ComputerID,'|',ComputerName,'|',RegistrationNumber,IPAddress,'|',ProductLevelID) c FROM ComputerName WHERE ComputerID>10 ORDER BY 1"), "c"))
+            Assert.Equal({"11|4|4", "12|5|5"}, Column(db.Query("SELECT CONCAT(ComputerID,'|',ProductLevelID,'|',StockToInvID) c FROM ComputerAccess WHERE ComputerID>10 ORDER BY 1"), "c"))
+            Assert.Equal({"4:S02RB", "8:S02R", "11:S02F"}, Column(db.Query("SELECT CONCAT(DocumentTypeID,':',IFNULL(DocumentTypeHeader,'')) h FROM DocumentType WHERE ComputerID=11 AND LangID=2 AND DocumentTypeID IN (4,8,11) ORDER BY DocumentTypeID"), "h"))
+            Assert.Equal({"3"}, Column(db.Query("SELECT CAST(PropertyValue AS SIGNED) v FROM ProgramPropertyValue WHERE ProgramTypeID=1 AND KeyID=12"), "v"))
+            Assert.Equal(1, db.Query("SELECT * FROM CheckerAccessPrinter WHERE ComputerID=12").Rows.Count)
+            Assert.Equal(1, db.Query("SELECT * FROM ProductGroupByComputer WHERE ComputerID=12").Rows.Count)
+        End Using
+    End Sub
+End Class
