@@ -5,10 +5,10 @@ Public Class ShopCloneTests
         Return table.AsEnumerable().Select(Function(r) r(name).ToString()).ToArray()
     End Function
 
-    ' Head office 1 (code HQ), master shop 2 (S01) and its member shop 3 (S09), two languages.
+    ' Head office 1 (code H00), master shop 2 (S01) and its member shop 3 (S9), two languages.
     Private Shared Sub SeedShops(ByVal db As TestDatabase)
         db.Execute("INSERT INTO ProductLevel (ProductLevelID,ProductLevelCode,ProductLevelName,IsShop,IsInv,ShowInReport,MasterShop,MasterShopLink,ProductLevelOrder) VALUES " &
-                   "(1,'HQ','Head office',1,1,1,0,0,10),(2,'S01','Shop one',1,1,1,2,0,20),(3,'S09','Shop nine',1,0,1,0,2,30);" &
+                   "(1,'H00','Head office',1,1,1,0,0,10),(2,'S01','Shop one',1,1,1,2,0,20),(3,'S9','Shop nine',1,0,1,0,2,30);" &
                    "INSERT INTO Language (LangID,LangName) VALUES (1,'English'),(2,'Thai')")
     End Sub
 
@@ -18,7 +18,7 @@ Public Class ShopCloneTests
             SeedShops(db)
             db.Execute("INSERT INTO CompanyProfile (CompanyID,CompanyProvince,CompanyVAT) VALUES (2,'Bangkok',7);" &
                 "INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,ComputerID,DocumentTypeHeader,DocumentTypeName,MovementInStock) VALUES " &
-                "(1,1,1,0,'HQPO','Purchase',-1),(1,2,1,0,'HQPO','Purchase TH',-1),(8,1,0,10,'S01R','Receipt',0),(11,1,0,10,'S01F','Full tax',0);" &
+                "(1,1,1,0,'H00PO','Purchase',-1),(1,2,1,0,'H00PO','Purchase TH',-1),(8,1,0,10,'S01R','Receipt',0),(11,1,0,10,'S01F','Full tax',0);" &
                 "INSERT INTO StaffPermission VALUES (5,15053);INSERT INTO StaffAccess VALUES (3,2),(4,3);INSERT INTO StaffShopData VALUES (7,3);" &
                 "INSERT INTO SaleModeProductLevelProperty VALUES (2,1,5);" &
                 "INSERT INTO ProgramProperty (ProgramTypeID,PropertyID,KeyTypeID) VALUES (2,20,2),(2,21,2),(1,5,3);" &
@@ -66,6 +66,91 @@ Public Class ShopCloneTests
             Assert.Equal({"3"}, Column(db.Query("SELECT CAST(PropertyValue AS SIGNED) v FROM ProgramPropertyValue WHERE ProgramTypeID=1 AND KeyID=12"), "v"))
             Assert.Equal(1, db.Query("SELECT * FROM CheckerAccessPrinter WHERE ComputerID=12").Rows.Count)
             Assert.Equal(1, db.Query("SELECT * FROM ProductGroupByComputer WHERE ComputerID=12").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J1_SaveAsProductLevel_FailureRollsBackEveryShop()
+        Using db As New TestDatabase
+            SeedShops(db)
+            ' The second new shop (ID 5) collides with a region that already holds its ID.
+            db.Execute("INSERT INTO ProductRegion (RegionID,ProductLevelID) VALUES (5,1)")
+            Dim request As New FakeRequest("ProductLevelID", "2", "ProductLevelName1", "New A", "ProductLevelCode1", "S02", "ProductLevelName2", "New B", "ProductLevelCode2", "S03")
+            Assert.StartsWith("Failed : Insert ProductRegion : ", category.SaveAsProductLevel(request, 2, 1, db.Connection))
+            Assert.Equal(0, db.Query("SELECT * FROM ProductLevel WHERE ProductLevelID>3").Rows.Count)
+            Assert.Equal(0, db.Query("SELECT * FROM ProductRegion WHERE ProductLevelID=4").Rows.Count)
+            Assert.Equal(0, db.Query("SELECT * FROM InventoryView").Rows.Count)
+            ' A source ID that is not a number fails at the first step and writes nothing.
+            request = New FakeRequest("ProductLevelID", "x", "ProductLevelName1", "New A")
+            Assert.StartsWith("Failed : Check And Get Master Shop : ", category.SaveAsProductLevel(request, 1, 1, db.Connection))
+            Assert.Equal(3, db.Query("SELECT * FROM ProductLevel").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J2_ShopIDRanges()
+        Using db As New TestDatabase
+            SeedShops(db)
+            db.Execute("INSERT INTO IDRangeType VALUES (3,'ProductPrice'),(4,'UnitSmall')")
+            Assert.Equal("Success", category.UpdateExtraShopInfo(3, Nothing, db.Connection))
+            Assert.Equal("Success", category.UpdateExtraShopInfo(3, Nothing, db.Connection))
+            Assert.Equal({"0:3:1-100000", "0:4:1-100000", "3:3:300001-400000", "3:4:300001-400000"},
+                         Column(db.Query("SELECT CONCAT(ProductLevelID,':',IDRangeTypeID,':',MinID,'-',MaxID) r FROM IDRange ORDER BY 1"), "r"))
+            Dim shopID As Integer
+            Assert.Equal("Success", category.GetCurrentShopID(shopID, 0, db.Connection))
+            Assert.Equal(3, shopID)
+            category.GetCurrentShopID(shopID, 2, db.Connection)
+            Assert.Equal(2, shopID)
+            Assert.Equal(-1, category.GetInsertID("ProductPrice", "ProductPriceID", 3, 3, db.Connection))
+            db.Execute("INSERT INTO ProductPrice (ProductPriceID,ProductID) VALUES (300005,1),(300002,1),(400007,1)")
+            Assert.Equal(300005, category.GetInsertID("ProductPrice", "ProductPriceID", 3, 3, db.Connection))
+            Assert.Equal(-1, category.GetInsertID("ProductPrice", "ProductPriceID", 3, 9, db.Connection))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J3_DocumentTypeGroups()
+        Using db As New TestDatabase
+            Assert.Equal("Success", category.AddUpdateDocumentTypeGroup(0, "PO", "Purchase", 1, db.Connection))
+            Assert.Equal("Success", category.AddUpdateDocumentTypeGroup(0, "TR", "Transfer", -2, "p", db.Connection))
+            Assert.Equal("Success", category.AddUpdateDocumentTypeGroup(0, " ", "Blank", 3, db.Connection))
+            Assert.Equal("Success", category.AddUpdateDocumentTypeGroup(21, "PO", "Buying", 4, db.Connection))
+            Assert.Equal({"21"}, Column(category.DocumentTypeGroup(1, 0, db.Connection), "DocumentTypeGroupID"))
+            Assert.Equal({"22"}, Column(category.DocumentTypeGroup(-1, 0, db.Connection), "DocumentTypeGroupID"))
+            Assert.Equal({"Transfer", "Buying"}, Column(category.DocumentTypeGroup(0, 0, db.Connection), "GroupName"))
+            Assert.Equal({"p"}, Column(category.DocumentTypeGroup(0, 22, db.Connection), "GroupProperty"))
+            db.Execute("INSERT INTO DocumentTypeGroupValue VALUES (22,101),(21,102)")
+            Assert.True(category.DelDocumentTypeGroup(22, db.Connection))
+            Assert.Equal({"21"}, Column(category.DocumentTypeGroup(0, 0, db.Connection), "DocumentTypeGroupID"))
+            Assert.Equal({"102"}, Column(db.Query("SELECT DocumentTypeID FROM DocumentTypeGroupValue"), "DocumentTypeID"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J4_DocumentTypes()
+        Using db As New TestDatabase
+            SeedShops(db)
+            db.Execute("INSERT INTO DocumentTypeGroup (DocumentTypeGroupID,GroupName,Ordering) VALUES (21,'In',1),(22,'Out',-1);" &
+                       "INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,DocumentTypeHeader,DocumentTypeName) VALUES (9,1,1,'X','Nine'),(9,2,1,'X','Nine');" &
+                       "INSERT INTO PaymentTypeMaterialDocument VALUES (3,101,0),(4,0,101)")
+            Assert.Equal("Success", category.AddUpdateDocumentType(21, "PO", "Purchase", "ซื้อ", 1, db.Connection))
+            Assert.Equal("Success", category.AddUpdateDocumentType(22, "RT", "Return", "คืน", 2, db.Connection))
+            Assert.Equal("Success", category.AddUpdateDocumentType(0, "XX", "No group", "ไม่มี", 2, db.Connection))
+            Assert.Equal({"1|H00PO|Purchase|-1", "2|S01PO|ซื้อ|-1", "3|H00PO|ซื้อ|-1"},
+                         Column(db.Query("SELECT CONCAT(ShopID,'|',DocumentTypeHeader,'|',DocumentTypeName,'|',MovementInStock) r FROM DocumentType WHERE DocumentTypeID=101 AND (LangID=2 OR ShopID=1) AND (LangID=1)=(ShopID=1) ORDER BY ShopID"), "r"))
+            Dim list As DataTable = category.DocumentTypeData(1, 0, db.Connection)
+            Assert.Equal({"101"}, Column(list, "DocumentTypeID"))
+            Assert.Equal("ซื้อ", list.Rows(0)("DocumentTypeNameThai"))
+            Assert.Equal({"3|4"}, list.AsEnumerable().Select(Function(r) r("SalePayTypeID").ToString() & "|" & r("VoidPayTypeID").ToString()).ToArray())
+            Assert.Equal({"102"}, Column(category.DocumentTypeData(-1, 0, db.Connection), "DocumentTypeID"))
+            Dim request As New FakeRequest("DocumentTypeHeader:101", "GR", "DocumentTypeName:101", "Goods in", "DocumentTypeNameThai:101", "รับ",
+                                           "DocumentTypeName:102", "Half", "GroupHeader:101", "22", "Other", "1")
+            Assert.Equal("Success", category.UpdateDocumentTypeInfo(request, db.Connection))
+            Assert.Equal({"H00GR", "S01GR", "H00GR"}, Column(db.Query("SELECT DocumentTypeHeader FROM DocumentType WHERE DocumentTypeID=101 AND LangID=1 ORDER BY ShopID"), "DocumentTypeHeader"))
+            Assert.Equal({"Goods in|รับ|-1"}, category.DocumentTypeData(-1, 101, db.Connection).AsEnumerable().Select(Function(r) r("DocumentTypeName").ToString() & "|" & r("DocumentTypeNameThai").ToString() & "|" & r("Ordering").ToString()).ToArray())
+            Assert.Equal({"Return"}, Column(db.Query("SELECT DocumentTypeName FROM DocumentType WHERE DocumentTypeID=102 AND ShopID=1 AND LangID=1"), "DocumentTypeName"))
+            Assert.Equal("6", category.DelDocumentType(101, db.Connection))
+            Assert.Equal({"102"}, Column(category.DocumentTypeData(0, 0, db.Connection), "DocumentTypeID"))
         End Using
     End Sub
 End Class
