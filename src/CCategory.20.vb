@@ -136,8 +136,8 @@ Partial Public Class CCategory
             ElseIf ProductLevelID = -1 Then
                 ' This adds an "All Shops" row with ID 0 and order -1, so it sorts ahead of every
                 ' real shop.
-                sqlstr = "SELECT 0 As ProductLevelID, '' As ProductLevelCode,'-- All Shops --' As ProductLevelName, -1 As ProductLevelOrder " &
-                        "UNION SELECT ProductLevelID,ProductLevelCode,ProductLevelName,ProductLevelOrder FROM ProductLevel WHERE Deleted=0 AND IsShop=1 AND ProductLevelID >= 1 " & IsMasterQueryStr & " ORDER BY ProductLevelOrder,ProductLevelName"
+                sqlstr = "SELECT 0 As ProductLevelID, '' As ProductLevelCode,'-- All Shops --' As ProductLevelName, -1 As ProductLevelOrder, 0 As MasterShop, 0 As MasterShopLink " &
+                        "UNION SELECT ProductLevelID,ProductLevelCode,ProductLevelName,ProductLevelOrder,MasterShop,MasterShopLink FROM ProductLevel WHERE Deleted=0 AND IsShop=1 AND ProductLevelID >= 1 " & IsMasterQueryStr & " ORDER BY ProductLevelOrder,ProductLevelName"
             ElseIf ProductLevelID = -999 Then
                 If IsMultibranch = True Then
                     If TotalShopNum = 1 Then
@@ -156,8 +156,8 @@ Partial Public Class CCategory
                 'Get all inventory locations
                 sqlstr = "SELECT * FROM ProductLevel a, StaffRoleAccessInventory b WHERE a.ProductLevelID=b.ProductLevelID AND a.Deleted=0 AND a.IsInv=1 AND a.ProductLevelID >= 1 AND b.StaffRoleID=" & StaffRoleID.ToString & IsMasterQueryStr & " ORDER BY ProductLevelOrder,ProductLevelName"
             ElseIf ProductLevelID = -1 Then
-                sqlstr = "SELECT 0 As ProductLevelID, '' As ProductLevelCode,'-- All Shops --' As ProductLevelName, -1 As ProductLevelOrder " &
-                        "UNION SELECT a.ProductLevelID,a.ProductLevelCode,a.ProductLevelName,ProductLevelOrder FROM ProductLevel a, StaffAccess b WHERE a.ProductLevelID=b.ProductLevelID AND a.Deleted=0 AND a.IsShop=1 AND a.ShowInReport=1 AND a.ProductLevelID >= 1 AND b.StaffRoleID=" & StaffRoleID.ToString & IsMasterQueryStr & " ORDER BY ProductLevelOrder,ProductLevelName"
+                sqlstr = "SELECT 0 As ProductLevelID, '' As ProductLevelCode,'-- All Shops --' As ProductLevelName, -1 As ProductLevelOrder, 0 As MasterShop, 0 As MasterShopLink " &
+                        "UNION SELECT a.ProductLevelID,a.ProductLevelCode,a.ProductLevelName,ProductLevelOrder,a.MasterShop,a.MasterShopLink FROM ProductLevel a, StaffAccess b WHERE a.ProductLevelID=b.ProductLevelID AND a.Deleted=0 AND a.IsShop=1 AND a.ShowInReport=1 AND a.ProductLevelID >= 1 AND b.StaffRoleID=" & StaffRoleID.ToString & IsMasterQueryStr & " ORDER BY ProductLevelOrder,ProductLevelName"
             ElseIf ProductLevelID = -999 Then
                 If IsMultibranch = True Then
                     sqlstr = "SELECT * FROM ProductLevel a, StaffAccess b WHERE a.ProductLevelID=b.ProductLevelID AND a.Deleted=0 AND a.IsShop=1 AND a.ShowInReport=1 AND a.ProductLevelID > 1 AND b.StaffRoleID=" & StaffRoleID.ToString & IsMasterQueryStr & " ORDER BY ProductLevelOrder,ProductLevelName"

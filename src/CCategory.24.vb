@@ -147,7 +147,7 @@ Partial Public Class CCategory
         Dim StrShop As String = ""
         ' The extra row, with ID 0 and order -1, stands for all shops. ProductLevelID 1 is never
         ' listed.
-        Dim StrSQL As String = "SELECT 0 As ProductLevelID,'00' As ProductLevelCode,'-- All Shops --' As ProductLevelName,-1 As ProductLevelOrder UNION (SELECT ProductLevelID,ProductLevelCode,ProductLevelName,ProductLevelOrder FROM ProductLevel WHERE Deleted=0 AND IsShop=1 AND ProductLevelID > 1  ORDER BY ProductLevelOrder,ProductLevelName)"
+        Dim StrSQL As String = "SELECT 0 As ProductLevelID,'00' As ProductLevelCode,'-- All Shops --' As ProductLevelName,-1 As ProductLevelOrder UNION SELECT ProductLevelID,ProductLevelCode,ProductLevelName,ProductLevelOrder FROM ProductLevel WHERE Deleted=0 AND IsShop=1 AND ProductLevelID > 1  ORDER BY ProductLevelOrder,ProductLevelName"
         Return objDB.List(StrSQL, objCnn)
     End Function
 

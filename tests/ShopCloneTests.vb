@@ -153,4 +153,74 @@ Public Class ShopCloneTests
             Assert.Equal({"102"}, Column(category.DocumentTypeData(0, 0, db.Connection), "DocumentTypeID"))
         End Using
     End Sub
+    <Fact>
+    Public Sub J5_SpaStaffDurations()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO SpaProductStaffNumber VALUES (7,1,10),(7,2,20),(7,3,30),(8,1,60)")
+            Assert.Equal("Success", category.UpdateStaffDuration(7, "30", "", "45", db.Connection))
+            Assert.Equal({"1:30", "2:45"}, category.SpaProductStaffNumber(7, db.Connection).AsEnumerable().Select(Function(r) r("StaffNumber").ToString() & ":" & r("DurationTime").ToString()).ToArray())
+            Assert.Equal("Success", category.UpdateStaffDuration(7, "abc", "15", Nothing, db.Connection))
+            Assert.Equal({"7", "8"}, Column(category.SpaProductStaffNumber(0, db.Connection), "ProductID"))
+        End Using
+    End Sub
+
+    ' Product 100 sits in a group of shop 2, whose price range (type 3) is 200001-300000.
+    Private Shared Sub SeedProduct(ByVal db As TestDatabase)
+        db.Execute("INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductGroupName,ProductLevelID) VALUES (1,'G1','Food',2);" &
+                   "INSERT INTO ProductDept (ProductDeptID,ProductGroupID,ProductDeptCode) VALUES (1,1,'D1');" &
+                   "INSERT INTO Products (ProductID,ProductDeptID,ProductCode,ProductName) VALUES (100,1,'P100','Rice');" &
+                   "INSERT INTO IDRange (ProductLevelID,IDRangeTypeID,MinID,MaxID) VALUES (2,3,200001,300000)")
+    End Sub
+
+    <Fact>
+    Public Sub J6_AdditionalProductPrices()
+        Using db As New TestDatabase
+            SeedProduct(db)
+            Assert.Equal(200001, category.GetInsertPriceID(100, db.Connection))
+            db.Execute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,FromDate,ToDate) VALUES (200001,100,50,1,'2000-01-01','9999-01-01'),(200002,100,60,2,'2000-01-01','9999-01-01')")
+            Assert.Equal("Success", category.MultiProductPrice(100, "1,200.50", "", " 70", "", db.Connection))
+            Assert.Equal({"200001:1:50.0000:", "200002:2:1200.5000:", "200003:4:70.0000:"},
+                         db.Query("SELECT * FROM ProductPrice ORDER BY ProductPriceID").AsEnumerable().Select(Function(r) r("ProductPriceID").ToString() & ":" & r("MainPrice").ToString() & ":" & CDec(r("ProductPrice")).ToString("0.0000", Globalization.CultureInfo.InvariantCulture) & ":" & r("PrepaidPrice").ToString()).ToArray())
+            Assert.Equal(200004, category.GetInsertPriceID(100, db.Connection))
+            Assert.Equal(0, category.GetInsertPriceID(999, db.Connection))
+            Assert.Equal("Success", category.DelProductPrice(100, 4, db.Connection))
+            Assert.Equal({"200001", "200002"}, Column(db.Query("SELECT ProductPriceID FROM ProductPrice ORDER BY 1"), "ProductPriceID"))
+            Assert.Equal("Success", category.DelProductPrice(100, 0, db.Connection))
+            Assert.Equal(0, db.Query("SELECT * FROM ProductPrice").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J7_ProductTypeList()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO ProductType (ProductTypeID,ProductType) VALUES (1,1),(2,2),(3,3),(4,4),(5,5);" &
+                       "INSERT INTO ProductTypeName VALUES (1,1,'Item',3),(2,1,'Set',2),(3,1,'Open',1),(4,1,'Comment',4),(5,1,'Note',5),(1,2,'Item TH',3)")
+            Assert.Equal({"Open", "Set", "Item"}, Column(category.ProductTypeData(3, 1, 0, db.Connection), "ProductTypeName"))
+            Assert.Equal({"Item"}, Column(category.ProductTypeData(4, 1, 0, db.Connection), "ProductTypeName"))
+            Assert.Equal({"Set", "Item"}, Column(category.ProductTypeData(0, 1, 0, db.Connection), "ProductTypeName"))
+            Assert.Equal({"Comment"}, Column(category.ProductTypeData(3, 1, 1, db.Connection), "ProductTypeName"))
+            Assert.Equal({"Note"}, Column(category.ProductTypeData(3, 1, 2, db.Connection), "ProductTypeName"))
+            Assert.Equal(2, category.ProductTypeData(4, 0, 0, db.Connection).Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J8_ShopListsForStaffRole()
+        Using db As New TestDatabase
+            SeedShops(db)
+            ' Shop 4 stands alone and is ordered first; shop 2 is a master, hidden in multi-branch mode.
+            db.Execute("INSERT INTO ProductLevel (ProductLevelID,ProductLevelCode,ProductLevelName,IsShop,IsInv,ShowInReport,ProductLevelOrder) VALUES (4,'S04','Shop four',1,1,0,5);" &
+                       "INSERT INTO Property VALUES (1,1);INSERT INTO StaffAccess VALUES (3,3),(3,4);INSERT INTO StaffRoleAccessInventory VALUES (5,2),(5,3)")
+            Assert.Equal({"0", "4", "1", "3"}, Column(category.GetProductLevelAccess(-1, 1, db.Connection), "ProductLevelID"))
+            Assert.Equal({"0", "4", "1"}, Column(category.GetProductLevelAccess(-1, 1, "0", db.Connection), "ProductLevelID"))
+            Assert.Equal({"3"}, Column(category.GetProductLevelAccess(-1, 1, "2", db.Connection), "ProductLevelID"))
+            Assert.Equal({"0", "3"}, Column(category.GetProductLevelAccess(-1, 3, "0,2", db.Connection), "ProductLevelID"))
+            Assert.Equal({"4", "3"}, Column(category.GetProductLevelAccess(-999, 1, "x,-1", db.Connection), "ProductLevelID"))
+            Assert.Equal({"4", "3"}, Column(category.GetProductLevelAccess(0, 3, db.Connection), "ProductLevelID"))
+            Assert.Equal(Array.Empty(Of String)(), Column(category.GetProductLevelAccess(-99, 5, db.Connection), "ProductLevelID"))
+            db.Execute("UPDATE Property SET MultiBranch=0")
+            Assert.Equal({"2"}, Column(category.GetProductLevelAccess(-99, 5, db.Connection), "ProductLevelID"))
+            Assert.Equal({"0", "4", "2", "3"}, Column(category.GetAllShopData(db.Connection), "ProductLevelID"))
+        End Using
+    End Sub
 End Class
