@@ -164,6 +164,7 @@ Partial Public Class CCategory
                 End If
             End If
         End If
+        Return True
     End Function
 
     Public Function GetUnitSetting(ByVal MaterialID As Integer, ByVal UnitSmallID As Integer, ByVal objCnn As MySqlConnection) As DataTable

@@ -155,8 +155,7 @@ Partial Public Class CCategory
 
         'Drop the temporary DummyMaterialUnit table
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMaterialUnit", objCnn)
-        ' Nothing converts to False for a Boolean, so this function always returns False.
-        Return Nothing
+        Return True
     End Function
 
     Private Sub ExecuteWithParameters(ByVal Sql As String, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal ParamArray Values() As Object)
@@ -215,7 +214,7 @@ Partial Public Class CCategory
 
             objDB.sqlExecute("update Materials SET UnitSmallID=" & MinUnitSmallID.ToString & " WHERE MaterialID=" & MaterialID.ToString, objCnn)
         End If
-        Return Nothing
+        Return True
 
     End Function
     ''' <summary>

@@ -223,4 +223,83 @@ Public Class ShopCloneTests
             Assert.Equal({"0", "4", "2", "3"}, Column(category.GetAllShopData(db.Connection), "ProductLevelID"))
         End Using
     End Sub
+    ' Materials of department 1 on small unit 1 (g), with large units g x1, kg x1000 and box x5000.
+    Private Shared Sub SeedMaterials(ByVal db As TestDatabase, ByVal ParamArray ids() As Integer)
+        db.Execute("INSERT INTO MaterialLevel VALUES (1,'L1',0);INSERT INTO MaterialGroup VALUES (1,1,'MG',0);INSERT INTO MaterialDept VALUES (1,1,'MD',0);" &
+                   "INSERT INTO UnitSmall VALUES (1,'g');INSERT INTO UnitLarge VALUES (1,'g'),(2,'kg'),(3,'box');" &
+                   "INSERT INTO UnitRatio (UnitID,UnitLargeID,UnitSmallID,UnitLargeRatio,UnitSmallRatio) VALUES (1,1,1,1,1),(2,2,1,1,1000),(3,3,1,1,5000)")
+        For Each id As Integer In ids
+            db.Execute("INSERT INTO Materials (MaterialID,MaterialDeptID,MaterialCode,MaterialName,UnitSmallID) VALUES (@p0,1,@p1,'Flour',1)", id, "M" & id.ToString)
+        Next
+    End Sub
+
+    Private Shared Function Settings(ByVal db As TestDatabase, ByVal materialID As Integer) As String()
+        Return Column(db.Query("SELECT CONCAT(SettingGroupID,':',DocumentTypeID,':',SelectUnitLargeID,':',IsDefault) s FROM MaterialDocumentTypeUnitSetting WHERE MaterialID=" & materialID.ToString & " ORDER BY DocumentTypeID,SelectUnitLargeID"), "s")
+    End Function
+
+    <Fact>
+    Public Sub J9_UnitsPerStockDocument()
+        Using db As New TestDatabase
+            SeedShops(db)
+            SeedMaterials(db, 50, 200007, 900000)
+            db.Execute("INSERT INTO MaterialDocumentTypeUnitSetting VALUES (9,1,50,1,1,0),(9,1,900000,1,1,0);INSERT INTO MaterialDocumentTypeUnitSettingShop VALUES (1,3);" &
+                       "INSERT INTO IDRangeType VALUES (4,'UnitSmall');INSERT INTO IDRange (ProductLevelID,IDRangeTypeID,MinID,MaxID) VALUES (2,4,200001,300000)")
+            Dim request As New FakeRequest("MaterialID", "50", "UnitLargeID_1_2", "1", "UnitLargeID_1_3", "1", "UnitDefault_1", "3", "UnitLargeID_7_1", "1", "UnitDefault_7", "1", "UnitLargeID_26_2", "1", "UnitLargeID_3_3", "0")
+            Assert.Equal(0, category.MaterialDocUnit_Update(3, request, db.Connection).Rows.Count)
+            Assert.Equal({"3:1:2:0", "3:1:3:1", "3:7:1:1", "3:26:2:0"}, Settings(db, 50))
+            Assert.Equal({"1|Setting Unit For All Shops"}, Column(db.Query("SELECT CONCAT(SettingGroupID,'|',SettingGroupName) g FROM MaterialDocumentTypeUnitSettingGroup"), "g"))
+            Assert.Equal({"1", "2"}, Column(db.Query("SELECT ProductLevelID FROM MaterialDocumentTypeUnitSettingShop ORDER BY 1"), "ProductLevelID"))
+            ' MaterialID 0 is the newest material in the branch's UnitSmall range; fields are row numbers here.
+            request = New FakeRequest("MaterialID", "0", "AddingFromBranch", "2", "UnitLargeID_3_1", "1", "UnitLargeID_3_2", "1", "UnitDefault_3", "2")
+            Assert.Equal(0, category.MaterialInvenUnit_Update(3, request, db.Connection).Rows.Count)
+            Assert.Equal({"3:3:2:0", "3:3:3:1"}, Settings(db, 200007))
+            Assert.Equal({"9:1:1:0"}, Settings(db, 900000))
+            Assert.Equal(1, category.MaterialDocUnit(3, 1, 50, 3, 1, 1, db.Connection).Rows.Count)
+            Assert.Equal(1, category.MaterialDocUnit(3, 1, 50, 2, 1, -1, db.Connection).Rows.Count)
+            Assert.Equal(0, category.MaterialDocUnit(3, 1, 50, 2, 1, 1, db.Connection).Rows.Count)
+            Assert.Equal(1, category.MaterialInvenUnit(3, 3, 200007, 2, 1, db.Connection).Rows.Count)
+            Assert.Equal(0, category.MaterialInvenUnit(3, 3, 0, 2, 1, db.Connection).Columns.Count)
+            Assert.Equal({"kg", "Small Unit", "Large 7"}, {category.MaterialInvenUnitName(50, 1, db.Connection), category.MaterialInvenUnitName(99, 0, db.Connection), category.MaterialInvenUnitName(50, 7, db.Connection)})
+            Assert.Equal({"g"}, Column(category.GetUnitSetting(50, 1, db.Connection), "UnitLargeName"))
+            Dim units As DataTable = Nothing
+            Assert.Equal(4, category.GetMaterialAllInvenUnitAndUnitInfo(db.Connection, 3, 50, units).Rows.Count)
+            Assert.Equal({"g", "kg", "box"}, Column(units, "UnitLargeName"))
+            ' Settings stay while their small unit is current, and go once the material moves to another.
+            Assert.True(category.UpdateUnitSetting(50, db.Connection))
+            Assert.Equal(4, Settings(db, 50).Length)
+            db.Execute("UPDATE Materials SET UnitSmallID=2 WHERE MaterialID=50")
+            Assert.True(category.UpdateUnitSetting(50, db.Connection))
+            Assert.Empty(Settings(db, 50))
+            Assert.ThrowsAny(Of Exception)(Function() category.MaterialDocUnit_Update(3, New FakeRequest("MaterialID", "999"), db.Connection))
+            Assert.Equal(2, Settings(db, 200007).Length)
+        End Using
+    End Sub
+
+    Private Shared Function Units(ByVal db As TestDatabase, ByVal materialID As Integer) As String()
+        Return Column(db.Query("SELECT CONCAT(s.UnitSmallName,'|',l.UnitLargeName,'|',CAST(r.UnitSmallRatio AS SIGNED),'|',r.MaterialUnitRatioCode) u FROM Materials m, UnitSmall s, UnitRatio r, UnitLarge l " &
+                               "WHERE m.MaterialID=" & materialID.ToString & " AND s.UnitSmallID=m.UnitSmallID AND r.UnitSmallID=s.UnitSmallID AND r.Deleted=0 AND l.UnitLargeID=r.UnitLargeID ORDER BY r.UnitSmallRatio"), "u")
+    End Function
+
+    <Fact>
+    Public Sub J10_MaterialUnitSet()
+        Using db As New TestDatabase
+            SeedMaterials(db, 50)
+            Dim request As New FakeRequest("MaterialID", "50", "USmall", "gram", "BarcodeUnitSmall", "B0", "ULarge1", "kilo", "URatio1", "1000", "BarcodeUnitLarge1", "B1",
+                                           "ULarge2", "crate", "URatio2", "6000", "ULarge3", "bad", "URatio3", "x", "ULarge4", "pallet", "URatio4", "60000")
+            Assert.True(category.UpdateUnitSetting(request, db.Connection))
+            Assert.Equal({"gram|gram|1|B0", "gram|kilo|1000|B1", "gram|crate|6000|", "gram|pallet|60000|"}, Units(db, 50))
+            Assert.Equal({"4|4"}, Column(db.Query("SELECT CONCAT(UnitID,'|',UnitLargeID) r FROM UnitRatio WHERE UnitSmallRatio=60000"), "r"))
+            request = New FakeRequest("MaterialID", "50", "USmall", "gram", "ULarge1", "kilo", "URatio1", "1000")
+            Assert.True(category.UpdateUnitSetting(request, db.Connection))
+            Assert.Equal({"gram|gram|1|", "gram|kilo|1000|"}, Units(db, 50))
+            Assert.Equal(2, db.Query("SELECT * FROM UnitRatio WHERE Deleted=1").Rows.Count)
+            ' A material sharing its small unit with another gets a set of its own.
+            db.Execute("INSERT INTO Materials (MaterialID,MaterialDeptID,MaterialCode,UnitSmallID) VALUES (51,1,'M51',1)")
+            request = New FakeRequest("MaterialID", "51", "USmall", "ml", "ULarge1", "L", "URatio1", "1000")
+            Assert.True(category.UpdateUnitSetting(request, db.Connection))
+            Assert.Equal({"ml|ml|1|", "ml|L|1000|"}, Units(db, 51))
+            Assert.Equal({"gram|gram|1|", "gram|kilo|1000|"}, Units(db, 50))
+            Assert.Equal(0, db.Query("SHOW TABLES LIKE 'DummyMaterialUnit'").Rows.Count)
+        End Using
+    End Sub
 End Class
