@@ -84,6 +84,11 @@ Public Class ShopCloneTests
             request = New FakeRequest("ProductLevelID", "x", "ProductLevelName1", "New A")
             Assert.StartsWith("Failed : Check And Get Master Shop : ", category.SaveAsProductLevel(request, 1, 1, db.Connection))
             Assert.Equal(3, db.Query("SELECT * FROM ProductLevel").Rows.Count)
+            ' With shop property 20 set to 1 the staff step is skipped.
+            db.Execute("DELETE FROM ProductRegion;INSERT INTO StaffAccess VALUES (3,2);INSERT INTO StaffPermission VALUES (5,15053);INSERT INTO ProgramPropertyValue (ProgramTypeID,PropertyID,KeyID,PropertyValue) VALUES (2,20,2,1)")
+            Assert.Equal("Success", category.SaveAsProductLevel(New FakeRequest("ProductLevelID", "2", "ProductLevelName1", "New A"), 1, 1, db.Connection))
+            Assert.Equal(0, db.Query("SELECT * FROM StaffAccess WHERE ProductLevelID=4").Rows.Count + db.Query("SELECT * FROM StaffRoleAccessInventory").Rows.Count)
+            Assert.Equal(1, db.Query("SELECT * FROM ProductRegion WHERE ProductLevelID=4").Rows.Count)
         End Using
     End Sub
 
@@ -300,6 +305,66 @@ Public Class ShopCloneTests
             Assert.Equal({"ml|ml|1|", "ml|L|1000|"}, Units(db, 51))
             Assert.Equal({"gram|gram|1|", "gram|kilo|1000|"}, Units(db, 50))
             Assert.Equal(0, db.Query("SHOW TABLES LIKE 'DummyMaterialUnit'").Rows.Count)
+        End Using
+    End Sub
+    <Fact>
+    Public Sub J11_ProductFixedComments()
+        Using db As New TestDatabase
+            SeedProduct(db)
+            db.Execute("INSERT INTO Products (ProductID,ProductDeptID,ProductCode,ProductName,ProductSet,Deleted) VALUES (200,1,'C1','Hot',14,0),(201,1,'C2','Cold',15,0),(202,1,'C3','Old',14,1),(203,1,'P9','Tea',0,0)")
+            Assert.True(category.AddProductComment(1, 100, "C2, C1,C3,P9,XX", db.Connection))
+            Assert.Equal(",C1,C2,", category.ProductCommentCode(100, db.Connection))
+            Assert.False(category.AddProductComment(2, 100, " ", db.Connection))
+            Assert.Equal(",C1,C2,", category.ProductCommentCode(100, db.Connection))
+            Assert.True(category.AddProductComment(2, 100, "C2", db.Connection))
+            Assert.Equal(",C2,", category.ProductCommentCode(100, db.Connection))
+            Assert.True(category.AddProductComment(1, 100, "", db.Connection))
+            Assert.Equal(",,", category.ProductCommentCode(100, db.Connection))
+            Assert.False(category.AddProductComment(1, 999, "C1", db.Connection))
+            Assert.Equal({"C1", "C2"}, Column(category.GetProductCommentCode(2, db.Connection), "ProductCode"))
+            Assert.Empty(Column(category.GetProductCommentCode(3, db.Connection), "ProductCode"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J12_RecipeAmountsByMaterial()
+        Using db As New TestDatabase
+            SeedShops(db)
+            SeedProduct(db)
+            SeedMaterials(db, 50)
+            db.Execute("INSERT INTO ProductType (ProductTypeID,Description,ComponentLevel) VALUES (0,'Item',1);INSERT INTO SaleMode (SaleModeID,PrefixText) VALUES (1,''),(2,'TA');" &
+                       "INSERT INTO Products (ProductID,ProductDeptID,ProductCode) VALUES (101,1,'P101');INSERT INTO ProductShopOverwrite VALUES (100,2,NULL);" &
+                       "INSERT INTO PComponentGroup VALUES (1,100,1,'2000-01-01',NULL),(1,101,1,'2000-01-01','2001-01-01');" &
+                       "INSERT INTO ProductComponent VALUES (1,100,1,50,2.5,1),(1,100,2,50,3,1),(1,101,1,50,9,1)")
+            Dim recipe As DataTable = category.GetRecipeByMaterial(2, 50, db.Connection)
+            Assert.Equal({"1:2.5000", "2:3.0000"}, recipe.AsEnumerable().Select(Function(r) r("SaleMode").ToString() & ":" & CDec(r("MaterialAmount")).ToString("0.0000", Globalization.CultureInfo.InvariantCulture)).ToArray())
+            Assert.Equal({"", "TA"}, Column(recipe, "PrefixText"))
+            Assert.Equal(2, category.GetRecipeByMaterial(0, 0, db.Connection).Rows.Count)
+            Assert.Equal(0, category.GetRecipeByMaterial(3, 50, db.Connection).Rows.Count)
+            Dim request As New FakeRequest("PIDList", "0,1:100:1:50,1:100:2:50,bad", "_ID1:100:1:50", "4.25", "_ID1:100:2:50", "3")
+            Assert.Equal(0, category.RecipeByMaterialUpdate(request, db.Connection).Rows.Count)
+            Assert.Equal({"4.2500", "3.0000"}, db.Query("SELECT MaterialAmount FROM ProductComponent WHERE ProductID=100 ORDER BY SaleMode").AsEnumerable().Select(Function(r) CDec(r(0)).ToString("0.0000", Globalization.CultureInfo.InvariantCulture)).ToArray())
+            Assert.Equal(1, db.Query("SELECT * FROM Products WHERE UpdateDate IS NOT NULL").Rows.Count)
+            Assert.Equal(1, db.Query("SELECT * FROM ProductShopOverwrite WHERE UpdateDate IS NOT NULL").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J13_GroupAndDepartmentCodesAcrossShops()
+        Using db As New TestDatabase
+            SeedShops(db)
+            db.Execute("INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductGroupName,ProductLevelID,ProductGroupOrdering) VALUES (1,'G1','Food',2,2),(2,'G2','Drink',2,1),(3,'G1','Food three',3,9),(4,'G4','Hq',1,0);" &
+                       "INSERT INTO ProductDept (ProductDeptID,ProductGroupID,ProductDeptCode,ProductDeptName,ProductDeptOrdering) VALUES (1,1,'D1','Rice',2),(2,3,'D1','Rice',2),(3,2,'D2','Tea',1)")
+            ' Shop 3 links to master 2, so the list "3" covers shops 2 and 3.
+            Assert.Equal({"G2|Drink|1", "G1|Food|2"}, category.GetProductGroupCodeNew("3", "0", db.Connection).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
+            Assert.Equal({"G1"}, Column(category.GetProductGroupCodeNew("3", "G1", db.Connection), "ProductGroupCode"))
+            Assert.Empty(Column(category.GetProductGroupCodeNew("3,x", "0", db.Connection), "ProductGroupCode"))
+            Assert.Equal({"G1|Food|2"}, category.GetProductGroupCode(3, "0", db.Connection).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
+            Assert.Equal({"G4", "G2", "G1"}, Column(category.GetProductGroupCode(0, "0", db.Connection), "ProductGroupCode"))
+            Assert.Equal({"D2|Tea|1|1", "D1|Rice|2|2"}, category.GetProductDeptCode("3", "0", "0", db.Connection).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
+            Assert.Equal({"D1|Rice|2|1"}, category.GetProductDeptCode("2", "G1", "D1", db.Connection).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
+            Assert.Empty(Column(category.GetProductDeptCode("", "0", "0", db.Connection), "ProductDeptCode"))
+            Assert.Equal(0, db.Query("SHOW TABLES LIKE 'dummy%'").Rows.Count)
         End Using
     End Sub
 End Class
