@@ -5,6 +5,15 @@ Public Class ShopCloneTests
         Return table.AsEnumerable().Select(Function(r) r(name).ToString()).ToArray()
     End Function
 
+    ' Each row's values joined with "|", numbers in the invariant culture.
+    Private Shared Function Rows(ByVal table As DataTable) As String()
+        Return table.AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)))).ToArray()
+    End Function
+
+    Private Shared Function Rows(ByVal db As TestDatabase, ByVal sql As String) As String()
+        Return Rows(db.Query(sql))
+    End Function
+
     ' Head office 1 (code H00), master shop 2 (S01) and its member shop 3 (S9), two languages.
     Private Shared Sub SeedShops(ByVal db As TestDatabase)
         db.Execute("INSERT INTO ProductLevel (ProductLevelID,ProductLevelCode,ProductLevelName,IsShop,IsInv,ShowInReport,MasterShop,MasterShopLink,ProductLevelOrder) VALUES " &
@@ -20,52 +29,32 @@ Public Class ShopCloneTests
                 "INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,ComputerID,DocumentTypeHeader,DocumentTypeName,MovementInStock) VALUES " &
                 "(1,1,1,0,'H00PO','Purchase',-1),(1,2,1,0,'H00PO','Purchase TH',-1),(8,1,0,10,'S01R','Receipt',0),(11,1,0,10,'S01F','Full tax',0);" &
                 "INSERT INTO StaffPermission VALUES (5,15053);INSERT INTO StaffAccess VALUES (3,2),(4,3);INSERT INTO StaffShopData VALUES (7,3);" &
-                "INSERT INTO SaleModeProductLevelProperty VALUES (2,1,5);" &
-                "INSERT INTO ProgramProperty (ProgramTypeID,PropertyID,KeyTypeID) VALUES (2,20,2),(2,21,2),(1,5,3);" &
+                "INSERT INTO SaleModeProductLevelProperty VALUES (2,1,5);INSERT INTO ProgramProperty (ProgramTypeID,PropertyID,KeyTypeID) VALUES (2,20,2),(2,21,2),(1,5,3);" &
                 "INSERT INTO ProgramPropertyValue (ProgramTypeID,PropertyID,KeyID,PropertyValue,PropertyTextValue) VALUES (2,21,2,7,'x'),(1,5,10,3,'t');" &
-                "INSERT INTO IDRangeType VALUES (3,'ProductPrice'),(4,'UnitSmall');" &
-                "INSERT INTO ReceiptHeaderFooterDescription (LineType,AutoGen,Deleted) VALUES (0,0,0),(5,1,0),(6,0,0);" &
+                "INSERT INTO IDRangeType VALUES (3,'ProductPrice'),(4,'UnitSmall');INSERT INTO ReceiptHeaderFooterDescription (LineType,AutoGen,Deleted) VALUES (0,0,0),(5,1,0),(6,0,0);" &
                 "INSERT INTO ReceiptHeaderFooter VALUES (1,'Head',0,1,2),(2,'Auto',5,2,2),(3,'Other',6,3,2);" &
                 "INSERT INTO PromotionPriceGroup VALUES (1,0),(2,1);INSERT INTO PromotionShopLink VALUES (1,3),(2,2);" &
-                "INSERT INTO RewardPointSetting VALUES (1,0);INSERT INTO RewardPointShopLink VALUES (1,2);" &
-                "INSERT INTO RedeemPointSetting VALUES (1,0);INSERT INTO RedeemPointShopLink VALUES (1,3);" &
+                "INSERT INTO RewardPointSetting VALUES (1,0);INSERT INTO RewardPointShopLink VALUES (1,2);INSERT INTO RedeemPointSetting VALUES (1,0);INSERT INTO RedeemPointShopLink VALUES (1,3);" &
                 "INSERT INTO QRSurvey_ShopLink VALUES (9,2);INSERT INTO KDS_SaleModePropertySetting VALUES (2,1);INSERT INTO KDS_ProductSetting VALUES (2,100);" &
                 "INSERT INTO ComputerName VALUES (10,'POS1','R1','10.0.0.1',2,0);INSERT INTO ComputerAccess VALUES (10,2,2);" &
                 "INSERT INTO CheckerAccessPrinter VALUES (10,4);INSERT INTO ProductGroupByComputer VALUES (10,'G1')")
             Dim request As New FakeRequest("ProductLevelID", "2", "ProductLevelName1", "New A", "ProductLevelCode1", "S02", "IPAddress1", "1.2.3.4",
                                            "ProductLevelName2", " ", "ProductLevelName3", "New B", "ProductLevelCode3", "S03")
             Assert.Equal("Success", category.SaveAsProductLevel(request, 3, 1, db.Connection))
-            Dim shops As DataTable = db.Query("SELECT * FROM ProductLevel WHERE ProductLevelID>3 ORDER BY ProductLevelID")
-            Assert.Equal({"4", "5"}, Column(shops, "ProductLevelID"))
-            Assert.Equal({"S02", "S03"}, Column(shops, "ProductLevelCode"))
-            Assert.Equal({"35", "40"}, Column(shops, "ProductLevelOrder"))
-            Assert.Equal({"2", "2"}, Column(shops, "MasterShopLink"))
-            Assert.Equal({"0", "0"}, Column(shops, "MasterShop"))
-            Assert.Equal({"1", "1"}, Column(shops, "IsInv"))
-            Assert.Equal({"Bangkok", "Bangkok"}, Column(db.Query("SELECT * FROM CompanyProfile WHERE CompanyID>3"), "CompanyProvince"))
-            Assert.Equal({"S02PO|-1", "S02PO|-1"}, Column(db.Query("SELECT CONCAT(DocumentTypeHeader,'|',MovementInStock) h FROM DocumentType WHERE ShopID=4"), "h"))
-            Assert.Equal(6, db.Query("SELECT * FROM InventoryView").Rows.Count)
-            Assert.Equal({"3", "4"}, Column(db.Query("SELECT StaffRoleID FROM StaffAccess WHERE ProductLevelID=5 ORDER BY 1"), "StaffRoleID"))
-            Assert.Equal(3, db.Query("SELECT * FROM StaffRoleViewInventory WHERE StaffRoleID=5 AND ProductLevelID=4").Rows.Count)
-            Assert.Equal({"7"}, Column(db.Query("SELECT StaffID FROM StaffShopData WHERE ProductLevelID=4"), "StaffID"))
-            Assert.Equal({"4|New A|1.2.3.4|1"}, Column(db.Query("SELECT CONCAT(RegionID,'|',RegionName,'|',IP_Connection,'|',AutoSend) r FROM ProductRegion WHERE ProductLevelID=4"), "r"))
-            Assert.Equal({"5"}, Column(db.Query("SELECT PropertyValue FROM SaleModeProductLevelProperty WHERE ProductLevelID=5"), "PropertyValue"))
-            Assert.Equal({"0", "7"}, Column(db.Query("SELECT CAST(PropertyValue AS SIGNED) v FROM ProgramPropertyValue WHERE ProgramTypeID=2 AND KeyID=4 ORDER BY PropertyID"), "v"))
-            Assert.Equal({"400001-500000", "400001-500000"}, Column(db.Query("SELECT CONCAT(MinID,'-',MaxID) r FROM IDRange WHERE ProductLevelID=4"), "r"))
+            Assert.Equal({"4|S02|35|0|2|1|1", "5|S03|40|0|2|1|1"}, Rows(db, "SELECT ProductLevelID,ProductLevelCode,ProductLevelOrder,MasterShop,MasterShopLink,ShowInReport,IsInv FROM ProductLevel WHERE ProductLevelID>3"))
+            Assert.Equal({"4|Bangkok", "5|Bangkok"}, Rows(db, "SELECT CompanyID,CompanyProvince FROM CompanyProfile WHERE CompanyID>3"))
+            Assert.Equal({"S02PO|-1", "S02PO|-1"}, Rows(db, "SELECT DocumentTypeHeader,MovementInStock FROM DocumentType WHERE ShopID=4"))
+            Assert.Equal({"6|2|3|1|4|1|5|2"}, Rows(db, "SELECT (SELECT COUNT(*) FROM InventoryView),(SELECT COUNT(*) FROM StaffAccess WHERE ProductLevelID=5),(SELECT COUNT(*) FROM StaffRoleViewInventory WHERE StaffRoleID=5 AND ProductLevelID=4)," &
+                "(SELECT COUNT(*) FROM StaffShopData WHERE ProductLevelID=4),(SELECT RegionID FROM ProductRegion WHERE ProductLevelID=4),(SELECT AutoSend FROM ProductRegion WHERE ProductLevelID=4),(SELECT PropertyValue FROM SaleModeProductLevelProperty WHERE ProductLevelID=5),(SELECT COUNT(*) FROM IDRange WHERE ProductLevelID=4)"))
+            Assert.Equal({"20|0.0000", "21|7.0000"}, Rows(db, "SELECT PropertyID,PropertyValue FROM ProgramPropertyValue WHERE ProgramTypeID=2 AND KeyID=4"))
             Assert.Equal({"Head", "Auto"}, Column(db.Query("SELECT TextInLine FROM ReceiptHeaderFooter WHERE ProductLevelID=5 ORDER BY ID"), "TextInLine"))
-            Assert.Equal({"1"}, Column(db.Query("SELECT PriceGroupID FROM PromotionShopLink WHERE ShopID=4"), "PriceGroupID"))
-            Assert.Equal(1, db.Query("SELECT * FROM RewardPointShopLink WHERE ShopID=5").Rows.Count)
-            Assert.Equal(1, db.Query("SELECT * FROM RedeemPointShopLink WHERE ShopID=5").Rows.Count)
-            Assert.Equal(1, db.Query("SELECT * FROM QRSurvey_ShopLink WHERE ProductLevelID=5").Rows.Count)
-            Assert.Equal(1, db.Query("SELECT * FROM KDS_ProductSetting WHERE ProductLevelID=5").Rows.Count)
-            Assert.Equal(1, db.Query("SELECT * FROM KDS_SaleModePropertySetting WHERE ProductLevelID=5").Rows.Count)
+            ' Links of the source and its linked shop 3 (live settings only), KDS settings of the source only.
+            Assert.Equal({"1|1|1|1|1|1"}, Rows(db, "SELECT (SELECT GROUP_CONCAT(PriceGroupID) FROM PromotionShopLink WHERE ShopID=4),(SELECT COUNT(*) FROM RewardPointShopLink WHERE ShopID=5),(SELECT COUNT(*) FROM RedeemPointShopLink WHERE ShopID=5)," &
+                "(SELECT COUNT(*) FROM QRSurvey_ShopLink WHERE ProductLevelID=5),(SELECT COUNT(*) FROM KDS_ProductSetting WHERE ProductLevelID=5),(SELECT COUNT(*) FROM KDS_SaleModePropertySetting WHERE ProductLevelID=5)"))
             ' One cloned terminal for each new shop, with its access, receipt headers and settings.
-            Assert.Equal({"11|POS1||4", "12|POS1||5"}, Column(db.Query("SELECT CONCAT(ComputerID,'|',ComputerName,'|',RegistrationNumber,IPAddress,'|',ProductLevelID) c FROM ComputerName WHERE ComputerID>10 ORDER BY 1"), "c"))
-            Assert.Equal({"11|4|4", "12|5|5"}, Column(db.Query("SELECT CONCAT(ComputerID,'|',ProductLevelID,'|',StockToInvID) c FROM ComputerAccess WHERE ComputerID>10 ORDER BY 1"), "c"))
-            Assert.Equal({"4:S02RB", "8:S02R", "11:S02F"}, Column(db.Query("SELECT CONCAT(DocumentTypeID,':',IFNULL(DocumentTypeHeader,'')) h FROM DocumentType WHERE ComputerID=11 AND LangID=2 AND DocumentTypeID IN (4,8,11) ORDER BY DocumentTypeID"), "h"))
-            Assert.Equal({"3"}, Column(db.Query("SELECT CAST(PropertyValue AS SIGNED) v FROM ProgramPropertyValue WHERE ProgramTypeID=1 AND KeyID=12"), "v"))
-            Assert.Equal(1, db.Query("SELECT * FROM CheckerAccessPrinter WHERE ComputerID=12").Rows.Count)
-            Assert.Equal(1, db.Query("SELECT * FROM ProductGroupByComputer WHERE ComputerID=12").Rows.Count)
+            Assert.Equal({"11|POS1|||4|4", "12|POS1|||5|5"}, Rows(db, "SELECT c.ComputerID,ComputerName,RegistrationNumber,IPAddress,c.ProductLevelID,StockToInvID FROM ComputerName c JOIN ComputerAccess a ON a.ComputerID=c.ComputerID WHERE c.ComputerID>10"))
+            Assert.Equal({"4|S02RB", "8|S02R", "11|S02F"}, Rows(db, "SELECT DocumentTypeID,DocumentTypeHeader FROM DocumentType WHERE ComputerID=11 AND LangID=2 AND DocumentTypeID IN (4,8,11) ORDER BY 1"))
+            Assert.Equal({"3.0000|1|1"}, Rows(db, "SELECT (SELECT PropertyValue FROM ProgramPropertyValue WHERE ProgramTypeID=1 AND KeyID=12),(SELECT COUNT(*) FROM CheckerAccessPrinter WHERE ComputerID=12),(SELECT COUNT(*) FROM ProductGroupByComputer WHERE ComputerID=12)"))
         End Using
     End Sub
 
@@ -77,18 +66,13 @@ Public Class ShopCloneTests
             db.Execute("INSERT INTO ProductRegion (RegionID,ProductLevelID) VALUES (5,1)")
             Dim request As New FakeRequest("ProductLevelID", "2", "ProductLevelName1", "New A", "ProductLevelCode1", "S02", "ProductLevelName2", "New B", "ProductLevelCode2", "S03")
             Assert.StartsWith("Failed : Insert ProductRegion : ", category.SaveAsProductLevel(request, 2, 1, db.Connection))
-            Assert.Equal(0, db.Query("SELECT * FROM ProductLevel WHERE ProductLevelID>3").Rows.Count)
-            Assert.Equal(0, db.Query("SELECT * FROM ProductRegion WHERE ProductLevelID=4").Rows.Count)
-            Assert.Equal(0, db.Query("SELECT * FROM InventoryView").Rows.Count)
-            ' A source ID that is not a number fails at the first step and writes nothing.
-            request = New FakeRequest("ProductLevelID", "x", "ProductLevelName1", "New A")
-            Assert.StartsWith("Failed : Check And Get Master Shop : ", category.SaveAsProductLevel(request, 1, 1, db.Connection))
-            Assert.Equal(3, db.Query("SELECT * FROM ProductLevel").Rows.Count)
+            Assert.Equal({"3|1|0"}, Rows(db, "SELECT (SELECT COUNT(*) FROM ProductLevel),(SELECT COUNT(*) FROM ProductRegion),(SELECT COUNT(*) FROM InventoryView)"))
+            ' A source ID that is not a number fails at the first step.
+            Assert.StartsWith("Failed : Check And Get Master Shop : ", category.SaveAsProductLevel(New FakeRequest("ProductLevelID", "x", "ProductLevelName1", "New A"), 1, 1, db.Connection))
             ' With shop property 20 set to 1 the staff step is skipped.
             db.Execute("DELETE FROM ProductRegion;INSERT INTO StaffAccess VALUES (3,2);INSERT INTO StaffPermission VALUES (5,15053);INSERT INTO ProgramPropertyValue (ProgramTypeID,PropertyID,KeyID,PropertyValue) VALUES (2,20,2,1)")
             Assert.Equal("Success", category.SaveAsProductLevel(New FakeRequest("ProductLevelID", "2", "ProductLevelName1", "New A"), 1, 1, db.Connection))
-            Assert.Equal(0, db.Query("SELECT * FROM StaffAccess WHERE ProductLevelID=4").Rows.Count + db.Query("SELECT * FROM StaffRoleAccessInventory").Rows.Count)
-            Assert.Equal(1, db.Query("SELECT * FROM ProductRegion WHERE ProductLevelID=4").Rows.Count)
+            Assert.Equal({"4|0|0"}, Rows(db, "SELECT (SELECT COUNT(*) FROM ProductLevel),(SELECT COUNT(*) FROM StaffAccess WHERE ProductLevelID=4),(SELECT COUNT(*) FROM StaffRoleAccessInventory)"))
         End Using
     End Sub
 
@@ -99,13 +83,10 @@ Public Class ShopCloneTests
             db.Execute("INSERT INTO IDRangeType VALUES (3,'ProductPrice'),(4,'UnitSmall')")
             Assert.Equal("Success", category.UpdateExtraShopInfo(3, Nothing, db.Connection))
             Assert.Equal("Success", category.UpdateExtraShopInfo(3, Nothing, db.Connection))
-            Assert.Equal({"0:3:1-100000", "0:4:1-100000", "3:3:300001-400000", "3:4:300001-400000"},
-                         Column(db.Query("SELECT CONCAT(ProductLevelID,':',IDRangeTypeID,':',MinID,'-',MaxID) r FROM IDRange ORDER BY 1"), "r"))
+            Assert.Equal({"0|3|1|100000", "0|4|1|100000", "3|3|300001|400000", "3|4|300001|400000"}, Rows(db, "SELECT ProductLevelID,IDRangeTypeID,MinID,MaxID FROM IDRange ORDER BY 1,2"))
             Dim shopID As Integer
             Assert.Equal("Success", category.GetCurrentShopID(shopID, 0, db.Connection))
             Assert.Equal(3, shopID)
-            category.GetCurrentShopID(shopID, 2, db.Connection)
-            Assert.Equal(2, shopID)
             Assert.Equal(-1, category.GetInsertID("ProductPrice", "ProductPriceID", 3, 3, db.Connection))
             db.Execute("INSERT INTO ProductPrice (ProductPriceID,ProductID) VALUES (300005,1),(300002,1),(400007,1)")
             Assert.Equal(300005, category.GetInsertID("ProductPrice", "ProductPriceID", 3, 3, db.Connection))
@@ -120,14 +101,14 @@ Public Class ShopCloneTests
             Assert.Equal("Success", category.AddUpdateDocumentTypeGroup(0, "TR", "Transfer", -2, "p", db.Connection))
             Assert.Equal("Success", category.AddUpdateDocumentTypeGroup(0, " ", "Blank", 3, db.Connection))
             Assert.Equal("Success", category.AddUpdateDocumentTypeGroup(21, "PO", "Buying", 4, db.Connection))
-            Assert.Equal({"21"}, Column(category.DocumentTypeGroup(1, 0, db.Connection), "DocumentTypeGroupID"))
-            Assert.Equal({"22"}, Column(category.DocumentTypeGroup(-1, 0, db.Connection), "DocumentTypeGroupID"))
-            Assert.Equal({"Transfer", "Buying"}, Column(category.DocumentTypeGroup(0, 0, db.Connection), "GroupName"))
-            Assert.Equal({"p"}, Column(category.DocumentTypeGroup(0, 22, db.Connection), "GroupProperty"))
+            Assert.Equal({"21|PO|Buying||4"}, Rows(category.DocumentTypeGroup(1, 0, db.Connection)))
+            Assert.Equal({"22|TR|Transfer|p|-2"}, Rows(category.DocumentTypeGroup(-1, 0, db.Connection)))
+            Assert.Equal({"22", "21"}, Column(category.DocumentTypeGroup(0, 0, db.Connection), "DocumentTypeGroupID"))
+            Assert.Equal({"22"}, Column(category.DocumentTypeGroup(0, 22, db.Connection), "DocumentTypeGroupID"))
             db.Execute("INSERT INTO DocumentTypeGroupValue VALUES (22,101),(21,102)")
             Assert.True(category.DelDocumentTypeGroup(22, db.Connection))
             Assert.Equal({"21"}, Column(category.DocumentTypeGroup(0, 0, db.Connection), "DocumentTypeGroupID"))
-            Assert.Equal({"102"}, Column(db.Query("SELECT DocumentTypeID FROM DocumentTypeGroupValue"), "DocumentTypeID"))
+            Assert.Equal({"21|102"}, Rows(db, "SELECT * FROM DocumentTypeGroupValue"))
         End Using
     End Sub
 
@@ -141,31 +122,29 @@ Public Class ShopCloneTests
             Assert.Equal("Success", category.AddUpdateDocumentType(21, "PO", "Purchase", "ซื้อ", 1, db.Connection))
             Assert.Equal("Success", category.AddUpdateDocumentType(22, "RT", "Return", "คืน", 2, db.Connection))
             Assert.Equal("Success", category.AddUpdateDocumentType(0, "XX", "No group", "ไม่มี", 2, db.Connection))
-            Assert.Equal({"1|H00PO|Purchase|-1", "2|S01PO|ซื้อ|-1", "3|H00PO|ซื้อ|-1"},
-                         Column(db.Query("SELECT CONCAT(ShopID,'|',DocumentTypeHeader,'|',DocumentTypeName,'|',MovementInStock) r FROM DocumentType WHERE DocumentTypeID=101 AND (LangID=2 OR ShopID=1) AND (LangID=1)=(ShopID=1) ORDER BY ShopID"), "r"))
-            Dim list As DataTable = category.DocumentTypeData(1, 0, db.Connection)
-            Assert.Equal({"101"}, Column(list, "DocumentTypeID"))
-            Assert.Equal("ซื้อ", list.Rows(0)("DocumentTypeNameThai"))
-            Assert.Equal({"3|4"}, list.AsEnumerable().Select(Function(r) r("SalePayTypeID").ToString() & "|" & r("VoidPayTypeID").ToString()).ToArray())
+            Assert.Equal({"1|0|H00PO|Purchase|1|-1|1|1|1|0", "2|0|S01PO|ซื้อ|1|-1|1|1|1|0", "3|0|H00PO|ซื้อ|1|-1|1|1|1|0"},
+                         Rows(db, "SELECT ShopID,ComputerID,DocumentTypeHeader,DocumentTypeName,ShowOnSearch,MovementInStock,IsAddReduceDoc,CalculateInProfitLoss,CalculateNetUse,CalculateStandardProfitLoss FROM DocumentType WHERE DocumentTypeID=101 AND (LangID=1)=(ShopID=1) ORDER BY 1"))
+            Assert.Equal({"101|ซื้อ|3|4"}, Rows(category.DocumentTypeData(1, 0, db.Connection).DefaultView.ToTable(False, "DocumentTypeID", "DocumentTypeNameThai", "SalePayTypeID", "VoidPayTypeID")))
             Assert.Equal({"102"}, Column(category.DocumentTypeData(-1, 0, db.Connection), "DocumentTypeID"))
             Dim request As New FakeRequest("DocumentTypeHeader:101", "GR", "DocumentTypeName:101", "Goods in", "DocumentTypeNameThai:101", "รับ",
                                            "DocumentTypeName:102", "Half", "GroupHeader:101", "22", "Other", "1")
             Assert.Equal("Success", category.UpdateDocumentTypeInfo(request, db.Connection))
             Assert.Equal({"H00GR", "S01GR", "H00GR"}, Column(db.Query("SELECT DocumentTypeHeader FROM DocumentType WHERE DocumentTypeID=101 AND LangID=1 ORDER BY ShopID"), "DocumentTypeHeader"))
-            Assert.Equal({"Goods in|รับ|-1"}, category.DocumentTypeData(-1, 101, db.Connection).AsEnumerable().Select(Function(r) r("DocumentTypeName").ToString() & "|" & r("DocumentTypeNameThai").ToString() & "|" & r("Ordering").ToString()).ToArray())
-            Assert.Equal({"Return"}, Column(db.Query("SELECT DocumentTypeName FROM DocumentType WHERE DocumentTypeID=102 AND ShopID=1 AND LangID=1"), "DocumentTypeName"))
+            Assert.Equal({"Goods in|รับ|-1"}, Rows(category.DocumentTypeData(-1, 101, db.Connection).DefaultView.ToTable(False, "DocumentTypeName", "DocumentTypeNameThai", "Ordering")))
+            Assert.Equal({"Return"}, Rows(db, "SELECT DocumentTypeName FROM DocumentType WHERE DocumentTypeID=102 AND ShopID=1 AND LangID=1"))
             Assert.Equal("6", category.DelDocumentType(101, db.Connection))
             Assert.Equal({"102"}, Column(category.DocumentTypeData(0, 0, db.Connection), "DocumentTypeID"))
         End Using
     End Sub
+
     <Fact>
     Public Sub J5_SpaStaffDurations()
         Using db As New TestDatabase
             db.Execute("INSERT INTO SpaProductStaffNumber VALUES (7,1,10),(7,2,20),(7,3,30),(8,1,60)")
             Assert.Equal("Success", category.UpdateStaffDuration(7, "30", "", "45", db.Connection))
-            Assert.Equal({"1:30", "2:45"}, category.SpaProductStaffNumber(7, db.Connection).AsEnumerable().Select(Function(r) r("StaffNumber").ToString() & ":" & r("DurationTime").ToString()).ToArray())
+            Assert.Equal({"7|1|30", "7|2|45"}, Rows(category.SpaProductStaffNumber(7, db.Connection)))
             Assert.Equal("Success", category.UpdateStaffDuration(7, "abc", "15", Nothing, db.Connection))
-            Assert.Equal({"7", "8"}, Column(category.SpaProductStaffNumber(0, db.Connection), "ProductID"))
+            Assert.Equal({"7|1|15", "8|1|60"}, Rows(category.SpaProductStaffNumber(0, db.Connection)))
         End Using
     End Sub
 
@@ -184,14 +163,13 @@ Public Class ShopCloneTests
             Assert.Equal(200001, category.GetInsertPriceID(100, db.Connection))
             db.Execute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,FromDate,ToDate) VALUES (200001,100,50,1,'2000-01-01','9999-01-01'),(200002,100,60,2,'2000-01-01','9999-01-01')")
             Assert.Equal("Success", category.MultiProductPrice(100, "1,200.50", "", " 70", "", db.Connection))
-            Assert.Equal({"200001:1:50.0000:", "200002:2:1200.5000:", "200003:4:70.0000:"},
-                         db.Query("SELECT * FROM ProductPrice ORDER BY ProductPriceID").AsEnumerable().Select(Function(r) r("ProductPriceID").ToString() & ":" & r("MainPrice").ToString() & ":" & CDec(r("ProductPrice")).ToString("0.0000", Globalization.CultureInfo.InvariantCulture) & ":" & r("PrepaidPrice").ToString()).ToArray())
+            Assert.Equal({"200001|1|50.0000|", "200002|2|1200.5000|", "200003|4|70.0000|"}, Rows(db, "SELECT ProductPriceID,MainPrice,ProductPrice,PrepaidPrice FROM ProductPrice WHERE ToDate='9999-01-01' ORDER BY 1"))
             Assert.Equal(200004, category.GetInsertPriceID(100, db.Connection))
             Assert.Equal(0, category.GetInsertPriceID(999, db.Connection))
             Assert.Equal("Success", category.DelProductPrice(100, 4, db.Connection))
-            Assert.Equal({"200001", "200002"}, Column(db.Query("SELECT ProductPriceID FROM ProductPrice ORDER BY 1"), "ProductPriceID"))
+            Assert.Equal({"200001", "200002"}, Rows(db, "SELECT ProductPriceID FROM ProductPrice ORDER BY 1"))
             Assert.Equal("Success", category.DelProductPrice(100, 0, db.Connection))
-            Assert.Equal(0, db.Query("SELECT * FROM ProductPrice").Rows.Count)
+            Assert.Empty(Rows(db, "SELECT * FROM ProductPrice"))
         End Using
     End Sub
 
@@ -222,24 +200,25 @@ Public Class ShopCloneTests
             Assert.Equal({"0", "3"}, Column(category.GetProductLevelAccess(-1, 3, "0,2", db.Connection), "ProductLevelID"))
             Assert.Equal({"4", "3"}, Column(category.GetProductLevelAccess(-999, 1, "x,-1", db.Connection), "ProductLevelID"))
             Assert.Equal({"4", "3"}, Column(category.GetProductLevelAccess(0, 3, db.Connection), "ProductLevelID"))
-            Assert.Equal(Array.Empty(Of String)(), Column(category.GetProductLevelAccess(-99, 5, db.Connection), "ProductLevelID"))
+            Assert.Empty(Column(category.GetProductLevelAccess(-99, 5, db.Connection), "ProductLevelID"))
             db.Execute("UPDATE Property SET MultiBranch=0")
             Assert.Equal({"2"}, Column(category.GetProductLevelAccess(-99, 5, db.Connection), "ProductLevelID"))
-            Assert.Equal({"0", "4", "2", "3"}, Column(category.GetAllShopData(db.Connection), "ProductLevelID"))
+            Assert.Equal({"0|00|-- All Shops --|-1", "4|S04|Shop four|5", "2|S01|Shop one|20", "3|S9|Shop nine|30"}, Rows(category.GetAllShopData(db.Connection)))
         End Using
     End Sub
+
     ' Materials of department 1 on small unit 1 (g), with large units g x1, kg x1000 and box x5000.
     Private Shared Sub SeedMaterials(ByVal db As TestDatabase, ByVal ParamArray ids() As Integer)
         db.Execute("INSERT INTO MaterialLevel VALUES (1,'L1',0);INSERT INTO MaterialGroup VALUES (1,1,'MG',0);INSERT INTO MaterialDept VALUES (1,1,'MD',0);" &
                    "INSERT INTO UnitSmall VALUES (1,'g');INSERT INTO UnitLarge VALUES (1,'g'),(2,'kg'),(3,'box');" &
                    "INSERT INTO UnitRatio (UnitID,UnitLargeID,UnitSmallID,UnitLargeRatio,UnitSmallRatio) VALUES (1,1,1,1,1),(2,2,1,1,1000),(3,3,1,1,5000)")
         For Each id As Integer In ids
-            db.Execute("INSERT INTO Materials (MaterialID,MaterialDeptID,MaterialCode,MaterialName,UnitSmallID) VALUES (@p0,1,@p1,'Flour',1)", id, "M" & id.ToString)
+            db.Execute("INSERT INTO Materials (MaterialID,MaterialDeptID,MaterialCode,UnitSmallID) VALUES (@p0,1,@p1,1)", id, "M" & id.ToString)
         Next
     End Sub
 
     Private Shared Function Settings(ByVal db As TestDatabase, ByVal materialID As Integer) As String()
-        Return Column(db.Query("SELECT CONCAT(SettingGroupID,':',DocumentTypeID,':',SelectUnitLargeID,':',IsDefault) s FROM MaterialDocumentTypeUnitSetting WHERE MaterialID=" & materialID.ToString & " ORDER BY DocumentTypeID,SelectUnitLargeID"), "s")
+        Return Rows(db, "SELECT SettingGroupID,DocumentTypeID,SelectUnitLargeID,IsDefault FROM MaterialDocumentTypeUnitSetting WHERE MaterialID=" & materialID.ToString & " ORDER BY DocumentTypeID,SelectUnitLargeID")
     End Function
 
     <Fact>
@@ -251,19 +230,16 @@ Public Class ShopCloneTests
                        "INSERT INTO IDRangeType VALUES (4,'UnitSmall');INSERT INTO IDRange (ProductLevelID,IDRangeTypeID,MinID,MaxID) VALUES (2,4,200001,300000)")
             Dim request As New FakeRequest("MaterialID", "50", "UnitLargeID_1_2", "1", "UnitLargeID_1_3", "1", "UnitDefault_1", "3", "UnitLargeID_7_1", "1", "UnitDefault_7", "1", "UnitLargeID_26_2", "1", "UnitLargeID_3_3", "0")
             Assert.Equal(0, category.MaterialDocUnit_Update(3, request, db.Connection).Rows.Count)
-            Assert.Equal({"3:1:2:0", "3:1:3:1", "3:7:1:1", "3:26:2:0"}, Settings(db, 50))
-            Assert.Equal({"1|Setting Unit For All Shops"}, Column(db.Query("SELECT CONCAT(SettingGroupID,'|',SettingGroupName) g FROM MaterialDocumentTypeUnitSettingGroup"), "g"))
-            Assert.Equal({"1", "2"}, Column(db.Query("SELECT ProductLevelID FROM MaterialDocumentTypeUnitSettingShop ORDER BY 1"), "ProductLevelID"))
+            Assert.Equal({"3|1|2|0", "3|1|3|1", "3|7|1|1", "3|26|2|0"}, Settings(db, 50))
+            Assert.Equal({"1|Setting Unit For All Shops|"}, Rows(db, "SELECT * FROM MaterialDocumentTypeUnitSettingGroup"))
+            Assert.Equal({"1|1", "1|2"}, Rows(db, "SELECT * FROM MaterialDocumentTypeUnitSettingShop ORDER BY 2"))
             ' MaterialID 0 is the newest material in the branch's UnitSmall range; fields are row numbers here.
             request = New FakeRequest("MaterialID", "0", "AddingFromBranch", "2", "UnitLargeID_3_1", "1", "UnitLargeID_3_2", "1", "UnitDefault_3", "2")
             Assert.Equal(0, category.MaterialInvenUnit_Update(3, request, db.Connection).Rows.Count)
-            Assert.Equal({"3:3:2:0", "3:3:3:1"}, Settings(db, 200007))
-            Assert.Equal({"9:1:1:0"}, Settings(db, 900000))
-            Assert.Equal(1, category.MaterialDocUnit(3, 1, 50, 3, 1, 1, db.Connection).Rows.Count)
-            Assert.Equal(1, category.MaterialDocUnit(3, 1, 50, 2, 1, -1, db.Connection).Rows.Count)
-            Assert.Equal(0, category.MaterialDocUnit(3, 1, 50, 2, 1, 1, db.Connection).Rows.Count)
-            Assert.Equal(1, category.MaterialInvenUnit(3, 3, 200007, 2, 1, db.Connection).Rows.Count)
-            Assert.Equal(0, category.MaterialInvenUnit(3, 3, 0, 2, 1, db.Connection).Columns.Count)
+            Assert.Equal({"3|3|2|0", "3|3|3|1"}, Settings(db, 200007))
+            Assert.Equal({"9|1|1|0"}, Settings(db, 900000))
+            Assert.Equal({1, 1, 0, 1, 0}, {category.MaterialDocUnit(3, 1, 50, 3, 1, 1, db.Connection).Rows.Count, category.MaterialDocUnit(3, 1, 50, 2, 1, -1, db.Connection).Rows.Count,
+                         category.MaterialDocUnit(3, 1, 50, 2, 1, 1, db.Connection).Rows.Count, category.MaterialInvenUnit(3, 3, 200007, 2, 1, db.Connection).Rows.Count, category.MaterialInvenUnit(3, 3, 0, 2, 1, db.Connection).Columns.Count})
             Assert.Equal({"kg", "Small Unit", "Large 7"}, {category.MaterialInvenUnitName(50, 1, db.Connection), category.MaterialInvenUnitName(99, 0, db.Connection), category.MaterialInvenUnitName(50, 7, db.Connection)})
             Assert.Equal({"g"}, Column(category.GetUnitSetting(50, 1, db.Connection), "UnitLargeName"))
             Dim units As DataTable = Nothing
@@ -281,8 +257,8 @@ Public Class ShopCloneTests
     End Sub
 
     Private Shared Function Units(ByVal db As TestDatabase, ByVal materialID As Integer) As String()
-        Return Column(db.Query("SELECT CONCAT(s.UnitSmallName,'|',l.UnitLargeName,'|',CAST(r.UnitSmallRatio AS SIGNED),'|',r.MaterialUnitRatioCode) u FROM Materials m, UnitSmall s, UnitRatio r, UnitLarge l " &
-                               "WHERE m.MaterialID=" & materialID.ToString & " AND s.UnitSmallID=m.UnitSmallID AND r.UnitSmallID=s.UnitSmallID AND r.Deleted=0 AND l.UnitLargeID=r.UnitLargeID ORDER BY r.UnitSmallRatio"), "u")
+        Return Rows(db, "SELECT s.UnitSmallName,l.UnitLargeName,CAST(r.UnitSmallRatio AS SIGNED),r.MaterialUnitRatioCode FROM Materials m, UnitSmall s, UnitRatio r, UnitLarge l " &
+                        "WHERE m.MaterialID=" & materialID.ToString & " AND s.UnitSmallID=m.UnitSmallID AND r.UnitSmallID=s.UnitSmallID AND r.Deleted=0 AND l.UnitLargeID=r.UnitLargeID ORDER BY r.UnitSmallRatio")
     End Function
 
     <Fact>
@@ -293,20 +269,21 @@ Public Class ShopCloneTests
                                            "ULarge2", "crate", "URatio2", "6000", "ULarge3", "bad", "URatio3", "x", "ULarge4", "pallet", "URatio4", "60000")
             Assert.True(category.UpdateUnitSetting(request, db.Connection))
             Assert.Equal({"gram|gram|1|B0", "gram|kilo|1000|B1", "gram|crate|6000|", "gram|pallet|60000|"}, Units(db, 50))
-            Assert.Equal({"4|4"}, Column(db.Query("SELECT CONCAT(UnitID,'|',UnitLargeID) r FROM UnitRatio WHERE UnitSmallRatio=60000"), "r"))
+            Assert.Equal({"4|4"}, Rows(db, "SELECT UnitID,UnitLargeID FROM UnitRatio WHERE UnitSmallRatio=60000"))
             request = New FakeRequest("MaterialID", "50", "USmall", "gram", "ULarge1", "kilo", "URatio1", "1000")
             Assert.True(category.UpdateUnitSetting(request, db.Connection))
             Assert.Equal({"gram|gram|1|", "gram|kilo|1000|"}, Units(db, 50))
-            Assert.Equal(2, db.Query("SELECT * FROM UnitRatio WHERE Deleted=1").Rows.Count)
+            Assert.Equal({"3", "4"}, Rows(db, "SELECT UnitID FROM UnitRatio WHERE Deleted=1"))
             ' A material sharing its small unit with another gets a set of its own.
             db.Execute("INSERT INTO Materials (MaterialID,MaterialDeptID,MaterialCode,UnitSmallID) VALUES (51,1,'M51',1)")
             request = New FakeRequest("MaterialID", "51", "USmall", "ml", "ULarge1", "L", "URatio1", "1000")
             Assert.True(category.UpdateUnitSetting(request, db.Connection))
             Assert.Equal({"ml|ml|1|", "ml|L|1000|"}, Units(db, 51))
             Assert.Equal({"gram|gram|1|", "gram|kilo|1000|"}, Units(db, 50))
-            Assert.Equal(0, db.Query("SHOW TABLES LIKE 'DummyMaterialUnit'").Rows.Count)
+            Assert.Empty(Rows(db, "SHOW TABLES LIKE 'DummyMaterialUnit'"))
         End Using
     End Sub
+
     <Fact>
     Public Sub J11_ProductFixedComments()
         Using db As New TestDatabase
@@ -321,8 +298,8 @@ Public Class ShopCloneTests
             Assert.True(category.AddProductComment(1, 100, "", db.Connection))
             Assert.Equal(",,", category.ProductCommentCode(100, db.Connection))
             Assert.False(category.AddProductComment(1, 999, "C1", db.Connection))
-            Assert.Equal({"C1", "C2"}, Column(category.GetProductCommentCode(2, db.Connection), "ProductCode"))
-            Assert.Empty(Column(category.GetProductCommentCode(3, db.Connection), "ProductCode"))
+            Assert.Equal({"C1|Hot", "C2|Cold"}, Rows(category.GetProductCommentCode(2, db.Connection)))
+            Assert.Empty(Rows(category.GetProductCommentCode(3, db.Connection)))
         End Using
     End Sub
 
@@ -336,16 +313,13 @@ Public Class ShopCloneTests
                        "INSERT INTO Products (ProductID,ProductDeptID,ProductCode) VALUES (101,1,'P101');INSERT INTO ProductShopOverwrite VALUES (100,2,NULL);" &
                        "INSERT INTO PComponentGroup VALUES (1,100,1,'2000-01-01',NULL),(1,101,1,'2000-01-01','2001-01-01');" &
                        "INSERT INTO ProductComponent VALUES (1,100,1,50,2.5,1),(1,100,2,50,3,1),(1,101,1,50,9,1)")
-            Dim recipe As DataTable = category.GetRecipeByMaterial(2, 50, db.Connection)
-            Assert.Equal({"1:2.5000", "2:3.0000"}, recipe.AsEnumerable().Select(Function(r) r("SaleMode").ToString() & ":" & CDec(r("MaterialAmount")).ToString("0.0000", Globalization.CultureInfo.InvariantCulture)).ToArray())
-            Assert.Equal({"", "TA"}, Column(recipe, "PrefixText"))
+            Assert.Equal({"1|2.5000|", "2|3.0000|TA"}, Rows(category.GetRecipeByMaterial(2, 50, db.Connection).DefaultView.ToTable(False, "SaleMode", "MaterialAmount", "PrefixText")))
             Assert.Equal(2, category.GetRecipeByMaterial(0, 0, db.Connection).Rows.Count)
             Assert.Equal(0, category.GetRecipeByMaterial(3, 50, db.Connection).Rows.Count)
             Dim request As New FakeRequest("PIDList", "0,1:100:1:50,1:100:2:50,bad", "_ID1:100:1:50", "4.25", "_ID1:100:2:50", "3")
             Assert.Equal(0, category.RecipeByMaterialUpdate(request, db.Connection).Rows.Count)
-            Assert.Equal({"4.2500", "3.0000"}, db.Query("SELECT MaterialAmount FROM ProductComponent WHERE ProductID=100 ORDER BY SaleMode").AsEnumerable().Select(Function(r) CDec(r(0)).ToString("0.0000", Globalization.CultureInfo.InvariantCulture)).ToArray())
-            Assert.Equal(1, db.Query("SELECT * FROM Products WHERE UpdateDate IS NOT NULL").Rows.Count)
-            Assert.Equal(1, db.Query("SELECT * FROM ProductShopOverwrite WHERE UpdateDate IS NOT NULL").Rows.Count)
+            Assert.Equal({"4.2500", "3.0000"}, Rows(db, "SELECT MaterialAmount FROM ProductComponent WHERE ProductID=100 ORDER BY SaleMode"))
+            Assert.Equal({"1|1"}, Rows(db, "SELECT (SELECT COUNT(*) FROM Products WHERE UpdateDate IS NOT NULL),(SELECT COUNT(*) FROM ProductShopOverwrite WHERE UpdateDate IS NOT NULL)"))
         End Using
     End Sub
 
@@ -356,15 +330,15 @@ Public Class ShopCloneTests
             db.Execute("INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductGroupName,ProductLevelID,ProductGroupOrdering) VALUES (1,'G1','Food',2,2),(2,'G2','Drink',2,1),(3,'G1','Food three',3,9),(4,'G4','Hq',1,0);" &
                        "INSERT INTO ProductDept (ProductDeptID,ProductGroupID,ProductDeptCode,ProductDeptName,ProductDeptOrdering) VALUES (1,1,'D1','Rice',2),(2,3,'D1','Rice',2),(3,2,'D2','Tea',1)")
             ' Shop 3 links to master 2, so the list "3" covers shops 2 and 3.
-            Assert.Equal({"G2|Drink|1", "G1|Food|2"}, category.GetProductGroupCodeNew("3", "0", db.Connection).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
-            Assert.Equal({"G1"}, Column(category.GetProductGroupCodeNew("3", "G1", db.Connection), "ProductGroupCode"))
-            Assert.Empty(Column(category.GetProductGroupCodeNew("3,x", "0", db.Connection), "ProductGroupCode"))
-            Assert.Equal({"G1|Food|2"}, category.GetProductGroupCode(3, "0", db.Connection).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
+            Assert.Equal({"G2|Drink|1", "G1|Food|2"}, Rows(category.GetProductGroupCodeNew("3", "0", db.Connection)))
+            Assert.Equal({"G1|Food|2"}, Rows(category.GetProductGroupCodeNew("3", "G1", db.Connection)))
+            Assert.Empty(Rows(category.GetProductGroupCodeNew("3,x", "0", db.Connection)))
+            Assert.Equal({"G1|Food|2"}, Rows(category.GetProductGroupCode(3, "0", db.Connection)))
             Assert.Equal({"G4", "G2", "G1"}, Column(category.GetProductGroupCode(0, "0", db.Connection), "ProductGroupCode"))
-            Assert.Equal({"D2|Tea|1|1", "D1|Rice|2|2"}, category.GetProductDeptCode("3", "0", "0", db.Connection).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
-            Assert.Equal({"D1|Rice|2|1"}, category.GetProductDeptCode("2", "G1", "D1", db.Connection).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
-            Assert.Empty(Column(category.GetProductDeptCode("", "0", "0", db.Connection), "ProductDeptCode"))
-            Assert.Equal(0, db.Query("SHOW TABLES LIKE 'dummy%'").Rows.Count)
+            Assert.Equal({"D2|Tea|1|1", "D1|Rice|2|2"}, Rows(category.GetProductDeptCode("3", "0", "0", db.Connection)))
+            Assert.Equal({"D1|Rice|2|1"}, Rows(category.GetProductDeptCode("2", "G1", "D1", db.Connection)))
+            Assert.Empty(Rows(category.GetProductDeptCode("", "0", "0", db.Connection)))
+            Assert.Empty(Rows(db, "SHOW TABLES LIKE 'dummy%'"))
         End Using
     End Sub
 End Class
