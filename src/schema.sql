@@ -14,6 +14,7 @@ CREATE TABLE ProductLevel (
   CalculateCostType int NOT NULL DEFAULT 0,
   DatabaseName varchar(255) NOT NULL DEFAULT '',
   IPAddress varchar(50) NOT NULL DEFAULT '',
+  ShowInReport tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductLevelID)
 ) ENGINE=InnoDB;
 
@@ -34,6 +35,7 @@ CREATE TABLE SaleMode (
   SaleModeID int NOT NULL,
   SaleModeName varchar(255) NOT NULL DEFAULT '',
   Deleted tinyint NOT NULL DEFAULT 0,
+  PrefixText varchar(50) NOT NULL DEFAULT '',
   PRIMARY KEY (SaleModeID)
 ) ENGINE=InnoDB;
 
@@ -296,6 +298,7 @@ CREATE TABLE Products (
   SaleMode5 tinyint NOT NULL DEFAULT 1,
   Deleted tinyint NOT NULL DEFAULT 0,
   UpdateDate datetime NULL,
+  ProductName1 varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (ProductID)
 ) ENGINE=InnoDB;
 
@@ -321,6 +324,7 @@ CREATE TABLE ProductShopOverwrite (
   SaleMode5 tinyint NOT NULL DEFAULT 1,
   Deleted tinyint NOT NULL DEFAULT 0,
   UpdateDate datetime NULL,
+  ShopID int NOT NULL,
   PRIMARY KEY (ProductLevelID, ProductID)
 ) ENGINE=InnoDB;
 
@@ -390,6 +394,9 @@ CREATE TABLE ProductPriceOverwrite (
 CREATE TABLE ProgramPropertyValue (
   ProgramTypeID int NOT NULL,
   PropertyID int NOT NULL,
+  PropertyTextValue varchar(255) NOT NULL DEFAULT '',
+  PropertyDateValue datetime NULL,
+  UpdateDate datetime NULL,
   KeyID int NOT NULL,
   PropertyValue int NOT NULL DEFAULT 0,
   PRIMARY KEY (ProgramTypeID, PropertyID, KeyID)
@@ -401,6 +408,7 @@ CREATE TABLE IDRange (
   IDRangeTypeID int NOT NULL,
   MinID int NOT NULL DEFAULT 0,
   MaxID int NOT NULL DEFAULT 0,
+  UpdateDate datetime NULL,
   PRIMARY KEY (ProductLevelID, IDRangeTypeID)
 ) ENGINE=InnoDB;
 
@@ -448,6 +456,8 @@ CREATE TABLE MenuItem (
 CREATE TABLE SaleModeProductLevelProperty (
   SaleMode int NOT NULL,
   ProductLevelID int NOT NULL,
+  SaleModeID int NOT NULL,
+  PropertyValue int NOT NULL DEFAULT 0,
   PRIMARY KEY (SaleMode, ProductLevelID)
 ) ENGINE=InnoDB;
 
@@ -456,6 +466,8 @@ CREATE TABLE PComponentGroup (
   ProductID int NOT NULL,
   SetGroupNo int NOT NULL DEFAULT 0,
   EndDate date NULL,
+  SaleMode int NOT NULL DEFAULT 1,
+  StartDate date NULL,
   PRIMARY KEY (PGroupID, ProductID)
 ) ENGINE=InnoDB;
 
@@ -493,6 +505,8 @@ CREATE TABLE MaterialGroup (
   Deleted tinyint NOT NULL DEFAULT 0,
   MaterialGroupName varchar(255) NOT NULL DEFAULT '',
   MaterialGroupType int NOT NULL DEFAULT 0,
+  MaterialLevelID int NOT NULL DEFAULT 0,
+  MaterialGroupCode varchar(50) NOT NULL DEFAULT '',
   PRIMARY KEY (MaterialGroupID)
 ) ENGINE=InnoDB;
 
@@ -501,6 +515,7 @@ CREATE TABLE MaterialDept (
   MaterialGroupID int NOT NULL DEFAULT 0,
   Deleted tinyint NOT NULL DEFAULT 0,
   MaterialDeptName varchar(255) NOT NULL DEFAULT '',
+  MaterialDeptCode varchar(50) NOT NULL DEFAULT '',
   PRIMARY KEY (MaterialDeptID)
 ) ENGINE=InnoDB;
 
@@ -520,6 +535,8 @@ CREATE TABLE ProductType (
   ProductTypeID int NOT NULL,
   ComponentLevel int NOT NULL DEFAULT 0,
   ProductTypeName varchar(255) NOT NULL DEFAULT '',
+  ProductType int NOT NULL DEFAULT 0,
+  Description varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (ProductTypeID)
 ) ENGINE=InnoDB;
 
@@ -540,6 +557,9 @@ CREATE TABLE UnitRatio (
   UnitSmallID int NOT NULL,
   UnitSmallRatio decimal(18,4) NOT NULL DEFAULT 1,
   UnitLargeRatio decimal(18,4) NOT NULL DEFAULT 1,
+  UnitID int NOT NULL,
+  MaterialUnitRatioCode varchar(50) NOT NULL DEFAULT '',
+  Deleted tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (UnitLargeID, UnitSmallID)
 ) ENGINE=InnoDB;
 
@@ -754,6 +774,9 @@ CREATE TABLE DocumentTypeGroup (
   DocumentTypeGroupID int NOT NULL,
   DocumentTypeGroupName varchar(255) NOT NULL DEFAULT '',
   Ordering int NOT NULL DEFAULT 0,
+  GroupHeader varchar(50) NOT NULL DEFAULT '',
+  GroupName varchar(255) NOT NULL DEFAULT '',
+  GroupProperty varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (DocumentTypeGroupID)
 ) ENGINE=InnoDB;
 
@@ -984,4 +1007,190 @@ CREATE TABLE InventoryViewForStaffRoleView (
   DatabaseName varchar(255) NOT NULL DEFAULT '',
   IPAddress varchar(50) NOT NULL DEFAULT '',
   PRIMARY KEY (ViewType, ViewFromProductLevelID, InventoryID)
+) ENGINE=InnoDB;
+
+-- Area C
+CREATE TABLE CompanyProfile (
+  CompanyID int NOT NULL,
+  CompanyProvince varchar(100) NOT NULL DEFAULT '',
+  CompanyVAT decimal(18,4) NOT NULL DEFAULT 0,
+  InsertDate datetime NULL,
+  UpdateDate datetime NULL,
+  PRIMARY KEY (CompanyID)
+) ENGINE=InnoDB;
+
+CREATE TABLE ProductRegion (
+  RegionID int NOT NULL,
+  ProductLevelID int NOT NULL DEFAULT 0,
+  RegionName varchar(255) NOT NULL DEFAULT '',
+  IP_Connection varchar(50) NOT NULL DEFAULT '',
+  AutoSend tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (RegionID)
+) ENGINE=InnoDB;
+
+CREATE TABLE ProgramProperty (
+  ProgramTypeID int NOT NULL,
+  PropertyID int NOT NULL,
+  KeyTypeID int NOT NULL DEFAULT 0,
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (ProgramTypeID, PropertyID)
+) ENGINE=InnoDB;
+
+CREATE TABLE IDRangeType (
+  IDRangeTypeID int NOT NULL,
+  Description varchar(100) NOT NULL DEFAULT '',
+  PRIMARY KEY (IDRangeTypeID)
+) ENGINE=InnoDB;
+
+CREATE TABLE ReceiptHeaderFooter (
+  ID int NOT NULL,
+  TextInLine varchar(255) NULL,
+  LineType int NOT NULL DEFAULT 0,
+  LineOrder int NOT NULL DEFAULT 0,
+  ProductLevelID int NOT NULL DEFAULT 0,
+  PRIMARY KEY (ID)
+) ENGINE=InnoDB;
+
+CREATE TABLE ReceiptHeaderFooterDescription (
+  LineType int NOT NULL,
+  Description varchar(255) NOT NULL DEFAULT '',
+  HeaderOrFooter tinyint NOT NULL DEFAULT 0,
+  AutoGen tinyint NOT NULL DEFAULT 1,
+  GlobalConfig tinyint NOT NULL DEFAULT 0,
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (LineType)
+) ENGINE=InnoDB;
+
+CREATE TABLE PromotionPriceGroup (
+  PriceGroupID int NOT NULL,
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (PriceGroupID)
+) ENGINE=InnoDB;
+
+CREATE TABLE PromotionShopLink (
+  PriceGroupID int NOT NULL,
+  ShopID int NOT NULL,
+  PRIMARY KEY (PriceGroupID, ShopID)
+) ENGINE=InnoDB;
+
+CREATE TABLE RewardPointSetting (
+  RewardSettingID int NOT NULL,
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (RewardSettingID)
+) ENGINE=InnoDB;
+
+CREATE TABLE RewardPointShopLink (
+  RewardSettingID int NOT NULL,
+  ShopID int NOT NULL,
+  PRIMARY KEY (RewardSettingID, ShopID)
+) ENGINE=InnoDB;
+
+CREATE TABLE RedeemPointSetting (
+  RedeemID int NOT NULL,
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (RedeemID)
+) ENGINE=InnoDB;
+
+CREATE TABLE RedeemPointShopLink (
+  RedeemID int NOT NULL,
+  ShopID int NOT NULL,
+  PRIMARY KEY (RedeemID, ShopID)
+) ENGINE=InnoDB;
+
+CREATE TABLE QRSurvey_ShopLink (
+  SettingID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  PRIMARY KEY (SettingID, ProductLevelID)
+) ENGINE=InnoDB;
+
+CREATE TABLE KDS_SaleModePropertySetting (
+  ProductLevelID int NOT NULL,
+  SaleModeID int NOT NULL,
+  PRIMARY KEY (ProductLevelID, SaleModeID)
+) ENGINE=InnoDB;
+
+CREATE TABLE KDS_ProductSetting (
+  ProductLevelID int NOT NULL,
+  ProductID int NOT NULL,
+  PRIMARY KEY (ProductLevelID, ProductID)
+) ENGINE=InnoDB;
+
+CREATE TABLE ComputerName (
+  ComputerID int NOT NULL,
+  ComputerName varchar(255) NOT NULL DEFAULT '',
+  RegistrationNumber varchar(100) NOT NULL DEFAULT '',
+  IPAddress varchar(50) NOT NULL DEFAULT '',
+  ProductLevelID int NOT NULL DEFAULT 0,
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (ComputerID)
+) ENGINE=InnoDB;
+
+CREATE TABLE ComputerAccess (
+  ComputerID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  StockToInvID int NOT NULL DEFAULT 0,
+  PRIMARY KEY (ComputerID, ProductLevelID)
+) ENGINE=InnoDB;
+
+CREATE TABLE CheckerAccessPrinter (
+  ComputerID int NOT NULL,
+  PrinterID int NOT NULL,
+  PRIMARY KEY (ComputerID, PrinterID)
+) ENGINE=InnoDB;
+
+CREATE TABLE ProductGroupByComputer (
+  ComputerID int NOT NULL,
+  ProductGroupCode varchar(50) NOT NULL,
+  PRIMARY KEY (ComputerID, ProductGroupCode)
+) ENGINE=InnoDB;
+
+CREATE TABLE SpaProductStaffNumber (
+  ProductID int NOT NULL,
+  StaffNumber int NOT NULL,
+  DurationTime int NOT NULL DEFAULT 0,
+  PRIMARY KEY (ProductID, StaffNumber)
+) ENGINE=InnoDB;
+
+CREATE TABLE ProductTypeName (
+  ProductTypeID int NOT NULL,
+  LangID int NOT NULL,
+  ProductTypeName varchar(255) NOT NULL DEFAULT '',
+  DisplayOrder int NOT NULL DEFAULT 0,
+  PRIMARY KEY (ProductTypeID, LangID)
+) ENGINE=InnoDB;
+
+CREATE TABLE MaterialDocumentTypeUnitSetting (
+  SettingGroupID int NOT NULL,
+  DocumentTypeID int NOT NULL,
+  MaterialID int NOT NULL,
+  SelectUnitLargeID int NOT NULL,
+  UnitSmallID int NOT NULL DEFAULT 0,
+  IsDefault tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (SettingGroupID, DocumentTypeID, MaterialID, SelectUnitLargeID)
+) ENGINE=InnoDB;
+
+CREATE TABLE MaterialDocumentTypeUnitSettingGroup (
+  SettingGroupID int NOT NULL,
+  SettingGroupName varchar(255) NOT NULL DEFAULT '',
+  SettingGroupNote varchar(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (SettingGroupID)
+) ENGINE=InnoDB;
+
+CREATE TABLE MaterialDocumentTypeUnitSettingShop (
+  SettingGroupID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  PRIMARY KEY (SettingGroupID, ProductLevelID)
+) ENGINE=InnoDB;
+
+CREATE TABLE MaterialLevel (
+  MaterialLevelID int NOT NULL,
+  MaterialLevelCode varchar(50) NOT NULL DEFAULT '',
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (MaterialLevelID)
+) ENGINE=InnoDB;
+
+CREATE TABLE ProductFixCommentData (
+  ProductCode varchar(50) NOT NULL,
+  CommentCode varchar(50) NOT NULL,
+  PRIMARY KEY (ProductCode, CommentCode)
 ) ENGINE=InnoDB;
