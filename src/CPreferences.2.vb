@@ -231,6 +231,7 @@ Partial Public Class CPreferences
             objDB.sqlExecute(SQL, objCnn)
 
             ReceiptReOrderForGlobalConfig(lineType, groupOfShopID, objCnn)
+            Return True
         End If
 
 
@@ -299,7 +300,7 @@ Partial Public Class CPreferences
             ' literal.
             objDB.sqlExecute("INSERT INTO ReceiptHeaderFooter (ID,TextInLine,LineType,LineOrder,ProductLevelID) VALUES (" & newID.ToString & ",'" & Trim(Replace(TextInLine, "'", "''")) & "'," & LineType.ToString & ",0," & ProductLevelID.ToString & ")", objCnn)
 
-            ReceiptReOrder(ProductLevelID, LineType)
+            ReceiptReOrder(ProductLevelID, LineType, objCnn)
             Return True
         ElseIf AddPosition = -99 Then
             objDR = objDB.List("SELECT MAX(LineOrder) AS MaxLineOrder FROM ReceiptHeaderFooter WHERE LineType=" & LineType.ToString, objCnn)
@@ -309,7 +310,7 @@ Partial Public Class CPreferences
                 lineOrder = 2
             End If
             objDB.sqlExecute("INSERT INTO ReceiptHeaderFooter (ID,TextInLine,LineType,LineOrder,ProductLevelID) VALUES (" & newID.ToString & ",'" & Trim(Replace(TextInLine, "'", "''")) & "'," & LineType.ToString & "," & lineOrder.ToString & "," & ProductLevelID.ToString & ")", objCnn)
-            ReceiptReOrder(ProductLevelID, LineType)
+            ReceiptReOrder(ProductLevelID, LineType, objCnn)
             Return True
         Else
             objDR = objDB.List("SELECT * FROM ReceiptHeaderFooter WHERE ID=" & AddPosition.ToString, objCnn)
@@ -319,7 +320,7 @@ Partial Public Class CPreferences
 
                 objDB.sqlExecute("INSERT INTO ReceiptHeaderFooter (ID,TextInLine,LineType,LineOrder,ProductLevelID) VALUES (" & newID.ToString & ",'" & Trim(Replace(TextInLine, "'", "''")) & "'," & LineType.ToString & "," & lineOrder.ToString & "," & ProductLevelID.ToString & ")", objCnn)
 
-                ReceiptReOrder(ProductLevelID, LineType)
+                ReceiptReOrder(ProductLevelID, LineType, objCnn)
 
                 Return True
             End If
@@ -330,18 +331,23 @@ Partial Public Class CPreferences
     End Function
 
     Public Function ReceiptReOrder(ByVal ProductLevelID As Integer, ByVal LineType As Integer) As Integer
+        Return ReceiptReOrder(ProductLevelID, LineType, objDB.EstablishConnection())
+    End Function
+
+    ' Renumbers on the caller's connection, so the lines of the caller's database are the ones renumbered.
+    Public Function ReceiptReOrder(ByVal ProductLevelID As Integer, ByVal LineType As Integer, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As Integer
         Dim objDT As New DataTable
         Dim i, j As Integer
         Dim sqlStr As String
 
         sqlStr = "SELECT * FROM ReceiptHeaderFooter WHERE LineType=" & LineType.ToString & " AND ProductLevelID=" & ProductLevelID.ToString & " Order By LineOrder"
-        objDT = objDB.List(sqlStr, objDB.EstablishConnection())
+        objDT = objDB.List(sqlStr, objCnn)
         For i = 0 To objDT.Rows.Count - 1
             ' Same 2, 4, 6 spacing as the multi-shop renumbering, but for a single shop.
             j = (i * 2) + 2
 
             sqlStr = "UPDATE ReceiptHeaderFooter SET LineOrder=" & j.ToString & " WHERE ID=" & objDT.Rows(i)("ID").ToString
-            objDB.sqlExecute(sqlStr, objDB.EstablishConnection())
+            objDB.sqlExecute(sqlStr, objCnn)
         Next
 
     End Function

@@ -108,7 +108,7 @@ Partial Public Class CPreferences
                 FormFieldName = "ComputerName" & i.ToString
                 If Trim(Request.Form(FormFieldName)) <> "" Then
 
-                    DBInsert = "Insert into ComputerName (" & InsertList & ") Select " & MaxID.ToString & ",'" & Replace(Request.Form(FormFieldName), "'", "''") & "','" & Replace(Request.Form("RegistrationNumber" & i.ToString), "'", "''") & "','" & Replace(Request.Form("IPAddress" & i.ToString), "'", "''") & "','," & Replace(Request.Form("PayTypeList"), "'", "''") & ",',','," & Replace(Request.Form("DiscountTypeList"), "'", "''") & ",'," & CInt(Request.Form("PayTypeDefault")).ToString & "," & CInt(Request.Form("ProductLevelID")).ToString & "," & FieldUpdate & " From ComputerName where ComputerID=" & CInt(Request.Form("ComputerID").ToString).ToString
+                    DBInsert = "Insert into ComputerName (" & InsertList & ") Select " & MaxID.ToString & ",'" & Replace(Request.Form(FormFieldName), "'", "''") & "','" & Replace(Request.Form("RegistrationNumber" & i.ToString), "'", "''") & "','" & Replace(Request.Form("IPAddress" & i.ToString), "'", "''") & "','," & Replace(Request.Form("PayTypeList"), "'", "''") & ",','," & Replace(Request.Form("DiscountTypeList"), "'", "''") & ",'," & CInt(Request.Form("PayTypeDefault")).ToString & "," & CInt(Request.Form("ProductLevelID")).ToString & "," & FieldUpdate & " From ComputerName where ComputerID=" & CInt(Request.Form("ComputerID").ToString).ToString
 
                     DBUpdate = "Insert into ComputerAccess (ComputerID,ProductLevelID,StockToInvID) Values (" & MaxID.ToString & "," & CInt(Request.Form("ProductLevelID").ToString).ToString & "," & CInt(Request.Form("StockToInvID").ToString).ToString & ")"
 
@@ -116,7 +116,7 @@ Partial Public Class CPreferences
                     objDB.sqlExecute(DBUpdate, objCnn, objTrans)
 
                     CriName = "Update Computer Receipt"
-                    Call UpdateComputerReceipt(MaxID, Trim(Replace(Request.Form("DocumentTypeHeader" & i.ToString), "'", "''")), Trim(Replace(Request.Form("DocumentTypeHeaderFT" & i.ToString), "'", "''")), Trim(Replace(Request.Form("DocumentTypeHeaderCM" & i.ToString), "'", "''")), "", LangID, objCnn, objTrans)
+                    Call UpdateComputerReceipt(MaxID, Trim(Request.Form("DocumentTypeHeader" & i.ToString)), Trim(Request.Form("DocumentTypeHeaderFT" & i.ToString)), Trim(Request.Form("DocumentTypeHeaderCM" & i.ToString)), "", LangID, objCnn, objTrans)
 
                     CriName = "Add Computer ProgramPropertyValue"
                     Call CCatStk.CopyProgramPropertyValueToNewKeyID(objCnn, objTrans, 3, CInt(Request.Form("ComputerID").ToString), MaxID)

@@ -104,7 +104,7 @@ Partial Public Class CPreferences
         End If
 
         If ShopID > 0 Then
-            strSQLC = strSQLC & " AND a.ShopID=" & ShopID.ToString
+            strSQLC = strSQLC & " AND b.ShopID=" & ShopID.ToString
         End If
 
         strSQL = "select * from DepositBank a, DepositShopBank b, ProductLevel c " & _
@@ -154,7 +154,7 @@ Partial Public Class CPreferences
                       " left outer join DepositBank b1" & _
                             " ON b.BankID=b1.BankID" & _
                       " left outer join DepositShopBank c" & _
-                             " ON a.ProductLevelID=c.ShopID AND c.DefaultBank=0" & _
+                             " ON a.ProductLevelID=c.ShopID AND c.DefaultBank=2" & _
                       " left outer join DepositBank b2" & _
                             " ON c.BankID=b2.BankID" & _
                 " where a.deleted=0 AND a.IsShop=1 " & strSQLC & _

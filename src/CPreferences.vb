@@ -530,7 +530,7 @@ Partial Public Class CPreferences
             objDB.sqlExecute("DELETE FROM ReceiptHeaderFooter WHERE ID=" & ID.ToString, objCnn)
             ' Reordering runs after the delete, so it only sees the lines that remain for this
             ' level and line type.
-            Call ReceiptReOrder(ProductLevelID, LineType)
+            Call ReceiptReOrder(ProductLevelID, LineType, objCnn)
 
             Return True
         Else

@@ -15,4 +15,206 @@ Public Class PreferencesTests
             Assert.Equal(2.5D, CDec(prefs.PayTypeInfo(0, db.Connection).Rows(0)("PrepaidDiscountPercent")))
         End Using
     End Sub
+
+    ' The values of one column, as text, in the table's order.
+    Private Shared Function Col(ByVal t As DataTable, ByVal name As String) As String()
+        Return t.AsEnumerable().Select(Function(r) r(name).ToString()).ToArray()
+    End Function
+
+    ' Each row as "a:b:c" from the given columns.
+    Private Shared Function Rows(ByVal t As DataTable, ParamArray names() As String) As String()
+        Return t.AsEnumerable().Select(Function(r) String.Join(":", names.Select(Function(n) r(n).ToString()))).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub Settings_PropertiesAndLookupLists()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO Property (ID, YearSetting, SystemEditionID) VALUES (1, 1, 2)")
+            db.Execute("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (2,5,1,1), (2,5,2,0)")
+            db.Execute("INSERT INTO SystemType VALUES (2,'Spa'), (1,'Shop'); INSERT INTO SystemEdition VALUES (2,'Pro'), (1,'Std')")
+            db.Execute("INSERT INTO PermissionItemName VALUES (7,1,'Sale'), (7,2,'Khai')")
+            db.Execute("INSERT INTO DisplayListMemberDescription VALUES (-1,'None'), (0,'Name'), (1,'Code')")
+            db.Execute("INSERT INTO DiscountType VALUES (2,'B',0), (1,'A',0), (3,'C',1)")
+            Dim p As New CPreferences, c = db.Connection
+            Assert.Equal(2, CInt(p.PropertyInfo(5, c).Rows(0)("SystemEditionID")))
+            Assert.Equal({"1"}, Col(p.PropertyValue(2, 5, 1, c), "PropertyValue"))
+            Assert.True(p.ChkMySQL5Report(c))
+            db.Execute("UPDATE ProgramPropertyValue SET PropertyValue=0")
+            Assert.False(p.ChkMySQL5Report(c))
+            Assert.Equal({"1", "2"}, Col(p.GetSystemType(c), "SystemTypeID"))
+            Assert.Equal({"Std", "Pro"}, Col(p.GetSystemEdition(c), "SystemEditionName"))
+            Assert.Equal({"Khai"}, Col(p.PermissionName(7, 2, c), "PermissionItemName"))
+            Assert.Equal(3, p.DisplayListMember(-2, c).Rows.Count)
+            Assert.Equal({"None"}, Col(p.DisplayListMember(-1, c), "DisplayName"))
+            Assert.Equal({"1", "2"}, Col(p.DiscountTypeInfo(0, c), "TypeID"))
+            Assert.Equal({"B"}, Col(p.DiscountTypeInfo(2, c), "DiscountTypeName"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Tables_ListByZoneAndDelete()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO TableZone VALUES (1,'Patio',2,0), (2,'Hall',2,0), (3,'Bar',3,0)")
+            db.Execute("INSERT INTO TableNo VALUES (1,1,2,'P2',0), (2,1,1,'P1',0), (3,2,1,'H1',0)")
+            Dim p As New CPreferences, c = db.Connection
+            Assert.Equal({"Bar", "Hall", "Patio"}, Col(p.TableInfo(1, 0, 0, 0, c), "ZoneName"))
+            Assert.Equal({"Hall", "Patio"}, Col(p.TableInfo(1, 2, 0, 0, c), "ZoneName"))
+            Assert.Equal(0, p.TableInfo(1, -1, 0, 0, c).Rows.Count)
+            Assert.Equal({"H1", "P1", "P2"}, Col(p.TableInfo(2, 0, 0, 0, c), "TableName"))
+            Assert.Equal({"P1", "P2"}, Col(p.TableInfo(2, 0, 1, 0, c), "TableName"))
+            Assert.Equal({"P2"}, Col(p.TableInfo(2, 0, 0, 1, c), "TableName"))
+            Assert.Equal(0, p.TableInfo(2, 0, -1, 0, c).Rows.Count)
+            Assert.True(p.DelTableInfo(1, 1, c))
+            Assert.True(p.DelTableInfo(2, 3, c))
+            Assert.False(p.DelTableInfo(2, 0, c))
+            Assert.Equal({"Bar", "Hall"}, Col(p.TableInfo(1, 0, 0, 0, c), "ZoneName"))
+            Assert.Equal(0, p.TableInfo(2, 0, 0, 0, c).Rows.Count)
+            Assert.Equal("Hall", p.GetTableZoneName(2, c))
+            Assert.Equal("", p.GetTableZoneName(9, c))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Terminals_ListDeleteAndShopAccess()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, ProductLevelName, IsShop) VALUES (1,'HQ','Head',0), (2,'B1','Shop 1',1), (3,'B2','Shop 2',1)")
+            db.Execute("INSERT INTO ComputerName (ComputerID, ComputerName, ProductLevelID) VALUES (1,'POS1',2), (2,'POS2',2), (3,'POS3',3)")
+            Dim p As New CPreferences, c = db.Connection
+            Assert.Equal({"POS1", "POS2"}, Col(p.ComputerInfo(2, 0, c), "ComputerName"))
+            Assert.Equal(0, p.ComputerInfo(-1, 0, c).Rows.Count)
+            Assert.True(p.DelComputerInfo(2, c))
+            Assert.False(p.DelComputerInfo(0, c))
+            Assert.Equal({"POS1", "POS3"}, Col(p.ComputerInfo(0, 0, c), "ComputerName"))
+
+            Assert.True(p.AddComputerAccess(1, 2, c))
+            Assert.True(p.AddComputerAccess(1, 3, 2, c))
+            Using tr As MySqlTransaction = c.BeginTransaction()
+                Assert.True(p.AddComputerAccess(3, 3, c, tr))
+                Assert.True(p.AddComputerAccess(3, 2, 3, c, tr))
+                Assert.True(p.DelComputerAccess(3, 2, c, tr))
+                tr.Commit()
+            End Using
+            Assert.False(p.AddComputerAccess(0, 2, c))
+            Assert.False(p.DelComputerAccess(1, 0, c))
+            Assert.True(p.UpdateComputerAccess(1, "2, 3", c))
+            Assert.Equal({"1:2:3:Shop 2", "1:3:2:Shop 1", "3:3:3:Shop 2"}, Rows(p.ComputerStockInfo(0, 0, c), "ComputerID", "ProductLevelID", "StockToInvID", "StockName"))
+            Assert.Equal({"POS1", "POS3"}, Col(p.ComputerAccessInfo(0, 3, c), "ComputerName").OrderBy(Function(s) s).ToArray())
+            Assert.True(p.DelComputerAccess(1, 3, c))
+            Assert.Equal({"Shop 1"}, Col(p.ComputerAccessInfo(1, 0, c), "ProductLevelName"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsComputer_ClonesTemplateTerminal()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, IsShop) VALUES (1,'HQ',0), (2,'B1',1); INSERT INTO Language (LangID, LangName) VALUES (1,'E'), (2,'T')")
+            db.Execute("INSERT INTO ComputerName VALUES (1,'POS1','R1','10.0.0.1',',1,',',',1,2,0); INSERT INTO ComputerAccess VALUES (1,2,2)")
+            db.Execute("INSERT INTO CheckerAccessPrinter VALUES (1,5), (1,6); INSERT INTO ProductGroupByComputer VALUES (1,'G1')")
+            db.Execute("INSERT INTO ProgramProperty (ProgramTypeID, PropertyID, KeyTypeID) VALUES (1,10,3), (1,11,3); INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,10,1,7)")
+            Dim p As New CPreferences, c = db.Connection
+            Dim req As New FakeRequest("ComputerID", "1", "ComputerName1", "POS2", "RegistrationNumber1", "R2", "IPAddress1", "10.0.0.2",
+                                       "DocumentTypeHeader1", "Joe's", "DocumentTypeHeaderFT1", "FT", "DocumentTypeHeaderCM1", "", "ComputerName2", " ",
+                                       "ComputerName3", "POS3", "PayTypeList", "1,2", "DiscountTypeList", "3", "PayTypeDefault", "2", "ProductLevelID", "2", "StockToInvID", "1")
+            Assert.Equal("Success", p.SaveAsComputer(req, 3, 1, c))
+            Assert.Equal({"1:POS1:,1,", "2:POS2:,1,2,", "3:POS3:,1,2,"}, Rows(p.ComputerInfo(0, 0, c), "ComputerID", "ComputerName", "PayTypeAvailable"))
+            Assert.Equal({"R2:10.0.0.2:,3,:2"}, Rows(p.ComputerInfo(0, 2, c), "RegistrationNumber", "IPAddress", "DiscountTypeAvailable", "PayTypeDefault"))
+            Assert.Equal({"3:2:1"}, Rows(p.ComputerStockInfo(3, 0, c), "ComputerID", "ProductLevelID", "StockToInvID"))
+            Assert.Equal("Joe's", p.ComputerReceipt(2, 2, c).Rows(0)("DocumentTypeHeader"))
+            Assert.Equal("Joe'sB", p.ComputerReceipt(2, 4, 1, c).Rows(0)("DocumentTypeHeader"))
+            Assert.Equal("FT", p.ComputerReceipt(2, 11, 1, c).Rows(0)("DocumentTypeHeader"))
+            Assert.IsType(Of DBNull)(p.ComputerReceipt(2, 33, 1, c).Rows(0)("DocumentTypeHeader"))
+            Assert.Equal(",5,6,", p.CheckerPrinterDataList(0, 3, c))
+            Assert.Equal(",G1,", p.ComputerProductGroupDataList(0, 2, c))
+            Assert.Equal({"10:7", "11:0"}, Rows(db.Query("SELECT * FROM ProgramPropertyValue WHERE KeyID=3 ORDER BY PropertyID"), "PropertyID", "PropertyValue"))
+
+            ' A non-numeric level rolls the whole clone back.
+            Assert.StartsWith("Falied : ", p.SaveAsComputer(New FakeRequest("ComputerID", "1", "ComputerName1", "X", "ProductLevelID", "x"), 1, 1, c))
+            Assert.Equal(3, p.ComputerInfo(0, 0, c).Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ComputerReceipt_HeadersPerLanguage()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO Language (LangID, LangName) VALUES (1,'E'), (2,'T')")
+            Dim p As New CPreferences, c = db.Connection
+            Assert.True(p.UpdateComputerReceipt(4, "O'Neil", 1, c))
+            Assert.Equal("O'Neil", p.ComputerReceipt(4, 2, c).Rows(0)("DocumentTypeHeader"))
+            Assert.True(p.UpdateComputerReceipt(4, "R1", "  ", "CM", 1, c))
+            Assert.Equal({"8:1:R1", "8:2:R1", "11:1:", "11:2:", "33:1:CM", "33:2:CM"}, Rows(db.Query("SELECT * FROM DocumentType WHERE ComputerID=4 ORDER BY DocumentTypeID, LangID"), "DocumentTypeID", "LangID", "DocumentTypeHeader"))
+            Using tr As MySqlTransaction = c.BeginTransaction()
+                Assert.True(p.UpdateComputerReceipt(4, "N", "F", "", "D", 1, c, tr))
+                tr.Commit()
+            End Using
+            Assert.Equal({"4:NB", "8:N", "11:F", "33:", "61:D"}, Rows(db.Query("SELECT * FROM DocumentType WHERE ComputerID=4 AND LangID=2 AND ShopID=0 ORDER BY DocumentTypeID"), "DocumentTypeID", "DocumentTypeHeader"))
+            Assert.Equal(10, db.Query("SELECT * FROM DocumentType").Rows.Count)
+            Assert.Equal(0, p.ComputerReceipt(4, 0, c).Rows.Count)
+            Assert.Equal(0, p.ComputerReceipt(4, 8, 0, c).Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CheckerPrintersAndProductGroups_PerTerminal()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO Printers VALUES (1,'Main',0), (3,'Bar',0), (2,'Kitchen',0), (4,'Old',1)")
+            db.Execute("INSERT INTO ProductGroup (ProductGroupCode, ProductGroupName, ProductLevelID, IsComment, Deleted) VALUES ('G2','Drinks',2,0,0), ('G1','Food',2,0,0), ('GC','Note',2,1,0), ('G3','Other',3,0,0), ('G9','Gone',2,0,1)")
+            db.Execute("INSERT INTO ComputerAccess VALUES (5,2,2)")
+            Dim p As New CPreferences, c = db.Connection
+            Assert.True(p.CheckerPrinter_Add(0, 5, "2,x,0,3", c))
+            Assert.Equal(",2,3,", p.CheckerPrinterDataList(0, 5, c))
+            Assert.True(p.CheckerPrinter_Add(0, 5, "3", c))
+            Assert.Equal(",3,", p.CheckerPrinterDataList(0, 5, c))
+            Assert.False(p.CheckerPrinter_Add(0, 0, "3", c))
+            Assert.Equal({"Bar", "Kitchen"}, Col(p.CheckerPrinterData(0, "PrinterName", c), "PrinterName"))
+            Assert.Equal({"3", "2"}, Col(p.CheckerPrinterData(0, "PrinterID DESC", c), "PrinterID"))
+            Assert.Equal({"2", "3"}, Col(p.CheckerPrinterData(0, "Nope DESC", c), "PrinterID"))
+            Assert.Equal({"Kitchen"}, Col(p.CheckerPrinterData(2, "", c), "PrinterName"))
+
+            Assert.True(p.ComputerProductGroup_Add(0, 5, "G1, ,G2", c))
+            Assert.Equal(",G1,G2,", p.ComputerProductGroupDataList(0, 5, c))
+            Assert.Equal({"G1", "G2"}, Col(p.ComputerProductGroup(5, c), "ProductGroupCode"))
+            Assert.Equal(0, p.ComputerProductGroup(6, c).Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptLines_OneShopAddUpdateDelete()
+        Using db As New TestDatabase
+            Dim p As New CPreferences, c = db.Connection
+            Assert.True(p.ReceiptAdd(2, -99, 1, "Second", c))
+            Assert.True(p.ReceiptAdd(2, -1, 1, "First", c))
+            Assert.True(p.ReceiptAdd(2, 1, 1, "Middle", c))
+            Assert.True(p.ReceiptAdd(2, -99, 2, "Foot", c))
+            Assert.False(p.ReceiptAdd(2, 99, 1, "X", c))
+            Assert.True(p.ReceiptUpdate(2, 3, "Mid's", c))
+            Assert.True(p.ReceiptUpdate(2, 4, " ", c))
+            Assert.Equal({"1:2:First", "1:4:Mid's", "1:6:Second", "2:2:"}, Rows(p.ReceiptInfo(2, -1, c), "LineType", "LineOrder", "TextInLine"))
+            Assert.True(p.ReceiptDel(2, 1, 2, c))
+            Assert.False(p.ReceiptDel(2, 1, 0, c))
+            Assert.Equal({"2:Mid's", "4:Second"}, Rows(p.ReceiptInfo(2, 1, c), "LineOrder", "TextInLine"))
+            Assert.Equal(0, p.ReceiptInfo(0, 1, c).Rows.Count)
+            Assert.Equal(0, p.ReceiptInfo(2, -99, c).Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptLines_SeveralShopsAtOnce()
+        Using db As New TestDatabase
+            Dim p As New CPreferences, c = db.Connection, shops = {2, 3}
+            Dim lines = Function(shop As Integer) Rows(p.ReceiptInfo(shop, 1, c), "LineOrder", "TextInLine")
+            Assert.True(p.ReceiptAddForGlobalConfig(-99, 1, "Thanks", shops, c))
+            Assert.True(p.ReceiptAddForGlobalConfig(-1, 1, "Welcome", shops, c))
+            Assert.True(p.ReceiptAddForGlobalConfig(1, 1, "Mid", {2}, c))
+            Assert.Equal({"1:2", "2:3", "3:2", "4:3", "5:2"}, Rows(db.Query("SELECT * FROM ReceiptHeaderFooter ORDER BY ID"), "ID", "ProductLevelID"))
+            Assert.True(p.ReceiptUpdateForGlobalConfig(3, "Hello", shops, c))
+            Assert.False(p.ReceiptUpdateForGlobalConfig(99, "x", shops, c))
+            Assert.Equal({"2:Hello", "4:Mid", "6:Thanks"}, lines(2))
+            Assert.Equal({"2:Hello", "4:Thanks"}, lines(3))
+            Assert.True(p.ReceiptDelForGlobalConfig(1, 4, shops, c))
+            Assert.False(p.ReceiptDelForGlobalConfig(1, 99, shops, c))
+            Assert.Equal({"2:Mid", "4:Thanks"}, lines(2))
+            Assert.Equal({"2:Thanks"}, lines(3))
+            Assert.Equal(0, p.ReceiptReOrderForGlobalConfig(1, shops, c))
+        End Using
+    End Sub
 End Class
