@@ -217,4 +217,99 @@ Public Class PreferencesTests
             Assert.Equal(0, p.ReceiptReOrderForGlobalConfig(1, shops, c))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub UserDefinedFields_DefinitionsGroupsOptions()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO UDDType VALUES (1,'Text'), (3,'Check'); INSERT INTO UDDProp VALUES (1,'Member'), (2,'Staff'), (3,'Both')")
+            db.Execute("INSERT INTO UserDefineDataGroup VALUES (1,'Personal',2,1,0), (2,'Work',1,1,0), (3,'Old',0,1,1)")
+            db.Execute("INSERT INTO UserDefineData VALUES (1,1,'Nick',1,1,1,0), (2,1,'Hobby',3,3,1,0), (3,2,'Desk',1,2,1,0), (4,2,'Gone',1,1,1,1), (5,2,'Shift',1,2,2,0)")
+            db.Execute("INSERT INTO UserDefineOption VALUES (1,2,'Golf'), (2,2,'Chess'), (3,3,'x'); INSERT INTO UserDefineValue (MemberStaffID, MemberOrStaff, UDDID, OptionID) VALUES (10,1,2,1)")
+            Dim p As New CPreferences, c = db.Connection
+            Assert.Equal({"1", "2", "3"}, Col(p.UserDefineData(0, 1, c), "UDDID"))
+            Assert.Equal({"Check:Both"}, Rows(p.UserDefineData(2, 0, c), "UDDTypeName", "UDDPropName"))
+            Assert.Equal({"3", "5"}, Col(p.UserDefineData(2, 0, 0, c), "UDDID"))
+            Assert.Equal({"3"}, Col(p.UserDefineData(2, 0, 1, c), "UDDID"))
+            Assert.Equal(2, p.UDDType(0, c).Rows.Count)
+            Assert.Equal({"Staff"}, Col(p.UDDProp(2, c), "UDDPropName"))
+            Assert.Equal({"Chess", "Golf"}, Col(p.UDDOption(2, c), "OptionName"))
+            Assert.Equal({"1", "2"}, Col(p.GetOptionInfo(2, c), "OptionID"))
+            Assert.StartsWith("Cannot be deleted", p.DeleteOption(1, c))
+            Assert.Equal("Success", p.DeleteOption(2, c))
+            Assert.Equal({"Golf", "x"}, Col(p.UDDOption(0, c), "OptionName"))
+            Assert.Equal({"Work", "Personal"}, Col(p.GetUDDGInfo(0, 1, c), "UDDGName"))
+            Assert.Equal({"Personal:2"}, Rows(p.GetUDDGInfo1(1, 0, 1, c), "UDDGName", "total"))
+            Assert.Equal({"Work:2", "Personal:1"}, Rows(p.GetUDDGInfo1(2, 0, 1, c), "UDDGName", "total"))
+            Assert.Equal({"Work:2", "Personal:2"}, Rows(p.GetUDDGInfo1(0, 0, 0, c), "UDDGName", "total"))
+            Assert.Equal("Success", p.DelUDD(2, 2, c))
+            Assert.Equal("Success", p.DelUDD(1, 1, c))
+            Assert.Equal({"2"}, Col(p.UserDefineData(0, 0, c), "UDDID"))
+            Assert.Equal({"Personal"}, Col(p.GetUDDGInfo(0, 0, c), "UDDGName"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UserDefinedValues_SaveAndReadForMember()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO Property (ID, YearSetting) VALUES (1, 1); INSERT INTO Members (MemberID) VALUES (5), (100001)")
+            db.Execute("INSERT INTO UserDefineData (UDDID, UDDGID, UDDName, UDDTypeID) VALUES (1,1,'Nick',1), (2,1,'Age',2), (3,1,'Hobby',3), (4,1,'Born',5)")
+            db.Execute("INSERT INTO UserDefineOption VALUES (1,3,'Golf'), (2,3,'Chess')")
+            Dim p As New CPreferences, c = db.Connection
+            Dim req As New FakeRequest("MemberOrStaff", "1", "MemberStaffID", "0", "txt_ID:1:1", "Bob's", "num_ID:2:2", "42", "chk_ID:3:3", "1,2",
+                                       "dd_ID:5:4", "5", "mm_ID:5:4", "1", "yy_ID:5:4", "2567")
+            Assert.Equal("Success", p.AddUpdateUDD(req, c))
+            Dim v As DataTable = p.UDDValue(5, 1, 0, 0, c)
+            Assert.Equal({"1:Bob's", "2:42", "3:Chess", "3:Golf", "4:2024-01-05"},
+                         v.AsEnumerable().Select(Function(r) r("UDDID").ToString & ":" & If(IsDBNull(r("UDVDate")), If(r("OptionName").ToString <> "", r("OptionName").ToString, If(r("UDVText").ToString <> "", r("UDVText").ToString, CDec(r("UDVValue")).ToString("0"))), CDate(r("UDVDate")).ToString("yyyy-MM-dd"))).OrderBy(Function(s) s).ToArray())
+            Assert.Equal(5, p.UDDValue(-1, 0, 0, 0, c).Rows.Count)
+            Assert.Equal(5, p.UDDValue1(5, 1, 0, 0, c).Rows.Count)
+            Assert.Equal(2, p.UDDValueGroup(1, 5, 1, 3, 0, c).Rows.Count)
+
+            ' Blank text and a non-numeric number keep the stored values; the options are replaced; a bad date removes the date.
+            req = New FakeRequest("MemberOrStaff", "1", "MemberStaffID", "5", "txt_ID:1:1", " ", "num_ID:2:2", "abc", "chk_ID:3:3", "2",
+                                  "dd_ID:5:4", "31", "mm_ID:5:4", "2", "yy_ID:5:4", "2567")
+            Assert.Equal("Success", p.AddUpdateUDD(req, c))
+            Assert.Equal({"1:Bob's:0.0000:0", "2::42.0000:0", "3::0.0000:2"}, Rows(p.UDDValueGroup(0, 5, 1, 0, 0, c), "UDDID", "UDVText", "UDVValue", "OptionID"))
+            Assert.Equal("", p.AddUpdateUDD(New FakeRequest("MemberOrStaff", "x"), c))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PayTypes_EveryOverloadAddsAndUpdates()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode) VALUES (1,'HQ'), (2,'B1'), (3,'BR01'); INSERT INTO Language (LangID) VALUES (1), (2)")
+            Dim p As New CPreferences, c = db.Connection
+            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Voucher", "Voucher", "0", 0, 0, 1, c))
+            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Card", "Card", "1.5", 1, 0, 0, "3", c))
+            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Cheque", "Cheque", "0", 0, 0, 0, "4", 1, c))
+            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Coupon", "Coupon", "0", 0, 0, 0, "5", 0, 2, 1, c))
+            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "QR", "QR", "0", 0, 0, 0, "6", 0, 0, 0, "QR1", c))
+            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Gift", "Gift", "0", 0, 0, 0, "7", 0, 0, 0, "GF", "50", 1, "10", "100", c))
+            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Sign", "Sign", "0", 0, 0, 0, "8", 0, 0, 0, "SG", "0", 0, "0", "0", 1, "2", c))
+            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Prop", "Prop", "0", 0, 0, 0, "9", 0, 0, 0, "PR", "0", 0, "0", "0", 0, "1", "P1", c))
+            Assert.Equal(104, p.AddUpdatePayType(0, 1, "T22", "T22", "0", 0, 0, 2, "10", 0, 0, 0, "C22", "0", 0, "0", "0", 0, "1", "", 1, c))
+            Assert.Equal(105, p.AddUpdatePayType(0, 1, "T24", "T24", "0", 0, 0, 0, "11", 0, 0, 0, "C24", "0", 0, "0", "0", 0, "1", "", 0, 3, 4, c))
+            Assert.Equal(106, p.AddUpdatePayType(0, 1, "C30", "T30", "T30", 12D, 0D, 0, 0, 0, 0, 0, 0, 1, 0, 0D, 0, 0D, 0D, 1, 0, 7, 0, 1, "1", "", 0, 0, 0, c))
+            Assert.Equal({"1:c1:1:0:0", "2:c2:0:3:0", "3:c3:0:4:0", "4:c4:0:5:2", "100:QR1:0:6:0", "101:GF:0:7:0", "102:SG:0:8:0", "103:PR:0:9:0", "104:C22:1:10:0", "105:C24:0:11:0", "106:C30:0:12:0"},
+                         Rows(db.Query("SELECT * FROM PayType ORDER BY TypeID"), "TypeID", "PayTypeCode", "IsOtherReceipt", "PayTypeOrdering", "ConvertPayTypeTo"))
+            Assert.Equal({"101:2:B1S1", "101:3:HQS1", "102:2:B1V1", "102:3:HQV1", "103:2:B1S104", "103:3:HQS104", "104:2:B1V104", "104:3:HQV104"},
+                         Rows(db.Query("SELECT * FROM DocumentType WHERE LangID=2 AND ShopID IN (2,3) ORDER BY DocumentTypeID, ShopID"), "DocumentTypeID", "ShopID", "DocumentTypeHeader"))
+            Assert.Equal({"1:101:102", "104:103:104"}, Rows(db.Query("SELECT * FROM PaymentTypeMaterialDocument ORDER BY PayTypeID"), "PayTypeID", "SaleDocumentTypeID", "VoidDocumentTypeID"))
+
+            ' Updates keep the TypeID; an other receipt chosen on update gets its document types then.
+            Assert.Equal("Success", p.AddUpdatePayType(2, 1, "Card2", "Card2", "2", 0, 0, 0, "3", 0, 9, 0, c))
+            Assert.Equal(105, p.AddUpdatePayType(105, 1, "T24", "T24", "0", 0, 0, 0, "11", 0, 0, 0, "C24", "0", 0, "0", "0", 0, "1", "", 0, 3, 8, c))
+            Assert.Equal(106, p.AddUpdatePayType(106, 1, "C30", "T30b", "T30", 12D, 0D, 0, 0, 1, 1, 0, 0, 1, 0, 0D, 0, 0D, 0D, 1, 0, 9, 0, 1, "1", "", 0, 0, 0, c))
+            Assert.Equal({"2:Card2:9:0", "105:T24:0:8", "106:T30b:0:0"}, Rows(db.Query("SELECT * FROM PayType WHERE TypeID IN (2,105,106) ORDER BY TypeID"), "TypeID", "PayType", "ConvertPayTypeTo", "DefaultBankName"))
+            Assert.Equal({"9:1:1"}, Rows(db.Query("SELECT * FROM PayType WHERE TypeID=106"), "OtherReceiptPrinterID", "IsPrintOtherReceipt", "UseNoRoundingPrice"))
+            Assert.Equal(3, db.Query("SELECT * FROM PaymentTypeMaterialDocument").Rows.Count)
+
+            ' A non-numeric amount rolls the insert back; the ID is still returned.
+            Assert.Equal(107, p.AddUpdatePayType(0, 1, "Bad", "Bad", "x", 0, 0, 0, "1", 0, 0, 0, "B", "0", 0, "0", "0", 0, "1", "", 0, 0, 0, c))
+            Assert.Equal(0, p.PayTypeInfo(107, c).Rows.Count)
+            Assert.True(p.DelPayType(1, c))
+            Assert.Equal(12, db.Query("SELECT * FROM DocumentType WHERE DocumentTypeID IN (101,102) AND Deleted=1").Rows.Count)
+            Assert.Equal(0, p.PayTypeData(0, 1, 0, c).Rows.Count)
+        End Using
+    End Sub
 End Class
