@@ -312,4 +312,161 @@ Public Class PreferencesTests
             Assert.Equal(0, p.PayTypeData(0, 1, 0, c).Rows.Count)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PayTypeGroups_AddUpdateCountDelete()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO PayType (TypeID, PayType, PayTypeGroupID, Deleted) VALUES (1,'a',1,0), (2,'b',1,0), (3,'c',1,1)")
+            Dim p As New CPreferences, c = db.Connection
+            Assert.Equal("Success", p.AddUpdatePayTypeGroup(-1, "Cash", "Ngoen", c))
+            Assert.Equal("Success", p.AddUpdatePayTypeGroup(-1, "Card", "Bat", c))
+            Assert.Equal("Success", p.AddUpdatePayTypeGroup(-1, "", "Nothing", c))
+            Assert.Equal("Success", p.AddUpdatePayTypeGroup(2, "Cards", "Bat's", c))
+            Assert.Equal({"1:Cash:2", "2:Cards:0"}, Rows(p.PaymentGroup(-1, 1, c), "PayTypeGroupID", "PayTypeGroupName", "totalRecord"))
+            Assert.Equal({"Cards", "Bat's"}, Col(p.PaymentGroup(2, 0, c), "PayTypeGroupName"))
+            Assert.True(p.DelPayTypeGroup(2, c))
+            Assert.Equal({"1", "1"}, Col(p.PaymentGroup(-1, 0, c), "PayTypeGroupID"))
+            Assert.Equal(0, db.Query("SHOW TABLES LIKE 'DummyPayTypeGroup'").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PayTypesPerShop_ListAndApply()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, IsShop) VALUES (1,'HQ',1), (2,'Shop 1',1), (3,'Shop 2',1), (4,'Shop 3',1)")
+            db.Execute("INSERT INTO ComputerName (ComputerID, ComputerName, PayTypeAvailable, ProductLevelID) VALUES (1,'P1',',1,5,',2), (2,'P2',',5,',2), (3,'P3',',1,',3), (4,'P4','',3)")
+            Dim p As New CPreferences, c = db.Connection
+            Dim cols As DataTable = Nothing, sel As DataTable = Nothing
+            Assert.Equal("Ok", p.ShopPayType(cols, sel, 5, c))
+            Assert.Equal({"2", "4"}, Col(sel, "ProductLevelID"))
+            Assert.Equal({"Shop 2"}, Col(cols, "ProductLevelName"))
+            Dim list As New System.Web.UI.WebControls.ListBox
+            list.Items.Add(New System.Web.UI.WebControls.ListItem("Shop 2", "3"))
+            Assert.Equal("Success", p.ApplyPayTypeToShop(Nothing, list, 5, c))
+            Assert.Equal({",1,", ",", ",1,5,", ",5,"}, Col(db.Query("SELECT * FROM ComputerName ORDER BY ComputerID"), "PayTypeAvailable"))
+            p.ShopPayType(cols, sel, 5, c)
+            Assert.Equal({"3", "4"}, Col(sel, "ProductLevelID"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DepositBanks_AddUpdateListDelete()
+        Using db As New TestDatabase
+            Dim p As New CPreferences, c = db.Connection
+            Assert.Equal("Success", p.AddUpdateDepositBank(New FakeRequest("BankID", "0", "BankName", "KBank", "BankDesp", "Main", "BankAccountNo", "111"), c))
+            Assert.Equal("Success", p.AddUpdateDepositBank(New FakeRequest("BankID", "0", "BankName", "O'Bank\", "BankDesp", "Alt", "BankAccountNo", "222"), c))
+            Assert.Equal("Success", p.AddUpdateDepositBank(New FakeRequest("BankID", "1", "BankName", "KBank", "BankDesp", "Main2", "BankAccountNo", "333"), c))
+            Assert.Equal({"1:KBank:333", "2:O'Bank\:222"}, Rows(p.DepositBankData(0, "", c), "BankID", "BankName", "BankAccountNo"))
+            Assert.Equal({"Main2"}, Col(p.DepositBankData(1, "", c), "BankDesp"))
+            Assert.Equal({"--Select Bank--", "Alt:O'Bank\:222", "Main2:KBank:333"}, Col(p.DepositBankData2(0, "", c), "DisplayBankA"))
+            Assert.True(p.DepositBankDel(2, c))
+            Assert.Equal({"KBank"}, Col(p.DepositBankData(0, "BankID DESC", c), "BankName"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DepositBanksPerShop_SlotsWrittenAndRead()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, IsShop) VALUES (1,'HQ',0), (2,'Shop 1',1), (3,'Shop 2',1)")
+            db.Execute("INSERT INTO DepositBank VALUES (1,'K','d1','111',0), (2,'S','d2','222',0), (3,'B','d3','333',0)")
+            Dim p As New CPreferences, c = db.Connection
+            Dim req As New FakeRequest("ShopID1:2", "1", "ShopID2:2", "2", "ShopID1:3", "3", "ShopID2:3", "x", "Other", "1")
+            Assert.Equal("Success", p.DepositBankShopLinkUpdate(req, c))
+            Assert.Equal({"2:1:2:S:222", "3:3:::"}, Rows(p.DepositBankShopLink(0, 0, "", c), "ShopID", "BankID1", "BankID2", "BankName2", "BankAccountNo_A2"))
+            Assert.Equal({"K:S"}, Rows(p.DepositBankShopLink(2, 0, 2, "", c), "BankName1", "BankName2"))
+            Assert.Equal({"K", "S"}, Col(p.DepositBankShopData(0, 2, "", c), "BankName"))
+            Assert.Equal({"3"}, Col(p.DepositBankShopData(3, 0, "", c), "ShopID"))
+            ' A bank already in an earlier slot only clears the later slot.
+            Assert.Equal("Success", p.DepositBankShopLinkUpdate(New FakeRequest("ShopID2:2", "1"), c))
+            Assert.Equal({"1:1"}, Rows(db.Query("SELECT * FROM DepositShopBank WHERE ShopID=2"), "BankID", "DefaultBank"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DepartmentGroups_MapAndList()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductGroupCode, ProductGroupName) VALUES (1,'G1','Food')")
+            db.Execute("INSERT INTO ProductDept VALUES (1,'D1','Soup',1), (2,'D2','Rice',1), (3,'D3','Tea',1)")
+            db.Execute("INSERT INTO ProductNewGroupType VALUES (1,'Report'), (2,'Menu')")
+            db.Execute("INSERT INTO ProductNewGroup VALUES (1,'Hot',1,2), (2,'Cold',1,1), (3,'Drinks',2,1); INSERT INTO ProductNewGroupMapping VALUES (3,'D3'), (1,'D3')")
+            Dim p As New CPreferences, c = db.Connection
+            Dim req As New FakeRequest("ProductDeptCode:D1", "1", "ProductDeptCode:D2", "2", "ProductDeptCode:D3", "0", "ProductDeptCode:D9", "x")
+            Assert.Equal("Success", p.AddUpdateProductNewGroup(1, req, c))
+            Assert.Equal({"D1:Hot:Report", "D2:Cold:Report", "D3::"}, Rows(p.ProductNewGroupData(1, c), "ProductDeptCode", "ProductNewGroupName", "ProductNewGroupTypeName"))
+            Assert.Equal({"D1:Hot", "D2:Cold", "D3:Drinks"}, Rows(p.ProductNewGroupData(0, c), "ProductDeptCode", "ProductNewGroupName"))
+            Assert.Equal(0, db.Query("SHOW TABLES LIKE 'Dummy%'").Rows.Count)
+            Assert.Equal({"Report", "Menu"}, Col(p.ProductNewGroupTypeInfo(0, c), "ProductNewGroupTypeName"))
+            Assert.Equal({"Cold", "Hot"}, Col(p.ProductNewGroup(1, c), "ProductNewGroupName"))
+            Assert.Equal({"Food:Rice"}, Rows(p.GetProductDeptByCode("D2", c), "ProductGroupName", "ProductDeptName"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExpenseSetup_RefilledOnlyForEditionOne()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO Property (ID, SystemEditionID) VALUES (1, 1); INSERT INTO MaterialGroup (MaterialGroupID) VALUES (1), (2)")
+            db.Execute("INSERT INTO ProductGroup (ProductGroupCode) VALUES ('G1'), ('G2'), ('G1'); INSERT INTO ExpenseMaterial VALUES (9,9)")
+            Dim p As New CPreferences, c = db.Connection
+            Assert.Equal(0, p.ExpenseMaterialProduct(c).Rows.Count)
+            Assert.Equal({"1:1", "1:2"}, Rows(db.Query("SELECT * FROM ExpenseMaterial ORDER BY PMMaterialGroupID"), "PMGroupID", "PMMaterialGroupID"))
+            Assert.Equal({"1:G1", "1:G2"}, Rows(db.Query("SELECT * FROM ExpenseProduct ORDER BY PMProductGroupCode"), "PMGroupID", "PMProductGroupCode"))
+            db.Execute("UPDATE Property SET SystemEditionID=2; INSERT INTO MaterialGroup (MaterialGroupID) VALUES (3)")
+            p.ExpenseMaterialProduct(c)
+            Assert.Equal(2, db.Query("SELECT * FROM ExpenseMaterial").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SchemaProbes_ColumnsAndTables()
+        Using db As New TestDatabase
+            Dim p As New CPreferences, c = db.Connection
+            Assert.True(p.CheckTableColumn("PayType", "NoSuch", c))
+            Assert.False(p.CheckTableColumn("PayType", "TypeID", c))
+            Assert.True(p.TableColCheck("PayType", "PayTypeCode", c))
+            Assert.False(p.TableColCheck("PayType", "NoSuch", c))
+            Assert.True(p.CheckColumnExist("ComputerName", "PayTypeAvailable", c))
+            Assert.False(p.CheckColumnExist("ComputerName", "NoSuch", c))
+            Assert.True(p.CheckTableExist("PayType", c))
+            Assert.False(p.CheckTableExist("NoSuchTable", c))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImageFolder_ReusedOrNext()
+        Using db As New TestDatabase
+            db.Execute("CREATE TABLE Photos (PhotoID int, ImageFolder int NOT NULL DEFAULT 0); INSERT INTO Photos VALUES (1,12), (2,0), (3,7)")
+            Dim p As New CPreferences, c = db.Connection
+            Assert.Equal({13, 13, 7, 13}, {0, 2, 3, 99}.Select(Function(id) p.GetFolder("Photos", "PhotoID", id, c)).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PageTexts_AndLanguageSwitcher()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(dir, "Resources"))
+        Try
+            Dim xml As String = "<Texts>"
+            For Each t In {"4,1,1,Save", "4,1,2,Back", "5,1,1,Other"}
+                Dim f() As String = t.Split(","c)
+                xml &= "<Text><PageID>" & f(0) & "</PageID><TextType>" & f(1) & "</TextType><TextID>" & f(2) & "</TextID><LangID>1</LangID><TextValue>" & f(3) & "</TextValue></Text>"
+            Next
+            IO.File.WriteAllText(IO.Path.Combine(dir, "Resources", "Language01.xml"), xml & "</Texts>")
+            Using db As New TestDatabase
+                db.Execute("INSERT INTO Language VALUES (1,'English','E',1), (2,'Thai','T',1), (3,'Lao',NULL,0)")
+                Dim p As New CPreferences, c = db.Connection
+                Dim req As New FakeRequest() With {.PhysicalApplicationPath = dir & IO.Path.DirectorySeparatorChar}
+                Dim text As String = Nothing, langs As DataTable = Nothing
+                Assert.Equal({"Save", "Back"}, Col(p.GetLang(text, langs, "page.aspx?x=1", 4, 0, 0, req, c), "TextValue"))
+                Assert.Equal({"flag_E.png", "flag_T.png"}, Col(langs, "LangFileName"))
+                Assert.Equal("&nbsp;<a href=""page.aspx?x=1&ToLangID=1""><img src=""../images/backoffice/flag_E.png"" border=""0"" title=""English""></a>" &
+                             "&nbsp;<a href=""page.aspx?x=1&ToLangID=2""><img src=""../images/backoffice/flag_T.png"" border=""0"" title=""Thai""></a>", text)
+                Assert.Equal({"Back"}, Col(p.GetLangData(4, 1, 2, req), "TextValue"))
+                db.Execute("UPDATE Language SET IsAvailable=0 WHERE LangID=2")
+                p.GetLang(text, langs, "page.aspx", 4, 0, 0, req, c)
+                Assert.Equal("", text)
+            End Using
+        Finally
+            IO.Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
