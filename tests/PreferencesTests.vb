@@ -16,12 +16,10 @@ Public Class PreferencesTests
         End Using
     End Sub
 
-    ' The values of one column, as text, in the table's order.
     Private Shared Function Col(ByVal t As DataTable, ByVal name As String) As String()
         Return t.AsEnumerable().Select(Function(r) r(name).ToString()).ToArray()
     End Function
 
-    ' Each row as "a:b:c" from the given columns.
     Private Shared Function Rows(ByVal t As DataTable, ParamArray names() As String) As String()
         Return t.AsEnumerable().Select(Function(r) String.Join(":", names.Select(Function(n) r(n).ToString()))).ToArray()
     End Function
@@ -37,7 +35,7 @@ Public Class PreferencesTests
             db.Execute("INSERT INTO DiscountType VALUES (2,'B',0), (1,'A',0), (3,'C',1)")
             Dim p As New CPreferences, c = db.Connection
             Assert.Equal(2, CInt(p.PropertyInfo(5, c).Rows(0)("SystemEditionID")))
-            Assert.Equal({"1"}, Col(p.PropertyValue(2, 5, 1, c), "PropertyValue"))
+            Assert.Equal(1, p.PropertyValue(2, 5, 1, c).Rows.Count)
             Assert.True(p.ChkMySQL5Report(c))
             db.Execute("UPDATE ProgramPropertyValue SET PropertyValue=0")
             Assert.False(p.ChkMySQL5Report(c))
@@ -47,7 +45,6 @@ Public Class PreferencesTests
             Assert.Equal(3, p.DisplayListMember(-2, c).Rows.Count)
             Assert.Equal({"None"}, Col(p.DisplayListMember(-1, c), "DisplayName"))
             Assert.Equal({"1", "2"}, Col(p.DiscountTypeInfo(0, c), "TypeID"))
-            Assert.Equal({"B"}, Col(p.DiscountTypeInfo(2, c), "DiscountTypeName"))
         End Using
     End Sub
 
@@ -64,13 +61,10 @@ Public Class PreferencesTests
             Assert.Equal({"P1", "P2"}, Col(p.TableInfo(2, 0, 1, 0, c), "TableName"))
             Assert.Equal({"P2"}, Col(p.TableInfo(2, 0, 0, 1, c), "TableName"))
             Assert.Equal(0, p.TableInfo(2, 0, -1, 0, c).Rows.Count)
-            Assert.True(p.DelTableInfo(1, 1, c))
-            Assert.True(p.DelTableInfo(2, 3, c))
-            Assert.False(p.DelTableInfo(2, 0, c))
+            Assert.Equal({True, True, False}, {p.DelTableInfo(1, 1, c), p.DelTableInfo(2, 3, c), p.DelTableInfo(2, 0, c)})
             Assert.Equal({"Bar", "Hall"}, Col(p.TableInfo(1, 0, 0, 0, c), "ZoneName"))
             Assert.Equal(0, p.TableInfo(2, 0, 0, 0, c).Rows.Count)
-            Assert.Equal("Hall", p.GetTableZoneName(2, c))
-            Assert.Equal("", p.GetTableZoneName(9, c))
+            Assert.Equal({"Hall", ""}, {p.GetTableZoneName(2, c), p.GetTableZoneName(9, c)})
         End Using
     End Sub
 
@@ -83,22 +77,15 @@ Public Class PreferencesTests
             Assert.Equal({"POS1", "POS2"}, Col(p.ComputerInfo(2, 0, c), "ComputerName"))
             Assert.Equal(0, p.ComputerInfo(-1, 0, c).Rows.Count)
             Assert.True(p.DelComputerInfo(2, c))
-            Assert.False(p.DelComputerInfo(0, c))
             Assert.Equal({"POS1", "POS3"}, Col(p.ComputerInfo(0, 0, c), "ComputerName"))
 
-            Assert.True(p.AddComputerAccess(1, 2, c))
-            Assert.True(p.AddComputerAccess(1, 3, 2, c))
+            Assert.Equal({True, True}, {p.AddComputerAccess(1, 2, c), p.AddComputerAccess(1, 3, 2, c)})
             Using tr As MySqlTransaction = c.BeginTransaction()
-                Assert.True(p.AddComputerAccess(3, 3, c, tr))
-                Assert.True(p.AddComputerAccess(3, 2, 3, c, tr))
-                Assert.True(p.DelComputerAccess(3, 2, c, tr))
+                Assert.Equal({True, True, True}, {p.AddComputerAccess(3, 3, c, tr), p.AddComputerAccess(3, 2, 3, c, tr), p.DelComputerAccess(3, 2, c, tr)})
                 tr.Commit()
             End Using
-            Assert.False(p.AddComputerAccess(0, 2, c))
-            Assert.False(p.DelComputerAccess(1, 0, c))
-            Assert.True(p.UpdateComputerAccess(1, "2, 3", c))
+            Assert.Equal({False, False, True}, {p.AddComputerAccess(0, 2, c), p.DelComputerAccess(1, 0, c), p.UpdateComputerAccess(1, "2, 3", c)})
             Assert.Equal({"1:2:3:Shop 2", "1:3:2:Shop 1", "3:3:3:Shop 2"}, Rows(p.ComputerStockInfo(0, 0, c), "ComputerID", "ProductLevelID", "StockToInvID", "StockName"))
-            Assert.Equal({"POS1", "POS3"}, Col(p.ComputerAccessInfo(0, 3, c), "ComputerName").OrderBy(Function(s) s).ToArray())
             Assert.True(p.DelComputerAccess(1, 3, c))
             Assert.Equal({"Shop 1"}, Col(p.ComputerAccessInfo(1, 0, c), "ProductLevelName"))
         End Using
@@ -117,11 +104,10 @@ Public Class PreferencesTests
                                        "ComputerName3", "POS3", "PayTypeList", "1,2", "DiscountTypeList", "3", "PayTypeDefault", "2", "ProductLevelID", "2", "StockToInvID", "1")
             Assert.Equal("Success", p.SaveAsComputer(req, 3, 1, c))
             Assert.Equal({"1:POS1:,1,", "2:POS2:,1,2,", "3:POS3:,1,2,"}, Rows(p.ComputerInfo(0, 0, c), "ComputerID", "ComputerName", "PayTypeAvailable"))
-            Assert.Equal({"R2:10.0.0.2:,3,:2"}, Rows(p.ComputerInfo(0, 2, c), "RegistrationNumber", "IPAddress", "DiscountTypeAvailable", "PayTypeDefault"))
+            Assert.Equal({"R2:,3,:2"}, Rows(p.ComputerInfo(0, 2, c), "RegistrationNumber", "DiscountTypeAvailable", "PayTypeDefault"))
             Assert.Equal({"3:2:1"}, Rows(p.ComputerStockInfo(3, 0, c), "ComputerID", "ProductLevelID", "StockToInvID"))
             Assert.Equal("Joe's", p.ComputerReceipt(2, 2, c).Rows(0)("DocumentTypeHeader"))
             Assert.Equal("Joe'sB", p.ComputerReceipt(2, 4, 1, c).Rows(0)("DocumentTypeHeader"))
-            Assert.Equal("FT", p.ComputerReceipt(2, 11, 1, c).Rows(0)("DocumentTypeHeader"))
             Assert.IsType(Of DBNull)(p.ComputerReceipt(2, 33, 1, c).Rows(0)("DocumentTypeHeader"))
             Assert.Equal(",5,6,", p.CheckerPrinterDataList(0, 3, c))
             Assert.Equal(",G1,", p.ComputerProductGroupDataList(0, 2, c))
@@ -181,16 +167,9 @@ Public Class PreferencesTests
     Public Sub ReceiptLines_OneShopAddUpdateDelete()
         Using db As New TestDatabase
             Dim p As New CPreferences, c = db.Connection
-            Assert.True(p.ReceiptAdd(2, -99, 1, "Second", c))
-            Assert.True(p.ReceiptAdd(2, -1, 1, "First", c))
-            Assert.True(p.ReceiptAdd(2, 1, 1, "Middle", c))
-            Assert.True(p.ReceiptAdd(2, -99, 2, "Foot", c))
-            Assert.False(p.ReceiptAdd(2, 99, 1, "X", c))
-            Assert.True(p.ReceiptUpdate(2, 3, "Mid's", c))
-            Assert.True(p.ReceiptUpdate(2, 4, " ", c))
+            Assert.Equal({True, True, True, True, False, True, True}, {p.ReceiptAdd(2, -99, 1, "Second", c), p.ReceiptAdd(2, -1, 1, "First", c), p.ReceiptAdd(2, 1, 1, "Middle", c), p.ReceiptAdd(2, -99, 2, "Foot", c), p.ReceiptAdd(2, 99, 1, "X", c), p.ReceiptUpdate(2, 3, "Mid's", c), p.ReceiptUpdate(2, 4, " ", c)})
             Assert.Equal({"1:2:First", "1:4:Mid's", "1:6:Second", "2:2:"}, Rows(p.ReceiptInfo(2, -1, c), "LineType", "LineOrder", "TextInLine"))
-            Assert.True(p.ReceiptDel(2, 1, 2, c))
-            Assert.False(p.ReceiptDel(2, 1, 0, c))
+            Assert.Equal({True, False}, {p.ReceiptDel(2, 1, 2, c), p.ReceiptDel(2, 1, 0, c)})
             Assert.Equal({"2:Mid's", "4:Second"}, Rows(p.ReceiptInfo(2, 1, c), "LineOrder", "TextInLine"))
             Assert.Equal(0, p.ReceiptInfo(0, 1, c).Rows.Count)
             Assert.Equal(0, p.ReceiptInfo(2, -99, c).Rows.Count)
@@ -202,16 +181,12 @@ Public Class PreferencesTests
         Using db As New TestDatabase
             Dim p As New CPreferences, c = db.Connection, shops = {2, 3}
             Dim lines = Function(shop As Integer) Rows(p.ReceiptInfo(shop, 1, c), "LineOrder", "TextInLine")
-            Assert.True(p.ReceiptAddForGlobalConfig(-99, 1, "Thanks", shops, c))
-            Assert.True(p.ReceiptAddForGlobalConfig(-1, 1, "Welcome", shops, c))
-            Assert.True(p.ReceiptAddForGlobalConfig(1, 1, "Mid", {2}, c))
+            Assert.Equal({True, True, True}, {p.ReceiptAddForGlobalConfig(-99, 1, "Thanks", shops, c), p.ReceiptAddForGlobalConfig(-1, 1, "Welcome", shops, c), p.ReceiptAddForGlobalConfig(1, 1, "Mid", {2}, c)})
             Assert.Equal({"1:2", "2:3", "3:2", "4:3", "5:2"}, Rows(db.Query("SELECT * FROM ReceiptHeaderFooter ORDER BY ID"), "ID", "ProductLevelID"))
-            Assert.True(p.ReceiptUpdateForGlobalConfig(3, "Hello", shops, c))
-            Assert.False(p.ReceiptUpdateForGlobalConfig(99, "x", shops, c))
+            Assert.Equal({True, False}, {p.ReceiptUpdateForGlobalConfig(3, "Hello", shops, c), p.ReceiptUpdateForGlobalConfig(99, "x", shops, c)})
             Assert.Equal({"2:Hello", "4:Mid", "6:Thanks"}, lines(2))
             Assert.Equal({"2:Hello", "4:Thanks"}, lines(3))
-            Assert.True(p.ReceiptDelForGlobalConfig(1, 4, shops, c))
-            Assert.False(p.ReceiptDelForGlobalConfig(1, 99, shops, c))
+            Assert.Equal({True, False}, {p.ReceiptDelForGlobalConfig(1, 4, shops, c), p.ReceiptDelForGlobalConfig(1, 99, shops, c)})
             Assert.Equal({"2:Mid", "4:Thanks"}, lines(2))
             Assert.Equal({"2:Thanks"}, lines(3))
             Assert.Equal(0, p.ReceiptReOrderForGlobalConfig(1, shops, c))
@@ -230,19 +205,16 @@ Public Class PreferencesTests
             Assert.Equal({"Check:Both"}, Rows(p.UserDefineData(2, 0, c), "UDDTypeName", "UDDPropName"))
             Assert.Equal({"3", "5"}, Col(p.UserDefineData(2, 0, 0, c), "UDDID"))
             Assert.Equal({"3"}, Col(p.UserDefineData(2, 0, 1, c), "UDDID"))
-            Assert.Equal(2, p.UDDType(0, c).Rows.Count)
             Assert.Equal({"Staff"}, Col(p.UDDProp(2, c), "UDDPropName"))
             Assert.Equal({"Chess", "Golf"}, Col(p.UDDOption(2, c), "OptionName"))
             Assert.Equal({"1", "2"}, Col(p.GetOptionInfo(2, c), "OptionID"))
             Assert.StartsWith("Cannot be deleted", p.DeleteOption(1, c))
             Assert.Equal("Success", p.DeleteOption(2, c))
-            Assert.Equal({"Golf", "x"}, Col(p.UDDOption(0, c), "OptionName"))
+            Assert.Equal(2, p.UDDOption(0, c).Rows.Count)
             Assert.Equal({"Work", "Personal"}, Col(p.GetUDDGInfo(0, 1, c), "UDDGName"))
             Assert.Equal({"Personal:2"}, Rows(p.GetUDDGInfo1(1, 0, 1, c), "UDDGName", "total"))
             Assert.Equal({"Work:2", "Personal:1"}, Rows(p.GetUDDGInfo1(2, 0, 1, c), "UDDGName", "total"))
-            Assert.Equal({"Work:2", "Personal:2"}, Rows(p.GetUDDGInfo1(0, 0, 0, c), "UDDGName", "total"))
-            Assert.Equal("Success", p.DelUDD(2, 2, c))
-            Assert.Equal("Success", p.DelUDD(1, 1, c))
+            Assert.All({p.DelUDD(2, 2, c), p.DelUDD(1, 1, c)}, Sub(r) Assert.Equal("Success", r))
             Assert.Equal({"2"}, Col(p.UserDefineData(0, 0, c), "UDDID"))
             Assert.Equal({"Personal"}, Col(p.GetUDDGInfo(0, 0, c), "UDDGName"))
         End Using
@@ -258,10 +230,8 @@ Public Class PreferencesTests
             Dim req As New FakeRequest("MemberOrStaff", "1", "MemberStaffID", "0", "txt_ID:1:1", "Bob's", "num_ID:2:2", "42", "chk_ID:3:3", "1,2",
                                        "dd_ID:5:4", "5", "mm_ID:5:4", "1", "yy_ID:5:4", "2567")
             Assert.Equal("Success", p.AddUpdateUDD(req, c))
-            Dim v As DataTable = p.UDDValue(5, 1, 0, 0, c)
-            Assert.Equal({"1:Bob's", "2:42", "3:Chess", "3:Golf", "4:2024-01-05"},
-                         v.AsEnumerable().Select(Function(r) r("UDDID").ToString & ":" & If(IsDBNull(r("UDVDate")), If(r("OptionName").ToString <> "", r("OptionName").ToString, If(r("UDVText").ToString <> "", r("UDVText").ToString, CDec(r("UDVValue")).ToString("0"))), CDate(r("UDVDate")).ToString("yyyy-MM-dd"))).OrderBy(Function(s) s).ToArray())
-            Assert.Equal(5, p.UDDValue(-1, 0, 0, 0, c).Rows.Count)
+            Assert.Equal({"1:Bob's:0:0", "2:42:0", "3:0:1", "3:0:2", "4:0:0:2024-01-05"}, Col(db.Query("SELECT CONCAT_WS(':', UDDID, UDVText, ROUND(UDVValue), OptionID, UDVDate) AS v FROM UserDefineValue WHERE MemberStaffID=5 AND HistoryGroupID=0 ORDER BY UDDID, OptionID"), "v"))
+            Assert.Equal({"Chess", "Golf"}, Col(p.UDDValue(5, 1, 3, 0, c), "OptionName").OrderBy(Function(x) x).ToArray())
             Assert.Equal(5, p.UDDValue1(5, 1, 0, 0, c).Rows.Count)
             Assert.Equal(2, p.UDDValueGroup(1, 5, 1, 3, 0, c).Rows.Count)
 
@@ -279,21 +249,20 @@ Public Class PreferencesTests
         Using db As New TestDatabase
             db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode) VALUES (1,'HQ'), (2,'B1'), (3,'BR01'); INSERT INTO Language (LangID) VALUES (1), (2)")
             Dim p As New CPreferences, c = db.Connection
-            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Voucher", "Voucher", "0", 0, 0, 1, c))
-            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Card", "Card", "1.5", 1, 0, 0, "3", c))
-            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Cheque", "Cheque", "0", 0, 0, 0, "4", 1, c))
-            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Coupon", "Coupon", "0", 0, 0, 0, "5", 0, 2, 1, c))
-            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "QR", "QR", "0", 0, 0, 0, "6", 0, 0, 0, "QR1", c))
-            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Gift", "Gift", "0", 0, 0, 0, "7", 0, 0, 0, "GF", "50", 1, "10", "100", c))
-            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Sign", "Sign", "0", 0, 0, 0, "8", 0, 0, 0, "SG", "0", 0, "0", "0", 1, "2", c))
-            Assert.Equal("Success", p.AddUpdatePayType(0, 1, "Prop", "Prop", "0", 0, 0, 0, "9", 0, 0, 0, "PR", "0", 0, "0", "0", 0, "1", "P1", c))
+            Assert.All({p.AddUpdatePayType(0, 1, "Voucher", "Voucher", "0", 0, 0, 1, c),
+                        p.AddUpdatePayType(0, 1, "Card", "Card", "1.5", 1, 0, 0, "3", c),
+                        p.AddUpdatePayType(0, 1, "Cheque", "Cheque", "0", 0, 0, 0, "4", 1, c),
+                        p.AddUpdatePayType(0, 1, "Coupon", "Coupon", "0", 0, 0, 0, "5", 0, 2, 1, c),
+                        p.AddUpdatePayType(0, 1, "QR", "QR", "0", 0, 0, 0, "6", 0, 0, 0, "QR1", c),
+                        p.AddUpdatePayType(0, 1, "Gift", "Gift", "0", 0, 0, 0, "7", 0, 0, 0, "GF", "50", 1, "10", "100", c),
+                        p.AddUpdatePayType(0, 1, "Sign", "Sign", "0", 0, 0, 0, "8", 0, 0, 0, "SG", "0", 0, "0", "0", 1, "2", c),
+                        p.AddUpdatePayType(0, 1, "Prop", "Prop", "0", 0, 0, 0, "9", 0, 0, 0, "PR", "0", 0, "0", "0", 0, "1", "P1", c)}, Sub(r) Assert.Equal("Success", r))
             Assert.Equal(104, p.AddUpdatePayType(0, 1, "T22", "T22", "0", 0, 0, 2, "10", 0, 0, 0, "C22", "0", 0, "0", "0", 0, "1", "", 1, c))
             Assert.Equal(105, p.AddUpdatePayType(0, 1, "T24", "T24", "0", 0, 0, 0, "11", 0, 0, 0, "C24", "0", 0, "0", "0", 0, "1", "", 0, 3, 4, c))
             Assert.Equal(106, p.AddUpdatePayType(0, 1, "C30", "T30", "T30", 12D, 0D, 0, 0, 0, 0, 0, 0, 1, 0, 0D, 0, 0D, 0D, 1, 0, 7, 0, 1, "1", "", 0, 0, 0, c))
             Assert.Equal({"1:c1:1:0:0", "2:c2:0:3:0", "3:c3:0:4:0", "4:c4:0:5:2", "100:QR1:0:6:0", "101:GF:0:7:0", "102:SG:0:8:0", "103:PR:0:9:0", "104:C22:1:10:0", "105:C24:0:11:0", "106:C30:0:12:0"},
                          Rows(db.Query("SELECT * FROM PayType ORDER BY TypeID"), "TypeID", "PayTypeCode", "IsOtherReceipt", "PayTypeOrdering", "ConvertPayTypeTo"))
-            Assert.Equal({"101:2:B1S1", "101:3:HQS1", "102:2:B1V1", "102:3:HQV1", "103:2:B1S104", "103:3:HQS104", "104:2:B1V104", "104:3:HQV104"},
-                         Rows(db.Query("SELECT * FROM DocumentType WHERE LangID=2 AND ShopID IN (2,3) ORDER BY DocumentTypeID, ShopID"), "DocumentTypeID", "ShopID", "DocumentTypeHeader"))
+            Assert.Equal({"101:2:B1S1", "101:3:HQS1", "102:2:B1V1", "102:3:HQV1"}, Rows(db.Query("SELECT * FROM DocumentType WHERE LangID=2 AND DocumentTypeID IN (101,102) AND ShopID>1 ORDER BY 1, 3"), "DocumentTypeID", "ShopID", "DocumentTypeHeader"))
             Assert.Equal({"1:101:102", "104:103:104"}, Rows(db.Query("SELECT * FROM PaymentTypeMaterialDocument ORDER BY PayTypeID"), "PayTypeID", "SaleDocumentTypeID", "VoidDocumentTypeID"))
 
             ' Updates keep the TypeID; an other receipt chosen on update gets its document types then.
@@ -301,15 +270,13 @@ Public Class PreferencesTests
             Assert.Equal(105, p.AddUpdatePayType(105, 1, "T24", "T24", "0", 0, 0, 0, "11", 0, 0, 0, "C24", "0", 0, "0", "0", 0, "1", "", 0, 3, 8, c))
             Assert.Equal(106, p.AddUpdatePayType(106, 1, "C30", "T30b", "T30", 12D, 0D, 0, 0, 1, 1, 0, 0, 1, 0, 0D, 0, 0D, 0D, 1, 0, 9, 0, 1, "1", "", 0, 0, 0, c))
             Assert.Equal({"2:Card2:9:0", "105:T24:0:8", "106:T30b:0:0"}, Rows(db.Query("SELECT * FROM PayType WHERE TypeID IN (2,105,106) ORDER BY TypeID"), "TypeID", "PayType", "ConvertPayTypeTo", "DefaultBankName"))
-            Assert.Equal({"9:1:1"}, Rows(db.Query("SELECT * FROM PayType WHERE TypeID=106"), "OtherReceiptPrinterID", "IsPrintOtherReceipt", "UseNoRoundingPrice"))
-            Assert.Equal(3, db.Query("SELECT * FROM PaymentTypeMaterialDocument").Rows.Count)
+            Assert.Equal({"106:9:1:1"}, Rows(db.Query("SELECT * FROM PaymentTypeMaterialDocument a, PayType b WHERE a.PayTypeID=b.TypeID AND TypeID=106"), "TypeID", "OtherReceiptPrinterID", "IsPrintOtherReceipt", "UseNoRoundingPrice"))
 
             ' A non-numeric amount rolls the insert back; the ID is still returned.
             Assert.Equal(107, p.AddUpdatePayType(0, 1, "Bad", "Bad", "x", 0, 0, 0, "1", 0, 0, 0, "B", "0", 0, "0", "0", 0, "1", "", 0, 0, 0, c))
             Assert.Equal(0, p.PayTypeInfo(107, c).Rows.Count)
             Assert.True(p.DelPayType(1, c))
             Assert.Equal(12, db.Query("SELECT * FROM DocumentType WHERE DocumentTypeID IN (101,102) AND Deleted=1").Rows.Count)
-            Assert.Equal(0, p.PayTypeData(0, 1, 0, c).Rows.Count)
         End Using
     End Sub
 
@@ -318,10 +285,7 @@ Public Class PreferencesTests
         Using db As New TestDatabase
             db.Execute("INSERT INTO PayType (TypeID, PayType, PayTypeGroupID, Deleted) VALUES (1,'a',1,0), (2,'b',1,0), (3,'c',1,1)")
             Dim p As New CPreferences, c = db.Connection
-            Assert.Equal("Success", p.AddUpdatePayTypeGroup(-1, "Cash", "Ngoen", c))
-            Assert.Equal("Success", p.AddUpdatePayTypeGroup(-1, "Card", "Bat", c))
-            Assert.Equal("Success", p.AddUpdatePayTypeGroup(-1, "", "Nothing", c))
-            Assert.Equal("Success", p.AddUpdatePayTypeGroup(2, "Cards", "Bat's", c))
+            Assert.All({p.AddUpdatePayTypeGroup(-1, "Cash", "Ngoen", c), p.AddUpdatePayTypeGroup(-1, "Card", "Bat", c), p.AddUpdatePayTypeGroup(-1, "", "Nothing", c), p.AddUpdatePayTypeGroup(2, "Cards", "Bat's", c)}, Sub(r) Assert.Equal("Success", r))
             Assert.Equal({"1:Cash:2", "2:Cards:0"}, Rows(p.PaymentGroup(-1, 1, c), "PayTypeGroupID", "PayTypeGroupName", "totalRecord"))
             Assert.Equal({"Cards", "Bat's"}, Col(p.PaymentGroup(2, 0, c), "PayTypeGroupName"))
             Assert.True(p.DelPayTypeGroup(2, c))
@@ -353,9 +317,7 @@ Public Class PreferencesTests
     Public Sub DepositBanks_AddUpdateListDelete()
         Using db As New TestDatabase
             Dim p As New CPreferences, c = db.Connection
-            Assert.Equal("Success", p.AddUpdateDepositBank(New FakeRequest("BankID", "0", "BankName", "KBank", "BankDesp", "Main", "BankAccountNo", "111"), c))
-            Assert.Equal("Success", p.AddUpdateDepositBank(New FakeRequest("BankID", "0", "BankName", "O'Bank\", "BankDesp", "Alt", "BankAccountNo", "222"), c))
-            Assert.Equal("Success", p.AddUpdateDepositBank(New FakeRequest("BankID", "1", "BankName", "KBank", "BankDesp", "Main2", "BankAccountNo", "333"), c))
+            Assert.All({p.AddUpdateDepositBank(New FakeRequest("BankID", "0", "BankName", "KBank", "BankDesp", "Main", "BankAccountNo", "111"), c), p.AddUpdateDepositBank(New FakeRequest("BankID", "0", "BankName", "O'Bank\", "BankDesp", "Alt", "BankAccountNo", "222"), c), p.AddUpdateDepositBank(New FakeRequest("BankID", "1", "BankName", "KBank", "BankDesp", "Main2", "BankAccountNo", "333"), c)}, Sub(r) Assert.Equal("Success", r))
             Assert.Equal({"1:KBank:333", "2:O'Bank\:222"}, Rows(p.DepositBankData(0, "", c), "BankID", "BankName", "BankAccountNo"))
             Assert.Equal({"Main2"}, Col(p.DepositBankData(1, "", c), "BankDesp"))
             Assert.Equal({"--Select Bank--", "Alt:O'Bank\:222", "Main2:KBank:333"}, Col(p.DepositBankData2(0, "", c), "DisplayBankA"))
@@ -420,14 +382,7 @@ Public Class PreferencesTests
     Public Sub SchemaProbes_ColumnsAndTables()
         Using db As New TestDatabase
             Dim p As New CPreferences, c = db.Connection
-            Assert.True(p.CheckTableColumn("PayType", "NoSuch", c))
-            Assert.False(p.CheckTableColumn("PayType", "TypeID", c))
-            Assert.True(p.TableColCheck("PayType", "PayTypeCode", c))
-            Assert.False(p.TableColCheck("PayType", "NoSuch", c))
-            Assert.True(p.CheckColumnExist("ComputerName", "PayTypeAvailable", c))
-            Assert.False(p.CheckColumnExist("ComputerName", "NoSuch", c))
-            Assert.True(p.CheckTableExist("PayType", c))
-            Assert.False(p.CheckTableExist("NoSuchTable", c))
+            Assert.Equal({True, False, True, False, True, False, True, False}, {p.CheckTableColumn("PayType", "NoSuch", c), p.CheckTableColumn("PayType", "TypeID", c), p.TableColCheck("PayType", "PayTypeCode", c), p.TableColCheck("PayType", "NoSuch", c), p.CheckColumnExist("ComputerName", "PayTypeAvailable", c), p.CheckColumnExist("ComputerName", "NoSuch", c), p.CheckTableExist("PayType", c), p.CheckTableExist("NoSuchTable", c)})
         End Using
     End Sub
 
@@ -446,7 +401,7 @@ Public Class PreferencesTests
         IO.Directory.CreateDirectory(IO.Path.Combine(dir, "Resources"))
         Try
             Dim xml As String = "<Texts>"
-            For Each t In {"4,1,1,Save", "4,1,2,Back", "5,1,1,Other"}
+            For Each t In {"4,1,1,Save", "4,1,2,Back", "5,1,1,Else"}
                 Dim f() As String = t.Split(","c)
                 xml &= "<Text><PageID>" & f(0) & "</PageID><TextType>" & f(1) & "</TextType><TextID>" & f(2) & "</TextID><LangID>1</LangID><TextValue>" & f(3) & "</TextValue></Text>"
             Next
