@@ -73,6 +73,11 @@ CREATE TABLE PayType (
   NotCheckSamePaymentDetail tinyint NOT NULL DEFAULT 0,
   DefaultCreditCardType int NOT NULL DEFAULT 0,
   DefaultBankName int NOT NULL DEFAULT 0,
+  UseNoRoundingPrice tinyint NOT NULL DEFAULT 0,
+  AdjustAmountToPayType tinyint NOT NULL DEFAULT 0,
+  OtherReceiptSkipExcludeVATAndServiceCharge tinyint NOT NULL DEFAULT 0,
+  OtherReceiptHasCashInProductID int NOT NULL DEFAULT 0,
+  OtherReceiptPrinterID int NOT NULL DEFAULT 0,
   PRIMARY KEY (TypeID)
 ) ENGINE=InnoDB;
 
@@ -115,6 +120,7 @@ CREATE TABLE Property (
   HeadOrBranch tinyint NOT NULL DEFAULT 0,
   SystemEditionID int NOT NULL DEFAULT 0,
   MultiBranch int NOT NULL DEFAULT 0,
+  YearSetting int NOT NULL DEFAULT 0,
   PRIMARY KEY (ID)
 ) ENGINE=InnoDB;
 
@@ -789,6 +795,8 @@ CREATE TABLE DocumentTypeGroupValue (
 CREATE TABLE Language (
   LangID int NOT NULL,
   LangName varchar(100) NOT NULL DEFAULT '',
+  LangFileLetter varchar(10) NULL,
+  IsAvailable tinyint NOT NULL DEFAULT 1,
   PRIMARY KEY (LangID)
 ) ENGINE=InnoDB;
 
@@ -873,6 +881,7 @@ CREATE TABLE TableZone (
   ZoneID int NOT NULL,
   ZoneName varchar(255) NOT NULL DEFAULT '',
   Deleted tinyint NOT NULL DEFAULT 0,
+  ShopID int NOT NULL DEFAULT 0,
   PRIMARY KEY (ZoneID)
 ) ENGINE=InnoDB;
 
@@ -881,6 +890,7 @@ CREATE TABLE TableNo (
   ZoneID int NOT NULL DEFAULT 0,
   TableName varchar(255) NOT NULL DEFAULT '',
   Deleted tinyint NOT NULL DEFAULT 0,
+  TableNumber int NOT NULL DEFAULT 0,
   PRIMARY KEY (TableID)
 ) ENGINE=InnoDB;
 
@@ -1031,6 +1041,7 @@ CREATE TABLE ProductRegion (
 CREATE TABLE ProgramProperty (
   ProgramTypeID int NOT NULL,
   PropertyID int NOT NULL,
+  PropertyName varchar(255) NOT NULL DEFAULT '',
   KeyTypeID int NOT NULL DEFAULT 0,
   Deleted tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (ProgramTypeID, PropertyID)
@@ -1122,6 +1133,9 @@ CREATE TABLE ComputerName (
   IPAddress varchar(50) NOT NULL DEFAULT '',
   ProductLevelID int NOT NULL DEFAULT 0,
   Deleted tinyint NOT NULL DEFAULT 0,
+  PayTypeAvailable varchar(255) NOT NULL DEFAULT '',
+  DiscountTypeAvailable varchar(255) NOT NULL DEFAULT '',
+  PayTypeDefault int NOT NULL DEFAULT 0,
   PRIMARY KEY (ComputerID)
 ) ENGINE=InnoDB;
 
@@ -1193,4 +1207,134 @@ CREATE TABLE ProductFixCommentData (
   ProductCode varchar(50) NOT NULL,
   CommentCode varchar(50) NOT NULL,
   PRIMARY KEY (ProductCode, CommentCode)
+) ENGINE=InnoDB;
+-- Area F
+
+CREATE TABLE SystemType (
+  SystemTypeID int NOT NULL,
+  SystemTypeName varchar(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (SystemTypeID)
+) ENGINE=InnoDB;
+
+CREATE TABLE SystemEdition (
+  SystemEditionID int NOT NULL,
+  SystemEditionName varchar(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (SystemEditionID)
+) ENGINE=InnoDB;
+
+CREATE TABLE DisplayListMemberDescription (
+  DisplayID int NOT NULL,
+  DisplayName varchar(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (DisplayID)
+) ENGINE=InnoDB;
+
+CREATE TABLE DiscountType (
+  TypeID int NOT NULL,
+  DiscountTypeName varchar(255) NOT NULL DEFAULT '',
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (TypeID)
+) ENGINE=InnoDB;
+
+CREATE TABLE UDDType (
+  UDDTypeID int NOT NULL,
+  UDDTypeName varchar(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (UDDTypeID)
+) ENGINE=InnoDB;
+
+CREATE TABLE UDDProp (
+  UDDPropID int NOT NULL,
+  UDDPropName varchar(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (UDDPropID)
+) ENGINE=InnoDB;
+
+CREATE TABLE UserDefineDataGroup (
+  UDDGID int NOT NULL,
+  UDDGName varchar(255) NOT NULL DEFAULT '',
+  UDDGOrder int NOT NULL DEFAULT 0,
+  MemberOrStaff int NOT NULL DEFAULT 0,
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (UDDGID)
+) ENGINE=InnoDB;
+
+CREATE TABLE UserDefineData (
+  UDDID int NOT NULL,
+  UDDGID int NOT NULL DEFAULT 0,
+  UDDName varchar(255) NOT NULL DEFAULT '',
+  UDDTypeID int NOT NULL DEFAULT 0,
+  UDDPropID int NOT NULL DEFAULT 0,
+  MemberOrStaff int NOT NULL DEFAULT 0,
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (UDDID)
+) ENGINE=InnoDB;
+
+CREATE TABLE UserDefineOption (
+  OptionID int NOT NULL,
+  UDDID int NOT NULL DEFAULT 0,
+  OptionName varchar(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (OptionID)
+) ENGINE=InnoDB;
+
+CREATE TABLE UserDefineValue (
+  MemberStaffID int NOT NULL,
+  MemberOrStaff int NOT NULL DEFAULT 0,
+  UDDID int NOT NULL,
+  UDVText varchar(255) NULL,
+  UDVValue decimal(18,4) NOT NULL DEFAULT 0,
+  OptionID int NOT NULL DEFAULT 0,
+  UDVDate date NULL,
+  HistoryGroupID int NOT NULL DEFAULT 0
+) ENGINE=InnoDB;
+
+CREATE TABLE Members (
+  MemberID int NOT NULL,
+  MemberFirstName varchar(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (MemberID)
+) ENGINE=InnoDB;
+
+CREATE TABLE DepositBank (
+  BankID int NOT NULL,
+  BankName varchar(255) NOT NULL DEFAULT '',
+  BankDesp varchar(255) NOT NULL DEFAULT '',
+  BankAccountNo varchar(100) NOT NULL DEFAULT '',
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (BankID)
+) ENGINE=InnoDB;
+
+CREATE TABLE DepositShopBank (
+  ShopID int NOT NULL,
+  BankID int NOT NULL,
+  DefaultBank int NOT NULL DEFAULT 0,
+  PRIMARY KEY (ShopID, DefaultBank)
+) ENGINE=InnoDB;
+
+CREATE TABLE ProductNewGroupType (
+  ProductNewGroupType int NOT NULL,
+  ProductNewGroupTypeName varchar(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (ProductNewGroupType)
+) ENGINE=InnoDB;
+
+CREATE TABLE ProductNewGroup (
+  ProductNewGroupID int NOT NULL,
+  ProductNewGroupName varchar(255) NOT NULL DEFAULT '',
+  ProductNewGroupType int NOT NULL DEFAULT 0,
+  ProductNewGroupOrdering int NOT NULL DEFAULT 0,
+  PRIMARY KEY (ProductNewGroupID)
+) ENGINE=InnoDB;
+
+CREATE TABLE ProductNewGroupMapping (
+  ProductNewGroupID int NOT NULL,
+  ProductDeptCode varchar(50) NOT NULL,
+  PRIMARY KEY (ProductNewGroupID, ProductDeptCode)
+) ENGINE=InnoDB;
+
+CREATE TABLE ExpenseMaterial (
+  PMGroupID int NOT NULL,
+  PMMaterialGroupID int NOT NULL,
+  PRIMARY KEY (PMGroupID, PMMaterialGroupID)
+) ENGINE=InnoDB;
+
+CREATE TABLE ExpenseProduct (
+  PMGroupID int NOT NULL,
+  PMProductGroupCode varchar(50) NOT NULL,
+  PRIMARY KEY (PMGroupID, PMProductGroupCode)
 ) ENGINE=InnoDB;
