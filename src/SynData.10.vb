@@ -190,7 +190,7 @@ Partial Public Class SynData
 
         Next
 
-        Return bSynProductInfo
+        Return True
     End Function
 
 #End Region

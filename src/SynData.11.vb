@@ -159,7 +159,7 @@ Partial Public Class SynData
             End If
         End If
 
-        Return result
+        Return True
     End Function
 
     ''' <summary>

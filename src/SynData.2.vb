@@ -246,7 +246,7 @@ Partial Public Class SynData
                         For k = 0 To TableFields.Rows.Count - 1
                            ' PComponentID is left out of the column list, so it is not copied
                            ' from the source row.
-                           If TableFields.Rows(k)("Field") <> "pcomponentid" And TableFields.Rows(k)("Field") <> "ProductID" And TableFields.Rows(k)("Field") <> "PGroupID" Then
+                           If LCase(TableFields.Rows(k)("Field")) <> "pcomponentid" And TableFields.Rows(k)("Field") <> "ProductID" And TableFields.Rows(k)("Field") <> "PGroupID" Then
                               ComponentFieldList += "," + TableFields.Rows(k)("Field")
                            End If
                         Next

@@ -164,10 +164,10 @@ Partial Public Class SynData
                                 Dim UGroup As String
                                 UGroup = ""
 
-                                ' The join with ProductDept matches only groups that already hold
-                                ' a department. With no match, UGroup stays empty and the
+                                ' The live same-code group of the destination, with or without
+                                ' departments. With no match, UGroup stays empty and the
                                 ' department keeps its current group.
-                                Checker = objDB.List("select pg.ProductGroupID from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pg.Deleted=0 And pg.ProductLevelID=" & DestShopID.ToString & " AND pg.ProductGroupCode='" & Replace(PDD.Rows(k)("ProductGroupCode"), "'", "''") & "'", objCnn)
+                                Checker = objDB.List("select pg.ProductGroupID from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestShopID.ToString & " AND pg.ProductGroupCode='" & Replace(PDD.Rows(k)("ProductGroupCode"), "'", "''") & "'", objCnn)
                                 If Checker.Rows.Count > 0 Then
                                     UGroup = ",ProductGroupID=" & Checker.Rows(0)("ProductGroupID").ToString
                                 End If

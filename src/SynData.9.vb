@@ -40,7 +40,7 @@ Partial Public Class SynData
         Dim ProductGroupID As Integer
         Dim TmpID As Integer, I As Integer, j As Integer, k As Integer
         Dim ProductID As Integer
-        Dim fieldList As String
+        Dim fieldList, ComponentFieldList As String
         Dim SQL_Str As String
         Dim DateActive, sSQL, ExSQL As String
         Dim FieldRst As DataTable
@@ -140,16 +140,16 @@ Partial Public Class SynData
                         rs4 = objDB.List("select * from ProductComponent where ProductID=" & ProductInfo.Rows(0).Item("ProductID").ToString & " AND PGroupID=" & rs3.Rows(I).Item("PGroupID").ToString, objCnn)
                         If rs4.Rows.Count > 0 Then
                             FieldRst = objDB.List("describe ProductComponent", objCnn)
-                            fieldList = ""
+                            ComponentFieldList = ""
                             For j = 0 To FieldRst.Rows.Count - 1
-                                If (FieldRst.Rows(j).Item("Field") <> "pcomponentid") And (FieldRst.Rows(j).Item("Field") <> "ProductID") And (FieldRst.Rows(j).Item("Field") <> "PGroupID") Then
-                                    fieldList = fieldList + ("," + FieldRst.Rows(j).Item("Field"))
+                                If (LCase(FieldRst.Rows(j).Item("Field")) <> "pcomponentid") And (FieldRst.Rows(j).Item("Field") <> "ProductID") And (FieldRst.Rows(j).Item("Field") <> "PGroupID") Then
+                                    ComponentFieldList = ComponentFieldList + ("," + FieldRst.Rows(j).Item("Field"))
                                 End If
                             Next
                             ' This insert names its columns, so column order does not matter here.
                             ' PGroupID takes TmpID, the id just given to the new group at 117, so
                             ' it must run before TmpID moves on.
-                            SQL_Str = "insert into ProductComponent (PGroupID,ProductID" + fieldList + ") select " + TmpID.ToString + "," + ProductID.ToString + fieldList + " from ProductComponent where ProductID=" + ProductInfo.Rows(0).Item("ProductID").ToString + " AND PGroupID=" + rs3.Rows(I).Item("PGroupID").ToString
+                            SQL_Str = "insert into ProductComponent (PGroupID,ProductID" + ComponentFieldList + ") select " + TmpID.ToString + "," + ProductID.ToString + ComponentFieldList + " from ProductComponent where ProductID=" + ProductInfo.Rows(0).Item("ProductID").ToString + " AND PGroupID=" + rs3.Rows(I).Item("PGroupID").ToString
                             objDB.sqlExecute(SQL_Str, objCnn)
                             ' At level 2, MaterialID still points at products of the source shop.
                             ' Each one is re-pointed to the destination product with the same
@@ -212,6 +212,7 @@ Partial Public Class SynData
                 End If
             End If
         Next
+        Return True
     End Function
 #End Region
 End Class

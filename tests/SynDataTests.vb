@@ -1,0 +1,112 @@
+Imports System.Web.UI.WebControls
+
+' Shop-to-shop copies (SynData), run as the sync pages call them, with real list and text-box controls.
+Public Class SynDataTests
+    ' Shop 2 is the source; shops 3 and 4 share its type, 5 has another, 6 is deleted.
+    Private Shared Sub Seed(db As TestDatabase)
+        For Each sql As String In {
+            "INSERT INTO ProductLevel (ProductLevelID,ProductLevelName,IsShop,Deleted,ShopType,ProductLevelOrder) VALUES (1,'HQ',1,0,1,0),(2,'Main',1,0,1,1),(3,'Branch A',1,0,1,2),(4,'Branch B',1,0,1,3),(5,'Kiosk',1,0,2,4),(6,'Closed',1,1,1,5)",
+            "INSERT INTO ProductType (ProductTypeID,ComponentLevel) VALUES (1,1),(2,2)",
+            "INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductGroupName,ProductLevelID,ProductGroupActivate,ProductGroupOrdering) VALUES (1,'G1','Drinks',2,1,1),(2,'ABC','Food',2,1,2)",
+            "INSERT INTO ProductDept (ProductDeptID,ProductGroupID,ProductDeptCode,ProductDeptName,ProductDeptActivate,ProductDeptOrdering) VALUES (1,1,'D1','Coffee',1,1),(2,2,'D2','Rice',1,2)",
+            "INSERT INTO Products (ProductID,ProductDeptID,ProductCode,ProductName,ProductName1,ProductSet,TakeAway,HasServiceCharge,ProductActivate,ProductEnableDateTime) VALUES (1,1,'P1','Latte','Latte 1',1,1,1,1,'2024-01-15 10:00:00'),(2,2,'ABC1','Fried rice','Rice 1',1,0,0,1,NULL),(3,2,'SET','Set','Set 1',2,0,0,1,NULL)",
+            "INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,SaleMode,FromDate) VALUES (1,1,50,1,1,'2024-01-01'),(2,1,55,1,2,'2024-02-01'),(3,2,80,1,1,NULL)",
+            "INSERT INTO PComponentGroup (PGroupID,ProductID,StartDate,EndDate) VALUES (1,1,'2020-01-01','2020-12-31'),(2,1,'2021-01-01',NULL),(3,3,'2021-01-01',NULL)",
+            "INSERT INTO ProductComponent (PComponentID,PGroupID,ProductID,MaterialID,MaterialAmount) VALUES (1,1,1,100,1),(2,2,1,101,2),(3,3,3,1,1),(4,3,3,2,1)"}
+            db.Execute(sql)
+        Next
+    End Sub
+
+    ' A list control holding the given values, the ones in selected chosen.
+    Private Shared Function List(values As Integer(), Optional selected As Integer() = Nothing) As ListBox
+        Dim box As New ListBox
+        For Each v As Integer In values
+            box.Items.Add(New ListItem(v.ToString, v.ToString) With {.Selected = selected Is Nothing OrElse selected.Contains(v)})
+        Next
+        Return box
+    End Function
+
+    Private Shared Function Col(db As TestDatabase, sql As String) As String()
+        Return db.Query(sql).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray.Select(Function(x) If(TypeOf x Is Date, CDate(x).ToString("yyyy-MM-dd HH:mm"), x.ToString())))).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub J1_PickLists()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim sync As New SynData
+            Assert.Equal({"3", "4"}, sync.GetDestinationShop(2, db.Connection).AsEnumerable().Select(Function(r) r("ProductLevelID").ToString()).ToArray())
+            Assert.Equal({"2", "3", "4", "5"}, sync.GetDestinationShop(6, db.Connection).AsEnumerable().Select(Function(r) r("ProductLevelID").ToString()).ToArray())
+            Dim groups As DataTable = sync.GetExportProduct(4, 1, 2, 0, 0, 0, "", db.Connection)
+            Assert.Equal({"1|PG:Drinks", "2|PG:Food"}, groups.AsEnumerable().Select(Function(r) r("ProductID").ToString() & "|" & r("ProductName").ToString()).ToArray())
+            Dim depts As DataTable = sync.GetExportProduct(4, 2, 2, 0, 0, 0, "", db.Connection)
+            Assert.Equal({"9000001|PD:Coffee", "9000002|PD:Rice"}, depts.AsEnumerable().Select(Function(r) r("ProductID").ToString() & "|" & r("ProductName").ToString()).ToArray())
+            Dim products As DataTable = sync.GetExportProduct(1, 0, 2, 0, 2, 0, "", db.Connection)
+            Assert.Equal({"ABC1", "SET"}, products.AsEnumerable().Select(Function(r) r("ProductCode").ToString()).ToArray())
+            Assert.Empty(sync.GetExportProduct(1, 0, -1, -1, -1, 0, "", db.Connection).Rows)
+        End Using
+    End Sub
+    <Fact>
+    Public Sub J2_GroupsAndDepartments_AddUpdateDelete()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim sync As New SynData
+            Dim shops As ListBox = List({3, 4, 5}, {3, 4})
+            ' Group G1 and department D2 (whose group ABC goes along) into shops 3 and 4.
+            Assert.Equal("Success", sync.SynCategory(1, 2, List({1, 9000002}, {}), shops, db.Connection))
+            Dim tree As String = "select pg.ProductLevelID,pg.ProductGroupCode,pg.ProductGroupName,pd.ProductDeptCode from ProductGroup pg left join ProductDept pd on pd.ProductGroupID=pg.ProductGroupID and pd.Deleted=0 where pg.Deleted=0 and pg.ProductLevelID>2 order by 1,2"
+            Assert.Equal({"3|ABC|Food|D2", "3|G1|Drinks|", "4|ABC|Food|D2", "4|G1|Drinks|"}, Col(db, tree))
+            ' Update: new names, and D2 moves under G1, which has no department yet in the shops.
+            db.Execute("UPDATE ProductGroup SET ProductGroupName='Hot drinks', ProductGroupOrdering=7 WHERE ProductGroupID=1")
+            db.Execute("UPDATE ProductDept SET ProductGroupID=1, ProductDeptName='Rice bowls' WHERE ProductDeptID=2")
+            Assert.Equal("Success", sync.SynCategory(2, 2, List({1, 9000002}), shops, db.Connection))
+            Assert.Equal({"3|ABC|Food|", "3|G1|Hot drinks|D2", "4|ABC|Food|", "4|G1|Hot drinks|D2"}, Col(db, tree))
+            Assert.Equal({"Rice bowls", "Rice bowls"}, Col(db, "select ProductDeptName from ProductDept where ProductDeptID>2"))
+            ' Delete G1 everywhere: its departments and products go too.
+            Assert.Equal("Success", sync.SynCategory(3, 2, List({1}), shops, db.Connection))
+            Assert.Equal({"3|ABC|Food|", "4|ABC|Food|"}, Col(db, tree))
+            Assert.Equal({"1|1", "2|1", "3|1"}, Col(db, "select ProductID,Deleted from Products"))
+            Assert.Equal({"ABC"}, Col(db, "select ProductGroupCode from ProductGroup where Deleted=0 and ProductLevelID=2"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J3_RenameGroupAndDepartmentCodes()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim sync As New SynData
+            db.Execute("INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductGroupName,ProductLevelID) VALUES (10,'G1','Drinks',3),(11,'G1','Drinks',4)")
+            db.Execute("INSERT INTO ProductDept (ProductDeptID,ProductGroupID,ProductDeptCode,ProductDeptName) VALUES (10,10,'D1','Coffee')")
+            Dim codes = {New TextBox With {.Text = " G9 "}, New TextBox With {.Text = "D9"}, New TextBox With {.Enabled = False}}
+            Assert.True(sync.SynCategoryCode(2, List({1, 9000001}), codes(0), codes(1), codes(2), List({3, 4}, {3}), db.Connection))
+            Assert.Equal({"1|G9", "2|ABC", "10|G9", "11|G1"}, Col(db, "select ProductGroupID,ProductGroupCode from ProductGroup order by 1"))
+            Assert.Equal({"1|D9", "2|D2", "10|D9"}, Col(db, "select ProductDeptID,ProductDeptCode from ProductDept order by 1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J4_CopyProducts_WithPricesAndRecipes()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim sync As New SynData
+            Assert.Equal("Success", sync.SynCopyProduct(2, List({1, 3}), List({3, 4}), db.Connection))
+            Dim copies As String = "select pg.ProductLevelID,p.ProductCode,p.ProductName,pd.ProductDeptCode,pg.ProductGroupCode from Products p join ProductDept pd on pd.ProductDeptID=p.ProductDeptID join ProductGroup pg on pg.ProductGroupID=pd.ProductGroupID where pg.ProductLevelID>2 order by 1,2"
+            Assert.Equal({"3|P1|Latte|D1|G1", "3|SET|Set|D2|ABC", "4|P1|Latte|D1|G1", "4|SET|Set|D2|ABC"}, Col(db, copies))
+            Assert.Equal({"50.0000|1", "55.0000|2", "50.0000|1", "55.0000|2"}, Col(db, "select ProductPrice,SaleMode from ProductPrice where ProductID>3 order by ProductID,SaleMode"))
+            ' Both recipe groups of Latte; the set's material P1 now points at each shop's own Latte.
+            Assert.Equal({"4|0|100", "4|1|101", "6|0|100", "6|1|101"}, Col(db, "select c.ProductID,g.EndDate is null,c.MaterialID from ProductComponent c join PComponentGroup g on g.PGroupID=c.PGroupID and g.ProductID=c.ProductID where c.ProductID in (4,6) order by 1,2"))
+            Assert.Equal({"P1|4", "ABC1|2"}, Col(db, "select m.ProductCode,mg.ProductLevelID from ProductComponent c join Products m on m.ProductID=c.MaterialID join ProductDept md on md.ProductDeptID=m.ProductDeptID join ProductGroup mg on mg.ProductGroupID=md.ProductGroupID where c.ProductID=7 order by c.PComponentID"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J5_DeleteProducts()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim sync As New SynData
+            sync.SynCopyProduct(2, List({1, 2}), List({3, 4}), db.Connection)
+            Assert.True(sync.SynDelProduct(2, List({1, 2}), List({3, 4}, {3}), db.Connection))
+            Assert.Equal({"1|1", "2|1", "3|0", "4|1", "5|1", "6|0", "7|0"}, Col(db, "select ProductID,Deleted from Products order by 1"))
+        End Using
+    End Sub
+End Class
