@@ -8,6 +8,10 @@ Partial Public Class SynData
     Private Shared Function SqlText(ByVal value As Object) As String
         Return MySql.Data.MySqlClient.MySqlHelper.EscapeString(CStr(value))
     End Function
+    ' A datetime value as a quoted SQL literal, or NULL.
+    Private Shared Function SqlDate(ByVal value As Object) As String
+        Return If(IsDBNull(value), "NULL", "'" & CDate(value).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "'")
+    End Function
 #Region "Synchronize ProductInfo"
 
     ''' <summary>
@@ -122,7 +126,7 @@ Partial Public Class SynData
                                     If Not IsDBNull(dtProductPrice.Rows(k)("PriceRemark")) Then
                                         sRemark = "'" & SqlText(dtProductPrice.Rows(k)("PriceRemark")) & "'"
                                     End If
-                                    objDB.sqlExecute("insert into ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,PriceRemark) values (" & iPriceID.ToString & "," & dtProducts.Rows(0)("ProductID").ToString & "," & dtProductPrice.Rows(k)("ProductPrice").ToString & "," & dtProductPrice.Rows(k)("MainPrice").ToString & "," & sRemark & ")", objCnn)
+                                    objDB.sqlExecute("insert into ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,PriceRemark,SaleMode,PrepaidPrice,FromDate,ToDate) values (" & iPriceID.ToString & "," & dtProducts.Rows(0)("ProductID").ToString & "," & dtProductPrice.Rows(k)("ProductPrice").ToString & "," & dtProductPrice.Rows(k)("MainPrice").ToString & "," & sRemark & "," & dtProductPrice.Rows(k)("SaleMode").ToString & "," & dtProductPrice.Rows(k)("PrepaidPrice").ToString & "," & SqlDate(dtProductPrice.Rows(k)("FromDate")) & "," & SqlDate(dtProductPrice.Rows(k)("ToDate")) & ")", objCnn)
 
                                 Next
                                 ' Price changes do not go through the UPDATE above, so UpdateDate
@@ -134,7 +138,7 @@ Partial Public Class SynData
 
                                 ' Only components in the source's open group (EndDate NULL) are
                                 ' copied.
-                                dtComponent = objDB.List("select * from PComponentGroup a, ProductComponent b WHERE a.PGroupID=b.PGroupID AND a.EndDate is NULL AND a.ProductID=b.ProductID AND a.ProductID=" & dtSelectedProduct.Rows(0)("ProductID").ToString, objCnn)
+                                dtComponent = objDB.List("select * from PComponentGroup a, ProductComponent b WHERE a.PGroupID=b.PGroupID AND a.SaleMode=b.SaleMode AND a.EndDate is NULL AND a.ProductID=b.ProductID AND a.ProductID=" & dtSelectedProduct.Rows(0)("ProductID").ToString, objCnn)
 
                                 ' Removes the destination's components in every group, not only
                                 ' the open one.
@@ -157,7 +161,7 @@ Partial Public Class SynData
                                     iMaxComponentID = iMaxComponentID + 1
                                     ' Copies the source row's material columns while giving it a
                                     ' new ID and the destination's group and product.
-                                    objDB.sqlExecute("insert into ProductComponent (pcomponentid,PGroupID,ProductID,MaterialID,MaterialAmount,UnitSmallID,ShowOnOrder,DataType) select " & iMaxComponentID.ToString & "," & iComponentGroupID.ToString & "," & dtProducts.Rows(0)("ProductID").ToString & ",MaterialID,MaterialAmount,UnitSmallID,ShowOnOrder,DataType from ProductComponent where PComponentID=" & dtComponent.Rows(k)("PcomponentID").ToString, objCnn)
+                                    objDB.sqlExecute("insert into ProductComponent (pcomponentid,PGroupID,ProductID,MaterialID,MaterialAmount,UnitSmallID,ShowOnOrder,DataType,SaleMode,Ordering,FlexibleProductIncludePrice,FlexibleProductPrice) select " & iMaxComponentID.ToString & "," & iComponentGroupID.ToString & "," & dtProducts.Rows(0)("ProductID").ToString & ",MaterialID,MaterialAmount,UnitSmallID,ShowOnOrder,DataType,SaleMode,Ordering,FlexibleProductIncludePrice,FlexibleProductPrice from ProductComponent where PComponentID=" & dtComponent.Rows(k)("PcomponentID").ToString, objCnn)
                                 Next
                                 ' At component level 2 the materials are products, and the copied
                                 ' MaterialIDs point at source-level products. Each one is remapped

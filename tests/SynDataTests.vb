@@ -109,4 +109,23 @@ Public Class SynDataTests
             Assert.Equal({"1|1", "2|1", "3|0", "4|1", "5|1", "6|0", "7|0"}, Col(db, "select ProductID,Deleted from Products order by 1"))
         End Using
     End Sub
+    <Fact>
+    Public Sub J6_PushProductDetails()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim sync As New SynData
+            sync.SynCopyProduct(2, List({1, 2, 3}), List({3}), db.Connection) ' shop 3 gets 4=P1, 5=ABC1, 6=SET
+            db.Execute("UPDATE Products SET ProductName='Latte L', ProductDeptID=2, DiscountAllow=1, ProductExpireDateTime='2030-05-06 00:00:00' WHERE ProductID=1")
+            db.Execute("UPDATE ProductPrice SET ProductPrice=ProductPrice+10, PrepaidPrice=3, ToDate='2025-01-01' WHERE ProductID=1")
+            db.Execute("INSERT INTO PComponentGroup (PGroupID,ProductID,SaleMode,StartDate) VALUES (2,1,2,'2021-01-01')")
+            db.Execute("INSERT INTO ProductComponent (PGroupID,ProductID,SaleMode,MaterialID,MaterialAmount,Ordering,FlexibleProductPrice) VALUES (2,1,2,102,1,4,9)")
+            Assert.True(sync.SynProductInfo(2, List({1, 3}), List({0, 1, 2, 3, 4}), List({3, 4}, {3}), db.Connection))
+            Assert.Equal({"4|Latte L|D2|1|2030-05-06 00:00", "5|Fried rice|D2|0|", "6|Set|D2|0|"}, Col(db, "select p.ProductID,p.ProductName,pd.ProductDeptCode,p.DiscountAllow,p.ProductExpireDateTime from Products p join ProductDept pd on pd.ProductDeptID=p.ProductDeptID where p.ProductID>3"))
+            ' Each price keeps its sale mode, prepaid price and dates.
+            Assert.Equal({"60.0000|1|3.0000|2024-01-01 00:00|2025-01-01 00:00", "65.0000|2|3.0000|2024-02-01 00:00|2025-01-01 00:00"}, Col(db, "select ProductPrice,SaleMode,PrepaidPrice,FromDate,ToDate from ProductPrice where ProductID=4 order by SaleMode"))
+            ' The open recipe, one row a component, with its sale mode and order; the set's materials point into shop 3.
+            Assert.Equal({"101|1|0|0.0000", "102|2|4|9.0000"}, Col(db, "select c.MaterialID,c.SaleMode,c.Ordering,c.FlexibleProductPrice from ProductComponent c join PComponentGroup g on g.PGroupID=c.PGroupID and g.EndDate is null where c.ProductID=4 group by c.PComponentID order by 1"))
+            Assert.Equal({"4", "5"}, Col(db, "select MaterialID from ProductComponent where ProductID=6 order by 1"))
+        End Using
+    End Sub
 End Class
