@@ -32,9 +32,9 @@ Partial Public Class SynData
                     ' quoted MySQL literal, e.g. O'K\1 becomes 'O''K\\1'.
                     AllArray = AllArray + ",'" + Replace(Replace(dtAll.Rows(j)("ProductCode"), "\", "\\"), "'", "''") + "'"
                 Next
-                ' The leading 0 keeps the IN list valid SQL when the main shop has no live
+                ' The leading '' keeps the IN list valid SQL when the main shop has no live
                 ' products.
-                AllArray = "0" + AllArray
+                AllArray = "''" + AllArray
 
                 SelectCol = AllArray
 
@@ -80,7 +80,7 @@ Partial Public Class SynData
                 For j = 0 To dtAll.Rows.Count - 1
                     AllArray = AllArray + ",'" + Replace(Replace(dtAll.Rows(j)("ProductCode"), "\", "\\"), "'", "''") + "'"
                 Next
-                AllArray = "0" + AllArray
+                AllArray = "''" + AllArray
 
                 ' Main-shop products whose code is missing in the destination are copied one
                 ' at a time with their department, group and type columns.

@@ -179,9 +179,9 @@ Partial Public Class SynData
         Dim DTProductGroup As DataTable
         SQLCommand = ""
         For i = 0 To tmpDatatable2.Rows.Count - 1
-            ' The parent is found by group code in the destination. Because of the join with
-            ' ProductDept, a group is found only if it already has an active department.
-            DTProductGroup = objDB.List("select pg.ProductGroupID from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pd.Deleted=0 And pg.ProductLevelID=" & DestinationShopID.ToString() & " AND pg.ProductGroupCode='" & Replace(tmpDatatable2.Rows(i)("ProductGroupCode"), "'", "''") & "'", objCnn)
+            ' The parent is the live group with the same code in the destination, with or
+            ' without departments.
+            DTProductGroup = objDB.List("select pg.ProductGroupID from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestinationShopID.ToString() & " AND pg.ProductGroupCode='" & Replace(tmpDatatable2.Rows(i)("ProductGroupCode"), "'", "''") & "'", objCnn)
             ' A department whose group cannot be found is skipped and uses up no id.
             If DTProductGroup.Rows.Count > 0 Then
                 tmpSQL = SQLCommand & "(" & j.ToString() & "," & DTProductGroup.Rows(0)("ProductGroupID").ToString & ",'" & Replace(tmpDatatable2.Rows(i)("ProductDeptCode"), "'", "''") & "'" & _
@@ -218,9 +218,8 @@ Partial Public Class SynData
             tmpDTProductGroupCode = objDB.List("select pg.ProductGroupCode from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pg.Deleted=0 And pg.ProductLevelID=" & ShopID.ToString() & " And ProductDeptCode='" & Replace(SourceDatatable.Rows(i)("ProductDeptCode"), "'", "''") & "'", objCnn)
             'Find ProductGroupID where ProductGroupCode=ProductGroupCode(Sourceshop) and LevelID=DestinationShopID
             If tmpDTProductGroupCode.Rows.Count > 0 Then
-                ' This uses the same join as the insert step, so the group needs at least one
-                ' department to be found.
-                tmpProductGroupID = objDB.List("select pg.ProductGroupID from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pg.Deleted=0 And pg.ProductLevelID=" & DestinationShopID.ToString() & " AND pg.ProductGroupCode='" & Replace(tmpDTProductGroupCode.Rows(0)("ProductGroupCode"), "'", "''") & "'", objCnn)
+                ' The live same-code group of the destination, with or without departments.
+                tmpProductGroupID = objDB.List("select pg.ProductGroupID from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestinationShopID.ToString() & " AND pg.ProductGroupCode='" & Replace(tmpDTProductGroupCode.Rows(0)("ProductGroupCode"), "'", "''") & "'", objCnn)
                 If tmpProductGroupID.Rows.Count > 0 Then
                     'Update ProductGroupID From Destinationshop
                     SQLCmd = ",ProductGroupID=" & tmpProductGroupID.Rows(0)("ProductGroupID").ToString()

@@ -128,4 +128,45 @@ Public Class SynDataTests
             Assert.Equal({"4", "5"}, Col(db, "select MaterialID from ProductComponent where ProductID=6 order by 1"))
         End Using
     End Sub
+    <Fact>
+    Public Sub J7_RenameProductCodes_OnlyWhereNewCodeIsFree()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim sync As New SynData
+            sync.SynCopyProduct(2, List({1, 2}), List({3, 4}), db.Connection) ' 4=P1, 5=ABC1 in shop 3; 6, 7 in shop 4
+            ' SET is taken in shop 2, so ABC1 keeps its code there.
+            Dim codes = {New TextBox With {.Text = " P9 "}, New TextBox With {.Text = "SET"}, New TextBox With {.Enabled = False}}
+            Assert.True(sync.SynProductCode(2, List({1, 2}), codes(0), codes(1), codes(2), List({3, 4}, {3}), db.Connection))
+            Assert.Equal({"1|P9", "2|ABC1", "3|SET", "4|P9", "5|SET", "6|P1", "7|ABC1"}, Col(db, "select ProductID,ProductCode from Products order by 1"))
+        End Using
+    End Sub
+    <Fact>
+    Public Sub J8_MirrorWholeShop()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim sync As New SynData
+            db.Execute("INSERT INTO ProductDept (ProductDeptID,ProductGroupID,ProductDeptCode,ProductDeptName,PocketPCDeptAvailable) VALUES (3,1,'D3','Tea',1),(9,9,'XD','Old dept',0)")
+            db.Execute("INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductGroupName,ProductLevelID) VALUES (9,'X','Old',3)")
+            db.Execute("INSERT INTO Products (ProductID,ProductDeptID,ProductCode,ProductName,ProductSet,TakeAway) VALUES (8,1,'TW:P1','Latte (TW)',1,1),(9,9,'OLD','Old one',1,0)")
+            Dim picked As New ListBox, destList As New ListBox
+            Dim run = Function() sync.SynProductAll(picked, destList, List({0, 1, 2, 3, 4}, {0, 1}), 2, List({3, 4}), db.Connection)
+            Assert.Equal("Success", run())
+            Dim tree As String = "select pg.ProductLevelID,pg.ProductGroupCode,pd.ProductDeptCode,pd.PocketPCDeptAvailable,p.ProductCode,p.ProductName from ProductGroup pg join ProductDept pd on pd.ProductGroupID=pg.ProductGroupID and pd.Deleted=0 left join Products p on p.ProductDeptID=pd.ProductDeptID and p.Deleted=0 where pg.Deleted=0 and pg.ProductLevelID=4 order by 2,3,5"
+            Assert.Equal({"4|ABC|D2|0|ABC1|Fried rice", "4|ABC|D2|0|SET|Set", "4|G1|D1|0|P1|Latte", "4|G1|D1|0|TW:P1|Latte (TW)", "4|G1|D3|1||"}, Col(db, tree))
+            Assert.Equal({"ABC1", "P1", "SET", "TW:P1"}, Col(db, "select p.ProductCode from Products p join ProductDept pd on pd.ProductDeptID=p.ProductDeptID join ProductGroup pg on pg.ProductGroupID=pd.ProductGroupID where p.Deleted=0 and pg.ProductLevelID=3 order by 1"))
+            Assert.Equal({"1"}, Col(db, "select Deleted from Products where ProductID=9"))
+            ' The take-away copy points at its shop's own product; the caller's lists are left bound to the last shop.
+            Assert.Equal(2, db.Query("select * from Products t join Products p on p.ProductID=t.TakeAway and p.ProductCode='P1' where t.ProductCode='TW:P1' and t.ProductID>9 and p.ProductID>9").Rows.Count)
+            Assert.Equal({"3"}, picked.Items.Cast(Of ListItem).Select(Function(i) i.Value).ToArray())
+            Assert.Equal("4", destList.SelectedValue)
+            ' Second run: D2 moves under a new group G3, and a new name and price reach the shops.
+            db.Execute("INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductGroupName,ProductLevelID) VALUES (3,'G3','Meals',2)")
+            db.Execute("UPDATE ProductDept SET ProductGroupID=3 WHERE ProductDeptID=2")
+            db.Execute("UPDATE Products SET ProductName='Nasi' WHERE ProductID=2")
+            db.Execute("UPDATE ProductPrice SET ProductPrice=85 WHERE ProductID=2")
+            Assert.Equal("Success", run())
+            Assert.Equal({"4|ABC|||", "4|G1|D1|P1|Latte", "4|G1|D1|TW:P1|Latte (TW)", "4|G1|D3||", "4|G3|D2|ABC1|Nasi", "4|G3|D2|SET|Set"}, Col(db, "select pg.ProductLevelID,pg.ProductGroupCode,pd.ProductDeptCode,p.ProductCode,p.ProductName from ProductGroup pg left join ProductDept pd on pd.ProductGroupID=pg.ProductGroupID and pd.Deleted=0 left join Products p on p.ProductDeptID=pd.ProductDeptID and p.Deleted=0 where pg.Deleted=0 and pg.ProductLevelID=4 order by 2,3,4"))
+            Assert.Equal({"85.0000", "85.0000"}, Col(db, "select pp.ProductPrice from ProductPrice pp join Products p on p.ProductID=pp.ProductID where p.ProductCode='ABC1' and p.ProductID>9"))
+        End Using
+    End Sub
 End Class
