@@ -156,7 +156,7 @@ Public Class SynDataTests
             Assert.Equal({"ABC1", "P1", "SET", "TW:P1"}, Col(db, "select p.ProductCode from Products p join ProductDept pd on pd.ProductDeptID=p.ProductDeptID join ProductGroup pg on pg.ProductGroupID=pd.ProductGroupID where p.Deleted=0 and pg.ProductLevelID=3 order by 1"))
             Assert.Equal({"1"}, Col(db, "select Deleted from Products where ProductID=9"))
             ' The take-away copy points at its shop's own product; the caller's lists are left bound to the last shop.
-            Assert.Equal(2, db.Query("select * from Products t join Products p on p.ProductID=t.TakeAway and p.ProductCode='P1' where t.ProductCode='TW:P1' and t.ProductID>9 and p.ProductID>9").Rows.Count)
+            Assert.Equal(2, db.Query("select * from Products t join Products p on p.ProductID=t.TakeAway and p.ProductCode='P1' where t.ProductCode='TW:P1' and t.ProductID>9 and p.ProductDeptID=t.ProductDeptID").Rows.Count)
             Assert.Equal({"3"}, picked.Items.Cast(Of ListItem).Select(Function(i) i.Value).ToArray())
             Assert.Equal("4", destList.SelectedValue)
             ' Second run: D2 moves under a new group G3, and a new name and price reach the shops.
@@ -167,6 +167,26 @@ Public Class SynDataTests
             Assert.Equal("Success", run())
             Assert.Equal({"4|ABC|||", "4|G1|D1|P1|Latte", "4|G1|D1|TW:P1|Latte (TW)", "4|G1|D3||", "4|G3|D2|ABC1|Nasi", "4|G3|D2|SET|Set"}, Col(db, "select pg.ProductLevelID,pg.ProductGroupCode,pd.ProductDeptCode,p.ProductCode,p.ProductName from ProductGroup pg left join ProductDept pd on pd.ProductGroupID=pg.ProductGroupID and pd.Deleted=0 left join Products p on p.ProductDeptID=pd.ProductDeptID and p.Deleted=0 where pg.Deleted=0 and pg.ProductLevelID=4 order by 2,3,4"))
             Assert.Equal({"85.0000", "85.0000"}, Col(db, "select pp.ProductPrice from ProductPrice pp join Products p on p.ProductID=pp.ProductID where p.ProductCode='ABC1' and p.ProductID>9"))
+        End Using
+    End Sub
+    <Fact>
+    Public Sub J9_PromotionListAndCopy()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim sync As New SynData
+            sync.SynCopyProduct(2, List({1, 2, 3}), List({3, 4}), db.Connection) ' shop 3: 4, 5, 6; shop 4: 7, 8, 9
+            db.Execute("INSERT INTO PromotionPriceGroup (PriceGroupID,PromotionPriceName,Activated,AmountType,PriceToDate) VALUES (1,'Happy hour',1,0,NULL),(2,'Expired',1,0,'2020-01-01'),(3,'Off',0,0,NULL)")
+            db.Execute("INSERT INTO PromotionProducts VALUES (1,1,5,0,0),(1,2,0,10,1),(2,1,1,0,0),(1,6,9,9,0)")
+            db.Execute("INSERT INTO PromotionDiscount (PriceGroupID,ProductID) VALUES (1,3),(1,5)")
+            db.Execute("INSERT INTO PromotionBonusProduct (PriceGroupID,ProductID) VALUES (1,2)")
+            ' Only the live, unexpired group: two listed products, two not in its discount list.
+            Assert.Equal({"2|1|Happy hour|2"}, sync.ShopPromotionList(2, db.Connection).AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
+            Assert.Empty(sync.ShopPromotionList(99, db.Connection).Rows)
+            Assert.Equal("Success", sync.SynPromotion(2, List({1, 2}, {1}), List({3, 4, 5}, {3, 4}), db.Connection))
+            Assert.Equal({"1|1|5.00|0", "1|2|10.00|1", "1|4|5.00|0", "1|5|10.00|1", "1|7|5.00|0", "1|8|10.00|1", "2|1|1.00|0"}, Col(db, "select PriceGroupID,ProductID,DiscountAmount+DiscountPercent,AmountOrPercent from PromotionProducts order by 1,2"))
+            Assert.Equal({"1|3", "1|6", "1|9"}, Col(db, "select PriceGroupID,ProductID from PromotionDiscount order by 2"))
+            Assert.Equal({"1|2", "1|5", "1|8"}, Col(db, "select PriceGroupID,ProductID from PromotionBonusProduct order by 2"))
+            Assert.Single(db.Query("select * from PromotionPriceGroup where UpdateDate is not null").Rows)
         End Using
     End Sub
 End Class
