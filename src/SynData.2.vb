@@ -129,7 +129,7 @@ Partial Public Class SynData
                      ' that column.
                      If Not IsDBNull(Productdb.Rows(b).Item(TW.Rows(i)("Field"))) Then
                         If TW.Rows(i)("Type").IndexOf("datetime") >= 0 Then
-                           NewValue = "'" + Productdb.Rows(b).Item(TW.Rows(i)("Field")) + "'"
+                           NewValue = "'" + CDate(Productdb.Rows(b).Item(TW.Rows(i)("Field"))).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) + "'"
                         ElseIf TW.Rows(i)("Type").IndexOf("tinyint(1)") >= 0 Then
                            If Productdb.Rows(b).Item(TW.Rows(i)("Field")) = 1 Then
                               NewValue = "1"

@@ -189,4 +189,27 @@ Public Class SynDataTests
             Assert.Single(db.Query("select * from PromotionPriceGroup where UpdateDate is not null").Rows)
         End Using
     End Sub
+    <Fact>
+    Public Sub J10_TakeAwayCopies_CreateThenUpdate()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim sync As New SynData
+            db.Execute("UPDATE Products SET TakeAway=1 WHERE ProductID=3")
+            db.Execute("UPDATE Property SET SynTakeAwayServiceCharge=1")
+            Assert.Equal("Success", sync.SynTakeAway(List({2, 3}, {2}), 0, db.Connection))
+            Dim copies As String = "select pg.ProductGroupCode,pg.ProductGroupName,pg.ProductGroupTakeAway,pd.ProductDeptCode,pd.ProductDeptName,p.ProductCode,p.ProductName,p.HasServiceCharge,p.ProductEnableDateTime,p.TakeAway,p.Deleted from Products p join ProductDept pd on pd.ProductDeptID=p.ProductDeptID join ProductGroup pg on pg.ProductGroupID=pd.ProductGroupID where p.ProductCode like 'TW:%' order by p.ProductCode"
+            Assert.Equal({"TW:G1|Drinks (TW)|1|TW:D1|Coffee (TW)|TW:P1|Latte (TW)|1|2024-01-15 10:00|1|0", "TW:ABC|Food (TW)|1|TW:D2|Rice (TW)|TW:SET|Set (TW)|0||3|0"}, Col(db, copies))
+            Assert.Equal({"50.0000|1", "55.0000|2"}, Col(db, "select ProductPrice,SaleMode from ProductPrice where ProductID=4"))
+            ' Latte's two recipe groups; the set's P1 points at TW:P1, ABC1 (no copy) stays.
+            Assert.Equal({"4|100", "4|101", "5|2", "5|4"}, Col(db, "select c.ProductID,c.MaterialID from ProductComponent c join PComponentGroup g on g.PGroupID=c.PGroupID and g.ProductID=c.ProductID where c.ProductID>3 order by 1,2"))
+            ' Second run: a prefix label, a renamed source, and the set no longer take-away.
+            db.Execute("INSERT INTO ProgramPropertyValue (ProgramTypeID,PropertyID,KeyID,PropertyValue,PropertyTextValue) VALUES (1,16,1,2,'TA ')")
+            db.Execute("UPDATE Products SET ProductName='Mocha', ProductEnableDateTime='2024-03-02 08:30:00', DiscountAllow=1 WHERE ProductID=1")
+            db.Execute("UPDATE Products SET TakeAway=0 WHERE ProductID=3")
+            Assert.Equal("Success", sync.SynTakeAway(List({2}), 1, db.Connection))
+            Assert.Equal({"TW:G1|TA Drinks|1|TW:D1|TA Coffee|TW:P1|TA Mocha|1|2024-03-02 08:30|1|0", "TW:ABC|Food (TW)|1|TW:D2|Rice (TW)|TW:SET|Set (TW)|0||3|1"}, Col(db, copies))
+            Assert.Equal({"1"}, Col(db, "select DiscountAllow from Products where ProductID=4"))
+            Assert.Equal({"TW:ABC|1", "TW:D2|1"}, Col(db, "select ProductGroupCode,Deleted from ProductGroup where ProductGroupCode='TW:ABC' union all select ProductDeptCode,Deleted from ProductDept where ProductDeptCode='TW:D2'"))
+        End Using
+    End Sub
 End Class
