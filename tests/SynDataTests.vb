@@ -37,6 +37,10 @@ Public Class SynDataTests
             Dim sync As New SynData
             Assert.Equal({"3", "4"}, sync.GetDestinationShop(2, db.Connection).AsEnumerable().Select(Function(r) r("ProductLevelID").ToString()).ToArray())
             Assert.Equal({"2", "3", "4", "5"}, sync.GetDestinationShop(6, db.Connection).AsEnumerable().Select(Function(r) r("ProductLevelID").ToString()).ToArray())
+            ' Multi-branch: only shops linked to the source's master shop.
+            db.Execute("UPDATE Property SET MultiBranch=1")
+            db.Execute("UPDATE ProductLevel SET MasterShopLink=9 WHERE ProductLevelID=4")
+            Assert.Equal({"3"}, sync.GetDestinationShop(2, db.Connection).AsEnumerable().Select(Function(r) r("ProductLevelID").ToString()).ToArray())
             Dim groups As DataTable = sync.GetExportProduct(4, 1, 2, 0, 0, 0, "", db.Connection)
             Assert.Equal({"1|PG:Drinks", "2|PG:Food"}, groups.AsEnumerable().Select(Function(r) r("ProductID").ToString() & "|" & r("ProductName").ToString()).ToArray())
             Dim depts As DataTable = sync.GetExportProduct(4, 2, 2, 0, 0, 0, "", db.Connection)
@@ -210,6 +214,23 @@ Public Class SynDataTests
             Assert.Equal({"TW:G1|TA Drinks|1|TW:D1|TA Coffee|TW:P1|TA Mocha|1|2024-03-02 08:30|1|0", "TW:ABC|Food (TW)|1|TW:D2|Rice (TW)|TW:SET|Set (TW)|0||3|1"}, Col(db, copies))
             Assert.Equal({"1"}, Col(db, "select DiscountAllow from Products where ProductID=4"))
             Assert.Equal({"TW:ABC|1", "TW:D2|1"}, Col(db, "select ProductGroupCode,Deleted from ProductGroup where ProductGroupCode='TW:ABC' union all select ProductDeptCode,Deleted from ProductDept where ProductDeptCode='TW:D2'"))
+        End Using
+    End Sub
+    <Fact>
+    Public Sub UnknownIDs_ChangeNothing()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim sync As New SynData
+            Dim shops As ListBox = List({3, 4}), unknown As ListBox = List({99, 9000099, 98})
+            Dim everything As String = "select (select group_concat(concat_ws(',',ProductID,ProductCode,ProductName,ProductDeptID,Deleted)) from Products),(select count(*) from ProductGroup),(select count(*) from ProductDept),(select count(*) from ProductPrice),(select count(*) from ProductComponent)"
+            Dim before As String() = Col(db, everything)
+            Assert.Equal("Success", sync.SynCategory(1, 2, unknown, shops, db.Connection))
+            Assert.Equal("Success", sync.SynCopyProduct(2, unknown, shops, db.Connection))
+            Assert.True(sync.SynDelProduct(2, unknown, shops, db.Connection))
+            Assert.True(sync.SynProductInfo(2, unknown, List({0, 1, 2, 3, 4}), shops, db.Connection))
+            Dim code As New TextBox With {.Text = "NEW"}
+            Assert.True(sync.SynProductCode(2, unknown, code, code, code, shops, db.Connection))
+            Assert.Equal(before, Col(db, everything))
         End Using
     End Sub
 End Class
