@@ -15,6 +15,7 @@ CREATE TABLE ProductLevel (
   DatabaseName varchar(255) NOT NULL DEFAULT '',
   IPAddress varchar(50) NOT NULL DEFAULT '',
   ShowInReport tinyint NOT NULL DEFAULT 0,
+  ShopType int NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductLevelID)
 ) ENGINE=InnoDB;
 
@@ -28,6 +29,9 @@ CREATE TABLE ProductGroup (
   UpdateDate datetime NULL,
   ProductGroupOrdering int NOT NULL DEFAULT 0,
   ProductGroupActivate tinyint NOT NULL DEFAULT 1,
+  ProductGroupTakeAway tinyint NOT NULL DEFAULT 0,
+  PrintDeptForSession tinyint NOT NULL DEFAULT 0,
+  PocketPCAvailable tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductGroupID)
 ) ENGINE=InnoDB;
 
@@ -121,6 +125,7 @@ CREATE TABLE Property (
   SystemEditionID int NOT NULL DEFAULT 0,
   MultiBranch int NOT NULL DEFAULT 0,
   YearSetting int NOT NULL DEFAULT 0,
+  SynTakeAwayServiceCharge tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (ID)
 ) ENGINE=InnoDB;
 
@@ -305,6 +310,20 @@ CREATE TABLE Products (
   Deleted tinyint NOT NULL DEFAULT 0,
   UpdateDate datetime NULL,
   ProductName1 varchar(255) NOT NULL DEFAULT '',
+  ProductPocketName varchar(255) NULL,
+  TakeAway int NOT NULL DEFAULT 0,
+  ProductExpireDateTime datetime NULL,
+  ProductEnableDateTime datetime NULL,
+  ProductPictureClient varchar(255) NULL,
+  DiscountAllow tinyint NOT NULL DEFAULT 0,
+  ZeroPriceAllow tinyint NOT NULL DEFAULT 0,
+  DurationTime int NOT NULL DEFAULT 0,
+  RequireAddAmountForProduct tinyint NOT NULL DEFAULT 0,
+  PrintFlexibleProductFromItsOwnPrinter tinyint NOT NULL DEFAULT 0,
+  FlexibleProductIncludePrice tinyint NOT NULL DEFAULT 0,
+  CanReturnProduct tinyint NOT NULL DEFAULT 0,
+  DisplayAtCheckerSystem tinyint NOT NULL DEFAULT 0,
+  InsertDate datetime NULL,
   PRIMARY KEY (ProductID)
 ) ENGINE=InnoDB;
 
@@ -342,6 +361,10 @@ CREATE TABLE ProductDept (
   ProductDeptOrdering int NOT NULL DEFAULT 0,
   ProductDeptActivate tinyint NOT NULL DEFAULT 1,
   Deleted tinyint NOT NULL DEFAULT 0,
+  ProductDeptTakeAway tinyint NOT NULL DEFAULT 0,
+  PrintProductForSession tinyint NOT NULL DEFAULT 0,
+  PrintReceiptGroupingDept tinyint NOT NULL DEFAULT 0,
+  PocketPCDeptAvailable tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductDeptID)
 ) ENGINE=InnoDB;
 
@@ -488,6 +511,8 @@ CREATE TABLE ProductComponent (
   Ordering int NOT NULL DEFAULT 0,
   FlexibleProductIncludePrice tinyint NOT NULL DEFAULT 0,
   FlexibleProductPrice decimal(18,4) NOT NULL DEFAULT 0,
+  PComponentID int NOT NULL AUTO_INCREMENT,
+  DataType int NOT NULL DEFAULT 0,
   PRIMARY KEY (PGroupID, ProductID, SaleMode, MaterialID)
 ) ENGINE=InnoDB;
 
@@ -856,6 +881,9 @@ CREATE TABLE PromotionDiscount (
 CREATE TABLE PromotionProducts (
   PriceGroupID int NOT NULL,
   ProductID int NOT NULL,
+  DiscountAmount decimal(18,2) NOT NULL DEFAULT 0,
+  DiscountPercent decimal(18,2) NOT NULL DEFAULT 0,
+  AmountOrPercent tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (PriceGroupID, ProductID)
 ) ENGINE=InnoDB;
 
@@ -1075,6 +1103,11 @@ CREATE TABLE ReceiptHeaderFooterDescription (
 CREATE TABLE PromotionPriceGroup (
   PriceGroupID int NOT NULL,
   Deleted tinyint NOT NULL DEFAULT 0,
+  PromotionPriceName varchar(255) NOT NULL DEFAULT '',
+  Activated tinyint NOT NULL DEFAULT 0,
+  AmountType int NOT NULL DEFAULT 0,
+  PriceToDate datetime NULL,
+  UpdateDate datetime NULL,
   PRIMARY KEY (PriceGroupID)
 ) ENGINE=InnoDB;
 
@@ -1338,3 +1371,4 @@ CREATE TABLE ExpenseProduct (
   PMProductGroupCode varchar(50) NOT NULL,
   PRIMARY KEY (PMGroupID, PMProductGroupCode)
 ) ENGINE=InnoDB;
+-- Area H
