@@ -513,7 +513,8 @@ CREATE TABLE ProductComponent (
   FlexibleProductPrice decimal(18,4) NOT NULL DEFAULT 0,
   PComponentID int NOT NULL AUTO_INCREMENT,
   DataType int NOT NULL DEFAULT 0,
-  PRIMARY KEY (PGroupID, ProductID, SaleMode, MaterialID)
+  PRIMARY KEY (PGroupID, ProductID, SaleMode, MaterialID),
+  KEY (PComponentID)
 ) ENGINE=InnoDB;
 
 CREATE TABLE ProductComponentOverwrite (
