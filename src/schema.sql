@@ -349,7 +349,22 @@ CREATE TABLE ProductShopOverwrite (
   SaleMode5 tinyint NOT NULL DEFAULT 1,
   Deleted tinyint NOT NULL DEFAULT 0,
   UpdateDate datetime NULL,
-  ShopID int NOT NULL,
+  ShopID int NOT NULL DEFAULT 0,
+  ProductName1 varchar(255) NOT NULL DEFAULT '',
+  ProductPocketName varchar(255) NULL,
+  TakeAway int NOT NULL DEFAULT 0,
+  ProductExpireDateTime datetime NULL,
+  ProductEnableDateTime datetime NULL,
+  ProductPictureClient varchar(255) NULL,
+  DiscountAllow tinyint NOT NULL DEFAULT 0,
+  ZeroPriceAllow tinyint NOT NULL DEFAULT 0,
+  DurationTime int NOT NULL DEFAULT 0,
+  RequireAddAmountForProduct tinyint NOT NULL DEFAULT 0,
+  PrintFlexibleProductFromItsOwnPrinter tinyint NOT NULL DEFAULT 0,
+  FlexibleProductIncludePrice tinyint NOT NULL DEFAULT 0,
+  CanReturnProduct tinyint NOT NULL DEFAULT 0,
+  DisplayAtCheckerSystem tinyint NOT NULL DEFAULT 0,
+  InsertDate datetime NULL,
   PRIMARY KEY (ProductLevelID, ProductID)
 ) ENGINE=InnoDB;
 
@@ -377,6 +392,10 @@ CREATE TABLE ProductDeptOverwrite (
   ProductDeptOrdering int NOT NULL DEFAULT 0,
   ProductDeptActivate tinyint NOT NULL DEFAULT 1,
   Deleted tinyint NOT NULL DEFAULT 0,
+  ProductDeptTakeAway tinyint NOT NULL DEFAULT 0,
+  PrintProductForSession tinyint NOT NULL DEFAULT 0,
+  PrintReceiptGroupingDept tinyint NOT NULL DEFAULT 0,
+  PocketPCDeptAvailable tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductLevelID, ProductDeptID)
 ) ENGINE=InnoDB;
 
@@ -390,6 +409,9 @@ CREATE TABLE ProductGroupOverwrite (
   UpdateDate datetime NULL,
   ProductGroupOrdering int NOT NULL DEFAULT 0,
   ProductGroupActivate tinyint NOT NULL DEFAULT 1,
+  ProductGroupTakeAway tinyint NOT NULL DEFAULT 0,
+  PrintDeptForSession tinyint NOT NULL DEFAULT 0,
+  PocketPCAvailable tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductLevelID, ProductGroupID)
 ) ENGINE=InnoDB;
 
@@ -529,6 +551,8 @@ CREATE TABLE ProductComponentOverwrite (
   Ordering int NOT NULL DEFAULT 0,
   FlexibleProductIncludePrice tinyint NOT NULL DEFAULT 0,
   FlexibleProductPrice decimal(18,4) NOT NULL DEFAULT 0,
+  PComponentID int NOT NULL DEFAULT 0,
+  DataType int NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductLevelID, PGroupID, ProductID, SaleMode, MaterialID)
 ) ENGINE=InnoDB;
 
