@@ -27,12 +27,10 @@ Public Class PreferencesTests
     <Fact>
     Public Sub Settings_PropertiesAndLookupLists()
         Using db As New TestDatabase
-            db.Execute("UPDATE Property SET YearSetting=1, SystemEditionID=2 WHERE ID=1")
-            db.Execute("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (2,5,1,1), (2,5,2,0)")
-            db.Execute("INSERT INTO SystemType (SystemTypeID, SystemTypeName) VALUES (2,'Spa'), (1,'Shop'); INSERT INTO SystemEdition (SystemEditionID, SystemEditionName) VALUES (2,'Pro'), (1,'Std')")
-            db.Execute("INSERT INTO PermissionItemName (PermissionItemID, LangID, PermissionItemName) VALUES (7,1,'Sale'), (7,2,'Khai')")
-            db.Execute("INSERT INTO DisplayListMemberDescription (DisplayID, DisplayName) VALUES (-1,'None'), (0,'Name'), (1,'Code')")
-            db.Execute("INSERT INTO DiscountType (TypeID, DiscountTypeName, Deleted) VALUES (2,'B',0), (1,'A',0), (3,'C',1)")
+            db.Execute("UPDATE Property SET YearSetting=1, SystemEditionID=2 WHERE ID=1; INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (2,5,1,1), (2,5,2,0)")
+            db.Execute("INSERT INTO SystemType (SystemTypeID) VALUES (2), (1); INSERT INTO SystemEdition (SystemEditionID, SystemEditionName) VALUES (2,'Pro'), (1,'Std')")
+            db.Execute("INSERT INTO PermissionItemName (PermissionItemID, LangID, PermissionItemName) VALUES (7,1,'Sale'), (7,2,'Khai'); INSERT INTO DisplayListMemberDescription (DisplayID, DisplayName) VALUES (-1,'None'), (0,'Name'), (1,'Code')")
+            db.Execute("INSERT INTO DiscountType (TypeID, Deleted) VALUES (2,0), (1,0), (3,1)")
             Dim p As New CPreferences, c = db.Connection
             Assert.Equal(2, CInt(p.PropertyInfo(5, c).Rows(0)("SystemEditionID")))
             Assert.Equal(1, p.PropertyValue(2, 5, 1, c).Rows.Count)
@@ -51,8 +49,7 @@ Public Class PreferencesTests
     <Fact>
     Public Sub Tables_ListByZoneAndDelete()
         Using db As New TestDatabase
-            db.Execute("INSERT INTO TableZone (ZoneID, ZoneName, ShopID, Deleted) VALUES (1,'Patio',2,0), (2,'Hall',2,0), (3,'Bar',3,0)")
-            db.Execute("INSERT INTO TableNo (TableID, ZoneID, TableNumber, TableName, Deleted) VALUES (1,1,2,'P2',0), (2,1,1,'P1',0), (3,2,1,'H1',0)")
+            db.Execute("INSERT INTO TableZone (ZoneID, ZoneName, ShopID) VALUES (1,'Patio',2), (2,'Hall',2), (3,'Bar',3); INSERT INTO TableNo (TableID, ZoneID, TableNumber, TableName) VALUES (1,1,2,'P2'), (2,1,1,'P1'), (3,2,1,'H1')")
             Dim p As New CPreferences, c = db.Connection
             Assert.Equal({"Bar", "Hall", "Patio"}, Col(p.TableInfo(1, 0, 0, 0, c), "ZoneName"))
             Assert.Equal({"Hall", "Patio"}, Col(p.TableInfo(1, 2, 0, 0, c), "ZoneName"))
@@ -71,8 +68,7 @@ Public Class PreferencesTests
     <Fact>
     Public Sub Terminals_ListDeleteAndShopAccess()
         Using db As New TestDatabase
-            db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, ProductLevelName, IsShop) VALUES (1,'HQ','Head',0), (2,'B1','Shop 1',1), (3,'B2','Shop 2',1)")
-            db.Execute("INSERT INTO ComputerName (ComputerID, ComputerName, ProductLevelID) VALUES (1,'POS1',2), (2,'POS2',2), (3,'POS3',3)")
+            db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, ProductLevelName, IsShop) VALUES (1,'HQ','Head',0), (2,'B1','Shop 1',1), (3,'B2','Shop 2',1); INSERT INTO ComputerName (ComputerID, ComputerName, ProductLevelID) VALUES (1,'POS1',2), (2,'POS2',2), (3,'POS3',3)")
             Dim p As New CPreferences, c = db.Connection
             Assert.Equal({"POS1", "POS2"}, Col(p.ComputerInfo(2, 0, c), "ComputerName"))
             Assert.Equal(0, p.ComputerInfo(-1, 0, c).Rows.Count)
@@ -95,7 +91,7 @@ Public Class PreferencesTests
     Public Sub SaveAsComputer_ClonesTemplateTerminal()
         Using db As New TestDatabase
             db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, IsShop) VALUES (1,'HQ',0), (2,'B1',1); INSERT INTO Language (LangID, LangName) VALUES (1,'E'), (2,'T')")
-            db.Execute("INSERT INTO ComputerName (ComputerID, ComputerName, RegistrationNumber, IPAddress, PayTypeAvailable, DiscountTypeAvailable, PayTypeDefault, ProductLevelID, Deleted) VALUES (1,'POS1','R1','10.0.0.1',',1,',',',1,2,0); INSERT INTO ComputerAccess (ComputerID, ProductLevelID, StockToInvID) VALUES (1,2,2)")
+            db.Execute("INSERT INTO ComputerName (ComputerID, ComputerName, RegistrationNumber, IPAddress, PayTypeAvailable, DiscountTypeAvailable, PayTypeDefault, ProductLevelID) VALUES (1,'POS1','R1','10.0.0.1',',1,',',',1,2); INSERT INTO ComputerAccess (ComputerID, ProductLevelID, StockToInvID) VALUES (1,2,2)")
             db.Execute("INSERT INTO CheckerAccessPrinter (ComputerID, PrinterID) VALUES (1,5), (1,6); INSERT INTO ProductGroupByComputer (ComputerID, ProductGroupCode) VALUES (1,'G1')")
             db.Execute("INSERT INTO ProgramProperty (ProgramTypeID, PropertyID, KeyTypeID) VALUES (1,10,3), (1,11,3); INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,10,1,7)")
             Dim p As New CPreferences, c = db.Connection
@@ -143,8 +139,7 @@ Public Class PreferencesTests
     Public Sub CheckerPrintersAndProductGroups_PerTerminal()
         Using db As New TestDatabase
             db.Execute("INSERT INTO Printers (PrinterID, PrinterName, Deleted) VALUES (1,'Main',0), (3,'Bar',0), (2,'Kitchen',0), (4,'Old',1)")
-            db.Execute("INSERT INTO ProductGroup (ProductGroupCode, ProductGroupName, ProductLevelID, IsComment, Deleted) VALUES ('G2','Drinks',2,0,0), ('G1','Food',2,0,0), ('GC','Note',2,1,0), ('G3','Other',3,0,0), ('G9','Gone',2,0,1)")
-            db.Execute("INSERT INTO ComputerAccess (ComputerID, ProductLevelID, StockToInvID) VALUES (5,2,2)")
+            db.Execute("INSERT INTO ProductGroup (ProductGroupCode, ProductGroupName, ProductLevelID, IsComment, Deleted) VALUES ('G2','Drinks',2,0,0), ('G1','Food',2,0,0), ('GC','Note',2,1,0), ('G3','Other',3,0,0), ('G9','Gone',2,0,1); INSERT INTO ComputerAccess (ComputerID, ProductLevelID, StockToInvID) VALUES (5,2,2)")
             Dim p As New CPreferences, c = db.Connection
             Assert.True(p.CheckerPrinter_Add(0, 5, "2,x,0,3", c))
             Assert.Equal(",2,3,", p.CheckerPrinterDataList(0, 5, c))
@@ -198,7 +193,7 @@ Public Class PreferencesTests
         Using db As New TestDatabase
             db.Execute("INSERT INTO UDDType (UDDTypeID, UDDTypeName) VALUES (1,'Text'), (3,'Check'); INSERT INTO UDDProp (UDDPropID, UDDPropName) VALUES (1,'Member'), (2,'Staff'), (3,'Both')")
             db.Execute("INSERT INTO UserDefineDataGroup (UDDGID, UDDGName, UDDGOrder, MemberOrStaff, Deleted) VALUES (1,'Personal',2,1,0), (2,'Work',1,1,0), (3,'Old',0,1,1)")
-            db.Execute("INSERT INTO UserDefineData (UDDID, UDDGID, UDDName, UDDTypeID, UDDPropID, MemberOrStaff, Deleted) VALUES (1,1,'Nick',1,1,1,0), (2,1,'Hobby',3,3,1,0), (3,2,'Desk',1,2,1,0), (4,2,'Gone',1,1,1,1), (5,2,'Shift',1,2,2,0)")
+            db.Execute("INSERT INTO UserDefineData (UDDID, UDDGID, UDDTypeID, UDDPropID, MemberOrStaff, Deleted) VALUES (1,1,1,1,1,0), (2,1,3,3,1,0), (3,2,1,2,1,0), (4,2,1,1,1,1), (5,2,1,2,2,0)")
             db.Execute("INSERT INTO UserDefineOption (OptionID, UDDID, OptionName) VALUES (1,2,'Golf'), (2,2,'Chess'), (3,3,'x'); INSERT INTO UserDefineValue (MemberStaffID, MemberOrStaff, UDDID, OptionID) VALUES (10,1,2,1)")
             Dim p As New CPreferences, c = db.Connection
             Assert.Equal({"1", "2", "3"}, Col(p.UserDefineData(0, 1, c), "UDDID"))
@@ -223,8 +218,7 @@ Public Class PreferencesTests
     <Fact>
     Public Sub UserDefinedValues_SaveAndReadForMember()
         Using db As New TestDatabase
-            db.Execute("UPDATE Property SET YearSetting=1 WHERE ID=1; INSERT INTO Members (MemberID) VALUES (5), (100001)")
-            db.Execute("INSERT INTO UserDefineData (UDDID, UDDGID, UDDName, UDDTypeID) VALUES (1,1,'Nick',1), (2,1,'Age',2), (3,1,'Hobby',3), (4,1,'Born',5)")
+            db.Execute("UPDATE Property SET YearSetting=1 WHERE ID=1; INSERT INTO Members (MemberID) VALUES (5), (100001); INSERT INTO UserDefineData (UDDID, UDDGID, UDDName, UDDTypeID) VALUES (1,1,'Nick',1), (2,1,'Age',2), (3,1,'Hobby',3), (4,1,'Born',5)")
             db.Execute("INSERT INTO UserDefineOption (OptionID, UDDID, OptionName) VALUES (1,3,'Golf'), (2,3,'Chess')")
             Dim p As New CPreferences, c = db.Connection
             Dim req As New FakeRequest("MemberOrStaff", "1", "MemberStaffID", "0", "txt_ID:1:1", "Bob's", "num_ID:2:2", "42", "chk_ID:3:3", "1,2",
@@ -329,8 +323,7 @@ Public Class PreferencesTests
     <Fact>
     Public Sub DepositBanksPerShop_SlotsWrittenAndRead()
         Using db As New TestDatabase
-            db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, IsShop) VALUES (1,'HQ',0), (2,'Shop 1',1), (3,'Shop 2',1)")
-            db.Execute("INSERT INTO DepositBank (BankID, BankName, BankDesp, BankAccountNo, Deleted) VALUES (1,'K','d1','111',0), (2,'S','d2','222',0), (3,'B','d3','333',0)")
+            db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, IsShop) VALUES (1,'HQ',0), (2,'Shop 1',1), (3,'Shop 2',1); INSERT INTO DepositBank (BankID, BankName, BankDesp, BankAccountNo) VALUES (1,'K','d1','111'), (2,'S','d2','222'), (3,'B','d3','333')")
             Dim p As New CPreferences, c = db.Connection
             Dim req As New FakeRequest("ShopID1:2", "1", "ShopID2:2", "2", "ShopID1:3", "3", "ShopID2:3", "x", "Other", "1")
             Assert.Equal("Success", p.DepositBankShopLinkUpdate(req, c))
@@ -347,8 +340,7 @@ Public Class PreferencesTests
     <Fact>
     Public Sub DepartmentGroups_MapAndList()
         Using db As New TestDatabase
-            db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductGroupCode, ProductGroupName) VALUES (1,'G1','Food')")
-            db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductDeptCode, ProductDeptName, ProductGroupID) VALUES (1,'D1','Soup',1), (2,'D2','Rice',1), (3,'D3','Tea',1)")
+            db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductGroupCode, ProductGroupName) VALUES (1,'G1','Food'); INSERT INTO ProductDept (ProductDeptID, ProductDeptCode, ProductDeptName, ProductGroupID) VALUES (1,'D1','Soup',1), (2,'D2','Rice',1), (3,'D3','Tea',1)")
             db.Execute("INSERT INTO ProductNewGroupType (ProductNewGroupType, ProductNewGroupTypeName) VALUES (1,'Report'), (2,'Menu')")
             db.Execute("INSERT INTO ProductNewGroup (ProductNewGroupID, ProductNewGroupName, ProductNewGroupType, ProductNewGroupOrdering) VALUES (1,'Hot',1,2), (2,'Cold',1,1), (3,'Drinks',2,1); INSERT INTO ProductNewGroupMapping (ProductNewGroupID, ProductDeptCode) VALUES (3,'D3'), (1,'D3')")
             Dim p As New CPreferences, c = db.Connection
@@ -366,8 +358,7 @@ Public Class PreferencesTests
     <Fact>
     Public Sub ExpenseSetup_RefilledOnlyForEditionOne()
         Using db As New TestDatabase
-            db.Execute("UPDATE Property SET SystemEditionID=1 WHERE ID=1; INSERT INTO MaterialGroup (MaterialGroupID) VALUES (1), (2)")
-            db.Execute("INSERT INTO ProductGroup (ProductGroupCode) VALUES ('G1'), ('G2'), ('G1'); INSERT INTO ExpenseMaterial (PMGroupID, PMMaterialGroupID) VALUES (9,9)")
+            db.Execute("UPDATE Property SET SystemEditionID=1 WHERE ID=1; INSERT INTO MaterialGroup (MaterialGroupID) VALUES (1), (2); INSERT INTO ProductGroup (ProductGroupCode) VALUES ('G1'), ('G2'), ('G1'); INSERT INTO ExpenseMaterial (PMGroupID, PMMaterialGroupID) VALUES (9,9)")
             Dim p As New CPreferences, c = db.Connection
             Assert.Equal(0, p.ExpenseMaterialProduct(c).Rows.Count)
             Assert.Equal({"1:1", "1:2"}, Rows(db.Query("SELECT * FROM ExpenseMaterial ORDER BY PMMaterialGroupID"), "PMGroupID", "PMMaterialGroupID"))
