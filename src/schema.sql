@@ -290,13 +290,13 @@ CREATE TABLE PrinterByTableZone (
 
 CREATE TABLE Products (
   ProductID int NOT NULL,
+  ProductDeptID int NOT NULL DEFAULT 0,
   ProductCode varchar(50) NOT NULL DEFAULT '',
   ProductName varchar(255) NOT NULL DEFAULT '',
-  ProductDeptID int NOT NULL DEFAULT 0,
   ProductOrdering int NOT NULL DEFAULT 0,
   ProductSet int NOT NULL DEFAULT 0,
   ProductDesp text NULL,
-  ProductPictureServer varchar(255) NOT NULL DEFAULT '',
+  ProductPictureServer varchar(255) NULL DEFAULT '',
   PrinterID varchar(50) NOT NULL DEFAULT '',
   PrintGroup int NOT NULL DEFAULT 0,
   VATType int NOT NULL DEFAULT 0,
@@ -336,7 +336,7 @@ CREATE TABLE ProductShopOverwrite (
   ProductOrdering int NOT NULL DEFAULT 0,
   ProductSet int NOT NULL DEFAULT 0,
   ProductDesp text NULL,
-  ProductPictureServer varchar(255) NOT NULL DEFAULT '',
+  ProductPictureServer varchar(255) NULL DEFAULT '',
   PrinterID varchar(50) NOT NULL DEFAULT '',
   PrintGroup int NOT NULL DEFAULT 0,
   VATType int NOT NULL DEFAULT 0,
@@ -497,7 +497,7 @@ CREATE TABLE PComponentGroup (
   EndDate date NULL,
   SaleMode int NOT NULL DEFAULT 1,
   StartDate date NULL,
-  PRIMARY KEY (PGroupID, ProductID)
+  PRIMARY KEY (PGroupID, ProductID, SaleMode)
 ) ENGINE=InnoDB;
 
 CREATE TABLE ProductComponent (

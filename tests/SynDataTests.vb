@@ -9,8 +9,8 @@ Public Class SynDataTests
             "INSERT INTO ProductType (ProductTypeID,ComponentLevel) VALUES (1,1),(2,2)",
             "INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductGroupName,ProductLevelID,ProductGroupActivate,ProductGroupOrdering) VALUES (1,'G1','Drinks',2,1,1),(2,'ABC','Food',2,1,2)",
             "INSERT INTO ProductDept (ProductDeptID,ProductGroupID,ProductDeptCode,ProductDeptName,ProductDeptActivate,ProductDeptOrdering) VALUES (1,1,'D1','Coffee',1,1),(2,2,'D2','Rice',1,2)",
-            "INSERT INTO Products (ProductID,ProductDeptID,ProductCode,ProductName,ProductName1,ProductSet,TakeAway,HasServiceCharge,ProductActivate,ProductEnableDateTime) VALUES (1,1,'P1','Latte','Latte 1',1,1,1,1,'2024-01-15 10:00:00'),(2,2,'ABC1','Fried rice','Rice 1',1,0,0,1,NULL),(3,2,'SET','Set','Set 1',2,0,0,1,NULL)",
-            "INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,SaleMode,FromDate) VALUES (1,1,50,1,1,'2024-01-01'),(2,1,55,1,2,'2024-02-01'),(3,2,80,1,1,NULL)",
+            "INSERT INTO Products (ProductID,ProductDeptID,ProductCode,ProductName,ProductName1,ProductSet,TakeAway,HasServiceCharge,ProductActivate,ProductEnableDateTime,PrinterID) VALUES (1,1,'P1','Latte','Latte 1',1,1,1,1,'2024-01-15 10:00:00','1'),(2,2,'ABC1','Fried rice','Rice 1',1,0,0,1,NULL,'1'),(3,2,'SET','Set','Set 1',2,0,0,1,NULL,'1')",
+            "INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,SaleMode,FromDate,ToDate) VALUES (1,1,50,1,1,'2024-01-01','2099-12-31'),(2,1,55,1,2,'2024-02-01','2099-12-31'),(3,2,80,1,1,'2024-01-01','2099-12-31')",
             "INSERT INTO PComponentGroup (PGroupID,ProductID,StartDate,EndDate) VALUES (1,1,'2020-01-01','2020-12-31'),(2,1,'2021-01-01',NULL),(3,3,'2021-01-01',NULL)",
             "INSERT INTO ProductComponent (PComponentID,PGroupID,ProductID,MaterialID,MaterialAmount) VALUES (1,1,1,100,1),(2,2,1,101,2),(3,3,3,1,1),(4,3,3,2,1)"}
             db.Execute(sql)
@@ -180,7 +180,7 @@ Public Class SynDataTests
             Dim sync As New SynData
             sync.SynCopyProduct(2, List({1, 2, 3}), List({3, 4}), db.Connection) ' shop 3: 4, 5, 6; shop 4: 7, 8, 9
             db.Execute("INSERT INTO PromotionPriceGroup (PriceGroupID,PromotionPriceName,Activated,AmountType,PriceToDate) VALUES (1,'Happy hour',1,0,NULL),(2,'Expired',1,0,'2020-01-01'),(3,'Off',0,0,NULL)")
-            db.Execute("INSERT INTO PromotionProducts VALUES (1,1,5,0,0),(1,2,0,10,1),(2,1,1,0,0),(1,6,9,9,0)")
+            db.Execute("INSERT INTO PromotionProducts (PriceGroupID,ProductID,DiscountAmount,DiscountPercent,AmountOrPercent) VALUES (1,1,5,0,0),(1,2,0,10,1),(2,1,1,0,0),(1,6,9,9,0)")
             db.Execute("INSERT INTO PromotionDiscount (PriceGroupID,ProductID) VALUES (1,3),(1,5)")
             db.Execute("INSERT INTO PromotionBonusProduct (PriceGroupID,ProductID) VALUES (1,2)")
             ' Only the live, unexpired group: two listed products, two not in its discount list.
