@@ -312,7 +312,7 @@ Public Class CMembers
             validQuery = " a.MemberID IN (" & memberIDQuery & ") "
         End If
 
-        If validQuery <> "" Then
+        If Trim(validQuery) <> "1=1" Then
             subQuery = subQuery & " AND " & validQuery
         End If
         If Trim(MemberGroupID) <> "" AndAlso (MemberGroupID <> "-1" And MemberGroupID <> 0) Then
@@ -391,7 +391,7 @@ Public Class CMembers
         Next
         If Trim(strQueryTmp) <> "" Then
             strQueryTmp = strQueryTmp & " ) "
-            rsTmp = objDB.List("SELECT MemberStaffID AS MemberID, count(*) AS TotalRecord FROM UserDefineValue WHERE MemberOrStaff=1 " & strQueryTmp & " group by MemberStaffID", objCnn)
+            rsTmp = objDB.List("SELECT MemberStaffID AS MemberID, count(DISTINCT UDDID) AS TotalRecord FROM UserDefineValue WHERE MemberOrStaff=1 " & strQueryTmp & " group by MemberStaffID", objCnn)
             strQueryTmp = ""
             TotalRecs = rsTmp.Rows.Count - 1
             For j = 0 To TotalRecs

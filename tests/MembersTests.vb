@@ -10,6 +10,16 @@ Public Class MembersTests
                    "(12,'12',3,'Cid','Moe','0833','Seaside',5,1,'1990-11-11','2024-03-10','2020-01-01',NOW())")
     End Sub
 
+    ' Checkbox field 1 "Hobby" (Golf 1, Chess 2) and menu field 2 "Size" (S 3, L 4); staff 7 searches by both.
+    ' Member 10 likes Golf and Chess, size S; member 11 likes Golf and Chess, size L.
+    Private Shared Sub SeedDynamic(db As TestDatabase)
+        db.Execute("INSERT INTO UDDType VALUES (1,'Text'),(2,'Number'),(3,'Menu'),(4,'Checkbox'),(5,'Date')")
+        db.Execute("INSERT INTO UserDefineData (UDDID, UDDGID, UDDTypeID, UDDPropID, UDDName) VALUES (1,1,4,1,'Hobby'),(2,1,3,3,'Size')")
+        db.Execute("INSERT INTO UserDefineOption VALUES (1,1,'Golf'),(2,1,'Chess'),(3,2,'S'),(4,2,'L')")
+        db.Execute("INSERT INTO MemberSearchColumn VALUES (7,1,1),(7,2,2)")
+        db.Execute("INSERT INTO UserDefineValue (MemberStaffID, UDDID, OptionID) VALUES (10,1,1),(10,1,2),(10,2,3),(11,1,1),(11,1,2),(11,2,4)")
+    End Sub
+
     Private Shared Function Col(t As DataTable, name As String) As String()
         Return t.AsEnumerable().Select(Function(r) r(name).ToString()).ToArray()
     End Function
@@ -74,6 +84,67 @@ Public Class MembersTests
             Assert.True(m.DelMemberAccess(2, 2, db.Connection))
             Assert.False(m.DelMemberAccess(2, -1, db.Connection))
             Assert.Equal(2, m.MemberAccessInfo(0, 0, db.Connection).Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J4_SearchWithTextsAndGroups()
+        Using db As New TestDatabase
+            Seed(db)
+            db.Execute("INSERT INTO HistoryOfChangeMemberCode VALUES (12,'OLD7')")
+            Dim m As New CMembers
+            Assert.Equal({"Ann", "Bob"}, Col(m.SearchMember("", "", "", "Lee", "", "", "MemberID", db.Connection), "MemberFirstName"))
+            Assert.Equal({"Bob", "Cid"}, Col(m.SearchMember("3", "", "", "", "", "", "MemberID", db.Connection), "MemberFirstName"))
+            Assert.Equal(3, m.SearchMember("-1", "", "", "", "", "", "", db.Connection).Rows.Count)
+            Assert.Empty(m.SearchMember("0", "", "", "", "", "", "", db.Connection).Rows)
+            ' 12-arg: old member codes, province names, and the input-date range with its end day included
+            Assert.Equal({"Cid"}, Col(m.SearchMember("", "OLD7", "", "", "", "", True, "", 1, db.Connection), "MemberFirstName"))
+            Assert.Equal({"North", "South"}, Col(m.SearchMember("", "", "", "Lee", "", "", "MemberID", 1, db.Connection), "ProvinceName"))
+            Dim t As DataTable = m.SearchMember("-1", "", "", "", "", "", New DateTime(2024, 2, 1), New DateTime(2024, 3, 10), False, "MemberID", 1, db.Connection)
+            Assert.Equal({"Bob", "Cid"}, Col(t, "MemberFirstName"))
+            ' No criteria and no group: no rows, as the 8-arg overload gives
+            Assert.Empty(m.SearchMember("", "", "", "", "", "", "", 1, db.Connection).Rows)
+            ' Head office hides members never updated
+            db.Execute("UPDATE Property SET HeadOrBranch=1")
+            Assert.Equal({"Ann"}, Col(m.SearchMember("", "", "", "Lee", "", "", "", db.Connection), "MemberFirstName"))
+            Assert.Equal({"Ann"}, Col(m.SearchMember("", "", "", "Lee", "", "", "", 1, db.Connection), "MemberFirstName"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J4_SearchWithListControlsAndDynamicData()
+        Using db As New TestDatabase
+            Seed(db)
+            SeedDynamic(db)
+            Dim m As New CMembers
+            Dim ids As String = ""
+            Dim none() As String = {"", ""}
+            Dim t As DataTable = m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", none, 7, ListOf(), "", 0, False, 1, db.Connection)
+            Assert.Equal({"Ann", "Bob", "Cid"}, Col(t, "MemberFirstName"))
+            Assert.Equal("-1,10,11,12", ids)
+            t = m.SearchMember(ids, ListOf("3"), "", "", "", "", "", 1, " ORDER BY MemberID", 0, "", "", "", "", "", "", "", "", none, 7, ListOf("5", "6"), "", 0, False, 1, db.Connection)
+            Assert.Equal({"Cid"}, Col(t, "MemberFirstName"))
+            Assert.Equal("North", t.Rows(0)("ProvinceName"))
+            Assert.Empty(m.SearchMember(ids, ListOf(), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", none, 7, ListOf(), "", 0, False, 0, db.Connection).Rows)
+            Dim age As String = (Now.Year - 1990).ToString
+            Dim byAge = Function(sel As Integer, a() As String) Col(m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, " ORDER BY MemberID", sel, a(0), a(1), a(2), a(3), a(4), a(5), a(6), a(7), none, 7, ListOf(), "", 0, False, 0, db.Connection), "MemberID")
+            Assert.Equal({"10", "12"}, byAge(1, {age, age, "", "", "", "", "", ""}))
+            Assert.Equal({"12"}, byAge(2, {"", "", "11", "1990", "", "", "", ""}))
+            Assert.Equal({"10", "11"}, byAge(3, {"", "", "", "", "3", "1985", "3", "1990"}))
+            Assert.Equal({"11", "12"}, byAge(3, {"", "", "", "", "7", "", "12", ""}))
+            Assert.Equal({"11"}, byAge(3, {"", "", "", "", "", "1980", "", "1989"}))
+            ' Still valid or no expiry; expiring soon; city
+            Assert.Equal({"Ann", "Bob"}, Col(m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", none, 7, ListOf(), "", 0, True, 0, db.Connection), "MemberFirstName"))
+            Assert.Equal({"Cid"}, Col(m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", none, 7, ListOf(), "", 30, False, 0, db.Connection), "MemberFirstName"))
+            Assert.Equal({"Ann", "Bob"}, Col(m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", none, 7, ListOf(), "Hill", 0, False, 0, db.Connection), "MemberFirstName"))
+            ' Dynamic data: a member must match every field filtered, not two options of one field
+            t = m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", {"1,2", "3"}, 7, ListOf(), "", 0, False, 0, db.Connection)
+            Assert.Equal({"Ann"}, Col(t, "MemberFirstName"))
+            t = m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", {"2", ""}, 7, ListOf(), "", 0, False, 0, db.Connection)
+            Assert.Equal({"Ann", "Bob"}, Col(t, "MemberFirstName"))
+            ' 28-arg: input-date range
+            t = m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", none, 7, ListOf(), "", 0, New DateTime(2024, 1, 10), New DateTime(2024, 2, 10), False, 0, db.Connection)
+            Assert.Equal("-1,10,11", ids)
         End Using
     End Sub
 End Class
