@@ -135,7 +135,7 @@ Public Class CMembers
         End If
         If Trim(ExtraVar(0)) <> "" Then SubQuery = SubQuery & " AND (PaidByName LIKE '%" & Replace(ExtraVar(0), "'", "''") & "%')"
         If Trim(ExtraVar(1)) <> "" Then SubQuery = SubQuery & " AND a.TransactionID IN (" & ExtraVar(1) & ")"
-        If IsNumeric(ExtraVar(2)) And ExtraVar(2) >= 0 Then SubQuery = SubQuery & " AND b.Paid=" & ExtraVar(2)
+        If IsNumeric(ExtraVar(2)) AndAlso ExtraVar(2) >= 0 Then SubQuery = SubQuery & " AND b.Paid=" & ExtraVar(2)
         If Trim(OrderParam) = "" Then OrderParam = "PaidByName"
         strQuery = "SELECT a.ShopID,a.ComputerID,a.TransactionID,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,a.SaleDate,b.PayDetailID,b.PaidByName,b.Amount,b.Paid,a.MemberDiscountID,d.MemberFirstName,d.MemberLastName,SUM(c.PayAmount) AS AmountPaid FROM OrderTransaction a LEFT OUTER JOIN PayDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID LEFT OUTER JOIN PayByCreditMoney c ON a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID LEFT OUTER JOIN Members d ON a.MemberDiscountID=d.MemberID WHERE a.TransactionStatusID=2 AND a.ReceiptID > 0 AND b.PayTypeID=5 AND a.Deleted=0 " & SubQuery & " GROUP BY a.ComputerID,a.TransactionID,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,a.SaleDate,b.PayDetailID,b.PaidByName,b.Amount,b.Paid,a.MemberDiscountID,d.MemberFirstName,d.MemberLastName,a.ShopID Order By " & OrderParam & " LIMIT 0, 100"
         Dim rsTmp As DataTable

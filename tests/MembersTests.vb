@@ -147,4 +147,93 @@ Public Class MembersTests
             Assert.Equal("-1,10,11", ids)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J5_ExportReaders()
+        Using db As New TestDatabase
+            Seed(db)
+            SeedDynamic(db)
+            Dim m As New CMembers
+            Dim names As New List(Of String)
+            Using r As MySqlDataReader = m.MemberResult(1, "10,11", db.Connection)
+                While r.Read()
+                    names.Add(r("MemberFirstName").ToString & "/" & r("ProvinceName").ToString)
+                End While
+            End Using
+            Assert.Equal({"Ann/North", "Bob/South"}, names.ToArray())
+            For Each all As Boolean In {True, False}
+                names.Clear()
+                Using r As MySqlDataReader = If(all, m.GetBussinessType("-99", db.Connection), m.MemberUDDResult("11", db.Connection))
+                    While r.Read()
+                        names.Add(r("MemberID").ToString & ":" & r("UDDTypeName").ToString & ":" & r("OptionName").ToString)
+                    End While
+                End Using
+                Assert.Equal(If(all, 6, 3), names.Count)
+                Assert.Contains("11:Menu:L", names)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J6_MemberSalesReport()
+        Using db As New TestDatabase
+            Seed(db)
+            db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, ReceiptID, DocType, TransactionStatusID, SaleDate, MemberDiscountID, ReceiptTotalAmount, ReceiptSalePrice) VALUES " &
+                       "(1,1,1,1,8,2,'2024-01-05',10,2,100),(2,1,1,2,8,2,'2024-01-06',10,1,50),(3,1,1,3,8,2,'2024-01-07',11,3,200)," &
+                       "(4,1,1,0,8,2,'2024-01-07',11,1,999),(5,1,1,5,8,9,'2024-01-07',11,1,999),(6,1,1,6,8,2,'2024-02-01',11,1,999),(7,1,2,7,8,2,'2024-01-07',11,1,999)")
+            Dim t As DataTable = New CMembers().MemberSaleReports(0, "'2024-01-01'", "'2024-02-01'", "1", "10,11,12", db.Connection)
+            Assert.Equal({"Bob Lee", "Ann Lee"}, Col(t, "MemberFullName"))
+            Assert.Equal({200D, 150D, 3D, 3D}, t.AsEnumerable().Select(Function(r) CDec(r("TotalSale"))).Concat(t.AsEnumerable().Select(Function(r) CDec(r("TotalQty")))).ToArray())
+            Assert.Equal({"1", "2"}, Col(t, "TotalBill"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J7_CreditMoneyPayments()
+        Using db As New TestDatabase
+            Seed(db)
+            db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ReceiptID, SaleDate, MemberDiscountID) VALUES (1,1,1,'2024-01-05',10),(2,1,2,'2024-01-06',11)")
+            db.Execute("INSERT INTO PayDetail VALUES (1,1,1,5,'Ann',100,0),(2,2,1,5,'Bob',80,0),(3,2,1,1,'Cash',5,0)")
+            Dim m As New CMembers
+            Dim request As New FakeRequest("StaffID", "3", "ID:1:1:100:10:1", "40", "ID:1:2:80:11:2", "80", "ID:1:2:80:11:9", " ")
+            Assert.Equal("OK", m.UpdateCreditMoney(request, 3, db.Connection))
+            Dim pays As DataTable = db.Query("SELECT PayID, TransactionID, MemberID, PaidStaffID, PayAmount FROM PayByCreditMoney ORDER BY PayID")
+            Assert.Equal({"1:1:10:3:40.0000", "2:2:11:3:80.0000"}, pays.AsEnumerable().Select(Function(r) String.Join(":", r.ItemArray)).ToArray())
+            Dim none() As String = {"", "", ""}
+            Dim t As DataTable = m.SearchCreditMoney("'2024-01-01'", "'2024-01-31'", none, 1, "", db.Connection)
+            Assert.Equal({"Ann", "Bob"}, Col(t, "PaidByName"))
+            Assert.Equal({40D, 80D}, t.AsEnumerable().Select(Function(r) CDec(r("AmountPaid"))).ToArray())
+            Assert.Equal({"0", "1"}, Col(t, "Paid"))
+            Assert.Equal({"Ann"}, Col(m.SearchCreditMoney("", "", {"", "", "0"}, 1, "", db.Connection), "PaidByName"))
+            Assert.Equal({"Bob"}, Col(m.SearchCreditMoney("", "", {"o", "1,2", "x"}, 1, "", db.Connection), "PaidByName"))
+            ' Wrong amounts: nothing is written
+            Assert.Equal("Error1", m.UpdateCreditMoney(New FakeRequest("ID:1:1:100:10:1", "ten"), 3, db.Connection))
+            Assert.Equal("Error2", m.UpdateCreditMoney(New FakeRequest("ID:1:1:60:10:1", "20", "ID:1:2:0:11:2", "5"), 3, db.Connection))
+            Assert.Equal(2, db.Query("SELECT * FROM PayByCreditMoney").Rows.Count)
+            Assert.Equal("OK", m.UpdateCreditMoney(New FakeRequest("ID:1:1:60:10:1", "60"), 3, db.Connection))
+            Assert.Equal(3, CInt(db.Query("SELECT MAX(PayID) FROM PayByCreditMoney").Rows(0)(0)))
+            ' Status by PayDetailID list
+            Assert.True(m.ChangeCreditMoneyStatus(2, "1,2", db.Connection))
+            Assert.Equal({"0", "0"}, Col(m.SearchCreditMoney("", "", none, 1, "", db.Connection), "Paid"))
+            Assert.True(m.ChangeCreditMoneyStatus(1, "2", db.Connection))
+            Assert.False(m.ChangeCreditMoneyStatus(3, "2", db.Connection))
+            Assert.False(m.ChangeCreditMoneyStatus(1, "", db.Connection))
+            Assert.Equal({"0", "1"}, Col(m.SearchCreditMoney("", "", none, 1, "", db.Connection), "Paid"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J8_SmartCards()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO SmartcardUserType VALUES (1,'Member'),(2,'Staff')")
+            db.Execute("INSERT INTO SmartCard (SmartcardID, UserType, UserID, Deleted) VALUES (1,1,10,0),(2,1,11,0),(3,2,5,0),(4,1,12,1)")
+            db.Execute("INSERT INTO SmartcardHistory VALUES (1,1,100),(1,1,-30),(3,2,20),(4,1,50),(1,2,7)")
+            Dim m As New CMembers
+            Dim t As DataTable = m.GetSmartCardInfo({-1}, {}, db.Connection)
+            Assert.Equal({"1", "2", "3"}, Col(t, "SmartcardID"))
+            Assert.Equal({"70.0000", "", "20.0000"}, Col(t, "TotalValue"))
+            Assert.Equal({"Member", "Member", "Staff"}, Col(t, "Description"))
+            Assert.Equal({"3"}, Col(m.GetSmartCardInfo({2}, Nothing, db.Connection), "SmartcardID"))
+        End Using
+    End Sub
 End Class
