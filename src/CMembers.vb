@@ -803,6 +803,7 @@ Public Class CMembers
                 End If
             End If
         Next
+        Return True
     End Function
 
     Public Function UserDefineDataHistory(ByVal UDDGID As Integer, ByVal UDDID As Integer, ByVal MemberOrStaff As Integer, ByVal MemberID As Integer, ByVal objCnn As MySqlConnection) As DataTable

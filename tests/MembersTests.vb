@@ -236,4 +236,39 @@ Public Class MembersTests
             Assert.Equal({"3"}, Col(m.GetSmartCardInfo({2}, Nothing, db.Connection), "SmartcardID"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J9_DynamicDataWithHistory()
+        Using db As New TestDatabase
+            Seed(db)
+            SeedDynamic(db)
+            db.Execute("INSERT INTO UserDefineData (UDDID, UDDGID, UDDTypeID, UDDPropID, UDDName) VALUES (5,1,1,2,'Note'),(6,1,2,2,'Weight'),(7,1,5,3,'Visit')")
+            db.Execute("INSERT INTO Staffs (StaffID, StaffFirstName, StaffLastName) VALUES (4,'Dee','Roe')")
+            db.Execute("UPDATE Property SET YearSetting=1")
+            Dim m As New CMembers
+            ' ID 0 is the newest member (12); the Buddhist year 2567 is 2024
+            Dim first As New FakeRequest("MemberStaffID", "0", "MemberOrStaff", "1", "StaffID", "4", "t_ID:1:5", "it's", "n_ID:2:6", "12.5",
+                                         "c_ID:4:1", "1,0,2", "dd_ID:5:7", "15", "mm_ID:5:7", "6", "yy_ID:5:7", "2567")
+            Assert.Equal("Success", m.AddUpdateUDDHistory(first, db.Connection))
+            Dim second As New FakeRequest("MemberStaffID", "12", "MemberOrStaff", "1", "StaffID", "4", "t_ID:1:5", " ", "n_ID:2:6", "x",
+                                          "c_ID:4:1", "2", "dd_ID:5:7", "31", "mm_ID:5:7", "2", "yy_ID:5:7", "2567")
+            Assert.Equal("Success", m.AddUpdateUDDHistory(second, db.Connection))
+            Dim t As DataTable = db.Query("SELECT UDDID, OptionID, UDVText, UDVValue, UDVDate, HistoryGroupID, InputStaff FROM UserDefineValue WHERE MemberStaffID=12 ORDER BY HistoryGroupID, UDDID, OptionID")
+            Assert.Equal({"1:1:::|1:4", "1:2:::|1:4", "5:0:it's::|1:4", "6:0::12.5000:|1:4", "7:0:::2024-06-15|1:4", "1:2:::|2:4"},
+                         t.AsEnumerable().Select(Function(r) String.Join(":", r.ItemArray.Take(4)) & ":" & If(IsDBNull(r(4)), "", CDate(r(4)).ToString("yyyy-MM-dd")) & "|" & r(5).ToString & ":" & r(6).ToString).ToArray())
+            Assert.False(IsDBNull(db.Query("SELECT UpdateDate FROM Members WHERE MemberID=12").Rows(0)(0)))
+
+            Assert.Equal({"5", "6", "7"}, Col(m.UserDefineDataHistory(0, 0, 1, 12, db.Connection), "UDDID"))
+            t = m.UserDefineDataHistory1(1, 1, 1, 12, db.Connection)
+            Assert.Equal({"Golf:1:Dee", "Chess:1:Dee", "Chess:2:Dee"}, t.AsEnumerable().Select(Function(r) r("OptionName").ToString & ":" & r("HistoryGroupID").ToString & ":" & r("StaffFirstName").ToString).ToArray())
+            Assert.Equal(2, CInt(m.GetMaxHistory(0, 1, 1, 12, db.Connection).Rows(0)("MaxHistoryGroupID")))
+            Assert.Equal(1, CInt(m.GetMaxHistory(0, 5, 1, 0, db.Connection).Rows(0)("MaxHistoryGroupID")))
+
+            ' Deleting history group 1 of field 1 renumbers group 2 as 1
+            Assert.True(m.DeleteHistory("12:1:1;2:1:1", 1, db.Connection))
+            t = m.UserDefineDataHistory1(0, 1, 1, 12, db.Connection)
+            Assert.Equal({"Chess:1"}, t.AsEnumerable().Select(Function(r) r("OptionName").ToString & ":" & r("HistoryGroupID").ToString).ToArray())
+            Assert.Equal(4, db.Query("SELECT * FROM UserDefineValue WHERE MemberStaffID IN (10,11) AND UDDID=1").Rows.Count)
+        End Using
+    End Sub
 End Class
