@@ -271,4 +271,55 @@ Public Class MembersTests
             Assert.Equal(4, db.Query("SELECT * FROM UserDefineValue WHERE MemberStaffID IN (10,11) AND UDDID=1").Rows.Count)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J10_J11_DynamicFieldsForSearchAndFront()
+        Using db As New TestDatabase
+            SeedDynamic(db)
+            db.Execute("INSERT INTO UserDefineData (UDDID, UDDTypeID, UDDPropID, UDDName, Deleted) VALUES (8,3,1,'Area',0),(9,1,1,'Code',0),(10,4,2,'Inner',0),(11,3,1,'Gone',1)")
+            Dim m As New CMembers
+            Assert.Equal({"Area"}, Col(m.UDDForDynamic(7, db.Connection), "UDDName"))
+            Assert.Equal({"Area", "Hobby", "Size"}, Col(m.UDDForDynamic(8, db.Connection), "UDDName"))
+            Assert.Equal({"Area", "Hobby", "Size"}, Col(m.UDDSelection(8, db.Connection), "UDDName"))
+            Assert.Equal({"Chess", "Golf"}, Col(m.UDDOption(1, db.Connection), "OptionName"))
+            Assert.True(m.AddUDDForDynamic(8, 8, db.Connection))
+            Assert.True(m.AddUDDForDynamic(8, 2, db.Connection))
+            Assert.True(m.AddUDDForDynamic(8, 8, db.Connection))
+            Assert.Equal({"Area", "Size"}, Col(m.SelUDDForDynamic(8, db.Connection), "UDDName"))
+            Assert.True(m.DelUDDForDynamic(8, 8, db.Connection))
+            Assert.Equal({"2:1"}, db.Query("SELECT UDDID, Ordering FROM MemberSearchColumn WHERE StaffID=8").AsEnumerable().Select(Function(r) r(0).ToString & ":" & r(1).ToString).ToArray())
+            Assert.Equal({"1", "2"}, Col(m.SelUDDForDynamic(7, db.Connection), "UDDID"))
+
+            Assert.True(m.AddUDDForFront(9, 1, db.Connection))
+            Assert.True(m.AddUDDForFront(2, 0, db.Connection))
+            Assert.True(m.AddUDDForFront(9, 0, db.Connection))
+            Assert.Equal({"Code*", "Size"}, Col(m.SelUDDForFront(db.Connection), "UDDName"))
+            Assert.Equal({"Area", "Hobby"}, Col(m.UDDForFront(db.Connection), "UDDName"))
+            Assert.True(m.DelUDDForFront(9, db.Connection))
+            Assert.Equal({"2:1"}, db.Query("SELECT UDDID, Ordering FROM MemberFrontUDD").AsEnumerable().Select(Function(r) r(0).ToString & ":" & r(1).ToString).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J12_EditionLimitOnDynamicFields()
+        Using db As New TestDatabase
+            SeedDynamic(db)
+            db.Execute("INSERT INTO UserDefineDataGroup (UDDGID, UDDGName) VALUES (1,'Main')")
+            Dim m As New CMembers
+            Dim link As String = "<a href=""../Preferences/definedata_edit.aspx?EditID=2&MemberOrStaff=1&UDDGID=3"">Add</a>"
+            Dim groupLink As String = "<a href=""../Preferences/definedatagroup_edit.aspx?MemberOrStaff=1"">Add</a>"
+            Assert.Equal(link, m.ChkDynamicAdd(1, 3, "Add", db.Connection))
+            Assert.Equal(groupLink, m.ChkDynamicGroupAdd(1, "Add", db.Connection))
+            db.Execute("UPDATE Property SET SystemEditionID=1")
+            Assert.Equal("<span class=""redText"">You can add only 0 dynamic member data</span>", m.ChkDynamicAdd(1, 3, "Add", db.Connection))
+            db.Execute("INSERT INTO ProgramPropertyValue VALUES (2,6,1,'2')")
+            Assert.Equal("<span class=""redText"">You can add only 2 dynamic member data</span>", m.ChkDynamicAdd(1, 3, "Add", db.Connection))
+            Assert.Equal(groupLink, m.ChkDynamicGroupAdd(1, "Add", db.Connection))
+            db.Execute("UPDATE Property SET SystemEditionID=2")
+            db.Execute("UPDATE UserDefineData SET Deleted=1 WHERE UDDID=2")
+            Assert.Equal(link, m.ChkDynamicAdd(1, 3, "Add", db.Connection))
+            db.Execute("INSERT INTO UserDefineDataGroup (UDDGID, UDDGName) VALUES (2,'More')")
+            Assert.Equal("<span class=""redText"">You can add only 2 dynamic member groups</span>", m.ChkDynamicGroupAdd(1, "Add", db.Connection))
+        End Using
+    End Sub
 End Class
