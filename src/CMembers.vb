@@ -908,7 +908,7 @@ Public Class CMembers
         Dim strQuery, SubQuery As String
         SubQuery = ""
         If MemberID <> 0 And IsNumeric(MemberID) Then SubQuery = SubQuery & " AND a.MemberID=" & MemberID.ToString
-        strQuery = "SELECT a.ProductCode,c.ProductName,a.PackageID,a.ProductLevelID,a.ExpireDate, sum(PackageStatus) AS totalUsed, count(PackageStatus) AS totalNum, od.SalePrice, od.TotalRetailPrice, a.ComputerID, a.TransactionID FROM PackageDetail a, Products c, ProductDept d, ProductGroup e, ProductLevel f LEFT OUTER JOIN PackageHistory b ON a.PackageID=b.PackageID AND a.ProductLevelID=b.ProductLevelID LEFT OUTER JOIN OrderDiscountDetail od ON a.OrderDetailID=od.OrderDetailID AND a.TransactionID=od.TransactionID AND a.ComputerID=od.ComputerID WHERE a.ProductCode=c.ProductCode AND c.ProductDeptID=d.ProductDeptID AND d.ProductGroupID=e.ProductGroupID AND e.ProductLevelID=f.ProductLevelID AND a.ProductLevelID=f.ProductLevelID AND a.Deleted=0 And c.Deleted=0 AND (PackageStatus>=0 Or PackageStatus is NULL) " & SubQuery & " GROUP BY a.ProductCode,c.ProductName,a.PackageID,a.ProductLevelID,a.ExpireDate"
+        strQuery = "SELECT a.ProductCode,c.ProductName,a.PackageID,a.ProductLevelID,a.ExpireDate, sum(PackageStatus) AS totalUsed, count(PackageStatus) AS totalNum, od.SalePrice, od.TotalRetailPrice, a.ComputerID, a.TransactionID FROM (PackageDetail a, Products c, ProductDept d, ProductGroup e, ProductLevel f) LEFT OUTER JOIN PackageHistory b ON a.PackageID=b.PackageID AND a.ProductLevelID=b.ProductLevelID LEFT OUTER JOIN OrderDiscountDetail od ON a.OrderDetailID=od.OrderDetailID AND a.TransactionID=od.TransactionID AND a.ComputerID=od.ComputerID WHERE a.ProductCode=c.ProductCode AND c.ProductDeptID=d.ProductDeptID AND d.ProductGroupID=e.ProductGroupID AND e.ProductLevelID=f.ProductLevelID AND a.ProductLevelID=f.ProductLevelID AND a.Deleted=0 And c.Deleted=0 AND (PackageStatus>=0 Or PackageStatus is NULL) " & SubQuery & " GROUP BY a.ProductCode,c.ProductName,a.PackageID,a.ProductLevelID,a.ExpireDate"
         rsTMP = objDB.List(strQuery, objCnn)
         Return rsTMP
     End Function
@@ -1212,7 +1212,7 @@ Public Class CMembers
         Dim rsProduct As DataTable
         Dim i As Integer
         Dim j As Boolean
-        objDB.sqlExecute("update PackageHistory set CommissionPrice=(CommissionPrice*" & TotalCommPrice.ToString & ")/" & NewCommPrice.ToString & " where PackageID=" & PackageID.ToString & " AND ProductLevelID=" & ProductLevelID.ToString, objCnn)
+        objDB.sqlExecute("update PackageHistory set CommissionPrice=(CommissionPrice*" & TotalCommPrice.ToString & ")/" & NewCommPrice.ToString & " where PackageStatus=0 AND PackageID=" & PackageID.ToString & " AND ProductLevelID=" & ProductLevelID.ToString, objCnn)
 
         Dim RateVAT As Decimal
         rsProduct = objDB.List("select a.*,p.VATType,p.ProductID,pl.CompanyVAT from PackageHistory a left outer join Products p ON a.ProductCode=p.ProductCode left outer join ProductDept pd ON p.ProductDeptID=pd.ProductDeptID left outer join ProductGroup pg ON pd.ProductGroupID=pg.ProductGroupID left outer join CompanyProfile pl ON pg.ProductLevelID=pl.CompanyID where a.PackageStatus=0 AND pg.ProductLevelID=" & ProductLevelID.ToString & " AND a.PackageID=" & PackageID.ToString, objCnn)
@@ -1227,7 +1227,7 @@ Public Class CMembers
             End If
             objDB.sqlExecute("update PackageHistory set CommissionPriceVAT=CommissionPrice*(" & RateVAT.ToString & "/100) where PackageHistoryID=" & rsProduct.Rows(i).Item("PackageHistoryID").ToString & " AND PackageID=" & rsProduct.Rows(i).Item("PackageID").ToString & " AND ProductLevelID=" & rsProduct.Rows(i).Item("ProductLevelID").ToString, objCnn)
         Next
-        Return j
+        Return True
     End Function
 
     Public Function PackageHistoryData(ByVal PackageID As Integer, ByVal ProductLevelID As Integer, ByVal objCnn As MySqlConnection) As DataTable

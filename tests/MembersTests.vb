@@ -322,4 +322,54 @@ Public Class MembersTests
             Assert.Equal("<span class=""redText"">You can add only 2 dynamic member groups</span>", m.ChkDynamicGroupAdd(1, "Add", db.Connection))
         End Using
     End Sub
+
+    ' Shop 1 (VAT 7%) sells the package P1 and the services S1 Massage (107 with VAT) and S2 Facial (50, no VAT); staff 4.
+    ' Bill 1/1 line 2 is a Massage by staff 4, and member 10 bought package 1 on line 1 for 150.
+    Private Shared Sub SeedSales(db As TestDatabase)
+        db.Execute("INSERT INTO CompanyProfile VALUES (1,7)")
+        db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductLevelID) VALUES (1,1)")
+        db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductGroupID) VALUES (1,1)")
+        db.Execute("INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName, ProductSet, VATType) VALUES (20,1,'P1','Spa pack',2,1),(21,1,'S1','Massage',3,1),(22,1,'S2','Facial',3,0),(23,1,'T1','Tea',0,1)")
+        db.Execute("INSERT INTO ProductPrice (ProductID, ProductPrice, MainPrice) VALUES (21,107,1),(21,99,0),(22,50,1)")
+        db.Execute("INSERT INTO Staffs (StaffID, StaffFirstName, StaffLastName) VALUES (4,'Dee','Roe'),(5,'Eve','Poe')")
+        db.Execute("INSERT INTO DocumentType (DocumentTypeID, LangID, ShopID, ComputerID, DocumentTypeName, DocumentTypeHeader) VALUES (8,1,0,1,'Receipt','RC')")
+        db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, CloseComputerID, ReceiptID, ReceiptYear, SaleDate, MemberDiscountID) VALUES (1,1,1,5,2024,'2024-01-05',10)")
+        db.Execute("INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, ProductSetType, Amount, StaffID, StartTime) VALUES (1,1,1,20,2,1,4,NULL),(2,1,1,21,3,1,4,'2024-01-05 10:00')")
+        db.Execute("INSERT INTO OrderDiscountDetail VALUES (1,1,1,150,150),(2,1,1,0,0)")
+        db.Execute("INSERT INTO OrderStaffDetail (OrderDetailID, TransactionID, ComputerID, StaffID, StartTime, DurationTime) VALUES (2,1,1,4,'2024-01-05 10:00',60)")
+    End Sub
+
+    <Fact>
+    Public Sub J13_ServicePackages()
+        Using db As New TestDatabase
+            Seed(db)
+            SeedSales(db)
+            db.Execute("INSERT INTO PackageDetail (PackageID, ProductLevelID, MemberID, ProductCode, VATType, OrderDetailID, TransactionID, ComputerID, ExpireDate) VALUES (1,1,10,'P1',1,1,1,1,'2025-01-01')")
+            db.Execute("INSERT INTO PackageHistory (PackageID, ProductLevelID, PackageHistoryID, ProductCode, PackageStatus, CommissionPrice, CommissionPriceVAT, TransactionID, ComputerID, OrderDetailID) VALUES " &
+                       "(1,1,1,'S1',1,60,4.2,1,1,2),(1,1,2,'S1',0,60,4.2,0,0,0),(1,1,3,'S2',0,30,0,0,0,0)")
+            Dim m As New CMembers
+            Dim t As DataTable = m.GetPackageData(1, 1, 10, db.Connection)
+            Assert.Equal({"1:2:1:1", "2:0:0:0", "3:0:0:0"}, Col(t, "PrimaryKey"))
+            Assert.Equal({64.2D, 64.2D, 30D}, t.AsEnumerable().Select(Function(r) CDec(r("EachPackagePrice"))).ToArray())
+            Assert.Equal({"Dee", "", ""}, Col(t, "StaffFirstName"))
+            Assert.Equal({"RC", "", ""}, Col(t, "DocumentTypeHeader"))
+            Assert.Empty(m.GetPackageData(0, 0, 11, db.Connection).Rows)
+            t = m.GetMemberPackage(10, db.Connection)
+            Assert.Equal({"P1:1:3:150.0000"}, t.AsEnumerable().Select(Function(r) r("ProductCode").ToString & ":" & r("totalUsed").ToString & ":" & r("totalNum").ToString & ":" & r("SalePrice").ToString).ToArray())
+            Assert.Equal({"Facial", "Massage"}, Col(m.ServiceData(1, db.Connection), "ProductName"))
+            Assert.Equal({"Dee:60"}, m.GetServiceStaff(1, 1, 2, db.Connection).AsEnumerable().Select(Function(r) r("StaffFirstName").ToString & ":" & r("DurationTime").ToString).ToArray())
+
+            ' Two more Facials: the unused total 90 is shared by main price before VAT (100, 50, 50, 50)
+            Assert.True(m.AddServiceToPackage(22, 1, 1, 2, 4, "extra", db.Connection))
+            Dim history = Function() db.Query("SELECT PackageHistoryID, PackageStatus, CommissionPrice, CommissionPriceVAT FROM PackageHistory ORDER BY PackageHistoryID").AsEnumerable().Select(Function(r) String.Join(":", r.ItemArray.Select(Function(v) CDec(v).ToString("0.##")))).ToArray()
+            Assert.Equal({"1:1:60:4.2", "2:0:36:2.52", "3:0:18:0", "4:0:18:0", "5:0:18:0"}, history())
+            ' Dropping two unused items restores the unused total 90 over the rest; the used item keeps its price
+            Assert.True(m.AlterPackageInfo("3,4", 1, 1, 5, "drop", db.Connection))
+            Assert.Equal({"1:1:60:4.2", "2:0:60:4.2", "5:0:30:0"}, history())
+            Assert.False(m.AlterPackageInfo("", 1, 1, 5, "drop", db.Connection))
+            t = m.PackageHistoryData(1, 1, db.Connection)
+            Assert.Equal({"-2:18:Eve Poe", "-2:18:Eve Poe", "0:18:Dee Roe", "0:18:Dee Roe"}, t.AsEnumerable().Select(Function(r) r("HistoryStatus").ToString & ":" & CDec(r("CommissionPrice")).ToString("0.##") & ":" & r("StaffName").ToString).OrderBy(Function(x) x, StringComparer.Ordinal).ToArray())
+            Assert.True(m.ReCalculatePackage(1, 1, 1, 1, db.Connection))
+        End Using
+    End Sub
 End Class
