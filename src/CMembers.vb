@@ -895,7 +895,7 @@ Public Class CMembers
         SubQuery = ""
         If MemberID <> 0 And IsNumeric(MemberID) Then SubQuery = SubQuery & " AND a.MemberDiscountID=" & MemberID.ToString
         strQuery = "SELECT count(*) AS totalNum ,d.StaffFirstName, d.StaffLastName, d.StaffID " & _
-        " FROM OrderTransaction a, OrderDetail b , Products c LEFT OUTER JOIN OrderStaffDetail os ON b.TransactionID=os.TransactionID AND b.ComputerID=os.ComputerID AND b.OrderDetailID=os.OrderDetailID LEFT OUTER JOIN Staffs d  ON os.StaffID=d.StaffID " & _
+        " FROM (OrderTransaction a, OrderDetail b , Products c) LEFT OUTER JOIN OrderStaffDetail os ON b.TransactionID=os.TransactionID AND b.ComputerID=os.ComputerID AND b.OrderDetailID=os.OrderDetailID LEFT OUTER JOIN Staffs d  ON os.StaffID=d.StaffID " & _
         " WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID  AND b.ProductID=c.ProductID AND b.ProductSetType IN (3,-1,-3,-4)" & _
         " AND b.OrderStatusID IN (1,5) " & SubQuery & _
         " GROUP BY d.StaffID, d.StaffFirstName, d.StaffLastName ORDER BY totalNum DESC LIMIT 0," & DisplayNum.ToString
@@ -931,7 +931,7 @@ Public Class CMembers
         If DisplayNum > 0 Then SubQueryLimit = " LIMIT 0," & DisplayNum.ToString
         If MemberID <> 0 And IsNumeric(MemberID) Then SubQuery = SubQuery & " AND a.MemberDiscountID=" & MemberID.ToString
         strQuery = "SELECT d.SalePrice,d.TotalRetailPrice,a.SaleDate,s.StaffFirstName, s.StaffLastName, c.ProductName, ProductSetType, a.TransactionID,a.ComputerID,b.OrderDetailID " & _
-        " FROM OrderTransaction a, OrderDetail b , Products c, OrderDiscountDetail d LEFT OUTER JOIN Staffs s  ON b.StaffID=s.StaffID " & _
+        " FROM (OrderTransaction a, OrderDetail b , Products c, OrderDiscountDetail d) LEFT OUTER JOIN Staffs s  ON b.StaffID=s.StaffID " & _
         " WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.ComputerID=d.ComputerID AND b.TransactionID=d.TransactionID AND b.OrderDetailID=d.OrderDetailID AND b.ProductID=c.ProductID AND b.ProductSetType IN (3,-1,-3,-4)" & _
         " AND b.OrderStatusID IN (1,5) " & SubQuery & _
         " ORDER BY a.SaleDate DESC " & SubQueryLimit

@@ -372,4 +372,29 @@ Public Class MembersTests
             Assert.True(m.ReCalculatePackage(1, 1, 1, 1, db.Connection))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J14_PurchaseHistory()
+        Using db As New TestDatabase
+            Seed(db)
+            SeedSales(db)
+            ' Bill 2 of member 10: Facial by Eve, 2 Tea, a Cake (other food), a voided Massage, a Massage by Dee; bill 3 of member 11: a Massage
+            db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ReceiptID, SaleDate, MemberDiscountID) VALUES (2,1,6,'2024-02-01',10),(3,1,7,'2024-02-02',11)")
+            db.Execute("INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, OtherFoodName, ProductSetType, OrderStatusID, Amount, StaffID) VALUES " &
+                       "(1,2,1,22,'',3,1,1,5),(2,2,1,23,'',0,1,2,4),(3,2,1,0,'Cake',1,5,1,4),(4,2,1,21,'',3,3,1,5),(5,2,1,21,'',-1,1,1,4),(1,3,1,21,'',3,1,1,4)")
+            db.Execute("INSERT INTO OrderDiscountDetail VALUES (1,2,1,50,50),(2,2,1,20,20),(3,2,1,5,5),(4,2,1,107,107),(5,2,1,107,107),(1,3,1,107,107)")
+            db.Execute("INSERT INTO OrderStaffDetail (OrderDetailID, TransactionID, ComputerID, StaffID) VALUES (1,2,1,5),(4,2,1,5),(5,2,1,4),(1,3,1,4)")
+            Dim m As New CMembers
+            Dim pairs = Function(d As DataTable, a As String, b As String) d.AsEnumerable().Select(Function(r) r(a).ToString & ":" & CDec(r(b)).ToString("0.##")).ToArray()
+            Assert.Equal({"Massage:2", "Facial:1"}, pairs(m.GetTopService(10, 5, db.Connection), "ProductName", "totalAmount"))
+            Assert.Equal({"Massage:3"}, pairs(m.GetTopService(0, 1, db.Connection), "ProductName", "totalAmount"))
+            Assert.Equal({"Dee:2", "Eve:1"}, pairs(m.GetTopStaff(10, 5, db.Connection), "StaffFirstName", "totalNum"))
+            Assert.Equal({"Tea:2"}, pairs(m.GetTopProduct(10, 5, db.Connection), "ProductName", "totalAmount"))
+            Dim t As DataTable = m.GetHistoryData(10, 0, db.Connection)
+            Assert.Equal({"Facial:Eve", "Massage:Dee", "Massage:Dee"}, t.AsEnumerable().Select(Function(r) r("ProductName").ToString & ":" & r("StaffFirstName").ToString).OrderBy(Function(x) x, StringComparer.Ordinal).ToArray())
+            Assert.Equal(#1/5/2024#, CDate(t.Rows(2)("SaleDate")))
+            Assert.Single(m.GetHistoryData(10, 1, db.Connection).Rows)
+            Assert.Equal({"Cake*:5", "Tea:20"}, pairs(m.GetHistoryDataProduct(10, 0, db.Connection), "ProductName", "SalePrice").OrderBy(Function(x) x, StringComparer.Ordinal).ToArray())
+        End Using
+    End Sub
 End Class
