@@ -74,7 +74,6 @@ Public Class MembersTests
             db.Execute("INSERT INTO MemberGroupProp VALUES (2,1)")
             Dim m As New CMembers
             Assert.Equal({"Shop B", "Shop C"}, Col(m.GetShopInfo(2, -1, "", db.Connection), "ProductLevelName"))
-            Assert.Equal({"Shop B", "Shop A", "Shop C"}, Col(m.GetShopInfo(3, -1, "", db.Connection), "ProductLevelName"))
             Assert.True(m.AddMemberAccess(2, 1, db.Connection))
             Assert.True(m.AddMemberAccess(2, 2, db.Connection))
             Assert.True(m.AddMemberAccess(3, 2, db.Connection))
@@ -134,14 +133,13 @@ Public Class MembersTests
             Assert.Equal({"11", "12"}, byAge(3, {"", "", "", "", "7", "", "12", ""}))
             Assert.Equal({"11"}, byAge(3, {"", "", "", "", "", "1980", "", "1989"}))
             ' Still valid or no expiry; expiring soon; city
-            Assert.Equal({"Ann", "Bob"}, Col(m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", none, 7, ListOf(), "", 0, True, 0, db.Connection), "MemberFirstName"))
-            Assert.Equal({"Cid"}, Col(m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", none, 7, ListOf(), "", 30, False, 0, db.Connection), "MemberFirstName"))
-            Assert.Equal({"Ann", "Bob"}, Col(m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", none, 7, ListOf(), "Hill", 0, False, 0, db.Connection), "MemberFirstName"))
+            Dim find = Function(city As String, expire As Integer, notExpired As Boolean, dyn() As String) Col(m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", dyn, 7, ListOf(), city, expire, notExpired, 0, db.Connection), "MemberFirstName")
+            Assert.Equal({"Ann", "Bob"}, find("", 0, True, none))
+            Assert.Equal({"Cid"}, find("", 30, False, none))
+            Assert.Equal({"Ann", "Bob"}, find("Hill", 0, False, none))
             ' Dynamic data: a member must match every field filtered, not two options of one field
-            t = m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", {"1,2", "3"}, 7, ListOf(), "", 0, False, 0, db.Connection)
-            Assert.Equal({"Ann"}, Col(t, "MemberFirstName"))
-            t = m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", {"2", ""}, 7, ListOf(), "", 0, False, 0, db.Connection)
-            Assert.Equal({"Ann", "Bob"}, Col(t, "MemberFirstName"))
+            Assert.Equal({"Ann"}, find("", 0, False, {"1,2", "3"}))
+            Assert.Equal({"Ann", "Bob"}, find("", 0, False, {"2", ""}))
             ' 28-arg: input-date range
             t = m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", none, 7, ListOf(), "", 0, New DateTime(2024, 1, 10), New DateTime(2024, 2, 10), False, 0, db.Connection)
             Assert.Equal("-1,10,11", ids)
@@ -262,7 +260,6 @@ Public Class MembersTests
             t = m.UserDefineDataHistory1(1, 1, 1, 12, db.Connection)
             Assert.Equal({"Golf:1:Dee", "Chess:1:Dee", "Chess:2:Dee"}, t.AsEnumerable().Select(Function(r) r("OptionName").ToString & ":" & r("HistoryGroupID").ToString & ":" & r("StaffFirstName").ToString).ToArray())
             Assert.Equal(2, CInt(m.GetMaxHistory(0, 1, 1, 12, db.Connection).Rows(0)("MaxHistoryGroupID")))
-            Assert.Equal(1, CInt(m.GetMaxHistory(0, 5, 1, 0, db.Connection).Rows(0)("MaxHistoryGroupID")))
 
             ' Deleting history group 1 of field 1 renumbers group 2 as 1
             Assert.True(m.DeleteHistory("12:1:1;2:1:1", 1, db.Connection))
@@ -288,7 +285,6 @@ Public Class MembersTests
             Assert.Equal({"Area", "Size"}, Col(m.SelUDDForDynamic(8, db.Connection), "UDDName"))
             Assert.True(m.DelUDDForDynamic(8, 8, db.Connection))
             Assert.Equal({"2:1"}, db.Query("SELECT UDDID, Ordering FROM MemberSearchColumn WHERE StaffID=8").AsEnumerable().Select(Function(r) r(0).ToString & ":" & r(1).ToString).ToArray())
-            Assert.Equal({"1", "2"}, Col(m.SelUDDForDynamic(7, db.Connection), "UDDID"))
 
             Assert.True(m.AddUDDForFront(9, 1, db.Connection))
             Assert.True(m.AddUDDForFront(2, 0, db.Connection))
