@@ -135,7 +135,7 @@ Public Class CMembers
         End If
         If Trim(ExtraVar(0)) <> "" Then SubQuery = SubQuery & " AND (PaidByName LIKE '%" & Replace(ExtraVar(0), "'", "''") & "%')"
         If Trim(ExtraVar(1)) <> "" Then SubQuery = SubQuery & " AND a.TransactionID IN (" & ExtraVar(1) & ")"
-        If IsNumeric(ExtraVar(2)) And ExtraVar(2) >= 0 Then SubQuery = SubQuery & " AND b.Paid=" & ExtraVar(2)
+        If IsNumeric(ExtraVar(2)) AndAlso ExtraVar(2) >= 0 Then SubQuery = SubQuery & " AND b.Paid=" & ExtraVar(2)
         If Trim(OrderParam) = "" Then OrderParam = "PaidByName"
         strQuery = "SELECT a.ShopID,a.ComputerID,a.TransactionID,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,a.SaleDate,b.PayDetailID,b.PaidByName,b.Amount,b.Paid,a.MemberDiscountID,d.MemberFirstName,d.MemberLastName,SUM(c.PayAmount) AS AmountPaid FROM OrderTransaction a LEFT OUTER JOIN PayDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID LEFT OUTER JOIN PayByCreditMoney c ON a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID LEFT OUTER JOIN Members d ON a.MemberDiscountID=d.MemberID WHERE a.TransactionStatusID=2 AND a.ReceiptID > 0 AND b.PayTypeID=5 AND a.Deleted=0 " & SubQuery & " GROUP BY a.ComputerID,a.TransactionID,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,a.SaleDate,b.PayDetailID,b.PaidByName,b.Amount,b.Paid,a.MemberDiscountID,d.MemberFirstName,d.MemberLastName,a.ShopID Order By " & OrderParam & " LIMIT 0, 100"
         Dim rsTmp As DataTable
@@ -312,7 +312,7 @@ Public Class CMembers
             validQuery = " a.MemberID IN (" & memberIDQuery & ") "
         End If
 
-        If validQuery <> "" Then
+        If Trim(validQuery) <> "1=1" Then
             subQuery = subQuery & " AND " & validQuery
         End If
         If Trim(MemberGroupID) <> "" AndAlso (MemberGroupID <> "-1" And MemberGroupID <> 0) Then
@@ -391,7 +391,7 @@ Public Class CMembers
         Next
         If Trim(strQueryTmp) <> "" Then
             strQueryTmp = strQueryTmp & " ) "
-            rsTmp = objDB.List("SELECT MemberStaffID AS MemberID, count(*) AS TotalRecord FROM UserDefineValue WHERE MemberOrStaff=1 " & strQueryTmp & " group by MemberStaffID", objCnn)
+            rsTmp = objDB.List("SELECT MemberStaffID AS MemberID, count(DISTINCT UDDID) AS TotalRecord FROM UserDefineValue WHERE MemberOrStaff=1 " & strQueryTmp & " group by MemberStaffID", objCnn)
             strQueryTmp = ""
             TotalRecs = rsTmp.Rows.Count - 1
             For j = 0 To TotalRecs
@@ -803,6 +803,7 @@ Public Class CMembers
                 End If
             End If
         Next
+        Return True
     End Function
 
     Public Function UserDefineDataHistory(ByVal UDDGID As Integer, ByVal UDDID As Integer, ByVal MemberOrStaff As Integer, ByVal MemberID As Integer, ByVal objCnn As MySqlConnection) As DataTable
@@ -894,7 +895,7 @@ Public Class CMembers
         SubQuery = ""
         If MemberID <> 0 And IsNumeric(MemberID) Then SubQuery = SubQuery & " AND a.MemberDiscountID=" & MemberID.ToString
         strQuery = "SELECT count(*) AS totalNum ,d.StaffFirstName, d.StaffLastName, d.StaffID " & _
-        " FROM OrderTransaction a, OrderDetail b , Products c LEFT OUTER JOIN OrderStaffDetail os ON b.TransactionID=os.TransactionID AND b.ComputerID=os.ComputerID AND b.OrderDetailID=os.OrderDetailID LEFT OUTER JOIN Staffs d  ON os.StaffID=d.StaffID " & _
+        " FROM (OrderTransaction a, OrderDetail b , Products c) LEFT OUTER JOIN OrderStaffDetail os ON b.TransactionID=os.TransactionID AND b.ComputerID=os.ComputerID AND b.OrderDetailID=os.OrderDetailID LEFT OUTER JOIN Staffs d  ON os.StaffID=d.StaffID " & _
         " WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID  AND b.ProductID=c.ProductID AND b.ProductSetType IN (3,-1,-3,-4)" & _
         " AND b.OrderStatusID IN (1,5) " & SubQuery & _
         " GROUP BY d.StaffID, d.StaffFirstName, d.StaffLastName ORDER BY totalNum DESC LIMIT 0," & DisplayNum.ToString
@@ -907,7 +908,7 @@ Public Class CMembers
         Dim strQuery, SubQuery As String
         SubQuery = ""
         If MemberID <> 0 And IsNumeric(MemberID) Then SubQuery = SubQuery & " AND a.MemberID=" & MemberID.ToString
-        strQuery = "SELECT a.ProductCode,c.ProductName,a.PackageID,a.ProductLevelID,a.ExpireDate, sum(PackageStatus) AS totalUsed, count(PackageStatus) AS totalNum, od.SalePrice, od.TotalRetailPrice, a.ComputerID, a.TransactionID FROM PackageDetail a, Products c, ProductDept d, ProductGroup e, ProductLevel f LEFT OUTER JOIN PackageHistory b ON a.PackageID=b.PackageID AND a.ProductLevelID=b.ProductLevelID LEFT OUTER JOIN OrderDiscountDetail od ON a.OrderDetailID=od.OrderDetailID AND a.TransactionID=od.TransactionID AND a.ComputerID=od.ComputerID WHERE a.ProductCode=c.ProductCode AND c.ProductDeptID=d.ProductDeptID AND d.ProductGroupID=e.ProductGroupID AND e.ProductLevelID=f.ProductLevelID AND a.ProductLevelID=f.ProductLevelID AND a.Deleted=0 And c.Deleted=0 AND (PackageStatus>=0 Or PackageStatus is NULL) " & SubQuery & " GROUP BY a.ProductCode,c.ProductName,a.PackageID,a.ProductLevelID,a.ExpireDate"
+        strQuery = "SELECT a.ProductCode,c.ProductName,a.PackageID,a.ProductLevelID,a.ExpireDate, sum(PackageStatus) AS totalUsed, count(PackageStatus) AS totalNum, od.SalePrice, od.TotalRetailPrice, a.ComputerID, a.TransactionID FROM (PackageDetail a, Products c, ProductDept d, ProductGroup e, ProductLevel f) LEFT OUTER JOIN PackageHistory b ON a.PackageID=b.PackageID AND a.ProductLevelID=b.ProductLevelID LEFT OUTER JOIN OrderDiscountDetail od ON a.OrderDetailID=od.OrderDetailID AND a.TransactionID=od.TransactionID AND a.ComputerID=od.ComputerID WHERE a.ProductCode=c.ProductCode AND c.ProductDeptID=d.ProductDeptID AND d.ProductGroupID=e.ProductGroupID AND e.ProductLevelID=f.ProductLevelID AND a.ProductLevelID=f.ProductLevelID AND a.Deleted=0 And c.Deleted=0 AND (PackageStatus>=0 Or PackageStatus is NULL) " & SubQuery & " GROUP BY a.ProductCode,c.ProductName,a.PackageID,a.ProductLevelID,a.ExpireDate"
         rsTMP = objDB.List(strQuery, objCnn)
         Return rsTMP
     End Function
@@ -930,7 +931,7 @@ Public Class CMembers
         If DisplayNum > 0 Then SubQueryLimit = " LIMIT 0," & DisplayNum.ToString
         If MemberID <> 0 And IsNumeric(MemberID) Then SubQuery = SubQuery & " AND a.MemberDiscountID=" & MemberID.ToString
         strQuery = "SELECT d.SalePrice,d.TotalRetailPrice,a.SaleDate,s.StaffFirstName, s.StaffLastName, c.ProductName, ProductSetType, a.TransactionID,a.ComputerID,b.OrderDetailID " & _
-        " FROM OrderTransaction a, OrderDetail b , Products c, OrderDiscountDetail d LEFT OUTER JOIN Staffs s  ON b.StaffID=s.StaffID " & _
+        " FROM (OrderTransaction a, OrderDetail b , Products c, OrderDiscountDetail d) LEFT OUTER JOIN Staffs s  ON b.StaffID=s.StaffID " & _
         " WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.ComputerID=d.ComputerID AND b.TransactionID=d.TransactionID AND b.OrderDetailID=d.OrderDetailID AND b.ProductID=c.ProductID AND b.ProductSetType IN (3,-1,-3,-4)" & _
         " AND b.OrderStatusID IN (1,5) " & SubQuery & _
         " ORDER BY a.SaleDate DESC " & SubQueryLimit
@@ -1211,7 +1212,7 @@ Public Class CMembers
         Dim rsProduct As DataTable
         Dim i As Integer
         Dim j As Boolean
-        objDB.sqlExecute("update PackageHistory set CommissionPrice=(CommissionPrice*" & TotalCommPrice.ToString & ")/" & NewCommPrice.ToString & " where PackageID=" & PackageID.ToString & " AND ProductLevelID=" & ProductLevelID.ToString, objCnn)
+        objDB.sqlExecute("update PackageHistory set CommissionPrice=(CommissionPrice*" & TotalCommPrice.ToString & ")/" & NewCommPrice.ToString & " where PackageStatus=0 AND PackageID=" & PackageID.ToString & " AND ProductLevelID=" & ProductLevelID.ToString, objCnn)
 
         Dim RateVAT As Decimal
         rsProduct = objDB.List("select a.*,p.VATType,p.ProductID,pl.CompanyVAT from PackageHistory a left outer join Products p ON a.ProductCode=p.ProductCode left outer join ProductDept pd ON p.ProductDeptID=pd.ProductDeptID left outer join ProductGroup pg ON pd.ProductGroupID=pg.ProductGroupID left outer join CompanyProfile pl ON pg.ProductLevelID=pl.CompanyID where a.PackageStatus=0 AND pg.ProductLevelID=" & ProductLevelID.ToString & " AND a.PackageID=" & PackageID.ToString, objCnn)
@@ -1226,7 +1227,7 @@ Public Class CMembers
             End If
             objDB.sqlExecute("update PackageHistory set CommissionPriceVAT=CommissionPrice*(" & RateVAT.ToString & "/100) where PackageHistoryID=" & rsProduct.Rows(i).Item("PackageHistoryID").ToString & " AND PackageID=" & rsProduct.Rows(i).Item("PackageID").ToString & " AND ProductLevelID=" & rsProduct.Rows(i).Item("ProductLevelID").ToString, objCnn)
         Next
-        Return j
+        Return True
     End Function
 
     Public Function PackageHistoryData(ByVal PackageID As Integer, ByVal ProductLevelID As Integer, ByVal objCnn As MySqlConnection) As DataTable

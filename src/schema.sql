@@ -126,6 +126,7 @@ CREATE TABLE Property (
   MultiBranch int NOT NULL DEFAULT 0,
   YearSetting int NOT NULL DEFAULT 0,
   SynTakeAwayServiceCharge tinyint NOT NULL DEFAULT 0,
+  ImportDataToCopyTable tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (ID)
 ) ENGINE=InnoDB;
 
@@ -964,6 +965,17 @@ CREATE TABLE OrderTransaction (
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   SaleDate date NULL,
+  ShopID int NOT NULL DEFAULT 0,
+  CloseComputerID int NOT NULL DEFAULT 0,
+  ReceiptYear int NOT NULL DEFAULT 0,
+  ReceiptMonth int NOT NULL DEFAULT 0,
+  ReceiptID int NOT NULL DEFAULT 0,
+  DocType int NOT NULL DEFAULT 8,
+  MemberDiscountID int NOT NULL DEFAULT 0,
+  TransactionStatusID int NOT NULL DEFAULT 2,
+  ReceiptTotalAmount decimal(18,4) NOT NULL DEFAULT 0,
+  ReceiptSalePrice decimal(18,4) NOT NULL DEFAULT 0,
+  Deleted tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (TransactionID, ComputerID)
 ) ENGINE=InnoDB;
 
@@ -974,6 +986,11 @@ CREATE TABLE OrderDetail (
   ProductID int NOT NULL DEFAULT 0,
   OrderStatusID int NOT NULL DEFAULT 1,
   OtherFoodName varchar(255) NOT NULL DEFAULT '',
+  ProductSetType int NOT NULL DEFAULT 0,
+  Amount decimal(18,4) NOT NULL DEFAULT 0,
+  StaffID int NOT NULL DEFAULT 0,
+  StartTime datetime NULL,
+  DurationTime int NOT NULL DEFAULT 0,
   PRIMARY KEY (OrderDetailID, TransactionID, ComputerID)
 ) ENGINE=InnoDB;
 
@@ -1001,6 +1018,11 @@ CREATE TABLE PayByCreditMoney (
   PaidStaffID int NOT NULL DEFAULT 0,
   Amount decimal(18,4) NOT NULL DEFAULT 0,
   InsertDate datetime NULL,
+  CMTransactionID int NOT NULL DEFAULT 0,
+  CMComputerID int NOT NULL DEFAULT 0,
+  MemberID int NOT NULL DEFAULT 0,
+  PayAmount decimal(18,4) NOT NULL DEFAULT 0,
+  PayDate date NULL,
   PRIMARY KEY (PayID)
 ) ENGINE=InnoDB;
 
@@ -1010,6 +1032,9 @@ CREATE TABLE PayDetail (
   ComputerID int NOT NULL DEFAULT 0,
   PayTypeID int NOT NULL DEFAULT 0,
   PayAmount decimal(18,4) NOT NULL DEFAULT 0,
+  PaidByName varchar(255) NOT NULL DEFAULT '',
+  Amount decimal(18,4) NOT NULL DEFAULT 0,
+  Paid tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (PayDetailID)
 ) ENGINE=InnoDB;
 
@@ -1022,6 +1047,10 @@ CREATE TABLE PackageDetail (
   ComputerID int NOT NULL DEFAULT 0,
   ExpireDate date NULL,
   Deleted tinyint NOT NULL DEFAULT 0,
+  MemberID int NOT NULL DEFAULT 0,
+  PackageDisplayName varchar(255) NULL,
+  PackageNote varchar(255) NOT NULL DEFAULT '',
+  VATType int NOT NULL DEFAULT 0,
   PRIMARY KEY (PackageID, ProductLevelID)
 ) ENGINE=InnoDB;
 
@@ -1031,6 +1060,11 @@ CREATE TABLE PackageHistory (
   ProductLevelID int NOT NULL DEFAULT 0,
   ProductCode varchar(50) NOT NULL DEFAULT '',
   PackageStatus int NOT NULL DEFAULT 0,
+  CommissionPrice decimal(18,4) NOT NULL DEFAULT 0,
+  CommissionPriceVAT decimal(18,4) NOT NULL DEFAULT 0,
+  TransactionID int NOT NULL DEFAULT 0,
+  ComputerID int NOT NULL DEFAULT 0,
+  OrderDetailID int NOT NULL DEFAULT 0,
   PRIMARY KEY (PackageHistoryID)
 ) ENGINE=InnoDB;
 
@@ -1340,12 +1374,40 @@ CREATE TABLE UserDefineValue (
   UDVValue decimal(18,4) NOT NULL DEFAULT 0,
   OptionID int NOT NULL DEFAULT 0,
   UDVDate date NULL,
-  HistoryGroupID int NOT NULL DEFAULT 0
+  HistoryGroupID int NOT NULL DEFAULT 0,
+  InsertDate datetime NULL,
+  InputStaff int NOT NULL DEFAULT 0
 ) ENGINE=InnoDB;
 
 CREATE TABLE Members (
   MemberID int NOT NULL,
   MemberFirstName varchar(255) NOT NULL DEFAULT '',
+  MemberCode varchar(50) NOT NULL DEFAULT '',
+  MemberGroupID int NOT NULL DEFAULT 0,
+  MemberPassword varchar(255) NOT NULL DEFAULT '',
+  MemberLastName varchar(255) NOT NULL DEFAULT '',
+  MemberGender int NOT NULL DEFAULT 0,
+  MemberAddress1 varchar(255) NOT NULL DEFAULT '',
+  MemberAddress2 varchar(255) NOT NULL DEFAULT '',
+  MemberCity varchar(255) NOT NULL DEFAULT '',
+  MemberProvince int NOT NULL DEFAULT 0,
+  MemberZipCode varchar(20) NOT NULL DEFAULT '',
+  MemberTelephone varchar(50) NOT NULL DEFAULT '',
+  MemberMobile varchar(50) NOT NULL DEFAULT '',
+  MemberEmail varchar(255) NOT NULL DEFAULT '',
+  MemberFax varchar(50) NOT NULL DEFAULT '',
+  MemberBirthDay date NULL,
+  InputDate datetime NULL,
+  MemberExpiration date NULL,
+  MemberAdditional varchar(255) NOT NULL DEFAULT '',
+  MemberIDNumber varchar(50) NOT NULL DEFAULT '',
+  MemberIDIssueDate date NULL,
+  MemberIDExpiration date NULL,
+  MemberBlood varchar(10) NOT NULL DEFAULT '',
+  Activated tinyint NOT NULL DEFAULT 1,
+  InsertAtProductLevelID int NOT NULL DEFAULT 0,
+  Deleted tinyint NOT NULL DEFAULT 0,
+  UpdateDate datetime NULL,
   PRIMARY KEY (MemberID)
 ) ENGINE=InnoDB;
 
@@ -1396,7 +1458,87 @@ CREATE TABLE ExpenseProduct (
   PMProductGroupCode varchar(50) NOT NULL,
   PRIMARY KEY (PMGroupID, PMProductGroupCode)
 ) ENGINE=InnoDB;
--- Area E2: staff, roles, texts and printers
--- Area D: per-branch overrides, bulk edit, tablet menu, price groups, licences and minimum stock.
--- Area C
--- Area F
+-- Area E1: members, member groups, dynamic member data, on-account payments, smart cards and service packages
+
+CREATE TABLE MemberGroup (
+  MemberGroupID int NOT NULL,
+  MemberGroupName varchar(255) NOT NULL DEFAULT '',
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (MemberGroupID)
+) ENGINE=InnoDB;
+
+CREATE TABLE MemberGroupProp (
+  MemberGroupID int NOT NULL,
+  MemberShopID int NOT NULL,
+  PRIMARY KEY (MemberGroupID, MemberShopID)
+) ENGINE=InnoDB;
+
+CREATE TABLE MemberGroupAccess (
+  MemberGroupID int NOT NULL,
+  ProductLevelID int NOT NULL
+) ENGINE=InnoDB;
+
+CREATE TABLE HistoryOfChangeMemberCode (
+  MemberID int NOT NULL,
+  ChangeFromMemberCode varchar(50) NOT NULL DEFAULT ''
+) ENGINE=InnoDB;
+
+CREATE TABLE MemberSearchColumn (
+  StaffID int NOT NULL,
+  UDDID int NOT NULL,
+  Ordering int NOT NULL DEFAULT 0,
+  PRIMARY KEY (StaffID, UDDID)
+) ENGINE=InnoDB;
+
+CREATE TABLE MemberFrontUDD (
+  UDDID int NOT NULL,
+  Ordering int NOT NULL DEFAULT 0,
+  Required tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (UDDID)
+) ENGINE=InnoDB;
+
+-- Only SmartCard has Deleted and only SmartcardHistory has MoneyValue: the card list names both unqualified.
+CREATE TABLE SmartcardUserType (
+  SmartcardTypeID int NOT NULL,
+  Description varchar(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (SmartcardTypeID)
+) ENGINE=InnoDB;
+
+CREATE TABLE SmartCard (
+  SmartcardID int NOT NULL,
+  UserType int NOT NULL DEFAULT 0,
+  UserID int NOT NULL DEFAULT 0,
+  Activated tinyint NOT NULL DEFAULT 1,
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (SmartcardID, UserType)
+) ENGINE=InnoDB;
+
+CREATE TABLE SmartcardHistory (
+  SmartcardID int NOT NULL,
+  UserType int NOT NULL DEFAULT 0,
+  MoneyValue decimal(18,4) NOT NULL DEFAULT 0
+) ENGINE=InnoDB;
+
+CREATE TABLE OrderStaffDetail (
+  OrderDetailID int NOT NULL,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  StaffID int NOT NULL,
+  StartTime datetime NULL,
+  DurationTime int NOT NULL DEFAULT 0
+) ENGINE=InnoDB;
+
+CREATE TABLE PackageHistoryRecord (
+  HistoryRecordID int NOT NULL,
+  PackageID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  PackageHistoryID int NOT NULL DEFAULT 0,
+  ProductCode varchar(50) NOT NULL DEFAULT '',
+  HistoryStatus int NOT NULL DEFAULT 0,
+  CommissionPrice decimal(18,4) NOT NULL DEFAULT 0,
+  CommissionPriceVAT decimal(18,4) NOT NULL DEFAULT 0,
+  StaffID int NOT NULL DEFAULT 0,
+  InsertDate datetime NULL,
+  Comment varchar(255) NOT NULL DEFAULT '',
+  PRIMARY KEY (HistoryRecordID, PackageID, ProductLevelID)
+) ENGINE=InnoDB;
