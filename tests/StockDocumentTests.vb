@@ -17,7 +17,7 @@ Public Class StockDocumentTests
             "INSERT INTO Vendors (VendorID,ShopID,VendorCode,VendorName) VALUES (1,2,'V1','Acme Foods'),(2,2,'V2','Best Meat');" &
             "INSERT INTO StaffRole (StaffRoleID,StaffRoleName) VALUES (1,'Clerk'),(2,'Cook');" &
             "INSERT INTO Staffs (StaffID,StaffRoleID,StaffFirstName,StaffLastName) VALUES (5,1,'Ann','Lee'),(6,2,'Bob','Ray'),(7,2,'Cy','Dee');" &
-            "INSERT INTO UnitSmall VALUES (1,'g'); INSERT INTO UnitLarge VALUES (2,'kg'); INSERT INTO UnitRatio VALUES (2,1,1000,1);" &
+            "INSERT INTO UnitSmall (UnitSmallID,UnitSmallName) VALUES (1,'g'); INSERT INTO UnitLarge (UnitLargeID,UnitLargeName) VALUES (2,'kg'); INSERT INTO UnitRatio (UnitLargeID,UnitSmallID,UnitSmallRatio,UnitID) VALUES (2,1,1000,1);" &
             "INSERT INTO MaterialGroup (MaterialGroupID,MaterialGroupName) VALUES (1,'Dry'); INSERT INTO MaterialDept (MaterialDeptID,MaterialGroupID,MaterialDeptName) VALUES (1,1,'Baking');" &
             "INSERT INTO Materials (MaterialID,MaterialDeptID,MaterialCode,MaterialName,UnitSmallID,UnitLargeID) VALUES (11,1,'M11','Flour',1,2),(12,1,'M12','Sugar',1,2)")
     End Sub
@@ -37,14 +37,14 @@ Public Class StockDocumentTests
         db.Execute("INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductGroupName,ProductLevelID) VALUES (1,'G1','Food',2),(2,'G2','Drink',2);" &
             "INSERT INTO ProductDept (ProductDeptID,ProductGroupID,ProductDeptName) VALUES (1,1,'Bread'),(2,1,'Cake'),(3,2,'Tea');" &
             "INSERT INTO Products (ProductID,ProductDeptID,ProductCode,ProductName,ProductSet,Deleted) VALUES (100,1,'P100','Bun',0,0),(200,1,'P200','Two buns',1,0),(700,2,'P700','Set',7,0),(300,3,'P300','Tea',0,0),(301,3,'P301','Old',0,1),(302,3,'P302','Card',2,0);" &
-            "INSERT INTO PComponentGroup VALUES (1,100,NULL),(1,200,NULL),(2,200,'2025-01-01'),(1,700,NULL);" &
+            "INSERT INTO PComponentGroup (PGroupID,ProductID,EndDate) VALUES (1,100,NULL),(1,200,NULL),(2,200,'2025-01-01'),(1,700,NULL);" &
             "INSERT INTO ProductComponent (PGroupID,ProductID,SaleMode,MaterialID,MaterialAmount,UnitSmallID,Ordering) VALUES (1,100,1,11,0.2,1,1),(1,100,1,12,0.05,1,2),(1,200,1,100,2,0,1),(2,200,1,12,7,1,1),(1,700,1,200,1,0,1);" &
             "INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentYear,DocumentMonth,DocumentDate,DocumentStatus,ProductLevelID) VALUES (6,2,1,2026,3,'2026-03-15',2,2);" &
             "INSERT INTO DocDetail (DocDetailID,DocumentID,ShopID,ProductID,ProductUnit,ProductAmount,ProductPricePerUnit,UnitSmallAmount) VALUES (7,6,2,12,1,2,5,2000)")
     End Sub
 
     Private Sub TempLine(id As Integer, type As Integer, docID As Integer, staff As Integer, product As Integer, amount As Decimal, price As Decimal)
-        db.Execute("INSERT INTO DocDetailTemp VALUES (@p0,@p1,@p2,@p3,2,@p4,1,@p5,0,0,@p6,0,0,0,'g',@p5,1)", id, type, docID, staff, product, amount, price)
+        db.Execute("INSERT INTO DocDetailTemp (DocDetailID,DocumentTypeID,DocumentID,StaffID,ShopID,ProductID,ProductUnit,ProductAmount,ProductPricePerUnit,UnitName,UnitSmallAmount,UnitID) VALUES (@p0,@p1,@p2,@p3,2,@p4,1,@p5,@p6,'g',@p5,1)", id, type, docID, staff, product, amount, price)
     End Sub
 
     Private Function Q(sql As String) As String
@@ -125,10 +125,10 @@ Public Class StockDocumentTests
         ' A vendor keyword on a type without vendors is ignored (it failed: "Unknown column 'VendorName'").
         Assert.Equal("3", Search(3, "", "Acme"))
         Assert.Equal("Count,Receive|Transfer|3", R(cat.GetDocType(0, "", 1, cn), "DocumentTypeName") & "|" & R(cat.GetDocType(1, 0, "3", 1, cn), "DocumentTypeName") & "|" & cat.GetDocFrontType(2, "", 1, cn).Rows.Count)
-        db.Execute("INSERT INTO DocTypeRI VALUES (1,'Receive',0,0),(2,'Count',0,0),(3,'Consign',1,0),(4,'Old',0,1); INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID) VALUES (8,1,2),(1,2,2)")
+        db.Execute("INSERT INTO DocTypeRI (DocTypeID,DocTypeName,Type,Deleted) VALUES (1,'Receive',0,0),(2,'Count',0,0),(3,'Consign',1,0),(4,'Old',0,1); INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID) VALUES (8,1,2),(1,2,2)")
         Assert.Equal("Count,Receive|Consign|1,3,7|", R(cat.GetDocTypeRI(0, "", cn), "DocTypeName") & "|" & R(cat.GetDocTypeRI(5, "", cn), "DocTypeName") & "|" & R(cat.DocumentInfo(2, 1, cn), "DocumentTypeID") & "|" & R(cat.DocumentInfo(0, 1, cn), "DocumentTypeID"))
         ' Edition 1 lists only grouped types that have a language row.
-        db.Execute("UPDATE Property SET SystemEditionID=1; INSERT INTO Language VALUES (1,'English'); INSERT INTO DocumentTypeGroup VALUES (1,'In',1),(2,'Out',2); INSERT INTO DocumentTypeGroupValue VALUES (1,1),(2,3)")
+        db.Execute("UPDATE Property SET SystemEditionID=1; INSERT INTO Language (LangID,LangName) VALUES (1,'English'); INSERT INTO DocumentTypeGroup (DocumentTypeGroupID,DocumentTypeGroupName,Ordering) VALUES (1,'In',1),(2,'Out',2); INSERT INTO DocumentTypeGroupValue (DocumentTypeGroupID,DocumentTypeID) VALUES (1,1),(2,3)")
         Assert.Equal("1,3|In,Out|Out|1", R(cat.DocumentInfo(2, 1, cn), "DocumentTypeID") & "|" & R(cat.DocumentTypeGroup(0, cn), "DocumentTypeGroupName") & "|" & R(cat.DocumentTypeGroup(2, cn), "DocumentTypeGroupName") & "|" & R(cat.CheckTRStock(2, 3, 2026, cn), "totalRecord"))
     End Sub
 
@@ -140,7 +140,7 @@ Public Class StockDocumentTests
         ' Level 0 is the highest level; headers are copied; types 8, 9, 11 are left out.
         Assert.Equal("Success", cat.UpdateDocType(0, cn))
         Assert.Equal("1/1:HQRC:1,1/2:HQRC:1,3/1:HQTR:-1", types(3))
-        ' The renaming forms swap in the level's code, and skip a type the level has with no header (it was inserted again and failed).
+        ' The renaming forms swap in the level's code, and skip a type the level has with no header.
         db.Execute("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE ShopID=2 AND DocumentTypeID=3")
         Assert.Equal("Success", cat.UpdateDocType(0, 2, "", cn))
         Assert.Equal("1/1:S2RC:1,1/2:S2RC:1,3/1:-:-1,7/1:S2CT:0,9/1:S29:0", types(2))
@@ -158,7 +158,7 @@ Public Class StockDocumentTests
     Public Sub J5_DocumentViewData()
         SeedDocs()
         db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentYear,DocumentMonth,DocumentStatus) VALUES (5,2,1,2026,2,2); INSERT INTO DocDetail (DocDetailID,DocumentID,ShopID,ProductID,ProductAmount,ProductPricePerUnit) VALUES (6,5,2,12,2,5);" &
-                   "UPDATE Document SET TermOfPayment=1 WHERE DocumentID=1; UPDATE Vendors SET VendorProvince=4; INSERT INTO DocumentStatus VALUES (0,'Draft'),(1,'Approved'); INSERT INTO TermOfPayment VALUES (1,1,'Cash'); INSERT INTO Provinces VALUES (4,1,'North')")
+                   "UPDATE Document SET TermOfPayment=1 WHERE DocumentID=1; UPDATE Vendors SET VendorProvince=4; INSERT INTO DocumentStatus (DocumentStatusID,Description) VALUES (0,'Draft'),(1,'Approved'); INSERT INTO TermOfPayment (TermOfPaymentID,LangID,Description) VALUES (1,1,'Cash'); INSERT INTO Provinces (ProvinceID,LangID,ProvinceName) VALUES (4,1,'North')")
         Dim vd As DataTable = Nothing
         ' Costs of the document's month (documents 2, 4) and of the month before (5).
         Assert.Equal("11:Flour:80:10:0:0,12:Sugar:0:0:10:2", R(cat.DocumentData(vd, 0, 1, 2, 1, cn), "MaterialID", "MaterialName", "TotalPrice", "TotalAmount", "TotalPricePrevious", "TotalAmountPrevious"))
@@ -188,7 +188,7 @@ Public Class StockDocumentTests
         db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentDate,DocumentStatus,ProductLevelID,FromInvID) VALUES (8,2,25,'2026-03-09',2,2,3),(9,2,10,'2026-03-09',2,2,0);" &
                    "INSERT INTO DocDetail (DocDetailID,DocumentID,ShopID,ProductID,ProductAmount,UnitSmallAmount,ProductPricePerUnit) VALUES (9,8,2,12,1,1000,5),(10,9,2,11,1,500,8);" &
                    "INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,MovementInStock) VALUES (25,1,2,-1),(10,1,2,1); UPDATE Document SET FromTemplateID=1,FromTemplateShopID=2 WHERE DocumentID=2;" &
-                   "INSERT INTO DocumentTemplate VALUES (1,2,'TPL'); INSERT INTO DocumentTypeGroup VALUES (1,'In',-2),(2,'Out',1); INSERT INTO DocumentTypeGroupValue VALUES (1,1),(2,25)")
+                   "INSERT INTO DocumentTemplate (TemplateID,TemplateShopID,TemplateCode) VALUES (1,2,'TPL'); INSERT INTO DocumentTypeGroup (DocumentTypeGroupID,DocumentTypeGroupName,Ordering) VALUES (1,'In',-2),(2,'Out',1); INSERT INTO DocumentTypeGroupValue (DocumentTypeGroupID,DocumentTypeID) VALUES (1,1),(2,25)")
         Assert.Equal("6:12:Sugar::,2:11:Flour:Best Meat:Bob Ray", R(cat.MaterialAvgStdCost(2, 0, 3, 2026, 1, cn), "DocumentID", "ProductID", "MaterialName", "VendorName", "ApproveStaff"))
         ' A level that takes its costs from another level reports that level's documents.
         db.Execute("UPDATE ProductLevel SET CalculateCostType=2 WHERE ProductLevelID=3")
@@ -223,7 +223,7 @@ Public Class StockDocumentTests
     <Fact>
     Public Sub J10_MaterialChecks()
         SeedProducts()
-        db.Execute("INSERT INTO ProductComponent (PGroupID,ProductID,MaterialID) VALUES (1,300,13); INSERT INTO MaterialComponent VALUES (11,12),(11,13)")
+        db.Execute("INSERT INTO ProductComponent (PGroupID,ProductID,MaterialID) VALUES (1,300,13); INSERT INTO MaterialComponent (MaterialID,SelMaterialID) VALUES (11,12),(11,13)")
         Assert.Equal("False|False|True", String.Join("|", cat.CheckUnit(11, cn), cat.CheckUnit(13, cn), cat.CheckUnit(99, cn)))
         db.Execute("UPDATE Products SET ProductSet=1 WHERE ProductID=300")
         Assert.True(cat.CheckUnit(13, cn))
@@ -233,7 +233,7 @@ Public Class StockDocumentTests
     <Fact>
     Public Sub J11_ExportLists()
         SeedProducts()
-        db.Execute("INSERT INTO ProductPrice (ProductID,ProductPrice,MainPrice) VALUES (100,5,1),(100,4,0),(300,2,1); INSERT INTO ProductType VALUES (0,'Normal'),(7,'Set'); INSERT INTO MaterialPrice VALUES (11,7); INSERT INTO MaterialType VALUES (0,1,'Raw'),(0,2,'Roh')")
+        db.Execute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,FromDate,ToDate) VALUES (1,100,5,1,@p0,@p0),(2,100,4,0,@p0,@p0),(3,300,2,1,@p0,@p0); INSERT INTO ProductType (ProductTypeID,ProductTypeName) VALUES (0,'Normal'),(7,'Set'); INSERT INTO MaterialPrice (MaterialID,MaterialPrice) VALUES (11,7); INSERT INTO MaterialType (MaterialTypeID,LangID,MaterialTypeName) VALUES (0,1,'Raw'),(0,2,'Roh')", "2026-01-01")
         Assert.Equal("P100:5:Normal,P200::,P300:2:Normal,P302::,P700::Set", R(cat.ExportProductData("2", 0, 0, 0, "", "", "p.ProductCode", cn), "ProductCode", "ProductPrice", "ProductTypeName"))
         Assert.Equal("P300,P302|P100,P200", R(cat.ExportProductData("2,3", 2, 3, 0, "", "", "", cn), "ProductCode") & "|" & R(cat.ExportProductData("2", 1, 0, 0, "", "P", "p.ProductCode", "7,2,x", cn), "ProductCode"))
         Assert.Equal("M11:7:Raw:g:Baking,M12::Raw:g:Baking", R(cat.ExportMaterialData(0, 0, 0, "", "", "", 1, cn), "MaterialCode", "MaterialPrice", "MaterialTypeName", "UnitSmallName", "MaterialDeptName"))
@@ -276,7 +276,7 @@ Public Class StockDocumentTests
     <Fact>
     Public Sub J13_SpaStaffAndRoomsPerProduct()
         SeedProducts()
-        db.Execute("INSERT INTO TableZone (ZoneID,ZoneName) VALUES (1,'Z1'),(2,'Z2'); INSERT INTO TableNo (TableID,ZoneID,TableName) VALUES (1,1,'R1'),(2,2,'R2'),(3,2,'R3'); INSERT INTO SpaProductStaff VALUES (300,6)")
+        db.Execute("INSERT INTO TableZone (ZoneID,ZoneName) VALUES (1,'Z1'),(2,'Z2'); INSERT INTO TableNo (TableID,ZoneID,TableName) VALUES (1,1,'R1'),(2,2,'R2'),(3,2,'R3'); INSERT INTO SpaProductStaff (ProductID,StaffID) VALUES (300,6)")
         Dim room = Function(x As String) x.Replace("7", "3").Replace("6", "2").Replace("5", "1")
         ' Category 1 lists roles (zones), 2 the staff of role (rooms of zone) SelectID, others relink all.
         For Each c In {"1|0|2|6,7", "1|0|1|5", "2|2|7|5,7", "0|0||5,6,7"}
@@ -293,7 +293,7 @@ Public Class StockDocumentTests
         SeedProducts()
         Assert.True(cat.FavoriteProductAction(2, 200, 2, 2, cn) And cat.FavoriteProductAction(2, 100, 2, 1, cn))
         Assert.Equal("2|1|P100,P200|", R(cat.FavoriteProduct(1, 2, 0, 0, cn), "maxsortorder") & "|" & R(cat.FavoriteProduct(2, 2, 100, 0, cn), "ButtonOrder") & "|" & R(cat.FavoriteProduct(4, 2, 0, 0, cn), "ProductCode") & "|" & R(cat.FavoriteProduct(3, 2, 0, 1, cn), "ProductCode"))
-        ' A level with no favourites lists the whole department (it failed on "not in ()").
+        ' A level with no favourites lists the whole department.
         Assert.Equal("P100,P200", S(R(cat.FavoriteProduct(3, 3, 0, 1, cn), "ProductCode")))
         Assert.Equal("False|True|P200", cat.FavoriteProductAction(1, 0, 2, 0, cn) & "|" & cat.FavoriteProductAction(1, 200, 2, 0, cn) & "|" & R(cat.FavoriteProduct(3, 2, 0, 1, cn), "ProductCode"))
     End Sub
@@ -310,9 +310,9 @@ Public Class StockDocumentTests
     ' Bill 1/1: "other food" lines 1, 2, product line 3 (discount detail), voided 4; bill 2/1 one line.
     Private Sub SeedBills()
         SeedProducts()
-        db.Execute("INSERT INTO OrderTransaction VALUES (1,1,'2026-03-10'),(2,1,'2026-03-11'),(1,2,'2026-03-10');" &
-            "INSERT INTO OrderDetail VALUES (1,1,1,0,1,'Fish soup'),(2,1,1,0,1,'Crab'),(3,1,1,100,1,''),(4,1,1,0,2,'Fish pie'),(1,2,1,0,1,'Fish cake'),(1,1,2,300,1,'');" &
-            "INSERT INTO OrderBookRecord VALUES (2,1,1,'Book A'); INSERT INTO OrderDiscountDetail VALUES (3,1,1,5,5),(1,1,2,2,2)")
+        db.Execute("INSERT INTO OrderTransaction (TransactionID,ComputerID,SaleDate) VALUES (1,1,'2026-03-10'),(2,1,'2026-03-11'),(1,2,'2026-03-10');" &
+            "INSERT INTO OrderDetail (OrderDetailID,TransactionID,ComputerID,ProductID,OrderStatusID,OtherFoodName) VALUES (1,1,1,0,1,'Fish soup'),(2,1,1,0,1,'Crab'),(3,1,1,100,1,''),(4,1,1,0,2,'Fish pie'),(1,2,1,0,1,'Fish cake'),(1,1,2,300,1,'');" &
+            "INSERT INTO OrderBookRecord (OrderDetailID,TransactionID,ComputerID,BookName) VALUES (2,1,1,'Book A'); INSERT INTO OrderDiscountDetail (OrderDetailID,TransactionID,ComputerID,SalePrice,TotalRetailPrice) VALUES (3,1,1,5,5),(1,1,2,2,2)")
     End Sub
 
     <Fact>
