@@ -123,10 +123,13 @@ Partial Public Class CCategory
                 End If
                 Dim usCulture As System.Globalization.CultureInfo
                 usCulture = System.Globalization.CultureInfo.InvariantCulture
-                Dim PComGroupTbl As DataTable = objDB.List("select * from PComponentGroup WHERE ProductID=" & CLng(Request.Form("ProductID")).ToString, objCnn, Trans)
+                Dim PComGroupTbl As DataTable = objDB.List("select * from PComponentGroup WHERE ProductID=" & CLng(Request.Form("ProductID")).ToString & " ORDER BY PGroupID", objCnn, Trans)
                 Dim d As Integer, beginDate As String, enddate As String, setgroupname As String
                 For d = 0 To PComGroupTbl.Rows.Count - 1
                     Dim bd As Date
+                    ' The sale-mode rows of one old group share one new PGroupID; its lines are copied once.
+                    Dim firstOfGroup As Boolean = (d = 0 OrElse PComGroupTbl.Rows(d)("PGroupID") <> PComGroupTbl.Rows(d - 1)("PGroupID"))
+                    If d > 0 And firstOfGroup Then PGroupID += 1
                     If Not IsDBNull(PComGroupTbl.Rows(d)("StartDate")) Then
                         bd = CDate(PComGroupTbl.Rows(d)("StartDate"))
                         beginDate = "{ d '" & bd.ToString("yyyy-MM-dd", usCulture) & "'}"
@@ -155,9 +158,8 @@ Partial Public Class CCategory
                     strProductComponent = "INSERT INTO ProductComponent (ProductID,PGroupID,MaterialID,MaterialAmount,UnitSmallID,ShowOnOrder,DataType,AddingFromBranch,SaleMode,FlexibleProductIncludePrice,FlexibleProductPrice,Ordering) " & _
                         "SELECT " & ProductID.ToString & "," & PGroupID.ToString & ",MaterialID,MaterialAmount,UnitSmallID,ShowOnOrder,DataType,AddingFromBranch,SaleMode,FlexibleProductIncludePrice,FlexibleProductPrice,Ordering " & _
                         "FROM ProductComponent WHERE ProductID=" & CLng(Request.Form("ProductID")).ToString & " AND PGroupID=" & PComGroupTbl.Rows(d)("PGroupID").ToString
-                    objDB.sqlExecute(strProductComponent, objCnn, Trans)
+                    If firstOfGroup Then objDB.sqlExecute(strProductComponent, objCnn, Trans)
                     strNewSQL &= "<p>" & strProduct & "<br>" & strProductComponent
-                    PGroupID += 1
                 Next
             End If
             Trans.Commit()
