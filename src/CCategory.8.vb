@@ -27,6 +27,10 @@ Partial Public Class CCategory
         UnitLargeName = Replace(Trim(Request.Form("UnitLargeName")), "'", "''")
         UnitSmallName = Replace(Trim(Request.Form("UnitSmallName")), "'", "''")
         SmallRatio = 1
+        ' A page may pass the IDs as arguments only; they stand in for absent or empty fields.
+        Dim FormUnitSmallID As String = If(IsNumeric(Request.Form("UnitSmallID")), Request.Form("UnitSmallID"), UnitSmallID.ToString())
+        Dim FormUnitID As String = If(IsNumeric(Request.Form("UnitID")), Request.Form("UnitID"), UnitID.ToString())
+        Dim QueryUnitID As String = If(IsNumeric(Request.QueryString("UnitID")), Request.QueryString("UnitID"), UnitID.ToString())
         If Action = "Add" Or Action = "Update" Or Action = "Delete" Or Action = "AddOld" Then
             If Action = "Add" Then
                 'Select Max UnitLargeID
@@ -55,7 +59,7 @@ Partial Public Class CCategory
                 If arrUnit(0) = "S" Then
                     UnitSmallRatio = Val(Request.Form("UnitRatioSmall")).ToString()
                 Else
-                    dsUnitSmall = objDB.List("SELECT MAX(UnitSmallRatio) AS UnitSmallRatio FROM UnitRatio WHERE UnitSmallID=" & Val(Request.Form("UnitSmallID")).ToString(), objCnn)
+                    dsUnitSmall = objDB.List("SELECT MAX(UnitSmallRatio) AS UnitSmallRatio FROM UnitRatio WHERE UnitSmallID=" & Val(FormUnitSmallID).ToString(), objCnn)
                     For i = 0 To dsUnitSmall.Rows.Count - 1
                         SmallRatio = SmallRatio * dsUnitSmall.Rows(i).Item("UnitSmallRatio")
                     Next
@@ -69,16 +73,16 @@ Partial Public Class CCategory
                 Else
                     RunLargeID = 1
                 End If
-                RunSmallID = CInt(Request.Form("UnitSmallID"))
+                RunSmallID = CInt(FormUnitSmallID)
 
                 strSQL = "INSERT INTO UnitLarge (UnitLargeID,UnitLargeName) values (" & RunLargeID.ToString() & ",'" & UnitLargeName & "')"
                 strSQL1 = ""
                 strSQL2 = "INSERT INTO UnitRatio (UnitLargeID,UnitSmallID,UnitLargeRatio,UnitSmallRatio) values (" & RunLargeID.ToString() & "," & RunSmallID.ToString() & ",1," & UnitSmallRatio & ")"
             ElseIf Action = "Update" Then
                 'Check First Row Of UnitSmallRatio
-                dsUnitSmall = objDB.List("SELECT * FROM UnitRatio WHERE UnitSmallID=" & Val(Request.Form("UnitSmallID")).ToString() & " ORDER BY UnitSmallRatio", objCnn)
+                dsUnitSmall = objDB.List("SELECT * FROM UnitRatio WHERE UnitSmallID=" & Val(FormUnitSmallID).ToString() & " ORDER BY UnitSmallRatio", objCnn)
                 For i = 0 To dsUnitSmall.Rows.Count - 1
-                    If dsUnitSmall.Rows(i).Item("UnitID") = Request.Form("UnitID") Then
+                    If dsUnitSmall.Rows(i).Item("UnitID") = FormUnitID Then
                         RunLargeID = dsUnitSmall.Rows(i).Item("UnitLargeID")
                         Exit For
                     End If
@@ -89,18 +93,18 @@ Partial Public Class CCategory
 
                 If i = 0 Then     'Case First Row
                     strSQL = "UPDATE UnitLarge SET UnitLargeName='" & UnitLargeName & "' WHERE UnitLargeID=" & RunLargeID.ToString()
-                    strSQL1 = "UPDATE UnitSmall SET UnitSmallName='" & UnitSmallName & "' WHERE UnitSmallID=" & Val(Request.Form("UnitSmallID")).ToString()
-                    strSQL2 = "UPDATE UnitRatio SET UnitSmallRatio=" & UnitSmallRatio & " WHERE UnitID=" & Val(Request.Form("UnitID")).ToString()
+                    strSQL1 = "UPDATE UnitSmall SET UnitSmallName='" & UnitSmallName & "' WHERE UnitSmallID=" & Val(FormUnitSmallID).ToString()
+                    strSQL2 = "UPDATE UnitRatio SET UnitSmallRatio=" & UnitSmallRatio & " WHERE UnitID=" & Val(FormUnitID).ToString()
                 Else     'Case Normal Row (Update Only Large)
                     strSQL = "UPDATE UnitLarge SET UnitLargeName='" & UnitLargeName & "' WHERE UnitLargeID=" & RunLargeID.ToString()
                     strSQL1 = ""
-                    strSQL2 = "UPDATE UnitRatio SET UnitSmallRatio=" & UnitSmallRatio & " WHERE UnitID=" & Val(Request.Form("UnitID")).ToString()
+                    strSQL2 = "UPDATE UnitRatio SET UnitSmallRatio=" & UnitSmallRatio & " WHERE UnitID=" & Val(FormUnitID).ToString()
                 End If
 
             ElseIf Action = "Delete" Then
                 'Check UnitID     OK
-                If Request.QueryString("UnitID") > 0 Then
-                    dsUnitLarge = objDB.List("SELECT * FROM UnitRatio WHERE UnitID=" & Val(Request.QueryString("UnitID")).ToString(), objCnn)
+                If QueryUnitID > 0 Then
+                    dsUnitLarge = objDB.List("SELECT * FROM UnitRatio WHERE UnitID=" & Val(QueryUnitID).ToString(), objCnn)
                     If dsUnitLarge.Rows.Count > 0 Then
                         dsUnitSmall = objDB.List("SELECT * FROM UnitRatio WHERE UnitSmallID=" & dsUnitLarge.Rows(0).Item("UnitSmallID").ToString() & " order by UnitID", objCnn)
 

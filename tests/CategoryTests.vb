@@ -109,4 +109,101 @@ Public Class CategoryTests
             Assert.Equal({"4:1", "4:2", "5:1", "5:2"}, db.Query("SELECT CONCAT(RoomID,':',SubRoomNumber) FROM SubRoom ORDER BY RoomID, SubRoomNumber").AsEnumerable().Select(Function(r) r(0).ToString()).ToArray())
         End Using
     End Sub
+
+    ' Levels 2 (no master, linked to master 7), 3 (master 7) and 4; groups 10..12; depts 20..22; products 101..104.
+    Private Shared Sub AddCatalogue(ByVal db As TestDatabase)
+        db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, IsShop, MasterShop, MasterShopLink) VALUES (2,'B Two',1,0,7),(3,'A Three',1,7,0),(4,'C Four',1,0,0)")
+        db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductGroupCode, ProductLevelID) VALUES (10,'10',3),(11,'11',2),(12,'12',4)")
+        db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductDeptCode, ProductGroupID) VALUES (20,'20',10),(21,'21',10),(22,'22',12)")
+        db.Execute("INSERT INTO ProductType (ProductTypeID, ComponentLevel) VALUES (0,1),(2,5)")
+        db.Execute("INSERT INTO Products (ProductID, ProductCode, ProductName, ProductDeptID, ProductSet, Deleted) VALUES " &
+                   "(101,'1','Tea',20,0,0),(102,'2','Iced tea',20,2,0),(103,'3','Coffee',21,0,0),(104,'4','Old tea',21,0,1)")
+        db.Execute("INSERT INTO ProductPrice (ProductPriceID, ProductID, ProductPrice, FromDate, ToDate, SaleMode) VALUES " &
+                   "(1,101,10,'2000-01-01','9999-01-01',1),(2,101,12,'2000-01-01','9999-01-01',2),(3,102,20,'2000-01-01','2001-01-01',1)")
+    End Sub
+
+    <Fact>
+    Public Sub J5_ProductCatalogueLookups()
+        Using db As New TestDatabase
+            Dim c As New CCategory
+            AddCatalogue(db)
+            Assert.Equal({"10"}, Col(c.GetProductGroupNew(2, 0, db.Connection), "ProductGroupID"))
+            Assert.Equal({"12"}, Col(c.GetProductGroupNew(4, 0, db.Connection), "ProductGroupID"))
+            db.Execute("UPDATE ProductGroup SET Deleted=1 WHERE ProductGroupID=10")
+            Assert.Equal({"11"}, Col(c.GetProductGroupNew(2, 0, db.Connection), "ProductGroupID"))
+            db.Execute("UPDATE ProductGroup SET Deleted=0")
+            Assert.Equal({"10", "11", "12"}, Col(c.GetProductGroup(0, 0, db.Connection), "ProductGroupID"))
+            Assert.Equal({"20", "21"}, Col(c.GetProductDept(10, 0, db.Connection), "ProductDeptID"))
+            Dim list As DataTable = c.ListOrSearchProductInfo(0, -99, "", 0, db.Connection)
+            Assert.Equal({"101:10.0000:1", "103::1"}, list.AsEnumerable().Select(Function(r) r("ProductID").ToString() & ":" & r("ProductPrice").ToString() & ":" & r("ComponentLevel").ToString()).ToArray())
+            Assert.Equal({"101", "102"}, Col(c.GetProductInfo(99, 0, "tea", db.Connection), "ProductID"))
+            Assert.Equal({"102"}, Col(c.ListOrSearchProductInfo(0, 0, "iced", 3, db.Connection), "ProductID"))
+            Assert.Empty(c.ListOrSearchProductInfo(0, 0, "iced", 2, db.Connection).Rows)
+            Assert.Equal({"103"}, Col(c.GetProductInfo(0, 0, " 3 ", 3, db.Connection), "ProductID"))
+            Assert.Empty(c.GetProductInfo(77, 0, db.Connection).Rows)
+            Assert.Equal({"103", "104"}, Col(c.GetProductInfoDel(21, 0, db.Connection), "ProductID"))
+            Assert.Equal({"102", "101"}, Col(c.SearchProduct("tea", "ProductName", db.Connection), "ProductID").Distinct())
+            Assert.Empty(c.SearchProduct(" ", "ProductName", db.Connection).Rows)
+        End Using
+    End Sub
+
+    ' Level 1 > groups 1, 2 > depts 1, 2 > materials 1 (M1, kg of 1000 g), 2 (M2, box of 12 pieces), 3 (deleted).
+    Private Shared Sub AddMaterials(ByVal db As TestDatabase)
+        db.Execute("INSERT INTO MaterialLevel (MaterialLevelID, MaterialLevelCode) VALUES (1,'1')")
+        db.Execute("INSERT INTO MaterialGroup (MaterialGroupID, MaterialGroupCode, MaterialGroupName, MaterialLevelID) VALUES (1,'1','Dry',1),(2,'2','Wet',1)")
+        db.Execute("INSERT INTO MaterialDept (MaterialDeptID, MaterialDeptCode, MaterialGroupID) VALUES (1,'1',1),(2,'2',2)")
+        db.Execute("INSERT INTO Materials (MaterialID, MaterialCode, MaterialName, MaterialDeptID, UnitLargeID, UnitSmallID, MaterialCost, Deleted) VALUES " &
+                   "(1,'M1','Flour',1,1,1,0.002,0),(2,'M2','Milk',2,2,2,0.5,0),(3,'M3','Old',1,1,1,0,1)")
+        db.Execute("INSERT INTO UnitLarge VALUES (1,'kg'),(2,'box'),(3,'g'),(4,'piece')")
+        db.Execute("INSERT INTO UnitSmall VALUES (1,'g'),(2,'piece')")
+        db.Execute("INSERT INTO UnitRatio (UnitID, UnitLargeID, UnitSmallID, UnitLargeRatio, UnitSmallRatio) VALUES (1,1,1,1,1000),(2,2,2,1,12),(3,3,1,1,1),(4,4,2,1,1)")
+    End Sub
+
+    <Fact>
+    Public Sub J6_MaterialCatalogueLookups()
+        Using db As New TestDatabase
+            Dim c As New CCategory
+            AddMaterials(db)
+            db.Execute("INSERT INTO MaterialType VALUES (1,1,'Raw'),(2,1,'Prepared'),(1,2,'Other')")
+            Assert.Equal({"1"}, Col(c.GetMaterialLevel(0, db.Connection), "MaterialLevelID"))
+            Assert.Equal({"1", "2"}, Col(c.GetMaterialGroup(1, 0, db.Connection), "MaterialGroupID"))
+            Assert.Equal({"2"}, Col(c.GetMaterialDept(2, 0, db.Connection), "MaterialDeptID"))
+            Assert.Equal({"M1", "M2"}, Col(c.GetMaterialInfo(0, 0, db.Connection), "MaterialCode"))
+            Assert.Equal({"M2"}, Col(c.GetMaterialInfo(0, 2, db.Connection), "MaterialCode"))
+            Assert.Empty(c.GetMaterialInfo(99, 0, db.Connection).Rows)
+            Assert.Equal({"M1"}, Col(c.GetMaterialInfoByCode(0, "M1", db.Connection), "MaterialCode"))
+            Assert.Equal({"Prepared", "Raw"}, Col(c.GetMaterialType(0, 1, db.Connection), "MaterialTypeName"))
+            Assert.Equal({"M2", "M1"}, Col(c.SearchMaterial("m", "a.MaterialCode DESC", db.Connection), "MaterialCode"))
+            Assert.Empty(c.SearchMaterial("", "MaterialCode", db.Connection).Rows)
+            Assert.Throws(Of ArgumentException)(Function() c.SearchMaterial("m", "MaterialCode; DROP TABLE Materials", db.Connection))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J7_UnitsAddAddOldUpdateDelete()
+        Using db As New TestDatabase
+            Dim c As New CCategory
+            Dim add As New FakeRequest("UnitLargeName", "Box", "UnitSmallName", "Piece", "UnitLargeRatio", "1", "UnitSmallRatio", "12")
+            Assert.Equal("Success", c.AUDUnit("Add", add, 0, 0, 0, db.Connection))
+            Assert.Equal("Success", c.AUDUnit("AddOld", New FakeRequest("selectedUnit", "L:1", "UnitRatioSmall", "4", "UnitSmallID", "1", "UnitLargeName", "Carton"), 0, 0, 0, db.Connection))
+            Assert.Equal("Success", c.AUDUnit("AddOld", New FakeRequest("selectedUnit", "S:1", "UnitRatioSmall", "6", "UnitLargeName", "Pack"), 0, 1, 0, db.Connection))
+            Assert.Equal({"Piece:1.0000", "Pack:6.0000", "Box:12.0000", "Carton:48.0000"}, c.GetUnitInfo(2, 1, db.Connection).AsEnumerable().Select(Function(r) r("UnitLargeName").ToString() & ":" & r("UnitSmallRatio").ToString()).ToArray())
+            Dim box As String = Scalar(db, "SELECT UnitID FROM UnitRatio WHERE UnitSmallRatio=12")
+            Assert.Equal("Success", c.AUDUnit("Update", New FakeRequest("UnitID", box, "UnitSmallID", "1", "UnitSmallRatio", "3", "UnitLargeName", "Crate"), 0, 0, 0, db.Connection))
+            Assert.Equal("Crate:18.0000", Scalar(db, "SELECT CONCAT(UnitLargeName,':',UnitSmallRatio) FROM UnitRatio a, UnitLarge b WHERE a.UnitLargeID=b.UnitLargeID AND UnitID=" & box))
+            Dim del As New FakeRequest()
+            del.QueryString("UnitID") = box
+            Assert.Equal("Success", c.AUDUnit("Delete", del, 0, 0, 0, db.Connection))
+            Assert.Equal({"Piece", "Pack", "Carton"}, Col(c.GetUnitInfo(2, 1, db.Connection), "UnitLargeName"))
+            Assert.Equal({"Pack", "Piece"}, Col(c.GetUnit(1, 0, db.Connection).Select("UnitLargeName IN ('Pack','Piece')").CopyToDataTable(), "UnitLargeName"))
+            Dim piece As Integer = CInt(Scalar(db, "SELECT UnitID FROM UnitRatio WHERE UnitSmallRatio=1"))
+            db.Execute("INSERT INTO Materials (MaterialID, UnitSmallID) VALUES (1,1)")
+            Assert.Equal("Success", c.AUDUnit("Delete", New FakeRequest(), 0, 0, piece, db.Connection))
+            Assert.Equal(3, c.GetUnitInfo(2, 1, db.Connection).Rows.Count)
+            db.Execute("UPDATE Materials SET Deleted=1")
+            Assert.Equal("Success", c.AUDUnit("Delete", New FakeRequest(), 0, 0, piece, db.Connection))
+            Assert.Empty(c.GetUnit(2, 1, db.Connection).Rows)
+            Assert.Equal("Invalid Param", c.AUDUnit("Remove", New FakeRequest(), 0, 0, 0, db.Connection))
+        End Using
+    End Sub
 End Class
