@@ -47,7 +47,7 @@ Partial Public Class CCategory
             End If
         End If
         If MaterialDeptID > 0 And IsNumeric(MaterialDeptID) Then
-            If Type = 1 Or Type = 4 Or Type = 5 Then
+            If Type = 2 Or Type = 4 Or Type = 5 Then
                 Value = Value & " AND c.MaterialDeptID=" & MaterialDeptID.ToString
             Else
                 Value = Value & " AND a.MaterialDeptID=" & MaterialDeptID.ToString
@@ -275,13 +275,13 @@ Partial Public Class CCategory
                             Dim dt3 As DataTable
                             ' With Type -1 the form value is already a large-unit amount and the
                             ' DocumentID argument is used. Other types read the document from the
-                            ' "DocumentID" form field and the value as "small,large".
+                            ' "DocumentID" form field (else the argument) and the value as "small,large".
                             If Type = -1 Then
                                 DDocumentID = DocumentID
                                 ProductAmount = CDbl(Request.Form(RequestKey(i)).ToString).ToString
                                 dt3 = objDB.List("SELECT * FROM UnitRatio WHERE UnitLargeID=" & UnitLargeID, objCnn)
                             Else
-                                DDocumentID = Request.Form("DocumentID")
+                                DDocumentID = If(IsNumeric(Request.Form("DocumentID")), Request.Form("DocumentID"), DocumentID)
                                 Dim Array() As String = Request.Form(RequestKey(i)).Split(","c)
                                 dt3 = objDB.List("SELECT * FROM UnitRatio WHERE UnitLargeID=" & UnitLargeID, objCnn)
                                 Dim TotalLargeAmount As Double
@@ -291,7 +291,7 @@ Partial Public Class CCategory
                             End If
                             Trans = objDB.List("SELECT count(*) As totalRecord FROM DocDetail WHERE DocumentID=" & DDocumentID.ToString & " AND ProductID=" & MaterialID, objCnn)
                             If Trans.Rows(0).Item("totalRecord") = 0 Then
-                                dtMax = objDB.List("SELECT MAX(DocDetailID)+1 AS MaxNumber FROM DocDetail", objCnn)
+                                dtMax = objDB.List("SELECT IFNULL(MAX(DocDetailID),0)+1 AS MaxNumber FROM DocDetail", objCnn)
                                 SQL = "INSERT INTO DocDetail (DocDetailID,DocumentID,ProductID,ProductUnit,ProductAmount) values (" & dtMax.Rows(0).Item("MaxNumber").ToString & "," & DDocumentID.ToString & "," & MaterialID & "," & dt3.Rows(0).Item("UnitSmallID").ToString & "," & ProductAmount & ")"
                             Else
                                 SQL = "UPDATE DocDetail SET ProductAmount=" & ProductAmount & " WHERE DocumentID=" & DDocumentID.ToString & " AND ProductID=" & MaterialID
@@ -323,10 +323,10 @@ ErrorExit:
         Dim i As Integer
         Dim Value As String = ""
         Value = objDB.GetDBList("SELECT ProductID From DocDetail WHERE DocumentID=" & DocumentID.ToString, "ProductID", objCnn)
-        dt = objDB.List("select MaterialID,UnitLargeID from materials where deleted=0 and materialID NOT IN (" & Value & ")", objCnn)
+        dt = objDB.List("select MaterialID,UnitLargeID from materials where deleted=0 and materialID NOT IN (" & IIf(Value = "", "0", Value) & ")", objCnn)
         For i = 0 To dt.Rows.Count - 1
             ' The next id is re-read on every pass because each insert raises MAX(DocDetailID).
-            dt1 = objDB.List("SELECT MAX(DocDetailID)+1 AS MaxNumber FROM DocDetail", objCnn)
+            dt1 = objDB.List("SELECT IFNULL(MAX(DocDetailID),0)+1 AS MaxNumber FROM DocDetail", objCnn)
             Dim SQL As String = "INSERT INTO DocDetail (DocDetailID,DocumentID,ProductID,ProductUnit,ProductAmount) values (" & dt1.Rows(0).Item("MaxNumber").ToString & "," & DocumentID.ToString & "," & dt.Rows(i).Item("MaterialID").ToString & "," & dt.Rows(i).Item("UnitLargeID").ToString & ",0)"
             objDB.sqlExecute(SQL, objCnn)
         Next

@@ -39,11 +39,10 @@ Partial Public Class CCategory
             ProductSmallAmount = ProductAmount
         Else
             For i As Integer = 0 To dtProductUnit.Rows.Count - 1
-                ProductSmallAmount = ProductSmallAmount * dtProductUnit.Rows(i)("UnitSmallRatio")
                 If iUnit = selUnit Then
                     ProductUnitName = Replace(dtProductUnit.Rows(i)("UnitLargeName"), "'", "''")
                     UnitID = dtProductUnit.Rows(i)("UnitID")
-                    ProductSmallAmount = ProductSmallAmount * ProductAmount
+                    ProductSmallAmount = dtProductUnit.Rows(i)("UnitSmallRatio") * ProductAmount
                     Exit For
                 End If
                 iUnit = iUnit + 1
@@ -67,7 +66,8 @@ Partial Public Class CCategory
                     ProductTax.ToString & "," & ProductPricePerUnit.ToString & "," & TaxType.ToString & "," & TaxInValue.ToString & "," & ProductDiscountAmount.ToString & "," & ShopID.ToString & ",'" & ProductUnitName & "'," & UnitID.ToString & "," & ProductSmallAmount.ToString & ")"
             Else
                 SQL = "UPDATE DocDetail SET DocumentID=" & DocumentID.ToString & ",ProductID=" & ProductID.ToString & ",ProductUnit=" & ProductUnit.ToString & ",ProductAmount=" & ProductAmount.ToString & ",ProductDiscount=" & ProductDiscount.ToString & ",ProductTax=" & _
-                          ProductTax.ToString & ",ProductPricePerUnit=" & ProductPricePerUnit.ToString & ",ProductTaxType=" & TaxType.ToString & ",ProductTaxIn=" & TaxInValue.ToString & ",ProductDiscountAmount=" & ProductDiscountAmount.ToString & " WHERE DocDetailID=" & DocDetailID.ToString
+                          ProductTax.ToString & ",ProductPricePerUnit=" & ProductPricePerUnit.ToString & ",ProductTaxType=" & TaxType.ToString & ",ProductTaxIn=" & TaxInValue.ToString & ",ProductDiscountAmount=" & ProductDiscountAmount.ToString & _
+                          ",UnitName='" & ProductUnitName & "',UnitID=" & UnitID.ToString & ",UnitSmallAmount=" & ProductSmallAmount.ToString & " WHERE DocDetailID=" & DocDetailID.ToString
             End If
 
         End If

@@ -206,4 +206,50 @@ Public Class CategoryTests
             Assert.Equal("Invalid Param", c.AUDUnit("Remove", New FakeRequest(), 0, 0, 0, db.Connection))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J8_StockPickListsCountAndDocumentLines()
+        Using db As New TestDatabase
+            Dim c As New CCategory
+            AddMaterials(db)
+            db.Execute("INSERT INTO UnitLarge VALUES (5,'pack')")
+            db.Execute("INSERT INTO UnitRatio (UnitID, UnitLargeID, UnitSmallID, UnitLargeRatio, UnitSmallRatio) VALUES (5,5,2,1,6)")
+            db.Execute("INSERT INTO Document (DocumentID, ShopID, DocumentTypeID, DocumentDate, ProductLevelID) VALUES (1,1,2,'2024-03-05',5),(2,1,7,'2024-03-31',5)")
+            ' Stock count (type 1), then lines of document 1: Type -1 takes the argument, Type 2 the form field or else the argument.
+            Dim count As New FakeRequest("1_ID", "2,5", "2_ID", "1,3")
+            Assert.Equal("Success", c.AddUpdateStockCard(1, count, 0, db.Connection))
+            Assert.Equal("Success", c.AddUpdateStockCard(1, New FakeRequest("1_ID", "1,0"), 0, db.Connection))
+            Assert.Equal({"1:1000.0000", "2:15.0000"}, db.Query("SELECT CONCAT(ProductID,':',ProductAmount) FROM DocDetailTemp WHERE DocumentTypeID=7 AND DocumentID=0 ORDER BY ProductID").AsEnumerable().Select(Function(r) r(0).ToString()).ToArray())
+            Assert.Equal("Success", c.AddUpdateStockCard(2, New FakeRequest("1_ID", "0,250"), 1, db.Connection))
+            Assert.Equal("Success", c.AddUpdateStockCard(-1, New FakeRequest("2_ID", "24"), 1, db.Connection))
+            Assert.Equal("Success", c.AddUpdateStockCard(2, New FakeRequest("DocumentID", "1", "1_ID", "1,500"), 9, db.Connection))
+            Assert.Equal({"1:1:1500.0000", "2:1:24.0000"}, db.Query("SELECT CONCAT(DocDetailID,':',DocumentID,':',ProductAmount) FROM DocDetail ORDER BY DocDetailID").AsEnumerable().Select(Function(r) r(0).ToString()).ToArray())
+            Assert.NotEqual("Success", c.AddUpdateStockCard(2, New FakeRequest("1_ID", "x,1"), 1, db.Connection))
+
+            Assert.Equal({"1", "2"}, Col(c.GetMaterialSel(1, 0, 0, 1, 3, 2024, 5, 0, db.Connection), "MaterialGroupID"))
+            Assert.Equal({"2"}, Col(c.GetMaterialSel(0, 0, 2, 2, 3, 2024, 5, 0, db.Connection), "MaterialDeptID"))
+            Assert.Empty(c.GetMaterialSel(0, 0, 0, 2, 4, 2024, 5, 0, db.Connection).Rows)
+            Assert.Equal({"1:1000.0000", "2:15.0000"}, c.GetMaterialSel(0, 0, 0, 3, 3, 2024, 5, 0, db.Connection).AsEnumerable().Select(Function(r) r("MaterialID").ToString() & ":" & r("ProductAmount").ToString()).ToArray())
+            Assert.Equal({"1", "1"}, Col(c.GetMaterialSel(0, 0, 0, 4, 0, 0, 0, 1, db.Connection), "count(*)"))
+            Assert.Equal({"2"}, Col(c.GetMaterialSel(0, 0, 2, 5, 0, 0, 0, 1, db.Connection), "MaterialDeptID"))
+            Assert.Equal({"M1", "M2"}, Col(c.GetMaterialSel(0, 0, 0, 6, 0, 0, 0, 1, db.Connection), "MaterialCode"))
+            Assert.Equal(2, c.GetMaterialSel(0, 0, 0, 7, 3, 2024, 5, 1, db.Connection).Rows.Count)
+            Assert.Empty(c.GetMaterialSel(0, 0, -1, 6, 0, 0, 0, 1, db.Connection).Rows)
+            Assert.Equal({"1000.0000", "15.0000"}, Col(c.GetMaterialDocInfo(1, 0, 0, 0, 0, db.Connection), "ProductAmount"))
+            Assert.Equal({"24.0000"}, Col(c.GetMaterialDocInfo(2, 2, 0, 1, 1, db.Connection), "ProductAmount"))
+
+            ' 2 boxes of 12 pieces (the third ratio of piece: 1, 6, 12), then the line is edited to 3 packs.
+            Assert.Equal("Success", c.AUDDocument("", 1, 0, 7, 2, 2, 2, 2, 0, 0, 5, 0, 0, 0, 0, 3, db.Connection))
+            Assert.Equal("box:24.0000", Scalar(db, "SELECT CONCAT(UnitName,':',UnitSmallAmount) FROM DocDetail WHERE DocDetailID=3"))
+            Assert.Equal("Success", c.AUDDocument("", 1, 3, 7, 2, 2, 2, 3, 0, 0, 5, 0, 0, 0, 0, 2, db.Connection))
+            Assert.Equal("pack:5:18.0000", Scalar(db, "SELECT CONCAT(UnitName,':',UnitID,':',UnitSmallAmount) FROM DocDetail WHERE DocDetailID=3"))
+            Assert.Equal("Success", c.AUDDocument("Temp", 1, 0, 2, 1, 1, 1, 4, 0, 0, 5, 0, 0, 7, 0, 0, db.Connection))
+            Assert.Equal("g:4.0000:7", Scalar(db, "SELECT CONCAT(UnitName,':',UnitSmallAmount,':',StaffID) FROM DocDetailTemp WHERE DocumentID=1"))
+            Assert.Equal("Ok", c.SynTransferDoc(2, db.Connection))
+            Assert.Equal({"1:0.0000", "2:3.0000"}, db.Query("SELECT CONCAT(ProductID,':',ProductAmount) FROM DocDetail WHERE DocumentID=2 ORDER BY ProductID").AsEnumerable().Select(Function(r) r(0).ToString()).ToArray())
+            db.Execute("INSERT INTO Document (DocumentID, ShopID) VALUES (3,1)")
+            Assert.Equal("Ok", c.SynTransferDoc(3, db.Connection))
+            Assert.Equal("2", Scalar(db, "SELECT COUNT(*) FROM DocDetail WHERE DocumentID=3"))
+        End Using
+    End Sub
 End Class
