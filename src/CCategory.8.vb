@@ -324,10 +324,10 @@ Partial Public Class CCategory
             Condition += " AND b.ShopID=" & ShopID.ToString()
         End If
         If DocDetailID > 0 And IsNumeric(DocDetailID) Then
-            Condition += " AND DocDetailID=" & DocDetailID.ToString()
+            Condition += " AND " & IIf(Type = 3, "b.", "") & "DocDetailID=" & DocDetailID.ToString()
         End If
         If MaterialID > 0 And IsNumeric(MaterialID) Then
-            Condition += " AND ProductID=" & MaterialID.ToString()
+            Condition += " AND " & IIf(Type = 3, "b.", "") & "ProductID=" & MaterialID.ToString()
         End If
         If LangID > 0 And IsNumeric(LangID) Then
             Condition += " AND a.LangID=" & LangID.ToString()

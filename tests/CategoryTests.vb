@@ -21,6 +21,11 @@ Public Class CategoryTests
         Return db.Query(sql).Rows(0)(0).ToString()
     End Function
 
+    Private Shared Function Q(ByVal db As TestDatabase, ByVal sql As String) As String()
+        Dim t As DataTable = db.Query(sql)
+        Return Col(t, t.Columns(0).ColumnName)
+    End Function
+
     <Fact>
     Public Sub J1_CompanyProfileAndInventoryView()
         Using db As New TestDatabase
@@ -57,8 +62,8 @@ Public Class CategoryTests
             request.QueryString("SaveAs") = "yes"
             request.QueryString("ProductLevelID") = "2"
             Assert.Equal("Success", c.AddUpdateCategory(request, {",ProductID", ",1003"}, "Products", "ProductID", db.Connection))
-            Assert.Equal({"7:1:2000-01-01:2020-12-31", "8:1:2021-01-01:", "8:2:2021-01-01:"}, db.Query("SELECT CONCAT(PGroupID,':',SaleMode,':',StartDate,':',IFNULL(EndDate,'')) AS G FROM PComponentGroup WHERE ProductID=1003 ORDER BY PGroupID, SaleMode").AsEnumerable().Select(Function(r) r(0).ToString()).ToArray())
-            Assert.Equal({"7:1:1.0000", "8:1:2.0000", "8:2:3.0000"}, db.Query("SELECT CONCAT(PGroupID,':',SaleMode,':',MaterialAmount) FROM ProductComponent WHERE ProductID=1003 ORDER BY PGroupID, SaleMode").AsEnumerable().Select(Function(r) r(0).ToString()).ToArray())
+            Assert.Equal({"7:1:2000-01-01:2020-12-31", "8:1:2021-01-01:", "8:2:2021-01-01:"}, Q(db, "SELECT CONCAT(PGroupID,':',SaleMode,':',StartDate,':',IFNULL(EndDate,'')) AS G FROM PComponentGroup WHERE ProductID=1003 ORDER BY PGroupID, SaleMode"))
+            Assert.Equal({"7:1:1.0000", "8:1:2.0000", "8:2:3.0000"}, Q(db, "SELECT CONCAT(PGroupID,':',SaleMode,':',MaterialAmount) FROM ProductComponent WHERE ProductID=1003 ORDER BY PGroupID, SaleMode"))
             Assert.Equal({"P2", "P3"}, Col(c.FirstLevel("Products", "ProductID", -2, "ProductCode", db.Connection), "ProductCode").Skip(1).ToArray())
 
             Assert.Equal("Success", c.DelCategory(99, "ProductGroup", "ProductGroupID", db.Connection))
@@ -106,7 +111,7 @@ Public Class CategoryTests
             Assert.Equal("Success", c.RoomCapacity(3, 4, db.Connection))
             Assert.Equal("Success", c.RoomCapacity(2, 4, db.Connection))
             Assert.Equal("Success", c.RoomCapacity(2, 0, db.Connection))
-            Assert.Equal({"4:1", "4:2", "5:1", "5:2"}, db.Query("SELECT CONCAT(RoomID,':',SubRoomNumber) FROM SubRoom ORDER BY RoomID, SubRoomNumber").AsEnumerable().Select(Function(r) r(0).ToString()).ToArray())
+            Assert.Equal({"4:1", "4:2", "5:1", "5:2"}, Q(db, "SELECT CONCAT(RoomID,':',SubRoomNumber) FROM SubRoom ORDER BY RoomID, SubRoomNumber"))
         End Using
     End Sub
 
@@ -219,11 +224,11 @@ Public Class CategoryTests
             Dim count As New FakeRequest("1_ID", "2,5", "2_ID", "1,3")
             Assert.Equal("Success", c.AddUpdateStockCard(1, count, 0, db.Connection))
             Assert.Equal("Success", c.AddUpdateStockCard(1, New FakeRequest("1_ID", "1,0"), 0, db.Connection))
-            Assert.Equal({"1:1000.0000", "2:15.0000"}, db.Query("SELECT CONCAT(ProductID,':',ProductAmount) FROM DocDetailTemp WHERE DocumentTypeID=7 AND DocumentID=0 ORDER BY ProductID").AsEnumerable().Select(Function(r) r(0).ToString()).ToArray())
+            Assert.Equal({"1:1000.0000", "2:15.0000"}, Q(db, "SELECT CONCAT(ProductID,':',ProductAmount) FROM DocDetailTemp WHERE DocumentTypeID=7 AND DocumentID=0 ORDER BY ProductID"))
             Assert.Equal("Success", c.AddUpdateStockCard(2, New FakeRequest("1_ID", "0,250"), 1, db.Connection))
             Assert.Equal("Success", c.AddUpdateStockCard(-1, New FakeRequest("2_ID", "24"), 1, db.Connection))
             Assert.Equal("Success", c.AddUpdateStockCard(2, New FakeRequest("DocumentID", "1", "1_ID", "1,500"), 9, db.Connection))
-            Assert.Equal({"1:1:1500.0000", "2:1:24.0000"}, db.Query("SELECT CONCAT(DocDetailID,':',DocumentID,':',ProductAmount) FROM DocDetail ORDER BY DocDetailID").AsEnumerable().Select(Function(r) r(0).ToString()).ToArray())
+            Assert.Equal({"1:1:1500.0000", "2:1:24.0000"}, Q(db, "SELECT CONCAT(DocDetailID,':',DocumentID,':',ProductAmount) FROM DocDetail ORDER BY DocDetailID"))
             Assert.NotEqual("Success", c.AddUpdateStockCard(2, New FakeRequest("1_ID", "x,1"), 1, db.Connection))
 
             Assert.Equal({"1", "2"}, Col(c.GetMaterialSel(1, 0, 0, 1, 3, 2024, 5, 0, db.Connection), "MaterialGroupID"))
@@ -246,10 +251,47 @@ Public Class CategoryTests
             Assert.Equal("Success", c.AUDDocument("Temp", 1, 0, 2, 1, 1, 1, 4, 0, 0, 5, 0, 0, 7, 0, 0, db.Connection))
             Assert.Equal("g:4.0000:7", Scalar(db, "SELECT CONCAT(UnitName,':',UnitSmallAmount,':',StaffID) FROM DocDetailTemp WHERE DocumentID=1"))
             Assert.Equal("Ok", c.SynTransferDoc(2, db.Connection))
-            Assert.Equal({"1:0.0000", "2:3.0000"}, db.Query("SELECT CONCAT(ProductID,':',ProductAmount) FROM DocDetail WHERE DocumentID=2 ORDER BY ProductID").AsEnumerable().Select(Function(r) r(0).ToString()).ToArray())
+            Assert.Equal({"1:0.0000", "2:3.0000"}, Q(db, "SELECT CONCAT(ProductID,':',ProductAmount) FROM DocDetail WHERE DocumentID=2 ORDER BY ProductID"))
             db.Execute("INSERT INTO Document (DocumentID, ShopID) VALUES (3,1)")
             Assert.Equal("Ok", c.SynTransferDoc(3, db.Connection))
             Assert.Equal("2", Scalar(db, "SELECT COUNT(*) FROM DocDetail WHERE DocumentID=3"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J9_DocumentVendorAndReceiptLookups()
+        Using db As New TestDatabase
+            Dim c As New CCategory
+            AddMaterials(db)
+            db.Execute("INSERT INTO DocumentType (DocumentTypeID, LangID, ShopID, DocumentTypeName, DocumentTypeHeader) VALUES (2,1,1,'Receive','RE'),(7,1,1,'Count','CO'),(8,1,0,'Receipt','RC')")
+            db.Execute("INSERT INTO VendorGroup VALUES (1,1,'VG','Farms',0)")
+            db.Execute("INSERT INTO Vendors VALUES (1,1,1,'V1','North',0),(2,1,1,'V2','South',0)")
+            db.Execute("INSERT INTO TermOfPayment VALUES (1,1,'30 days'),(2,1,'Cash')")
+            db.Execute("INSERT INTO Document (DocumentID, ShopID, DocumentTypeID, DocumentDate, ProductLevelID, VendorID, DocumentStatus) VALUES (1,1,2,'2024-03-05',1,2,1),(2,1,7,'2024-03-31',1,0,2)")
+            db.Execute("INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductAmount) VALUES (1,1,1,1,5),(2,1,1,2,8)")
+            db.Execute("INSERT INTO DocDetailTemp (DocDetailID, DocumentTypeID, DocumentID, ShopID, ProductID, ProductAmount) VALUES (1,2,1,1,1,6)")
+            db.Execute("INSERT INTO OrderTransaction VALUES (10,0,8,2024,3,55),(11,0,8,2024,3,56)")
+            Assert.Equal({"V1", "V2"}, Col(c.GetVendorInfo(1, 2, 0, "", 0, "", db.Connection), "VendorCode"))
+            Assert.Equal({"South"}, Col(c.GetVendorInfo(1, 2, 0, "VG", 0, "V2", db.Connection), "VendorName"))
+            Assert.Equal({"Farms"}, Col(c.GetVendorInfo(0, 1, 0, "", 0, "", db.Connection), "VendorGroupName"))
+            Assert.Equal({"Count", "Receipt", "Receive"}, Col(c.GetDocumentType(0, 1, db.Connection), "DocumentTypeName"))
+            Assert.Equal({"Count"}, Col(c.GetDocumentType(1, 7, 1, db.Connection), "DocumentTypeName"))
+            Assert.Equal({"Count"}, Col(c.GetDocumentTypeByID(2, 1, db.Connection), "DocumentTypeName"))
+            Assert.Empty(c.GetDocumentTypeByID(99, 1, db.Connection).Rows)
+            Assert.Equal({"30 days", "Cash"}, Col(c.GetTermOfPayment(0, 1, db.Connection), "TermHeader"))
+            Assert.Equal({"South"}, Col(c.GetDocInfo(1, 2, 0, -1, db.Connection), "VendorName"))
+            Assert.Equal({"2"}, Col(c.GetDocInfo(1, 7, 0, 2, db.Connection), "DocumentID"))
+            Assert.Empty(c.GetDocInfo(1, 7, 0, 0, db.Connection).Rows)
+            Assert.Equal({"6.0000"}, Col(c.GetDocumentInfo(1, 1, 2, 1, 0, 0, 1, 0, db.Connection), "ProductAmount"))
+            Assert.Equal({"5.0000", "8.0000"}, Col(c.GetDocumentInfo(2, 1, 2, 1, 0, 0, 1, 0, db.Connection), "ProductAmount"))
+            Dim withOrg As DataTable = c.GetDocumentInfo(3, 1, 2, 1, 1, 1, 1, 0, db.Connection)
+            Assert.Equal({"6.0000:5.0000"}, withOrg.AsEnumerable().Select(Function(r) r("ProductAmount").ToString() & ":" & r("OrgProductAmount").ToString()).ToArray())
+            Assert.Equal(2, c.GetDocumentInfo(5, 1, 2, 1, 0, 0, 1, 0, db.Connection).Rows.Count)
+            Assert.Equal({"kg", "box"}, Col(c.GetDocumentInfo(6, 1, 2, 1, 0, 0, 1, 0, db.Connection), "UnitLargeName"))
+            Assert.Equal({"2"}, Col(c.GetDocumentInfo(7, 0, 3, 2024, 1, 0, 0, 0, db.Connection), "DocumentID"))
+            db.Execute("UPDATE Property SET YearSetting=2")
+            Assert.Equal({"2"}, Col(c.GetDocumentInfo(7, 0, 3, 2567, 1, 0, 0, 0, db.Connection), "DocumentID"))
+            Assert.Equal({"1:55", "2:56"}, c.GetComponentPeriod(10, 11, 1, db.Connection).AsEnumerable().Select(Function(r) r("Type").ToString() & ":" & r("ReceiptID").ToString()).ToArray())
         End Using
     End Sub
 End Class
