@@ -126,7 +126,7 @@ Partial Public Class CCategory
                  "PComponentID,a.*,b.*,c.*,d.*,e.*,MaterialAmount*MaterialCost*UnitLargeRatio/UnitSmallRatio AS Cost " & _
                  "FROM Materials a,ProductComponent b,UnitSmall c,UnitRatio d, PComponentGroup e " & _
                  "WHERE a.MaterialID=b.MaterialID " & _
-                 "AND b.UnitSmallID=c.UnitSmallID AND c.UnitSmallID=d.UnitSmallID AND b.PGroupID=e.PGroupID " & _
+                 "AND b.UnitSmallID=c.UnitSmallID AND c.UnitSmallID=d.UnitSmallID AND d.UnitLargeID=a.UnitLargeID AND b.PGroupID=e.PGroupID " & _
                  strLimit & " ORDER BY b.Ordering"
 
         Return objDB.List(StrSql, objCnn)
@@ -159,7 +159,7 @@ Partial Public Class CCategory
         'หาค่า PGroupID สูงสุด
         MaxDtb = objDB.List("SELECT MAX(PGroupID) AS MaxID FROM PComponentGroup", objCnn)
         Dim MaxID As Integer = 1
-        If MaxDtb.Rows(0).Item("MaxID") > 0 Then
+        If IsNumeric(MaxDtb.Rows(0).Item("MaxID")) Then
             MaxID = MaxDtb.Rows(0).Item("MaxID") + 1
         End If
 
@@ -220,8 +220,9 @@ Partial Public Class CCategory
         If ProductID > 0 And IsNumeric(ProductID) And PGroupID > 0 And IsNumeric(PGroupID) Then
 
 
-            DummyDtb1 = objDB.List("SELECT * FROM PComponentGroup WHERE ProductID=" & ProductID.ToString & " ORDER BY StartDate", objCnn)
+            DummyDtb1 = objDB.List("SELECT PGroupID, MIN(StartDate) AS StartDate FROM PComponentGroup WHERE ProductID=" & ProductID.ToString & " GROUP BY PGroupID ORDER BY StartDate, PGroupID", objCnn)
 
+            If DummyDtb2.Rows.Count = 0 Then Return ("No Data Found")
             DateObj1 = DummyDtb2.Rows(0).Item("DummyDate")
             StartDate = DateTimeUtil.FormatDate(Day(DateObj1), Month(DateObj1), DateObj1.ToString("yyyy", myCulture))
 
@@ -408,10 +409,11 @@ Partial Public Class CCategory
     Public Function GetProductSetInfo(ByVal ProductID As Integer, ByVal PGroupID As Integer, _
              ByVal PComponentID As Integer, ByVal SelMonth As Integer, _
                ByVal SelYear As Integer, ByVal ShopID As Integer, ByVal objCnn As MySqlConnection) As DataTable
-        Return GetProductSetInfo(ProductID, PGroupID, PComponentID, 1, SelMonth, SelYear, ShopID, objCnn)
+        Return GetProductSetInfo(ProductID, PGroupID, "", 1, SelMonth, SelYear, ShopID, objCnn)
     End Function
 
 
+    <Obsolete("Reads a column ProductComponent.PComponentID; the PComponentID is computed elsewhere.")> _
     Public Function GetProductSetInfo(ByVal ProductID As Integer, ByVal PGroupID As Integer, _
              ByVal PComponentID As Integer, ByVal objCnn As MySqlConnection) As DataTable
         Dim strLimit As String = ""
@@ -442,7 +444,7 @@ Partial Public Class CCategory
         "SELECT distinct(b.ProductID),e.productCode,e.ProductName,MaterialAmount*MaterialCost*UnitLargeRatio/UnitSmallRatio AS Cost " & _
             "FROM Materials a,ProductComponent b,UnitSmall c,UnitRatio d, Products e, PComponentGroup f " & _
             "WHERE e.Deleted=0 AND b.pgroupid=f.pgroupid AND a.MaterialID = b.MaterialID AND b.UnitSmallID=c.UnitSmallID " & _
-            "AND c.UnitSmallID=d.UnitSmallID AND b.ProductID=e.ProductID AND (b.ProductID IN (" & strMaterialBom & ")) " & _
+            "AND c.UnitSmallID=d.UnitSmallID AND d.UnitLargeID=a.UnitLargeID AND b.ProductID=e.ProductID AND (b.ProductID IN (" & strMaterialBom & ")) " & _
                 "AND (f.PGroupID IN (" & strPgroup & "))", objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS Dummy2", objCnn)
         objDB.sqlExecute("create table Dummy2 (TotalCost decimal(18,4), ProductID int,ProductCode varchar(50), productname varchar(100))", objCnn)

@@ -251,6 +251,7 @@ Partial Public Class CCategory
     ''' Works on a single row by PComponentID. It does not set SaleMode, Ordering or any
     ''' flexible-price column, and copies nothing to other sale modes.
     ''' </summary>
+    <Obsolete("Uses a column ProductComponent.PComponentID; the PComponentID is computed elsewhere.")> _
     Public Function AUDComponent(ByVal Action As String, ByVal PComponentID As Integer, ByVal ProductID As Integer, _
                                 ByVal MaterialID As Integer, ByVal MaterialAmount As Decimal, ByVal UnitSmallID As Integer, ByVal ShowOnOrder As Boolean, _
                                 ByVal PGroupID As Integer, ByVal objCnn As MySqlConnection) As String

@@ -294,4 +294,48 @@ Public Class CategoryTests
             Assert.Equal({"1:55", "2:56"}, c.GetComponentPeriod(10, 11, 1, db.Connection).AsEnumerable().Select(Function(r) r("Type").ToString() & ":" & r("ReceiptID").ToString()).ToArray())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J10_ComponentGroupsAndSetMenu()
+        Using db As New TestDatabase
+            Dim c As New CCategory
+            AddMaterials(db)
+            db.Execute("UPDATE Materials SET MaterialCost=2 WHERE MaterialID=1")
+            db.Execute("INSERT INTO SaleMode (SaleModeID, SaleModeName) VALUES (1,'A'),(2,'B')")
+            db.Execute("INSERT INTO ProductGroup (ProductGroupID) VALUES (10)")
+            db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductGroupID) VALUES (20,10)")
+            db.Execute("INSERT INTO Products (ProductID, ProductCode, ProductDeptID, ProductSet) VALUES (101,'S',20,7),(102,'T',20,0)")
+            db.Execute("INSERT INTO Document (DocumentID, ShopID, DocumentMonth, DocumentYear, DocumentStatus) VALUES (1,1,3,2024,2)")
+            db.Execute("INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductAmount, ProductPricePerUnit) VALUES (1,1,1,2,10,4)")
+            ' Set 101: group 1, then group 2 holding 500 g of flour (also in sale mode 2) and product 102 at position 1; 102 holds 3 pieces of milk.
+            Assert.Equal("Success", c.AddFirstComponentGroup(101, db.Connection))
+            Assert.Equal("Success", c.AddComponentGroup(0, 101, 1, 1, "Drinks", 0, db.Connection))
+            Assert.Equal("Success", c.AddComponentGroup(0, 102, 1, 0, 0, db.Connection))
+            Assert.Equal("Success", c.AUDComponent("Add", "", 102, 2, 3, 2, False, 3, 1, False, 0, 0, db.Connection))
+            Assert.Equal("Success", c.AUDComponent("Add", "", 101, 1, 500, 1, True, 2, 1, False, 0, 1, db.Connection))
+            Dim flour As DataTable = c.GetComponentInfo(0, 0, "2:101:1:1", 0, 0, db.Connection)
+            Assert.Equal(1D, CDec(flour.Rows.Cast(Of DataRow).Single()("Cost")))
+            Assert.Equal("Success", c.AUDComponent("Add", "", 101, 102, 2, 0, True, 2, 1, True, 15, 1, 0, db.Connection))
+            Assert.Equal("Success", c.AUDComponent("Update", "2:101:2:1", 101, 1, 250, 1, True, 0, 0, False, 0, 0, db.Connection))
+            Assert.Equal({"1:1:102:2.0000:15.0000", "1:2:1:500.0000:0.0000", "2:1:1:250.0000:0.0000"}, Q(db, "SELECT CONCAT(SaleMode,':',Ordering,':',MaterialID,':',MaterialAmount,':',FlexibleProductPrice) FROM ProductComponent WHERE ProductID=101 ORDER BY SaleMode, Ordering"))
+            Assert.Equal({"2:101:1:102"}, Col(c.GetProductInfo1(0, "", 101, 0, 2, db.Connection), "PComponentID"))
+            Assert.Equal("No Data Found", c.ChangeStartDate(101, 2, db.Connection))
+            c.DummyDate("{ d '2024-05-01' }", db.Connection)
+            Assert.Equal("Success", c.ChangeStartDate(101, 2, db.Connection))
+            Assert.Equal({"1:1:2000-01-01:2024-04-30", "2:1:2024-05-01:", "2:2:2024-05-01:"}, Q(db, "SELECT CONCAT(PGroupID,':',SaleMode,':',StartDate,':',IFNULL(EndDate,'')) FROM PComponentGroup WHERE ProductID=101 ORDER BY PGroupID, SaleMode"))
+            Assert.Equal({"2", "2"}, Col(c.GetCurrentPGroupID(101, db.Connection), "PGroupID"))
+            Assert.Equal({"1", "2"}, Col(c.GetComponentGroup(101, 0, db.Connection), "PGroupID"))
+            Dim setInfo As DataTable = c.GetProductSetInfo(101, 0, "", 1, 3, 2024, 1, db.Connection)
+            Assert.Equal(24D, CDec(setInfo.Rows(0)("TotalPrice")))
+            Assert.Equal({"102", ""}, Col(setInfo, "ProductID"))
+            Assert.Equal({"0"}, Col(c.GetProductSetInfo1(101, 0, "", 1, db.Connection), "TotalPrice"))
+            Assert.Equal(1.5D, CDec(c.GetProductCost(102, 3, db.Connection).Rows(0)("TotalCost")))
+            Assert.Equal("Success", c.AUDComponent("Delete", "2:101:2:1", 0, 0, 0, 0, False, 0, 0, False, 0, 0, db.Connection))
+            Assert.Equal("1", Scalar(db, "SELECT COUNT(*) FROM PComponentGroup WHERE PGroupID=2"))
+            Assert.Equal("Invalid Param", c.AUDComponent("Move", "", 0, 0, 0, 0, False, 0, 0, False, 0, 0, db.Connection))
+            Assert.Equal("No Data Found", c.DelComponentGroup(0, 1, 0, db.Connection))
+            Assert.Equal("Success", c.DelComponentGroup(101, 2, 0, db.Connection))
+            Assert.Equal("0", Scalar(db, "SELECT COUNT(*) FROM ProductComponent WHERE ProductID=101"))
+        End Using
+    End Sub
 End Class
