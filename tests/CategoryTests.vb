@@ -338,4 +338,23 @@ Public Class CategoryTests
             Assert.Equal("0", Scalar(db, "SELECT COUNT(*) FROM ProductComponent WHERE ProductID=101"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J11_PreparedMaterialRecipes()
+        Using db As New TestDatabase
+            Dim c As New CCategory
+            AddMaterials(db)
+            db.Execute("INSERT INTO Materials (MaterialID, MaterialCode, UnitLargeID, UnitSmallID) VALUES (4,'M4',1,1)")
+            ' Dough (4): 1.5 of flour in its smallest unit (g), then 2 boxes of milk, then flour again as 0.5 kg.
+            Assert.Equal("Success", c.AUDMaterialComponent("AddUpdate", 4, 1, 2, 1, 1.5D, 0, 1, db.Connection))
+            Assert.Equal("1.5000:3", Scalar(db, "SELECT CONCAT(MaterialAmount,':',SelMaterialUnitLargeID) FROM MaterialComponent"))
+            Assert.Equal("Success", c.AUDMaterialComponent("AddUpdate", 4, 2, 3, 1, 2, 2, 0, db.Connection))
+            Assert.Equal("Success", c.AUDMaterialComponent("AddUpdate", 4, 1, 3, 1, 0.5D, 1, 1, db.Connection))
+            Dim lines As DataTable = c.GetMaterialComponent(4, 0, db.Connection)
+            Assert.Equal({"1:500.0000:kg:3.0000", "2:24.0000:box:3.0000"}, lines.AsEnumerable().Select(Function(r) r("SelMaterialID").ToString() & ":" & r("MaterialAmount").ToString() & ":" & r("UnitLargeName").ToString() & ":" & r("PrefinishLargeAmount").ToString()).ToArray())
+            Assert.Equal("Success", c.AUDMaterialComponent("Delete", 4, 2, 0, 0, 0, 0, 0, db.Connection))
+            Assert.Equal({"1"}, Col(c.GetMaterialComponent(0, 0, db.Connection), "SelMaterialID"))
+            Assert.Equal("Invalid Param", c.AUDMaterialComponent("Add", 4, 2, 0, 0, 0, 0, 0, db.Connection))
+        End Using
+    End Sub
 End Class
