@@ -179,7 +179,7 @@ Partial Public Class CCategory
 				SQLTxt = "DELETE FROM ProductPrice WHERE ProductPriceID=" & ProductPriceID.ToString
 				objDB.sqlExecute(SQLTxt, objCnn, objTrans)
 
-				SQLTxt = "SELECT *,DAY(FromDate) As FromDateDay,MONTH(FromDate) As FromDateMonth,YEAR(FromDate) As FromDateYear,DAY(ToDate) As ToDateDay,MONTH(ToDate) As ToDateMonth,YEAR(ToDate) As ToDateYear FROM ProductPrice WHERE ProductID=" & ProductID.ToString & " ORDER BY FromDate"
+				SQLTxt = "SELECT FromDate,ToDate,DAY(ToDate) As ToDateDay,MONTH(ToDate) As ToDateMonth,YEAR(ToDate) As ToDateYear FROM ProductPrice WHERE ProductID=" & ProductID.ToString & " GROUP BY FromDate,ToDate ORDER BY FromDate"
 				ProductPriceData = objDB.List(SQLTxt, objCnn)
 				For i = 0 To ProductPriceData.Rows.Count - 1 Step 1
 					isMainPrice = "1"
@@ -197,7 +197,8 @@ Partial Public Class CCategory
 						ToDateString = PriceEndDate
 					End If
 					SQLTxt = _
-							"UPDATE ProductPrice SET FromDate=" & FromDateString & ",ToDate=" & ToDateString & ",MainPrice=" & isMainPrice & " WHERE ProductPriceID=" & ProductPriceData.Rows(i)("ProductPriceID").ToString
+							"UPDATE ProductPrice SET FromDate=" & FromDateString & ",ToDate=" & ToDateString & ",MainPrice=" & isMainPrice & " WHERE ProductID=" & ProductID.ToString & _
+							" AND FromDate={ d '" & CDate(ProductPriceData.Rows(i)("FromDate")).ToString("yyyy-MM-dd", CultureInfo) & "' } AND ToDate={ d '" & CDate(ProductPriceData.Rows(i)("ToDate")).ToString("yyyy-MM-dd", CultureInfo) & "' }"
 					objDB.sqlExecute(SQLTxt, objCnn, objTrans)
 
 				Next

@@ -357,4 +357,36 @@ Public Class CategoryTests
             Assert.Equal("Invalid Param", c.AUDMaterialComponent("Add", 4, 2, 0, 0, 0, 0, 0, db.Connection))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub J12_ProductRecordAndPricePeriods()
+        Using db As New TestDatabase
+            Dim c As New CCategory
+            db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductLevelID) VALUES (10,2)")
+            db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductGroupID) VALUES (20,10)")
+            db.Execute("INSERT INTO Products (ProductID, ProductDeptID) VALUES (101,20)")
+            db.Execute("INSERT INTO IDRange VALUES (2,3,1,999)")
+            db.Execute("INSERT INTO ProductPrice (ProductPriceID, ProductID, MainPrice) VALUES (40,101,1)")
+            Assert.Equal("Success", c.ProductAction(New FakeRequest("ProductPriceID", "0", "ProductID", "101", "ProductPrice", "9", "MainPrice", "1"), {",ProductPriceID", ",50"}, "ProductPrice", "ProductPriceID", 1, db.Connection))
+            Assert.Equal("Success", c.ProductAction(New FakeRequest("ProductPriceID", "50", "ProductPrice", "9.5"), {"", ""}, "ProductPrice", "ProductPriceID", 0, db.Connection))
+            Assert.Equal({"40:0:0.0000", "50:1:9.5000"}, Q(db, "SELECT CONCAT(ProductPriceID,':',MainPrice,':',ProductPrice) FROM ProductPrice ORDER BY 1"))
+            Assert.Equal("Success", c.PriceAction("SetDefault", 101, 40, db.Connection))
+            Assert.Equal("1", Scalar(db, "SELECT MainPrice FROM ProductPrice WHERE ProductPriceID=40"))
+            Assert.Equal("SuccessSuccessInvalid Param", c.PriceAction("Delete", 0, 40, db.Connection) & c.PriceAction("Delete", 0, 50, db.Connection) & c.PriceAction("Copy", 0, 0, db.Connection))
+            Assert.True(c.UpdateProductDate(101, db.Connection))
+            Assert.Equal("0", Scalar(db, "SELECT COUNT(*) FROM Products WHERE UpdateDate IS NULL"))
+            Assert.Equal("{ d '2024-02-29' }", c.ODBCDateAdd("{ d '2024-03-01' }", -1))
+            Assert.Equal("", c.ODBCDateAdd("soon", 1))
+            ' Two sale modes from the start; sale mode 1 changes on 1 June; that period is then rewritten with both modes.
+            Assert.Equal("Success", c.AUDUpdatePrice({1, 2}, 0, 101, {"10", "12"}, "", "{ d '2024-01-01' }", "", "", "first", db.Connection))
+            Assert.Equal("Success", c.AUDUpdatePrice({1, 2}, 0, 101, {"11", "x"}, "5", "{ d '2024-06-01' }", "", "", "", db.Connection))
+            Assert.Equal("Success", c.AUDUpdatePrice({1, 2}, 3, 101, {"11.5", "13"}, "", "", "{ d '2024-06-01' }", "{ d '9999-01-01' }", "", db.Connection))
+            Dim prices As String = "SELECT CONCAT(ProductPriceID,':',SaleMode,':',ProductPrice,':',FromDate,':',ToDate) FROM ProductPrice ORDER BY ProductPriceID"
+            Assert.Equal({"1:1:10.0000:2000-01-01:2024-05-31", "2:2:12.0000:2000-01-01:2024-05-31", "3:1:11.5000:2024-06-01:9999-01-01", "4:2:13.0000:2024-06-01:9999-01-01"}, Q(db, prices))
+            Assert.Equal("Success", c.DeleteProductPrice(1, 101, db.Connection))
+            Assert.Equal({"2:2:12.0000:2000-01-01:2024-05-31", "3:1:11.5000:2024-06-01:9999-01-01", "4:2:13.0000:2024-06-01:9999-01-01"}, Q(db, prices))
+            Assert.Equal("Success", c.DeleteProductPrice(0, 101, "{ d '2000-01-01' }", "{ d '2024-05-31' }", db.Connection))
+            Assert.Equal({"3:1:11.5000:2000-01-01:9999-01-01", "4:2:13.0000:2000-01-01:9999-01-01"}, Q(db, prices))
+        End Using
+    End Sub
 End Class
