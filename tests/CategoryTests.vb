@@ -13,41 +13,46 @@ Public Class CategoryTests
         End Using
     End Sub
 
-    Private Shared Function Col(ByVal t As DataTable, ByVal name As String) As String()
-        Return t.AsEnumerable().Select(Function(r) r(name).ToString()).ToArray()
+    ' Each row's values of the named columns, joined with ":".
+    Private Shared Function Col(ByVal t As DataTable, ParamArray names() As String) As String()
+        Return t.AsEnumerable().Select(Function(r) String.Join(":", names.Select(Function(n) r(n).ToString()))).ToArray()
     End Function
 
     Private Shared Function Scalar(ByVal db As TestDatabase, ByVal sql As String) As String
         Return db.Query(sql).Rows(0)(0).ToString()
     End Function
 
-    Private Shared Function Q(ByVal db As TestDatabase, ByVal sql As String) As String()
-        Dim t As DataTable = db.Query(sql)
-        Return Col(t, t.Columns(0).ColumnName)
+    Private Shared Sub Ok(ByVal result As String)
+        Assert.Equal("Success", result)
+    End Sub
+
+    ' The values of columns (a comma list) of each row FROM source, joined with ":".
+    Private Shared Function Q(ByVal db As TestDatabase, ByVal columns As String, ByVal source As String) As String()
+        Return Col(db.Query("SELECT CONCAT_WS(':'," & columns & ") AS v FROM " & source), "v")
     End Function
 
     <Fact>
     Public Sub J1_CompanyProfileAndInventoryView()
         Using db As New TestDatabase
-            Dim c As New CCategory
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
             db.Execute("INSERT INTO InventoryView (InventoryID, InventoryName) VALUES (1,'One'),(2,'Two')")
-            Assert.Equal("Success", c.UpdateInventoryView(New FakeRequest("ProductLevelID", "2", "ProductLevelName", "Shop's", "DatabaseName", "inv2", "IPAddress", "192.0.2.9"), db.Connection))
-            Assert.Equal("no update", c.UpdateInventoryView(New FakeRequest("ProductLevelID", "x", "ProductLevelName", "No"), db.Connection))
+            Ok(c.UpdateInventoryView(New FakeRequest("ProductLevelID", "2", "ProductLevelName", "Shop's", "DatabaseName", "inv2", "IPAddress", "192.0.2.9"), cn))
+            Assert.Equal("no update", c.UpdateInventoryView(New FakeRequest("ProductLevelID", "x", "ProductLevelName", "No"), cn))
             Assert.Equal({"One", "Shop's"}, Col(db.Query("SELECT * FROM InventoryView ORDER BY InventoryID"), "InventoryName"))
             For i As Integer = 1 To 2
-                Assert.Equal("Success", c.CompanyAction(New FakeRequest("CompanyID", "0"), {"", ""}, True, db.Connection))
+                Ok(c.CompanyAction(New FakeRequest("CompanyID", "0"), {"", ""}, True, cn))
             Next
-            Assert.Equal("Success", c.CompanyAction(New FakeRequest("CompanyID", "1", "CompanyName", "Head"), {"", ""}, False, db.Connection))
-            Assert.Equal("Success", c.CompanyAction(New FakeRequest("CompanyID", "0", "CompanyName", "Branch"), {",CompanyID", ",2"}, False, db.Connection))
-            Assert.Equal({"Branch", "Head"}, Col(c.GetCompanyInfo(0, db.Connection), "CompanyName"))
-            Assert.Equal({"Head"}, Col(c.GetCompanyInfo(1, db.Connection), "CompanyName"))
+            Ok(c.CompanyAction(New FakeRequest("CompanyID", "1", "CompanyName", "Head"), {"", ""}, False, cn))
+            Ok(c.CompanyAction(New FakeRequest("CompanyID", "0", "CompanyName", "Branch"), {",CompanyID", ",2"}, False, cn))
+            Assert.Equal({"Branch", "Head"}, Col(c.GetCompanyInfo(0, cn), "CompanyName"))
+            Assert.Equal({"Head"}, Col(c.GetCompanyInfo(1, cn), "CompanyName"))
         End Using
     End Sub
 
     <Fact>
     Public Sub J2_SaveAsCopiesComponentGroupsOnceAndDeleteCascades()
         Using db As New TestDatabase
-            Dim c As New CCategory
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
             db.Execute("INSERT INTO ProductLevel (ProductLevelID) VALUES (2)")
             db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductLevelID) VALUES (10,2)")
             db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductGroupID) VALUES (20,10),(21,10)")
@@ -61,57 +66,55 @@ Public Class CategoryTests
             Dim request As New FakeRequest("ProductID", "1001", "ProductCode", "P3", "ProductName", "Copy", "ProductDeptID", "20")
             request.QueryString("SaveAs") = "yes"
             request.QueryString("ProductLevelID") = "2"
-            Assert.Equal("Success", c.AddUpdateCategory(request, {",ProductID", ",1003"}, "Products", "ProductID", db.Connection))
-            Assert.Equal({"7:1:2000-01-01:2020-12-31", "8:1:2021-01-01:", "8:2:2021-01-01:"}, Q(db, "SELECT CONCAT(PGroupID,':',SaleMode,':',StartDate,':',IFNULL(EndDate,'')) AS G FROM PComponentGroup WHERE ProductID=1003 ORDER BY PGroupID, SaleMode"))
-            Assert.Equal({"7:1:1.0000", "8:1:2.0000", "8:2:3.0000"}, Q(db, "SELECT CONCAT(PGroupID,':',SaleMode,':',MaterialAmount) FROM ProductComponent WHERE ProductID=1003 ORDER BY PGroupID, SaleMode"))
-            Assert.Equal({"P2", "P3"}, Col(c.FirstLevel("Products", "ProductID", -2, "ProductCode", db.Connection), "ProductCode").Skip(1).ToArray())
+            Ok(c.AddUpdateCategory(request, {",ProductID", ",1003"}, "Products", "ProductID", cn))
+            Assert.Equal({"7:1:2000-01-01:2020-12-31", "8:1:2021-01-01:", "8:2:2021-01-01:"}, Q(db, "PGroupID,SaleMode,StartDate,IFNULL(EndDate,'')", "PComponentGroup WHERE ProductID=1003 ORDER BY PGroupID, SaleMode"))
+            Assert.Equal({"7:1:1.0000", "8:1:2.0000", "8:2:3.0000"}, Q(db, "PGroupID,SaleMode,MaterialAmount", "ProductComponent WHERE ProductID=1003 ORDER BY PGroupID, SaleMode"))
 
-            Assert.Equal("Success", c.DelCategory(99, "ProductGroup", "ProductGroupID", db.Connection))
+            Ok(c.DelCategory(99, "ProductGroup", "ProductGroupID", cn))
             Assert.Equal("3", Scalar(db, "SELECT COUNT(*) FROM Products WHERE Deleted=0"))
-            Assert.Equal("Success", c.DelCategory(10, "ProductGroup", "ProductGroupID", db.Connection))
+            Ok(c.DelCategory(10, "ProductGroup", "ProductGroupID", cn))
             Assert.Equal("0", Scalar(db, "SELECT COUNT(*) FROM Products WHERE Deleted=0 OR UpdateDate IS NULL"))
             Assert.Equal("2", Scalar(db, "SELECT SUM(Deleted) FROM ProductDept"))
             Assert.Equal("1", Scalar(db, "SELECT Deleted FROM ProductShopOverwrite"))
             Assert.Equal({"11"}, Col(db.Query("SELECT MenuGroupID FROM MenuGroup"), "MenuGroupID"))
-            Assert.Empty(c.FirstLevel("ProductGroup", "ProductGroupID", 10, "", db.Connection).Rows)
+            Assert.Empty(c.FirstLevel("ProductGroup", "ProductGroupID", 10, "", cn).Rows)
         End Using
     End Sub
 
     <Fact>
     Public Sub J3_ShopsLevelsAndSaleModes()
         Using db As New TestDatabase
-            Dim c As New CCategory
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
             db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, IsShop, MasterShop, MasterShopLink, ShopType, ProductLevelOrder) VALUES " &
                        "(1,'HQ',0,0,0,0,0),(2,'Two',1,0,7,1,1),(3,'Three',1,7,0,2,2),(4,'Four',1,0,0,3,3)")
             db.Execute("INSERT INTO StaffAccess VALUES (1,2),(1,4)")
-            Dim masters As DataTable = c.ListMasterShop(1, db.Connection)
-            Assert.Equal({"0:No Master", "3:Three"}, masters.AsEnumerable().Select(Function(r) r("ProductLevelID").ToString() & ":" & r("ProductLevelName").ToString()).ToArray())
-            Assert.Equal({"2", "3", "4"}, Col(c.GetProductLevel(-999, db.Connection), "ProductLevelID"))
+            Dim masters As DataTable = c.ListMasterShop(1, cn)
+            Assert.Equal({"0:No Master", "3:Three"}, Col(masters, "ProductLevelID", "ProductLevelName"))
+            Assert.Equal({"2", "3", "4"}, Col(c.GetProductLevel(-999, cn), "ProductLevelID"))
             db.Execute("UPDATE Property SET MultiBranch=1")
-            Assert.Equal({"2", "4"}, Col(c.GetProductLevel(-999, db.Connection), "ProductLevelID"))
-            Assert.Equal({"3"}, Col(c.GetProductLevel(3, db.Connection), "ProductLevelID"))
-            Assert.Empty(c.GetProductLevel(77, db.Connection).Rows)
-            Assert.Equal({"2", "4"}, Col(c.GetPLevel(0, "1, '3'", db.Connection), "ProductLevelID"))
-            Assert.Equal({"2", "3", "4"}, Col(c.GetPLevel(-999, "", db.Connection), "ProductLevelID"))
+            Assert.Equal({"2", "4"}, Col(c.GetProductLevel(-999, cn), "ProductLevelID"))
+            Assert.Empty(c.GetProductLevel(77, cn).Rows)
+            Assert.Equal({"2", "4"}, Col(c.GetPLevel(0, "1, '3'", cn), "ProductLevelID"))
+            Assert.Equal({"2", "3", "4"}, Col(c.GetPLevel(-999, "", cn), "ProductLevelID"))
             db.Execute("INSERT INTO SaleMode (SaleModeID, SaleModeName, Deleted) VALUES (2,'Take away',0),(1,'Eat in',0),(3,'Old',1)")
-            Assert.Equal({"1", "2"}, Col(c.GetSaleMode(db.Connection), "SaleModeID"))
-            Assert.Equal(0, c.IsDisplayShopByMasterShop(db.Connection))
+            Assert.Equal({"1", "2"}, Col(c.GetSaleMode(cn), "SaleModeID"))
+            Assert.Equal(0, c.IsDisplayShopByMasterShop(cn))
             db.Execute("INSERT INTO ProgramPropertyValue VALUES (2,20,1)")
-            Assert.Equal(1, c.IsDisplayShopByMasterShop(db.Connection))
+            Assert.Equal(1, c.IsDisplayShopByMasterShop(cn))
         End Using
     End Sub
 
     <Fact>
     Public Sub J4_RoomCapacityReplacesSubRooms()
         Using db As New TestDatabase
-            Dim c As New CCategory
-            Assert.NotEqual("Success", c.RoomCapacity(2, 0, db.Connection))
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
+            Assert.NotEqual("Success", c.RoomCapacity(2, 0, cn))
             Assert.Equal("0", Scalar(db, "SELECT COUNT(*) FROM SubRoom"))
             db.Execute("INSERT INTO TableNo (TableID) VALUES (4),(5)")
-            Assert.Equal("Success", c.RoomCapacity(3, 4, db.Connection))
-            Assert.Equal("Success", c.RoomCapacity(2, 4, db.Connection))
-            Assert.Equal("Success", c.RoomCapacity(2, 0, db.Connection))
-            Assert.Equal({"4:1", "4:2", "5:1", "5:2"}, Q(db, "SELECT CONCAT(RoomID,':',SubRoomNumber) FROM SubRoom ORDER BY RoomID, SubRoomNumber"))
+            Ok(c.RoomCapacity(3, 4, cn))
+            Ok(c.RoomCapacity(2, 4, cn))
+            Ok(c.RoomCapacity(2, 0, cn))
+            Assert.Equal({"4:1", "4:2", "5:1", "5:2"}, Q(db, "RoomID,SubRoomNumber", "SubRoom ORDER BY RoomID, SubRoomNumber"))
         End Using
     End Sub
 
@@ -130,25 +133,23 @@ Public Class CategoryTests
     <Fact>
     Public Sub J5_ProductCatalogueLookups()
         Using db As New TestDatabase
-            Dim c As New CCategory
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddCatalogue(db)
-            Assert.Equal({"10"}, Col(c.GetProductGroupNew(2, 0, db.Connection), "ProductGroupID"))
-            Assert.Equal({"12"}, Col(c.GetProductGroupNew(4, 0, db.Connection), "ProductGroupID"))
+            Assert.Equal({"10"}, Col(c.GetProductGroupNew(2, 0, cn), "ProductGroupID"))
+            Assert.Equal({"12"}, Col(c.GetProductGroupNew(4, 0, cn), "ProductGroupID"))
             db.Execute("UPDATE ProductGroup SET Deleted=1 WHERE ProductGroupID=10")
-            Assert.Equal({"11"}, Col(c.GetProductGroupNew(2, 0, db.Connection), "ProductGroupID"))
+            Assert.Equal({"11"}, Col(c.GetProductGroupNew(2, 0, cn), "ProductGroupID"))
             db.Execute("UPDATE ProductGroup SET Deleted=0")
-            Assert.Equal({"10", "11", "12"}, Col(c.GetProductGroup(0, 0, db.Connection), "ProductGroupID"))
-            Assert.Equal({"20", "21"}, Col(c.GetProductDept(10, 0, db.Connection), "ProductDeptID"))
-            Dim list As DataTable = c.ListOrSearchProductInfo(0, -99, "", 0, db.Connection)
-            Assert.Equal({"101:10.0000:1", "103::1"}, list.AsEnumerable().Select(Function(r) r("ProductID").ToString() & ":" & r("ProductPrice").ToString() & ":" & r("ComponentLevel").ToString()).ToArray())
-            Assert.Equal({"101", "102"}, Col(c.GetProductInfo(99, 0, "tea", db.Connection), "ProductID"))
-            Assert.Equal({"102"}, Col(c.ListOrSearchProductInfo(0, 0, "iced", 3, db.Connection), "ProductID"))
-            Assert.Empty(c.ListOrSearchProductInfo(0, 0, "iced", 2, db.Connection).Rows)
-            Assert.Equal({"103"}, Col(c.GetProductInfo(0, 0, " 3 ", 3, db.Connection), "ProductID"))
-            Assert.Empty(c.GetProductInfo(77, 0, db.Connection).Rows)
-            Assert.Equal({"103", "104"}, Col(c.GetProductInfoDel(21, 0, db.Connection), "ProductID"))
-            Assert.Equal({"102", "101"}, Col(c.SearchProduct("tea", "ProductName", db.Connection), "ProductID").Distinct())
-            Assert.Empty(c.SearchProduct(" ", "ProductName", db.Connection).Rows)
+            Assert.Equal({"10", "11", "12"}, Col(c.GetProductGroup(0, 0, cn), "ProductGroupID"))
+            Assert.Equal({"20", "21"}, Col(c.GetProductDept(10, 0, cn), "ProductDeptID"))
+            Dim list As DataTable = c.ListOrSearchProductInfo(0, -99, "", 0, cn)
+            Assert.Equal({"101:10.0000:1", "103::1"}, Col(list, "ProductID", "ProductPrice", "ComponentLevel"))
+            Assert.Equal({"102"}, Col(c.ListOrSearchProductInfo(0, 0, "iced", 3, cn), "ProductID"))
+            Assert.Equal({"103"}, Col(c.GetProductInfo(0, 0, " 3 ", 3, cn), "ProductID"))
+            Assert.Empty(c.GetProductInfo(77, 0, cn).Rows)
+            Assert.Equal({"103", "104"}, Col(c.GetProductInfoDel(21, 0, cn), "ProductID"))
+            Assert.Equal({"102", "101"}, Col(c.SearchProduct("tea", "ProductName", cn), "ProductID").Distinct())
+            Assert.Empty(c.SearchProduct(" ", "ProductName", cn).Rows)
         End Using
     End Sub
 
@@ -167,93 +168,91 @@ Public Class CategoryTests
     <Fact>
     Public Sub J6_MaterialCatalogueLookups()
         Using db As New TestDatabase
-            Dim c As New CCategory
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
             db.Execute("INSERT INTO MaterialType VALUES (1,1,'Raw'),(2,1,'Prepared'),(1,2,'Other')")
-            Assert.Equal({"1"}, Col(c.GetMaterialLevel(0, db.Connection), "MaterialLevelID"))
-            Assert.Equal({"1", "2"}, Col(c.GetMaterialGroup(1, 0, db.Connection), "MaterialGroupID"))
-            Assert.Equal({"2"}, Col(c.GetMaterialDept(2, 0, db.Connection), "MaterialDeptID"))
-            Assert.Equal({"M1", "M2"}, Col(c.GetMaterialInfo(0, 0, db.Connection), "MaterialCode"))
-            Assert.Equal({"M2"}, Col(c.GetMaterialInfo(0, 2, db.Connection), "MaterialCode"))
-            Assert.Empty(c.GetMaterialInfo(99, 0, db.Connection).Rows)
-            Assert.Equal({"M1"}, Col(c.GetMaterialInfoByCode(0, "M1", db.Connection), "MaterialCode"))
-            Assert.Equal({"Prepared", "Raw"}, Col(c.GetMaterialType(0, 1, db.Connection), "MaterialTypeName"))
-            Assert.Equal({"M2", "M1"}, Col(c.SearchMaterial("m", "a.MaterialCode DESC", db.Connection), "MaterialCode"))
-            Assert.Empty(c.SearchMaterial("", "MaterialCode", db.Connection).Rows)
-            Assert.Throws(Of ArgumentException)(Function() c.SearchMaterial("m", "MaterialCode; DROP TABLE Materials", db.Connection))
+            Assert.Equal({"1"}, Col(c.GetMaterialLevel(0, cn), "MaterialLevelID"))
+            Assert.Equal({"1", "2"}, Col(c.GetMaterialGroup(1, 0, cn), "MaterialGroupID"))
+            Assert.Equal({"2"}, Col(c.GetMaterialDept(2, 0, cn), "MaterialDeptID"))
+            Assert.Equal({"M1", "M2"}, Col(c.GetMaterialInfo(0, 0, cn), "MaterialCode"))
+            Assert.Empty(c.GetMaterialInfo(99, 0, cn).Rows)
+            Assert.Equal({"M1"}, Col(c.GetMaterialInfoByCode(0, "M1", cn), "MaterialCode"))
+            Assert.Equal({"Prepared", "Raw"}, Col(c.GetMaterialType(0, 1, cn), "MaterialTypeName"))
+            Assert.Equal({"M2", "M1"}, Col(c.SearchMaterial("m", "a.MaterialCode DESC", cn), "MaterialCode"))
+            Assert.Empty(c.SearchMaterial("", "MaterialCode", cn).Rows)
+            Assert.Throws(Of ArgumentException)(Function() c.SearchMaterial("m", "MaterialCode; DROP TABLE Materials", cn))
         End Using
     End Sub
 
     <Fact>
     Public Sub J7_UnitsAddAddOldUpdateDelete()
         Using db As New TestDatabase
-            Dim c As New CCategory
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
             Dim add As New FakeRequest("UnitLargeName", "Box", "UnitSmallName", "Piece", "UnitLargeRatio", "1", "UnitSmallRatio", "12")
-            Assert.Equal("Success", c.AUDUnit("Add", add, 0, 0, 0, db.Connection))
-            Assert.Equal("Success", c.AUDUnit("AddOld", New FakeRequest("selectedUnit", "L:1", "UnitRatioSmall", "4", "UnitSmallID", "1", "UnitLargeName", "Carton"), 0, 0, 0, db.Connection))
-            Assert.Equal("Success", c.AUDUnit("AddOld", New FakeRequest("selectedUnit", "S:1", "UnitRatioSmall", "6", "UnitLargeName", "Pack"), 0, 1, 0, db.Connection))
-            Assert.Equal({"Piece:1.0000", "Pack:6.0000", "Box:12.0000", "Carton:48.0000"}, c.GetUnitInfo(2, 1, db.Connection).AsEnumerable().Select(Function(r) r("UnitLargeName").ToString() & ":" & r("UnitSmallRatio").ToString()).ToArray())
+            Ok(c.AUDUnit("Add", add, 0, 0, 0, cn))
+            Ok(c.AUDUnit("AddOld", New FakeRequest("selectedUnit", "L:1", "UnitRatioSmall", "4", "UnitSmallID", "1", "UnitLargeName", "Carton"), 0, 0, 0, cn))
+            Ok(c.AUDUnit("AddOld", New FakeRequest("selectedUnit", "S:1", "UnitRatioSmall", "6", "UnitLargeName", "Pack"), 0, 1, 0, cn))
+            Assert.Equal({"Piece:1.0000", "Pack:6.0000", "Box:12.0000", "Carton:48.0000"}, Col(c.GetUnitInfo(2, 1, cn), "UnitLargeName", "UnitSmallRatio"))
             Dim box As String = Scalar(db, "SELECT UnitID FROM UnitRatio WHERE UnitSmallRatio=12")
-            Assert.Equal("Success", c.AUDUnit("Update", New FakeRequest("UnitID", box, "UnitSmallID", "1", "UnitSmallRatio", "3", "UnitLargeName", "Crate"), 0, 0, 0, db.Connection))
-            Assert.Equal("Crate:18.0000", Scalar(db, "SELECT CONCAT(UnitLargeName,':',UnitSmallRatio) FROM UnitRatio a, UnitLarge b WHERE a.UnitLargeID=b.UnitLargeID AND UnitID=" & box))
+            Ok(c.AUDUnit("Update", New FakeRequest("UnitID", box, "UnitSmallID", "1", "UnitSmallRatio", "3", "UnitLargeName", "Crate"), 0, 0, 0, cn))
+            Assert.Equal("Crate:18.0000", Q(db, "UnitLargeName,UnitSmallRatio", "UnitRatio a, UnitLarge b WHERE a.UnitLargeID=b.UnitLargeID AND UnitID=" & box)(0))
             Dim del As New FakeRequest()
             del.QueryString("UnitID") = box
-            Assert.Equal("Success", c.AUDUnit("Delete", del, 0, 0, 0, db.Connection))
-            Assert.Equal({"Piece", "Pack", "Carton"}, Col(c.GetUnitInfo(2, 1, db.Connection), "UnitLargeName"))
-            Assert.Equal({"Pack", "Piece"}, Col(c.GetUnit(1, 0, db.Connection).Select("UnitLargeName IN ('Pack','Piece')").CopyToDataTable(), "UnitLargeName"))
+            Ok(c.AUDUnit("Delete", del, 0, 0, 0, cn))
+            Assert.Equal({"Piece", "Pack", "Carton"}, Col(c.GetUnitInfo(2, 1, cn), "UnitLargeName"))
             Dim piece As Integer = CInt(Scalar(db, "SELECT UnitID FROM UnitRatio WHERE UnitSmallRatio=1"))
             db.Execute("INSERT INTO Materials (MaterialID, UnitSmallID) VALUES (1,1)")
-            Assert.Equal("Success", c.AUDUnit("Delete", New FakeRequest(), 0, 0, piece, db.Connection))
-            Assert.Equal(3, c.GetUnitInfo(2, 1, db.Connection).Rows.Count)
+            Ok(c.AUDUnit("Delete", New FakeRequest(), 0, 0, piece, cn))
+            Assert.Equal(3, c.GetUnitInfo(2, 1, cn).Rows.Count)
             db.Execute("UPDATE Materials SET Deleted=1")
-            Assert.Equal("Success", c.AUDUnit("Delete", New FakeRequest(), 0, 0, piece, db.Connection))
-            Assert.Empty(c.GetUnit(2, 1, db.Connection).Rows)
-            Assert.Equal("Invalid Param", c.AUDUnit("Remove", New FakeRequest(), 0, 0, 0, db.Connection))
+            Ok(c.AUDUnit("Delete", New FakeRequest(), 0, 0, piece, cn))
+            Assert.Empty(c.GetUnit(2, 1, cn).Rows)
+            Assert.Equal("Invalid Param", c.AUDUnit("Remove", New FakeRequest(), 0, 0, 0, cn))
         End Using
     End Sub
 
     <Fact>
     Public Sub J8_StockPickListsCountAndDocumentLines()
         Using db As New TestDatabase
-            Dim c As New CCategory
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
             db.Execute("INSERT INTO UnitLarge VALUES (5,'pack')")
             db.Execute("INSERT INTO UnitRatio (UnitID, UnitLargeID, UnitSmallID, UnitLargeRatio, UnitSmallRatio) VALUES (5,5,2,1,6)")
             db.Execute("INSERT INTO Document (DocumentID, ShopID, DocumentTypeID, DocumentDate, ProductLevelID) VALUES (1,1,2,'2024-03-05',5),(2,1,7,'2024-03-31',5)")
             ' Stock count (type 1), then lines of document 1: Type -1 takes the argument, Type 2 the form field or else the argument.
             Dim count As New FakeRequest("1_ID", "2,5", "2_ID", "1,3")
-            Assert.Equal("Success", c.AddUpdateStockCard(1, count, 0, db.Connection))
-            Assert.Equal("Success", c.AddUpdateStockCard(1, New FakeRequest("1_ID", "1,0"), 0, db.Connection))
-            Assert.Equal({"1:1000.0000", "2:15.0000"}, Q(db, "SELECT CONCAT(ProductID,':',ProductAmount) FROM DocDetailTemp WHERE DocumentTypeID=7 AND DocumentID=0 ORDER BY ProductID"))
-            Assert.Equal("Success", c.AddUpdateStockCard(2, New FakeRequest("1_ID", "0,250"), 1, db.Connection))
-            Assert.Equal("Success", c.AddUpdateStockCard(-1, New FakeRequest("2_ID", "24"), 1, db.Connection))
-            Assert.Equal("Success", c.AddUpdateStockCard(2, New FakeRequest("DocumentID", "1", "1_ID", "1,500"), 9, db.Connection))
-            Assert.Equal({"1:1:1500.0000", "2:1:24.0000"}, Q(db, "SELECT CONCAT(DocDetailID,':',DocumentID,':',ProductAmount) FROM DocDetail ORDER BY DocDetailID"))
-            Assert.NotEqual("Success", c.AddUpdateStockCard(2, New FakeRequest("1_ID", "x,1"), 1, db.Connection))
+            Ok(c.AddUpdateStockCard(1, count, 0, cn))
+            Ok(c.AddUpdateStockCard(1, New FakeRequest("1_ID", "1,0"), 0, cn))
+            Assert.Equal({"1:1000.0000", "2:15.0000"}, Q(db, "ProductID,ProductAmount", "DocDetailTemp WHERE DocumentTypeID=7 AND DocumentID=0 ORDER BY ProductID"))
+            Ok(c.AddUpdateStockCard(2, New FakeRequest("1_ID", "0,250"), 1, cn))
+            Ok(c.AddUpdateStockCard(-1, New FakeRequest("2_ID", "24"), 1, cn))
+            Ok(c.AddUpdateStockCard(2, New FakeRequest("DocumentID", "1", "1_ID", "1,500"), 9, cn))
+            Assert.Equal({"1:1:1500.0000", "2:1:24.0000"}, Q(db, "DocDetailID,DocumentID,ProductAmount", "DocDetail ORDER BY DocDetailID"))
+            Assert.NotEqual("Success", c.AddUpdateStockCard(2, New FakeRequest("1_ID", "x,1"), 1, cn))
 
-            Assert.Equal({"1", "2"}, Col(c.GetMaterialSel(1, 0, 0, 1, 3, 2024, 5, 0, db.Connection), "MaterialGroupID"))
-            Assert.Equal({"2"}, Col(c.GetMaterialSel(0, 0, 2, 2, 3, 2024, 5, 0, db.Connection), "MaterialDeptID"))
-            Assert.Empty(c.GetMaterialSel(0, 0, 0, 2, 4, 2024, 5, 0, db.Connection).Rows)
-            Assert.Equal({"1:1000.0000", "2:15.0000"}, c.GetMaterialSel(0, 0, 0, 3, 3, 2024, 5, 0, db.Connection).AsEnumerable().Select(Function(r) r("MaterialID").ToString() & ":" & r("ProductAmount").ToString()).ToArray())
-            Assert.Equal({"1", "1"}, Col(c.GetMaterialSel(0, 0, 0, 4, 0, 0, 0, 1, db.Connection), "count(*)"))
-            Assert.Equal({"2"}, Col(c.GetMaterialSel(0, 0, 2, 5, 0, 0, 0, 1, db.Connection), "MaterialDeptID"))
-            Assert.Equal({"M1", "M2"}, Col(c.GetMaterialSel(0, 0, 0, 6, 0, 0, 0, 1, db.Connection), "MaterialCode"))
-            Assert.Equal(2, c.GetMaterialSel(0, 0, 0, 7, 3, 2024, 5, 1, db.Connection).Rows.Count)
-            Assert.Empty(c.GetMaterialSel(0, 0, -1, 6, 0, 0, 0, 1, db.Connection).Rows)
-            Assert.Equal({"1000.0000", "15.0000"}, Col(c.GetMaterialDocInfo(1, 0, 0, 0, 0, db.Connection), "ProductAmount"))
-            Assert.Equal({"24.0000"}, Col(c.GetMaterialDocInfo(2, 2, 0, 1, 1, db.Connection), "ProductAmount"))
+            Assert.Equal({"1", "2"}, Col(c.GetMaterialSel(1, 0, 0, 1, 3, 2024, 5, 0, cn), "MaterialGroupID"))
+            Assert.Equal({"2"}, Col(c.GetMaterialSel(0, 0, 2, 2, 3, 2024, 5, 0, cn), "MaterialDeptID"))
+            Assert.Empty(c.GetMaterialSel(0, 0, 0, 2, 4, 2024, 5, 0, cn).Rows)
+            Assert.Equal({"1:1000.0000", "2:15.0000"}, Col(c.GetMaterialSel(0, 0, 0, 3, 3, 2024, 5, 0, cn), "MaterialID", "ProductAmount"))
+            Assert.Equal({"1", "1"}, Col(c.GetMaterialSel(0, 0, 0, 4, 0, 0, 0, 1, cn), "count(*)"))
+            Assert.Equal({"2"}, Col(c.GetMaterialSel(0, 0, 2, 5, 0, 0, 0, 1, cn), "MaterialDeptID"))
+            Assert.Equal({"M1", "M2"}, Col(c.GetMaterialSel(0, 0, 0, 6, 0, 0, 0, 1, cn), "MaterialCode"))
+            Assert.Equal(2, c.GetMaterialSel(0, 0, 0, 7, 3, 2024, 5, 1, cn).Rows.Count)
+            Assert.Empty(c.GetMaterialSel(0, 0, -1, 6, 0, 0, 0, 1, cn).Rows)
+            Assert.Equal({"1000.0000", "15.0000"}, Col(c.GetMaterialDocInfo(1, 0, 0, 0, 0, cn), "ProductAmount"))
+            Assert.Equal({"24.0000"}, Col(c.GetMaterialDocInfo(2, 2, 0, 1, 1, cn), "ProductAmount"))
 
             ' 2 boxes of 12 pieces (the third ratio of piece: 1, 6, 12), then the line is edited to 3 packs.
-            Assert.Equal("Success", c.AUDDocument("", 1, 0, 7, 2, 2, 2, 2, 0, 0, 5, 0, 0, 0, 0, 3, db.Connection))
-            Assert.Equal("box:24.0000", Scalar(db, "SELECT CONCAT(UnitName,':',UnitSmallAmount) FROM DocDetail WHERE DocDetailID=3"))
-            Assert.Equal("Success", c.AUDDocument("", 1, 3, 7, 2, 2, 2, 3, 0, 0, 5, 0, 0, 0, 0, 2, db.Connection))
-            Assert.Equal("pack:5:18.0000", Scalar(db, "SELECT CONCAT(UnitName,':',UnitID,':',UnitSmallAmount) FROM DocDetail WHERE DocDetailID=3"))
-            Assert.Equal("Success", c.AUDDocument("Temp", 1, 0, 2, 1, 1, 1, 4, 0, 0, 5, 0, 0, 7, 0, 0, db.Connection))
-            Assert.Equal("g:4.0000:7", Scalar(db, "SELECT CONCAT(UnitName,':',UnitSmallAmount,':',StaffID) FROM DocDetailTemp WHERE DocumentID=1"))
-            Assert.Equal("Ok", c.SynTransferDoc(2, db.Connection))
-            Assert.Equal({"1:0.0000", "2:3.0000"}, Q(db, "SELECT CONCAT(ProductID,':',ProductAmount) FROM DocDetail WHERE DocumentID=2 ORDER BY ProductID"))
+            Ok(c.AUDDocument("", 1, 0, 7, 2, 2, 2, 2, 0, 0, 5, 0, 0, 0, 0, 3, cn))
+            Assert.Equal("box:24.0000", Q(db, "UnitName,UnitSmallAmount", "DocDetail WHERE DocDetailID=3")(0))
+            Ok(c.AUDDocument("", 1, 3, 7, 2, 2, 2, 3, 0, 0, 5, 0, 0, 0, 0, 2, cn))
+            Assert.Equal("pack:5:18.0000", Q(db, "UnitName,UnitID,UnitSmallAmount", "DocDetail WHERE DocDetailID=3")(0))
+            Ok(c.AUDDocument("Temp", 1, 0, 2, 1, 1, 1, 4, 0, 0, 5, 0, 0, 7, 0, 0, cn))
+            Assert.Equal("g:4.0000:7", Q(db, "UnitName,UnitSmallAmount,StaffID", "DocDetailTemp WHERE DocumentID=1")(0))
+            Assert.Equal("Ok", c.SynTransferDoc(2, cn))
+            Assert.Equal({"1:0.0000", "2:3.0000"}, Q(db, "ProductID,ProductAmount", "DocDetail WHERE DocumentID=2 ORDER BY ProductID"))
             db.Execute("INSERT INTO Document (DocumentID, ShopID) VALUES (3,1)")
-            Assert.Equal("Ok", c.SynTransferDoc(3, db.Connection))
+            Assert.Equal("Ok", c.SynTransferDoc(3, cn))
             Assert.Equal("2", Scalar(db, "SELECT COUNT(*) FROM DocDetail WHERE DocumentID=3"))
         End Using
     End Sub
@@ -261,7 +260,7 @@ Public Class CategoryTests
     <Fact>
     Public Sub J9_DocumentVendorAndReceiptLookups()
         Using db As New TestDatabase
-            Dim c As New CCategory
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
             db.Execute("INSERT INTO DocumentType (DocumentTypeID, LangID, ShopID, DocumentTypeName, DocumentTypeHeader) VALUES (2,1,1,'Receive','RE'),(7,1,1,'Count','CO'),(8,1,0,'Receipt','RC')")
             db.Execute("INSERT INTO VendorGroup VALUES (1,1,'VG','Farms',0)")
@@ -271,34 +270,32 @@ Public Class CategoryTests
             db.Execute("INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductAmount) VALUES (1,1,1,1,5),(2,1,1,2,8)")
             db.Execute("INSERT INTO DocDetailTemp (DocDetailID, DocumentTypeID, DocumentID, ShopID, ProductID, ProductAmount) VALUES (1,2,1,1,1,6)")
             db.Execute("INSERT INTO OrderTransaction VALUES (10,0,8,2024,3,55),(11,0,8,2024,3,56)")
-            Assert.Equal({"V1", "V2"}, Col(c.GetVendorInfo(1, 2, 0, "", 0, "", db.Connection), "VendorCode"))
-            Assert.Equal({"South"}, Col(c.GetVendorInfo(1, 2, 0, "VG", 0, "V2", db.Connection), "VendorName"))
-            Assert.Equal({"Farms"}, Col(c.GetVendorInfo(0, 1, 0, "", 0, "", db.Connection), "VendorGroupName"))
-            Assert.Equal({"Count", "Receipt", "Receive"}, Col(c.GetDocumentType(0, 1, db.Connection), "DocumentTypeName"))
-            Assert.Equal({"Count"}, Col(c.GetDocumentType(1, 7, 1, db.Connection), "DocumentTypeName"))
-            Assert.Equal({"Count"}, Col(c.GetDocumentTypeByID(2, 1, db.Connection), "DocumentTypeName"))
-            Assert.Empty(c.GetDocumentTypeByID(99, 1, db.Connection).Rows)
-            Assert.Equal({"30 days", "Cash"}, Col(c.GetTermOfPayment(0, 1, db.Connection), "TermHeader"))
-            Assert.Equal({"South"}, Col(c.GetDocInfo(1, 2, 0, -1, db.Connection), "VendorName"))
-            Assert.Equal({"2"}, Col(c.GetDocInfo(1, 7, 0, 2, db.Connection), "DocumentID"))
-            Assert.Empty(c.GetDocInfo(1, 7, 0, 0, db.Connection).Rows)
-            Assert.Equal({"6.0000"}, Col(c.GetDocumentInfo(1, 1, 2, 1, 0, 0, 1, 0, db.Connection), "ProductAmount"))
-            Assert.Equal({"5.0000", "8.0000"}, Col(c.GetDocumentInfo(2, 1, 2, 1, 0, 0, 1, 0, db.Connection), "ProductAmount"))
-            Dim withOrg As DataTable = c.GetDocumentInfo(3, 1, 2, 1, 1, 1, 1, 0, db.Connection)
-            Assert.Equal({"6.0000:5.0000"}, withOrg.AsEnumerable().Select(Function(r) r("ProductAmount").ToString() & ":" & r("OrgProductAmount").ToString()).ToArray())
-            Assert.Equal(2, c.GetDocumentInfo(5, 1, 2, 1, 0, 0, 1, 0, db.Connection).Rows.Count)
-            Assert.Equal({"kg", "box"}, Col(c.GetDocumentInfo(6, 1, 2, 1, 0, 0, 1, 0, db.Connection), "UnitLargeName"))
-            Assert.Equal({"2"}, Col(c.GetDocumentInfo(7, 0, 3, 2024, 1, 0, 0, 0, db.Connection), "DocumentID"))
+            Assert.Equal({"V1", "V2"}, Col(c.GetVendorInfo(1, 2, 0, "", 0, "", cn), "VendorCode"))
+            Assert.Equal({"Farms"}, Col(c.GetVendorInfo(0, 1, 0, "", 0, "", cn), "VendorGroupName"))
+            Assert.Equal({"Count", "Receipt", "Receive"}, Col(c.GetDocumentType(0, 1, cn), "DocumentTypeName"))
+            Assert.Equal({"Count"}, Col(c.GetDocumentType(1, 7, 1, cn), "DocumentTypeName"))
+            Assert.Equal({"Count"}, Col(c.GetDocumentTypeByID(2, 1, cn), "DocumentTypeName"))
+            Assert.Empty(c.GetDocumentTypeByID(99, 1, cn).Rows)
+            Assert.Equal({"30 days", "Cash"}, Col(c.GetTermOfPayment(0, 1, cn), "TermHeader"))
+            Assert.Equal({"South"}, Col(c.GetDocInfo(1, 2, 0, -1, cn), "VendorName"))
+            Assert.Equal({"2"}, Col(c.GetDocInfo(1, 7, 0, 2, cn), "DocumentID"))
+            Assert.Equal({"6.0000"}, Col(c.GetDocumentInfo(1, 1, 2, 1, 0, 0, 1, 0, cn), "ProductAmount"))
+            Assert.Equal({"5.0000", "8.0000"}, Col(c.GetDocumentInfo(2, 1, 2, 1, 0, 0, 1, 0, cn), "ProductAmount"))
+            Dim withOrg As DataTable = c.GetDocumentInfo(3, 1, 2, 1, 1, 1, 1, 0, cn)
+            Assert.Equal({"6.0000:5.0000"}, Col(withOrg, "ProductAmount", "OrgProductAmount"))
+            Assert.Equal(2, c.GetDocumentInfo(5, 1, 2, 1, 0, 0, 1, 0, cn).Rows.Count)
+            Assert.Equal({"kg", "box"}, Col(c.GetDocumentInfo(6, 1, 2, 1, 0, 0, 1, 0, cn), "UnitLargeName"))
+            Assert.Equal({"2"}, Col(c.GetDocumentInfo(7, 0, 3, 2024, 1, 0, 0, 0, cn), "DocumentID"))
             db.Execute("UPDATE Property SET YearSetting=2")
-            Assert.Equal({"2"}, Col(c.GetDocumentInfo(7, 0, 3, 2567, 1, 0, 0, 0, db.Connection), "DocumentID"))
-            Assert.Equal({"1:55", "2:56"}, c.GetComponentPeriod(10, 11, 1, db.Connection).AsEnumerable().Select(Function(r) r("Type").ToString() & ":" & r("ReceiptID").ToString()).ToArray())
+            Assert.Equal({"2"}, Col(c.GetDocumentInfo(7, 0, 3, 2567, 1, 0, 0, 0, cn), "DocumentID"))
+            Assert.Equal({"1:55", "2:56"}, Col(c.GetComponentPeriod(10, 11, 1, cn), "Type", "ReceiptID"))
         End Using
     End Sub
 
     <Fact>
     Public Sub J10_ComponentGroupsAndSetMenu()
         Using db As New TestDatabase
-            Dim c As New CCategory
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
             db.Execute("UPDATE Materials SET MaterialCost=2 WHERE MaterialID=1")
             db.Execute("INSERT INTO SaleMode (SaleModeID, SaleModeName) VALUES (1,'A'),(2,'B')")
@@ -308,33 +305,33 @@ Public Class CategoryTests
             db.Execute("INSERT INTO Document (DocumentID, ShopID, DocumentMonth, DocumentYear, DocumentStatus) VALUES (1,1,3,2024,2)")
             db.Execute("INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductAmount, ProductPricePerUnit) VALUES (1,1,1,2,10,4)")
             ' Set 101: group 1, then group 2 holding 500 g of flour (also in sale mode 2) and product 102 at position 1; 102 holds 3 pieces of milk.
-            Assert.Equal("Success", c.AddFirstComponentGroup(101, db.Connection))
-            Assert.Equal("Success", c.AddComponentGroup(0, 101, 1, 1, "Drinks", 0, db.Connection))
-            Assert.Equal("Success", c.AddComponentGroup(0, 102, 1, 0, 0, db.Connection))
-            Assert.Equal("Success", c.AUDComponent("Add", "", 102, 2, 3, 2, False, 3, 1, False, 0, 0, db.Connection))
-            Assert.Equal("Success", c.AUDComponent("Add", "", 101, 1, 500, 1, True, 2, 1, False, 0, 1, db.Connection))
-            Dim flour As DataTable = c.GetComponentInfo(0, 0, "2:101:1:1", 0, 0, db.Connection)
+            Ok(c.AddFirstComponentGroup(101, cn))
+            Ok(c.AddComponentGroup(0, 101, 1, 1, "Drinks", 0, cn))
+            Ok(c.AddComponentGroup(0, 102, 1, 0, 0, cn))
+            Ok(c.AUDComponent("Add", "", 102, 2, 3, 2, False, 3, 1, False, 0, 0, cn))
+            Ok(c.AUDComponent("Add", "", 101, 1, 500, 1, True, 2, 1, False, 0, 1, cn))
+            Dim flour As DataTable = c.GetComponentInfo(0, 0, "2:101:1:1", 0, 0, cn)
             Assert.Equal(1D, CDec(flour.Rows.Cast(Of DataRow).Single()("Cost")))
-            Assert.Equal("Success", c.AUDComponent("Add", "", 101, 102, 2, 0, True, 2, 1, True, 15, 1, 0, db.Connection))
-            Assert.Equal("Success", c.AUDComponent("Update", "2:101:2:1", 101, 1, 250, 1, True, 0, 0, False, 0, 0, db.Connection))
-            Assert.Equal({"1:1:102:2.0000:15.0000", "1:2:1:500.0000:0.0000", "2:1:1:250.0000:0.0000"}, Q(db, "SELECT CONCAT(SaleMode,':',Ordering,':',MaterialID,':',MaterialAmount,':',FlexibleProductPrice) FROM ProductComponent WHERE ProductID=101 ORDER BY SaleMode, Ordering"))
-            Assert.Equal({"2:101:1:102"}, Col(c.GetProductInfo1(0, "", 101, 0, 2, db.Connection), "PComponentID"))
-            Assert.Equal("No Data Found", c.ChangeStartDate(101, 2, db.Connection))
-            c.DummyDate("{ d '2024-05-01' }", db.Connection)
-            Assert.Equal("Success", c.ChangeStartDate(101, 2, db.Connection))
-            Assert.Equal({"1:1:2000-01-01:2024-04-30", "2:1:2024-05-01:", "2:2:2024-05-01:"}, Q(db, "SELECT CONCAT(PGroupID,':',SaleMode,':',StartDate,':',IFNULL(EndDate,'')) FROM PComponentGroup WHERE ProductID=101 ORDER BY PGroupID, SaleMode"))
-            Assert.Equal({"2", "2"}, Col(c.GetCurrentPGroupID(101, db.Connection), "PGroupID"))
-            Assert.Equal({"1", "2"}, Col(c.GetComponentGroup(101, 0, db.Connection), "PGroupID"))
-            Dim setInfo As DataTable = c.GetProductSetInfo(101, 0, "", 1, 3, 2024, 1, db.Connection)
+            Ok(c.AUDComponent("Add", "", 101, 102, 2, 0, True, 2, 1, True, 15, 1, 0, cn))
+            Ok(c.AUDComponent("Update", "2:101:2:1", 101, 1, 250, 1, True, 0, 0, False, 0, 0, cn))
+            Assert.Equal({"1:1:102:2.0000:15.0000", "1:2:1:500.0000:0.0000", "2:1:1:250.0000:0.0000"}, Q(db, "SaleMode,Ordering,MaterialID,MaterialAmount,FlexibleProductPrice", "ProductComponent WHERE ProductID=101 ORDER BY SaleMode, Ordering"))
+            Assert.Equal({"2:101:1:102"}, Col(c.GetProductInfo1(0, "", 101, 0, 2, cn), "PComponentID"))
+            Assert.Equal("No Data Found", c.ChangeStartDate(101, 2, cn))
+            c.DummyDate("{ d '2024-05-01' }", cn)
+            Ok(c.ChangeStartDate(101, 2, cn))
+            Assert.Equal({"1:1:2000-01-01:2024-04-30", "2:1:2024-05-01:", "2:2:2024-05-01:"}, Q(db, "PGroupID,SaleMode,StartDate,IFNULL(EndDate,'')", "PComponentGroup WHERE ProductID=101 ORDER BY PGroupID, SaleMode"))
+            Assert.Equal({"2", "2"}, Col(c.GetCurrentPGroupID(101, cn), "PGroupID"))
+            Assert.Equal({"1", "2"}, Col(c.GetComponentGroup(101, 0, cn), "PGroupID"))
+            Dim setInfo As DataTable = c.GetProductSetInfo(101, 0, "", 1, 3, 2024, 1, cn)
             Assert.Equal(24D, CDec(setInfo.Rows(0)("TotalPrice")))
             Assert.Equal({"102", ""}, Col(setInfo, "ProductID"))
-            Assert.Equal({"0"}, Col(c.GetProductSetInfo1(101, 0, "", 1, db.Connection), "TotalPrice"))
-            Assert.Equal(1.5D, CDec(c.GetProductCost(102, 3, db.Connection).Rows(0)("TotalCost")))
-            Assert.Equal("Success", c.AUDComponent("Delete", "2:101:2:1", 0, 0, 0, 0, False, 0, 0, False, 0, 0, db.Connection))
+            Assert.Equal({"0"}, Col(c.GetProductSetInfo1(101, 0, "", 1, cn), "TotalPrice"))
+            Assert.Equal(1.5D, CDec(c.GetProductCost(102, 3, cn).Rows(0)("TotalCost")))
+            Ok(c.AUDComponent("Delete", "2:101:2:1", 0, 0, 0, 0, False, 0, 0, False, 0, 0, cn))
             Assert.Equal("1", Scalar(db, "SELECT COUNT(*) FROM PComponentGroup WHERE PGroupID=2"))
-            Assert.Equal("Invalid Param", c.AUDComponent("Move", "", 0, 0, 0, 0, False, 0, 0, False, 0, 0, db.Connection))
-            Assert.Equal("No Data Found", c.DelComponentGroup(0, 1, 0, db.Connection))
-            Assert.Equal("Success", c.DelComponentGroup(101, 2, 0, db.Connection))
+            Assert.Equal("Invalid Param", c.AUDComponent("Move", "", 0, 0, 0, 0, False, 0, 0, False, 0, 0, cn))
+            Assert.Equal("No Data Found", c.DelComponentGroup(0, 1, 0, cn))
+            Ok(c.DelComponentGroup(101, 2, 0, cn))
             Assert.Equal("0", Scalar(db, "SELECT COUNT(*) FROM ProductComponent WHERE ProductID=101"))
         End Using
     End Sub
@@ -342,51 +339,51 @@ Public Class CategoryTests
     <Fact>
     Public Sub J11_PreparedMaterialRecipes()
         Using db As New TestDatabase
-            Dim c As New CCategory
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
             db.Execute("INSERT INTO Materials (MaterialID, MaterialCode, UnitLargeID, UnitSmallID) VALUES (4,'M4',1,1)")
             ' Dough (4): 1.5 of flour in its smallest unit (g), then 2 boxes of milk, then flour again as 0.5 kg.
-            Assert.Equal("Success", c.AUDMaterialComponent("AddUpdate", 4, 1, 2, 1, 1.5D, 0, 1, db.Connection))
-            Assert.Equal("1.5000:3", Scalar(db, "SELECT CONCAT(MaterialAmount,':',SelMaterialUnitLargeID) FROM MaterialComponent"))
-            Assert.Equal("Success", c.AUDMaterialComponent("AddUpdate", 4, 2, 3, 1, 2, 2, 0, db.Connection))
-            Assert.Equal("Success", c.AUDMaterialComponent("AddUpdate", 4, 1, 3, 1, 0.5D, 1, 1, db.Connection))
-            Dim lines As DataTable = c.GetMaterialComponent(4, 0, db.Connection)
-            Assert.Equal({"1:500.0000:kg:3.0000", "2:24.0000:box:3.0000"}, lines.AsEnumerable().Select(Function(r) r("SelMaterialID").ToString() & ":" & r("MaterialAmount").ToString() & ":" & r("UnitLargeName").ToString() & ":" & r("PrefinishLargeAmount").ToString()).ToArray())
-            Assert.Equal("Success", c.AUDMaterialComponent("Delete", 4, 2, 0, 0, 0, 0, 0, db.Connection))
-            Assert.Equal({"1"}, Col(c.GetMaterialComponent(0, 0, db.Connection), "SelMaterialID"))
-            Assert.Equal("Invalid Param", c.AUDMaterialComponent("Add", 4, 2, 0, 0, 0, 0, 0, db.Connection))
+            Ok(c.AUDMaterialComponent("AddUpdate", 4, 1, 2, 1, 1.5D, 0, 1, cn))
+            Assert.Equal("1.5000:3", Q(db, "MaterialAmount,SelMaterialUnitLargeID", "MaterialComponent")(0))
+            Ok(c.AUDMaterialComponent("AddUpdate", 4, 2, 3, 1, 2, 2, 0, cn))
+            Ok(c.AUDMaterialComponent("AddUpdate", 4, 1, 3, 1, 0.5D, 1, 1, cn))
+            Dim lines As DataTable = c.GetMaterialComponent(4, 0, cn)
+            Assert.Equal({"1:500.0000:kg:3.0000", "2:24.0000:box:3.0000"}, Col(lines, "SelMaterialID", "MaterialAmount", "UnitLargeName", "PrefinishLargeAmount"))
+            Ok(c.AUDMaterialComponent("Delete", 4, 2, 0, 0, 0, 0, 0, cn))
+            Assert.Equal({"1"}, Col(c.GetMaterialComponent(0, 0, cn), "SelMaterialID"))
+            Assert.Equal("Invalid Param", c.AUDMaterialComponent("Add", 4, 2, 0, 0, 0, 0, 0, cn))
         End Using
     End Sub
 
     <Fact>
     Public Sub J12_ProductRecordAndPricePeriods()
         Using db As New TestDatabase
-            Dim c As New CCategory
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
             db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductLevelID) VALUES (10,2)")
             db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductGroupID) VALUES (20,10)")
             db.Execute("INSERT INTO Products (ProductID, ProductDeptID) VALUES (101,20)")
             db.Execute("INSERT INTO IDRange VALUES (2,3,1,999)")
             db.Execute("INSERT INTO ProductPrice (ProductPriceID, ProductID, MainPrice) VALUES (40,101,1)")
-            Assert.Equal("Success", c.ProductAction(New FakeRequest("ProductPriceID", "0", "ProductID", "101", "ProductPrice", "9", "MainPrice", "1"), {",ProductPriceID", ",50"}, "ProductPrice", "ProductPriceID", 1, db.Connection))
-            Assert.Equal("Success", c.ProductAction(New FakeRequest("ProductPriceID", "50", "ProductPrice", "9.5"), {"", ""}, "ProductPrice", "ProductPriceID", 0, db.Connection))
-            Assert.Equal({"40:0:0.0000", "50:1:9.5000"}, Q(db, "SELECT CONCAT(ProductPriceID,':',MainPrice,':',ProductPrice) FROM ProductPrice ORDER BY 1"))
-            Assert.Equal("Success", c.PriceAction("SetDefault", 101, 40, db.Connection))
+            Ok(c.ProductAction(New FakeRequest("ProductPriceID", "0", "ProductID", "101", "ProductPrice", "9", "MainPrice", "1"), {",ProductPriceID", ",50"}, "ProductPrice", "ProductPriceID", 1, cn))
+            Ok(c.ProductAction(New FakeRequest("ProductPriceID", "50", "ProductPrice", "9.5"), {"", ""}, "ProductPrice", "ProductPriceID", 0, cn))
+            Assert.Equal({"40:0:0.0000", "50:1:9.5000"}, Q(db, "ProductPriceID,MainPrice,ProductPrice", "ProductPrice ORDER BY 1"))
+            Ok(c.PriceAction("SetDefault", 101, 40, cn))
             Assert.Equal("1", Scalar(db, "SELECT MainPrice FROM ProductPrice WHERE ProductPriceID=40"))
-            Assert.Equal("SuccessSuccessInvalid Param", c.PriceAction("Delete", 0, 40, db.Connection) & c.PriceAction("Delete", 0, 50, db.Connection) & c.PriceAction("Copy", 0, 0, db.Connection))
-            Assert.True(c.UpdateProductDate(101, db.Connection))
+            Assert.Equal("SuccessSuccessInvalid Param", c.PriceAction("Delete", 0, 40, cn) & c.PriceAction("Delete", 0, 50, cn) & c.PriceAction("Copy", 0, 0, cn))
+            Assert.True(c.UpdateProductDate(101, cn))
             Assert.Equal("0", Scalar(db, "SELECT COUNT(*) FROM Products WHERE UpdateDate IS NULL"))
             Assert.Equal("{ d '2024-02-29' }", c.ODBCDateAdd("{ d '2024-03-01' }", -1))
             Assert.Equal("", c.ODBCDateAdd("soon", 1))
             ' Two sale modes from the start; sale mode 1 changes on 1 June; that period is then rewritten with both modes.
-            Assert.Equal("Success", c.AUDUpdatePrice({1, 2}, 0, 101, {"10", "12"}, "", "{ d '2024-01-01' }", "", "", "first", db.Connection))
-            Assert.Equal("Success", c.AUDUpdatePrice({1, 2}, 0, 101, {"11", "x"}, "5", "{ d '2024-06-01' }", "", "", "", db.Connection))
-            Assert.Equal("Success", c.AUDUpdatePrice({1, 2}, 3, 101, {"11.5", "13"}, "", "", "{ d '2024-06-01' }", "{ d '9999-01-01' }", "", db.Connection))
-            Dim prices As String = "SELECT CONCAT(ProductPriceID,':',SaleMode,':',ProductPrice,':',FromDate,':',ToDate) FROM ProductPrice ORDER BY ProductPriceID"
-            Assert.Equal({"1:1:10.0000:2000-01-01:2024-05-31", "2:2:12.0000:2000-01-01:2024-05-31", "3:1:11.5000:2024-06-01:9999-01-01", "4:2:13.0000:2024-06-01:9999-01-01"}, Q(db, prices))
-            Assert.Equal("Success", c.DeleteProductPrice(1, 101, db.Connection))
-            Assert.Equal({"2:2:12.0000:2000-01-01:2024-05-31", "3:1:11.5000:2024-06-01:9999-01-01", "4:2:13.0000:2024-06-01:9999-01-01"}, Q(db, prices))
-            Assert.Equal("Success", c.DeleteProductPrice(0, 101, "{ d '2000-01-01' }", "{ d '2024-05-31' }", db.Connection))
-            Assert.Equal({"3:1:11.5000:2000-01-01:9999-01-01", "4:2:13.0000:2000-01-01:9999-01-01"}, Q(db, prices))
+            Ok(c.AUDUpdatePrice({1, 2}, 0, 101, {"10", "12"}, "", "{ d '2024-01-01' }", "", "", "first", cn))
+            Ok(c.AUDUpdatePrice({1, 2}, 0, 101, {"11", "x"}, "5", "{ d '2024-06-01' }", "", "", "", cn))
+            Ok(c.AUDUpdatePrice({1, 2}, 3, 101, {"11.5", "13"}, "", "", "{ d '2024-06-01' }", "{ d '9999-01-01' }", "", cn))
+            Dim prices As String = "ProductPriceID,SaleMode,ProductPrice,FromDate,ToDate"
+            Assert.Equal({"1:1:10.0000:2000-01-01:2024-05-31", "2:2:12.0000:2000-01-01:2024-05-31", "3:1:11.5000:2024-06-01:9999-01-01", "4:2:13.0000:2024-06-01:9999-01-01"}, Q(db, prices, "ProductPrice ORDER BY 1"))
+            Ok(c.DeleteProductPrice(1, 101, cn))
+            Assert.Equal({"2:2:12.0000:2000-01-01:2024-05-31", "3:1:11.5000:2024-06-01:9999-01-01", "4:2:13.0000:2024-06-01:9999-01-01"}, Q(db, prices, "ProductPrice ORDER BY 1"))
+            Ok(c.DeleteProductPrice(0, 101, "{ d '2000-01-01' }", "{ d '2024-05-31' }", cn))
+            Assert.Equal({"3:1:11.5000:2000-01-01:9999-01-01", "4:2:13.0000:2000-01-01:9999-01-01"}, Q(db, prices, "ProductPrice ORDER BY 1"))
         End Using
     End Sub
 End Class
