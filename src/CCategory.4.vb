@@ -342,10 +342,10 @@ Partial Public Class CCategory
             strLimit = strLimit & " AND b.ProductID=" & ProductID.ToString
         End If
         If aPComponent.Length >= 4 Then
-            strLimit = strLimit & " AND b.PGroupID=" & Val(aPComponent(0)).ToString(CultureInfo.InvariantCulture) & _
-                    " AND b.ProductID=" & Val(aPComponent(1)).ToString(CultureInfo.InvariantCulture) & _
-                    " AND b.SaleMode=" & Val(aPComponent(2)).ToString(CultureInfo.InvariantCulture) & _
-                    " AND b.MaterialID=" & Val(aPComponent(3)).ToString(CultureInfo.InvariantCulture)
+            strLimit = strLimit & " AND c.PGroupID=" & Val(aPComponent(0)).ToString(CultureInfo.InvariantCulture) & _
+                    " AND c.ProductID=" & Val(aPComponent(1)).ToString(CultureInfo.InvariantCulture) & _
+                    " AND c.SaleMode=" & Val(aPComponent(2)).ToString(CultureInfo.InvariantCulture) & _
+                    " AND c.MaterialID=" & Val(aPComponent(3)).ToString(CultureInfo.InvariantCulture)
         End If
 
         If PGroupID > 0 And IsNumeric(PGroupID) Then

@@ -325,6 +325,7 @@ Public Class CategoryTests
             Dim setInfo As DataTable = c.GetProductSetInfo(101, 0, "", 1, 3, 2024, 1, cn)
             Assert.Equal(24D, CDec(setInfo.Rows(0)("TotalPrice")))
             Assert.Equal({"102", ""}, Col(setInfo, "ProductID"))
+            Assert.Equal({"2:101:1:102"}, Col(c.GetProductSetInfo(101, 0, "2:101:1:102", 1, 3, 2024, 1, cn), "PComponentID"))
             Assert.Equal({"0"}, Col(c.GetProductSetInfo1(101, 0, "", 1, cn), "TotalPrice"))
             Assert.Equal(1.5D, CDec(c.GetProductCost(102, 3, cn).Rows(0)("TotalCost")))
             Ok(c.AUDComponent("Delete", "2:101:2:1", 0, 0, 0, 0, False, 0, 0, False, 0, 0, cn))
