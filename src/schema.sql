@@ -381,6 +381,7 @@ CREATE TABLE ProductDept (
   PrintProductForSession tinyint NOT NULL DEFAULT 0,
   PrintReceiptGroupingDept tinyint NOT NULL DEFAULT 0,
   PocketPCDeptAvailable tinyint NOT NULL DEFAULT 0,
+  UpdateDate datetime NULL,
   PRIMARY KEY (ProductDeptID)
 ) ENGINE=InnoDB;
 
@@ -397,6 +398,7 @@ CREATE TABLE ProductDeptOverwrite (
   PrintProductForSession tinyint NOT NULL DEFAULT 0,
   PrintReceiptGroupingDept tinyint NOT NULL DEFAULT 0,
   PocketPCDeptAvailable tinyint NOT NULL DEFAULT 0,
+  ShopID int NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductLevelID, ProductDeptID)
 ) ENGINE=InnoDB;
 
@@ -413,6 +415,7 @@ CREATE TABLE ProductGroupOverwrite (
   ProductGroupTakeAway tinyint NOT NULL DEFAULT 0,
   PrintDeptForSession tinyint NOT NULL DEFAULT 0,
   PocketPCAvailable tinyint NOT NULL DEFAULT 0,
+  ShopID int NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductLevelID, ProductGroupID)
 ) ENGINE=InnoDB;
 
@@ -440,6 +443,7 @@ CREATE TABLE ProductPriceOverwrite (
   PrepaidPrice decimal(18,4) NOT NULL DEFAULT 0,
   FromDate date NOT NULL,
   ToDate date NOT NULL,
+  ShopID int NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductLevelID, ProductPriceID, ProductID, SaleMode)
 ) ENGINE=InnoDB;
 
@@ -520,6 +524,10 @@ CREATE TABLE PComponentGroup (
   EndDate date NULL,
   SaleMode int NOT NULL DEFAULT 1,
   StartDate date NULL,
+  SetGroupName varchar(255) NULL,
+  RequireAddAmountForProduct int NOT NULL DEFAULT 0,
+  RequireAddMinimumAmountForProduct int NOT NULL DEFAULT 0,
+  AddingFromBranch int NOT NULL DEFAULT 0,
   PRIMARY KEY (PGroupID, ProductID, SaleMode)
 ) ENGINE=InnoDB;
 
@@ -536,6 +544,7 @@ CREATE TABLE ProductComponent (
   FlexibleProductPrice decimal(18,4) NOT NULL DEFAULT 0,
   PComponentID int NOT NULL AUTO_INCREMENT,
   DataType int NOT NULL DEFAULT 0,
+  AddingFromBranch int NOT NULL DEFAULT 0,
   PRIMARY KEY (PGroupID, ProductID, SaleMode, MaterialID),
   KEY (PComponentID)
 ) ENGINE=InnoDB;
@@ -554,6 +563,7 @@ CREATE TABLE ProductComponentOverwrite (
   FlexibleProductPrice decimal(18,4) NOT NULL DEFAULT 0,
   PComponentID int NOT NULL DEFAULT 0,
   DataType int NOT NULL DEFAULT 0,
+  ShopID int NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductLevelID, PGroupID, ProductID, SaleMode, MaterialID)
 ) ENGINE=InnoDB;
 
@@ -585,6 +595,7 @@ CREATE TABLE Materials (
   MaterialTypeID int NOT NULL DEFAULT 0,
   UnitSmallID int NOT NULL DEFAULT 0,
   UnitLargeID int NOT NULL DEFAULT 0,
+  MaterialCost decimal(18,4) NOT NULL DEFAULT 0,
   PRIMARY KEY (MaterialID)
 ) ENGINE=InnoDB;
 
@@ -763,6 +774,7 @@ CREATE TABLE Document (
   FromTemplateID int NOT NULL DEFAULT 0,
   FromTemplateShopID int NOT NULL DEFAULT 0,
   InsertDate datetime NULL,
+  StaffID int NOT NULL DEFAULT 0,
   PRIMARY KEY (DocumentID, ShopID)
 ) ENGINE=InnoDB;
 
@@ -855,6 +867,7 @@ CREATE TABLE TermOfPayment (
   TermOfPaymentID int NOT NULL,
   LangID int NOT NULL DEFAULT 1,
   Description varchar(255) NOT NULL DEFAULT '',
+  TermHeader varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (TermOfPaymentID, LangID)
 ) ENGINE=InnoDB;
 
@@ -883,6 +896,12 @@ CREATE TABLE MaterialCostTable (
 CREATE TABLE MaterialComponent (
   MaterialID int NOT NULL,
   SelMaterialID int NOT NULL,
+  MaterialAmount decimal(18,4) NOT NULL DEFAULT 0,
+  PrefinishLargeAmount decimal(18,4) NOT NULL DEFAULT 0,
+  PrefinishUnitLargeID int NOT NULL DEFAULT 0,
+  SelMaterialLargeAmount decimal(18,4) NOT NULL DEFAULT 0,
+  SelMaterialUnitLargeID int NOT NULL DEFAULT 0,
+  IsAutoReduceStock int NOT NULL DEFAULT 0,
   PRIMARY KEY (MaterialID, SelMaterialID)
 ) ENGINE=InnoDB;
 
@@ -1113,6 +1132,8 @@ CREATE TABLE CompanyProfile (
   CompanyVAT decimal(18,4) NOT NULL DEFAULT 0,
   InsertDate datetime NULL,
   UpdateDate datetime NULL,
+  CompanyName varchar(255) NOT NULL DEFAULT '',
+  CompanyAddress1 varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (CompanyID)
 ) ENGINE=InnoDB;
 
@@ -1292,6 +1313,7 @@ CREATE TABLE MaterialLevel (
   MaterialLevelID int NOT NULL,
   MaterialLevelCode varchar(50) NOT NULL DEFAULT '',
   Deleted tinyint NOT NULL DEFAULT 0,
+  MaterialLevelName varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (MaterialLevelID)
 ) ENGINE=InnoDB;
 
@@ -1541,4 +1563,24 @@ CREATE TABLE PackageHistoryRecord (
   InsertDate datetime NULL,
   Comment varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (HistoryRecordID, PackageID, ProductLevelID)
+) ENGINE=InnoDB;
+-- Area A: catalogue, units, stock documents, components and prices (src/CCategory.vb, .2 .. .8).
+
+CREATE TABLE VendorGroup (
+  VendorGroupID int NOT NULL,
+  ShopID int NOT NULL DEFAULT 0,
+  VendorGroupCode varchar(50) NOT NULL DEFAULT '',
+  VendorGroupName varchar(255) NOT NULL DEFAULT '',
+  Deleted tinyint NOT NULL DEFAULT 0,
+  PRIMARY KEY (VendorGroupID, ShopID)
+) ENGINE=InnoDB;
+
+CREATE TABLE SubRoom (
+  RoomID int NOT NULL,
+  SubRoomNumber int NOT NULL,
+  PRIMARY KEY (RoomID, SubRoomNumber)
+) ENGINE=InnoDB;
+
+CREATE TABLE DummyDate (
+  DummyDate date NULL
 ) ENGINE=InnoDB;
