@@ -399,6 +399,7 @@ CREATE TABLE ProductDeptOverwrite (
   PrintReceiptGroupingDept tinyint NOT NULL DEFAULT 0,
   PocketPCDeptAvailable tinyint NOT NULL DEFAULT 0,
   ShopID int NOT NULL DEFAULT 0,
+  UpdateDate datetime NULL,
   PRIMARY KEY (ProductLevelID, ProductDeptID)
 ) ENGINE=InnoDB;
 
@@ -564,6 +565,7 @@ CREATE TABLE ProductComponentOverwrite (
   PComponentID int NOT NULL DEFAULT 0,
   DataType int NOT NULL DEFAULT 0,
   ShopID int NOT NULL DEFAULT 0,
+  AddingFromBranch int NOT NULL DEFAULT 0,
   PRIMARY KEY (ProductLevelID, PGroupID, ProductID, SaleMode, MaterialID)
 ) ENGINE=InnoDB;
 
