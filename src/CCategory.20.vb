@@ -80,7 +80,8 @@ Partial Public Class CCategory
             FilterQuery = FilterQuery & " AND a.ProductType IN (1,2)"
         End If
 
-        sqlstr = "select * from ProductType a, ProductTypeName b where a.ProductTypeID=b.ProductTypeID " & FilterQuery & " order by b.DisplayOrder"
+        ' b.* comes first so that ProductTypeName is the name in the language (ProductType has a column of that name too).
+        sqlstr = "select b.*, a.* from ProductType a, ProductTypeName b where a.ProductTypeID=b.ProductTypeID " & FilterQuery & " order by b.DisplayOrder"
         Return objDB.List(sqlstr, objCnn)
     End Function
 

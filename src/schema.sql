@@ -400,7 +400,7 @@ CREATE TABLE ProductPrice (
   MainPrice tinyint NOT NULL DEFAULT 1,
   SaleMode int NOT NULL DEFAULT 1,
   PriceRemark varchar(255) NOT NULL DEFAULT '',
-  PrepaidPrice decimal(18,4) NOT NULL DEFAULT 0,
+  PrepaidPrice decimal(18,4) NULL DEFAULT 0,
   FromDate date NOT NULL,
   ToDate date NOT NULL,
   PRIMARY KEY (ProductPriceID, ProductID, SaleMode)

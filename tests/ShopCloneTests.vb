@@ -5,8 +5,9 @@ Public Class ShopCloneTests
         Return table.AsEnumerable().Select(Function(r) r(name).ToString()).ToArray()
     End Function
 
-    ' Each row's values joined with "|", numbers in the invariant culture.
-    Private Shared Function Rows(ByVal table As DataTable) As String()
+    ' Each row's values (of the named columns, if any) joined with "|", numbers in the invariant culture.
+    Private Shared Function Rows(ByVal table As DataTable, ByVal ParamArray names() As String) As String()
+        If names.Length > 0 Then table = table.DefaultView.ToTable(False, names)
         Return table.AsEnumerable().Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)))).ToArray()
     End Function
 
@@ -28,16 +29,16 @@ Public Class ShopCloneTests
             db.Execute("INSERT INTO CompanyProfile (CompanyID,CompanyProvince,CompanyVAT) VALUES (2,'Bangkok',7);" &
                 "INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,ComputerID,DocumentTypeHeader,DocumentTypeName,MovementInStock) VALUES " &
                 "(1,1,1,0,'H00PO','Purchase',-1),(1,2,1,0,'H00PO','Purchase TH',-1),(8,1,0,10,'S01R','Receipt',0),(11,1,0,10,'S01F','Full tax',0);" &
-                "INSERT INTO StaffPermission VALUES (5,15053);INSERT INTO StaffAccess VALUES (3,2),(4,3);INSERT INTO StaffShopData VALUES (7,3);" &
-                "INSERT INTO SaleModeProductLevelProperty VALUES (2,1,5);INSERT INTO ProgramProperty (ProgramTypeID,PropertyID,KeyTypeID) VALUES (2,20,2),(2,21,2),(1,5,3);" &
+                "INSERT INTO StaffPermission (StaffRoleID,PermissionItemID) VALUES (5,15053);INSERT INTO StaffAccess (StaffRoleID,ProductLevelID) VALUES (3,2),(4,3);INSERT INTO StaffShopData (StaffID,ProductLevelID) VALUES (7,3);" &
+                "INSERT INTO SaleModeProductLevelProperty (SaleMode,ProductLevelID,SaleModeID,PropertyValue) VALUES (1,2,1,5);INSERT INTO ProgramProperty (ProgramTypeID,PropertyID,KeyTypeID) VALUES (2,20,2),(2,21,2),(1,5,3);" &
                 "INSERT INTO ProgramPropertyValue (ProgramTypeID,PropertyID,KeyID,PropertyValue,PropertyTextValue) VALUES (2,21,2,7,'x'),(1,5,10,3,'t');" &
-                "INSERT INTO IDRangeType VALUES (3,'ProductPrice'),(4,'UnitSmall');INSERT INTO ReceiptHeaderFooterDescription (LineType,AutoGen,Deleted) VALUES (0,0,0),(5,1,0),(6,0,0);" &
-                "INSERT INTO ReceiptHeaderFooter VALUES (1,'Head',0,1,2),(2,'Auto',5,2,2),(3,'Other',6,3,2);" &
-                "INSERT INTO PromotionPriceGroup VALUES (1,0),(2,1);INSERT INTO PromotionShopLink VALUES (1,3),(2,2);" &
-                "INSERT INTO RewardPointSetting VALUES (1,0);INSERT INTO RewardPointShopLink VALUES (1,2);INSERT INTO RedeemPointSetting VALUES (1,0);INSERT INTO RedeemPointShopLink VALUES (1,3);" &
-                "INSERT INTO QRSurvey_ShopLink VALUES (9,2);INSERT INTO KDS_SaleModePropertySetting VALUES (2,1);INSERT INTO KDS_ProductSetting VALUES (2,100);" &
-                "INSERT INTO ComputerName VALUES (10,'POS1','R1','10.0.0.1',2,0);INSERT INTO ComputerAccess VALUES (10,2,2);" &
-                "INSERT INTO CheckerAccessPrinter VALUES (10,4);INSERT INTO ProductGroupByComputer VALUES (10,'G1')")
+                "INSERT INTO IDRangeType (IDRangeTypeID,Description) VALUES (3,'ProductPrice'),(4,'UnitSmall');INSERT INTO ReceiptHeaderFooterDescription (LineType,AutoGen,Deleted) VALUES (0,0,0),(5,1,0),(6,0,0);" &
+                "INSERT INTO ReceiptHeaderFooter (ID,TextInLine,LineType,LineOrder,ProductLevelID) VALUES (1,'Head',0,1,2),(2,'Auto',5,2,2),(3,'Other',6,3,2);" &
+                "INSERT INTO PromotionPriceGroup (PriceGroupID,Deleted) VALUES (1,0),(2,1);INSERT INTO PromotionShopLink (PriceGroupID,ShopID) VALUES (1,3),(2,2);" &
+                "INSERT INTO RewardPointSetting (RewardSettingID) VALUES (1);INSERT INTO RewardPointShopLink (RewardSettingID,ShopID) VALUES (1,2);INSERT INTO RedeemPointSetting (RedeemID) VALUES (1);INSERT INTO RedeemPointShopLink (RedeemID,ShopID) VALUES (1,3);" &
+                "INSERT INTO QRSurvey_ShopLink (SettingID,ProductLevelID) VALUES (9,2);INSERT INTO KDS_SaleModePropertySetting (ProductLevelID,SaleModeID) VALUES (2,1);INSERT INTO KDS_ProductSetting (ProductLevelID,ProductID) VALUES (2,100);" &
+                "INSERT INTO ComputerName (ComputerID,ComputerName,RegistrationNumber,IPAddress,ProductLevelID) VALUES (10,'POS1','R1','10.0.0.1',2);INSERT INTO ComputerAccess (ComputerID,ProductLevelID,StockToInvID) VALUES (10,2,2);" &
+                "INSERT INTO CheckerAccessPrinter (ComputerID,PrinterID) VALUES (10,4);INSERT INTO ProductGroupByComputer (ComputerID,ProductGroupCode) VALUES (10,'G1')")
             Dim request As New FakeRequest("ProductLevelID", "2", "ProductLevelName1", "New A", "ProductLevelCode1", "S02", "IPAddress1", "1.2.3.4",
                                            "ProductLevelName2", " ", "ProductLevelName3", "New B", "ProductLevelCode3", "S03")
             Assert.Equal("Success", category.SaveAsProductLevel(request, 3, 1, db.Connection))
@@ -46,7 +47,7 @@ Public Class ShopCloneTests
             Assert.Equal({"S02PO|-1", "S02PO|-1"}, Rows(db, "SELECT DocumentTypeHeader,MovementInStock FROM DocumentType WHERE ShopID=4"))
             Assert.Equal({"6|2|3|1|4|1|5|2"}, Rows(db, "SELECT (SELECT COUNT(*) FROM InventoryView),(SELECT COUNT(*) FROM StaffAccess WHERE ProductLevelID=5),(SELECT COUNT(*) FROM StaffRoleViewInventory WHERE StaffRoleID=5 AND ProductLevelID=4)," &
                 "(SELECT COUNT(*) FROM StaffShopData WHERE ProductLevelID=4),(SELECT RegionID FROM ProductRegion WHERE ProductLevelID=4),(SELECT AutoSend FROM ProductRegion WHERE ProductLevelID=4),(SELECT PropertyValue FROM SaleModeProductLevelProperty WHERE ProductLevelID=5),(SELECT COUNT(*) FROM IDRange WHERE ProductLevelID=4)"))
-            Assert.Equal({"20|0.0000", "21|7.0000"}, Rows(db, "SELECT PropertyID,PropertyValue FROM ProgramPropertyValue WHERE ProgramTypeID=2 AND KeyID=4"))
+            Assert.Equal({"20|0.0000", "21|7.0000"}, Rows(db, "SELECT PropertyID,CAST(PropertyValue AS DECIMAL(18,4)) FROM ProgramPropertyValue WHERE ProgramTypeID=2 AND KeyID=4"))
             Assert.Equal({"Head", "Auto"}, Column(db.Query("SELECT TextInLine FROM ReceiptHeaderFooter WHERE ProductLevelID=5 ORDER BY ID"), "TextInLine"))
             ' Links of the source and its linked shop 3 (live settings only), KDS settings of the source only.
             Assert.Equal({"1|1|1|1|1|1"}, Rows(db, "SELECT (SELECT GROUP_CONCAT(PriceGroupID) FROM PromotionShopLink WHERE ShopID=4),(SELECT COUNT(*) FROM RewardPointShopLink WHERE ShopID=5),(SELECT COUNT(*) FROM RedeemPointShopLink WHERE ShopID=5)," &
@@ -54,7 +55,7 @@ Public Class ShopCloneTests
             ' One cloned terminal for each new shop, with its access, receipt headers and settings.
             Assert.Equal({"11|POS1|||4|4", "12|POS1|||5|5"}, Rows(db, "SELECT c.ComputerID,ComputerName,RegistrationNumber,IPAddress,c.ProductLevelID,StockToInvID FROM ComputerName c JOIN ComputerAccess a ON a.ComputerID=c.ComputerID WHERE c.ComputerID>10"))
             Assert.Equal({"4|S02RB", "8|S02R", "11|S02F"}, Rows(db, "SELECT DocumentTypeID,DocumentTypeHeader FROM DocumentType WHERE ComputerID=11 AND LangID=2 AND DocumentTypeID IN (4,8,11) ORDER BY 1"))
-            Assert.Equal({"3.0000|1|1"}, Rows(db, "SELECT (SELECT PropertyValue FROM ProgramPropertyValue WHERE ProgramTypeID=1 AND KeyID=12),(SELECT COUNT(*) FROM CheckerAccessPrinter WHERE ComputerID=12),(SELECT COUNT(*) FROM ProductGroupByComputer WHERE ComputerID=12)"))
+            Assert.Equal({"3.0000|1|1"}, Rows(db, "SELECT (SELECT CAST(PropertyValue AS DECIMAL(18,4)) FROM ProgramPropertyValue WHERE ProgramTypeID=1 AND KeyID=12),(SELECT COUNT(*) FROM CheckerAccessPrinter WHERE ComputerID=12),(SELECT COUNT(*) FROM ProductGroupByComputer WHERE ComputerID=12)"))
         End Using
     End Sub
 
@@ -70,7 +71,7 @@ Public Class ShopCloneTests
             ' A source ID that is not a number fails at the first step.
             Assert.StartsWith("Failed : Check And Get Master Shop : ", category.SaveAsProductLevel(New FakeRequest("ProductLevelID", "x", "ProductLevelName1", "New A"), 1, 1, db.Connection))
             ' With shop property 20 set to 1 the staff step is skipped.
-            db.Execute("DELETE FROM ProductRegion;INSERT INTO StaffAccess VALUES (3,2);INSERT INTO StaffPermission VALUES (5,15053);INSERT INTO ProgramPropertyValue (ProgramTypeID,PropertyID,KeyID,PropertyValue) VALUES (2,20,2,1)")
+            db.Execute("DELETE FROM ProductRegion;INSERT INTO StaffAccess (StaffRoleID,ProductLevelID) VALUES (3,2);INSERT INTO StaffPermission (StaffRoleID,PermissionItemID) VALUES (5,15053);INSERT INTO ProgramPropertyValue (ProgramTypeID,PropertyID,KeyID,PropertyValue) VALUES (2,20,2,1)")
             Assert.Equal("Success", category.SaveAsProductLevel(New FakeRequest("ProductLevelID", "2", "ProductLevelName1", "New A"), 1, 1, db.Connection))
             Assert.Equal({"4|0|0"}, Rows(db, "SELECT (SELECT COUNT(*) FROM ProductLevel),(SELECT COUNT(*) FROM StaffAccess WHERE ProductLevelID=4),(SELECT COUNT(*) FROM StaffRoleAccessInventory)"))
         End Using
@@ -80,7 +81,7 @@ Public Class ShopCloneTests
     Public Sub J2_ShopIDRanges()
         Using db As New TestDatabase
             SeedShops(db)
-            db.Execute("INSERT INTO IDRangeType VALUES (3,'ProductPrice'),(4,'UnitSmall')")
+            db.Execute("INSERT INTO IDRangeType (IDRangeTypeID,Description) VALUES (3,'ProductPrice'),(4,'UnitSmall')")
             Assert.Equal("Success", category.UpdateExtraShopInfo(3, Nothing, db.Connection))
             Assert.Equal("Success", category.UpdateExtraShopInfo(3, Nothing, db.Connection))
             Assert.Equal({"0|3|1|100000", "0|4|1|100000", "3|3|300001|400000", "3|4|300001|400000"}, Rows(db, "SELECT ProductLevelID,IDRangeTypeID,MinID,MaxID FROM IDRange ORDER BY 1,2"))
@@ -101,11 +102,12 @@ Public Class ShopCloneTests
             Assert.Equal("Success", category.AddUpdateDocumentTypeGroup(0, "TR", "Transfer", -2, "p", db.Connection))
             Assert.Equal("Success", category.AddUpdateDocumentTypeGroup(0, " ", "Blank", 3, db.Connection))
             Assert.Equal("Success", category.AddUpdateDocumentTypeGroup(21, "PO", "Buying", 4, db.Connection))
-            Assert.Equal({"21|PO|Buying||4"}, Rows(category.DocumentTypeGroup(1, 0, db.Connection)))
-            Assert.Equal({"22|TR|Transfer|p|-2"}, Rows(category.DocumentTypeGroup(-1, 0, db.Connection)))
+            Dim groupColumns = {"DocumentTypeGroupID", "GroupHeader", "GroupName", "GroupProperty", "Ordering"}
+            Assert.Equal({"21|PO|Buying||4"}, Rows(category.DocumentTypeGroup(1, 0, db.Connection), groupColumns))
+            Assert.Equal({"22|TR|Transfer|p|-2"}, Rows(category.DocumentTypeGroup(-1, 0, db.Connection), groupColumns))
             Assert.Equal({"22", "21"}, Column(category.DocumentTypeGroup(0, 0, db.Connection), "DocumentTypeGroupID"))
             Assert.Equal({"22"}, Column(category.DocumentTypeGroup(0, 22, db.Connection), "DocumentTypeGroupID"))
-            db.Execute("INSERT INTO DocumentTypeGroupValue VALUES (22,101),(21,102)")
+            db.Execute("INSERT INTO DocumentTypeGroupValue (DocumentTypeGroupID,DocumentTypeID) VALUES (22,101),(21,102)")
             Assert.True(category.DelDocumentTypeGroup(22, db.Connection))
             Assert.Equal({"21"}, Column(category.DocumentTypeGroup(0, 0, db.Connection), "DocumentTypeGroupID"))
             Assert.Equal({"21|102"}, Rows(db, "SELECT * FROM DocumentTypeGroupValue"))
@@ -118,19 +120,19 @@ Public Class ShopCloneTests
             SeedShops(db)
             db.Execute("INSERT INTO DocumentTypeGroup (DocumentTypeGroupID,GroupName,Ordering) VALUES (21,'In',1),(22,'Out',-1);" &
                        "INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,DocumentTypeHeader,DocumentTypeName) VALUES (9,1,1,'X','Nine'),(9,2,1,'X','Nine');" &
-                       "INSERT INTO PaymentTypeMaterialDocument VALUES (3,101,0),(4,0,101)")
+                       "INSERT INTO PaymentTypeMaterialDocument (PayTypeID,SaleDocumentTypeID,VoidDocumentTypeID) VALUES (3,101,0),(4,0,101)")
             Assert.Equal("Success", category.AddUpdateDocumentType(21, "PO", "Purchase", "ซื้อ", 1, db.Connection))
             Assert.Equal("Success", category.AddUpdateDocumentType(22, "RT", "Return", "คืน", 2, db.Connection))
             Assert.Equal("Success", category.AddUpdateDocumentType(0, "XX", "No group", "ไม่มี", 2, db.Connection))
             Assert.Equal({"1|0|H00PO|Purchase|1|-1|1|1|1|0", "2|0|S01PO|ซื้อ|1|-1|1|1|1|0", "3|0|H00PO|ซื้อ|1|-1|1|1|1|0"},
                          Rows(db, "SELECT ShopID,ComputerID,DocumentTypeHeader,DocumentTypeName,ShowOnSearch,MovementInStock,IsAddReduceDoc,CalculateInProfitLoss,CalculateNetUse,CalculateStandardProfitLoss FROM DocumentType WHERE DocumentTypeID=101 AND (LangID=1)=(ShopID=1) ORDER BY 1"))
-            Assert.Equal({"101|ซื้อ|3|4"}, Rows(category.DocumentTypeData(1, 0, db.Connection).DefaultView.ToTable(False, "DocumentTypeID", "DocumentTypeNameThai", "SalePayTypeID", "VoidPayTypeID")))
+            Assert.Equal({"101|ซื้อ|3|4"}, Rows(category.DocumentTypeData(1, 0, db.Connection), "DocumentTypeID", "DocumentTypeNameThai", "SalePayTypeID", "VoidPayTypeID"))
             Assert.Equal({"102"}, Column(category.DocumentTypeData(-1, 0, db.Connection), "DocumentTypeID"))
             Dim request As New FakeRequest("DocumentTypeHeader:101", "GR", "DocumentTypeName:101", "Goods in", "DocumentTypeNameThai:101", "รับ",
                                            "DocumentTypeName:102", "Half", "GroupHeader:101", "22", "Other", "1")
             Assert.Equal("Success", category.UpdateDocumentTypeInfo(request, db.Connection))
             Assert.Equal({"H00GR", "S01GR", "H00GR"}, Column(db.Query("SELECT DocumentTypeHeader FROM DocumentType WHERE DocumentTypeID=101 AND LangID=1 ORDER BY ShopID"), "DocumentTypeHeader"))
-            Assert.Equal({"Goods in|รับ|-1"}, Rows(category.DocumentTypeData(-1, 101, db.Connection).DefaultView.ToTable(False, "DocumentTypeName", "DocumentTypeNameThai", "Ordering")))
+            Assert.Equal({"Goods in|รับ|-1"}, Rows(category.DocumentTypeData(-1, 101, db.Connection), "DocumentTypeName", "DocumentTypeNameThai", "Ordering"))
             Assert.Equal({"Return"}, Rows(db, "SELECT DocumentTypeName FROM DocumentType WHERE DocumentTypeID=102 AND ShopID=1 AND LangID=1"))
             Assert.Equal("6", category.DelDocumentType(101, db.Connection))
             Assert.Equal({"102"}, Column(category.DocumentTypeData(0, 0, db.Connection), "DocumentTypeID"))
@@ -140,7 +142,7 @@ Public Class ShopCloneTests
     <Fact>
     Public Sub J5_SpaStaffDurations()
         Using db As New TestDatabase
-            db.Execute("INSERT INTO SpaProductStaffNumber VALUES (7,1,10),(7,2,20),(7,3,30),(8,1,60)")
+            db.Execute("INSERT INTO SpaProductStaffNumber (ProductID,StaffNumber,DurationTime) VALUES (7,1,10),(7,2,20),(7,3,30),(8,1,60)")
             Assert.Equal("Success", category.UpdateStaffDuration(7, "30", "", "45", db.Connection))
             Assert.Equal({"7|1|30", "7|2|45"}, Rows(category.SpaProductStaffNumber(7, db.Connection)))
             Assert.Equal("Success", category.UpdateStaffDuration(7, "abc", "15", Nothing, db.Connection))
@@ -161,7 +163,7 @@ Public Class ShopCloneTests
         Using db As New TestDatabase
             SeedProduct(db)
             Assert.Equal(200001, category.GetInsertPriceID(100, db.Connection))
-            db.Execute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,FromDate,ToDate) VALUES (200001,100,50,1,'2000-01-01','9999-01-01'),(200002,100,60,2,'2000-01-01','9999-01-01')")
+            db.Execute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,FromDate,ToDate,PrepaidPrice) VALUES (200001,100,50,1,'2000-01-01','9999-01-01',NULL),(200002,100,60,2,'2000-01-01','9999-01-01',NULL)")
             Assert.Equal("Success", category.MultiProductPrice(100, "1,200.50", "", " 70", "", db.Connection))
             Assert.Equal({"200001|1|50.0000|", "200002|2|1200.5000|", "200003|4|70.0000|"}, Rows(db, "SELECT ProductPriceID,MainPrice,ProductPrice,PrepaidPrice FROM ProductPrice WHERE ToDate='9999-01-01' ORDER BY 1"))
             Assert.Equal(200004, category.GetInsertPriceID(100, db.Connection))
@@ -177,7 +179,7 @@ Public Class ShopCloneTests
     Public Sub J7_ProductTypeList()
         Using db As New TestDatabase
             db.Execute("INSERT INTO ProductType (ProductTypeID,ProductType) VALUES (1,1),(2,2),(3,3),(4,4),(5,5);" &
-                       "INSERT INTO ProductTypeName VALUES (1,1,'Item',3),(2,1,'Set',2),(3,1,'Open',1),(4,1,'Comment',4),(5,1,'Note',5),(1,2,'Item TH',3)")
+                       "INSERT INTO ProductTypeName (ProductTypeID,LangID,ProductTypeName,DisplayOrder) VALUES (1,1,'Item',3),(2,1,'Set',2),(3,1,'Open',1),(4,1,'Comment',4),(5,1,'Note',5),(1,2,'Item TH',3)")
             Assert.Equal({"Open", "Set", "Item"}, Column(category.ProductTypeData(3, 1, 0, db.Connection), "ProductTypeName"))
             Assert.Equal({"Item"}, Column(category.ProductTypeData(4, 1, 0, db.Connection), "ProductTypeName"))
             Assert.Equal({"Set", "Item"}, Column(category.ProductTypeData(0, 1, 0, db.Connection), "ProductTypeName"))
@@ -193,7 +195,7 @@ Public Class ShopCloneTests
             SeedShops(db)
             ' Shop 4 stands alone and is ordered first; shop 2 is a master, hidden in multi-branch mode.
             db.Execute("INSERT INTO ProductLevel (ProductLevelID,ProductLevelCode,ProductLevelName,IsShop,IsInv,ShowInReport,ProductLevelOrder) VALUES (4,'S04','Shop four',1,1,0,5);" &
-                       "INSERT INTO Property VALUES (1,1);INSERT INTO StaffAccess VALUES (3,3),(3,4);INSERT INTO StaffRoleAccessInventory VALUES (5,2),(5,3)")
+                       "UPDATE Property SET MultiBranch=1 WHERE ID=1;INSERT INTO StaffAccess (StaffRoleID,ProductLevelID) VALUES (3,3),(3,4);INSERT INTO StaffRoleAccessInventory (StaffRoleID,ProductLevelID) VALUES (5,2),(5,3)")
             Assert.Equal({"0", "4", "1", "3"}, Column(category.GetProductLevelAccess(-1, 1, db.Connection), "ProductLevelID"))
             Assert.Equal({"0", "4", "1"}, Column(category.GetProductLevelAccess(-1, 1, "0", db.Connection), "ProductLevelID"))
             Assert.Equal({"3"}, Column(category.GetProductLevelAccess(-1, 1, "2", db.Connection), "ProductLevelID"))
@@ -201,7 +203,7 @@ Public Class ShopCloneTests
             Assert.Equal({"4", "3"}, Column(category.GetProductLevelAccess(-999, 1, "x,-1", db.Connection), "ProductLevelID"))
             Assert.Equal({"4", "3"}, Column(category.GetProductLevelAccess(0, 3, db.Connection), "ProductLevelID"))
             Assert.Empty(Column(category.GetProductLevelAccess(-99, 5, db.Connection), "ProductLevelID"))
-            db.Execute("UPDATE Property SET MultiBranch=0")
+            db.Execute("UPDATE Property SET MultiBranch=0 WHERE ID=1")
             Assert.Equal({"2"}, Column(category.GetProductLevelAccess(-99, 5, db.Connection), "ProductLevelID"))
             Assert.Equal({"0|00|-- All Shops --|-1", "4|S04|Shop four|5", "2|S01|Shop one|20", "3|S9|Shop nine|30"}, Rows(category.GetAllShopData(db.Connection)))
         End Using
@@ -209,8 +211,8 @@ Public Class ShopCloneTests
 
     ' Materials of department 1 on small unit 1 (g), with large units g x1, kg x1000 and box x5000.
     Private Shared Sub SeedMaterials(ByVal db As TestDatabase, ByVal ParamArray ids() As Integer)
-        db.Execute("INSERT INTO MaterialLevel VALUES (1,'L1',0);INSERT INTO MaterialGroup VALUES (1,1,'MG',0);INSERT INTO MaterialDept VALUES (1,1,'MD',0);" &
-                   "INSERT INTO UnitSmall VALUES (1,'g');INSERT INTO UnitLarge VALUES (1,'g'),(2,'kg'),(3,'box');" &
+        db.Execute("INSERT INTO MaterialLevel (MaterialLevelID,MaterialLevelCode) VALUES (1,'L1');INSERT INTO MaterialGroup (MaterialGroupID,MaterialLevelID,MaterialGroupCode) VALUES (1,1,'MG');" &
+                   "INSERT INTO MaterialDept (MaterialDeptID,MaterialGroupID,MaterialDeptCode) VALUES (1,1,'MD');INSERT INTO UnitSmall (UnitSmallID,UnitSmallName) VALUES (1,'g');INSERT INTO UnitLarge (UnitLargeID,UnitLargeName) VALUES (1,'g'),(2,'kg'),(3,'box');" &
                    "INSERT INTO UnitRatio (UnitID,UnitLargeID,UnitSmallID,UnitLargeRatio,UnitSmallRatio) VALUES (1,1,1,1,1),(2,2,1,1,1000),(3,3,1,1,5000)")
         For Each id As Integer In ids
             db.Execute("INSERT INTO Materials (MaterialID,MaterialDeptID,MaterialCode,UnitSmallID) VALUES (@p0,1,@p1,1)", id, "M" & id.ToString)
@@ -226,8 +228,8 @@ Public Class ShopCloneTests
         Using db As New TestDatabase
             SeedShops(db)
             SeedMaterials(db, 50, 200007, 900000)
-            db.Execute("INSERT INTO MaterialDocumentTypeUnitSetting VALUES (9,1,50,1,1,0),(9,1,900000,1,1,0);INSERT INTO MaterialDocumentTypeUnitSettingShop VALUES (1,3);" &
-                       "INSERT INTO IDRangeType VALUES (4,'UnitSmall');INSERT INTO IDRange (ProductLevelID,IDRangeTypeID,MinID,MaxID) VALUES (2,4,200001,300000)")
+            db.Execute("INSERT INTO MaterialDocumentTypeUnitSetting (SettingGroupID,DocumentTypeID,MaterialID,SelectUnitLargeID,UnitSmallID) VALUES (9,1,50,1,1),(9,1,900000,1,1);" &
+                       "INSERT INTO MaterialDocumentTypeUnitSettingShop (SettingGroupID,ProductLevelID) VALUES (1,3);INSERT INTO IDRangeType (IDRangeTypeID,Description) VALUES (4,'UnitSmall');INSERT INTO IDRange (ProductLevelID,IDRangeTypeID,MinID,MaxID) VALUES (2,4,200001,300000)")
             Dim request As New FakeRequest("MaterialID", "50", "UnitLargeID_1_2", "1", "UnitLargeID_1_3", "1", "UnitDefault_1", "3", "UnitLargeID_7_1", "1", "UnitDefault_7", "1", "UnitLargeID_26_2", "1", "UnitLargeID_3_3", "0")
             Assert.Equal(0, category.MaterialDocUnit_Update(3, request, db.Connection).Rows.Count)
             Assert.Equal({"3|1|2|0", "3|1|3|1", "3|7|1|1", "3|26|2|0"}, Settings(db, 50))
@@ -310,10 +312,10 @@ Public Class ShopCloneTests
             SeedProduct(db)
             SeedMaterials(db, 50)
             db.Execute("INSERT INTO ProductType (ProductTypeID,Description,ComponentLevel) VALUES (0,'Item',1);INSERT INTO SaleMode (SaleModeID,PrefixText) VALUES (1,''),(2,'TA');" &
-                       "INSERT INTO Products (ProductID,ProductDeptID,ProductCode) VALUES (101,1,'P101');INSERT INTO ProductShopOverwrite VALUES (100,2,NULL);" &
-                       "INSERT INTO PComponentGroup VALUES (1,100,1,'2000-01-01',NULL),(1,101,1,'2000-01-01','2001-01-01');" &
-                       "INSERT INTO ProductComponent VALUES (1,100,1,50,2.5,1),(1,100,2,50,3,1),(1,101,1,50,9,1)")
-            Assert.Equal({"1|2.5000|", "2|3.0000|TA"}, Rows(category.GetRecipeByMaterial(2, 50, db.Connection).DefaultView.ToTable(False, "SaleMode", "MaterialAmount", "PrefixText")))
+                       "INSERT INTO Products (ProductID,ProductDeptID,ProductCode) VALUES (101,1,'P101');INSERT INTO ProductShopOverwrite (ProductLevelID,ProductID,ShopID) VALUES (2,100,2);" &
+                       "INSERT INTO PComponentGroup (PGroupID,ProductID,SaleMode,StartDate,EndDate) VALUES (1,100,1,'2000-01-01',NULL),(1,101,1,'2000-01-01','2001-01-01');" &
+                       "INSERT INTO ProductComponent (PGroupID,ProductID,SaleMode,MaterialID,MaterialAmount,UnitSmallID) VALUES (1,100,1,50,2.5,1),(1,100,2,50,3,1),(1,101,1,50,9,1)")
+            Assert.Equal({"1|2.5000|", "2|3.0000|TA"}, Rows(category.GetRecipeByMaterial(2, 50, db.Connection), "SaleMode", "MaterialAmount", "PrefixText"))
             Assert.Equal(2, category.GetRecipeByMaterial(0, 0, db.Connection).Rows.Count)
             Assert.Equal(0, category.GetRecipeByMaterial(3, 50, db.Connection).Rows.Count)
             Dim request As New FakeRequest("PIDList", "0,1:100:1:50,1:100:2:50,bad", "_ID1:100:1:50", "4.25", "_ID1:100:2:50", "3")
