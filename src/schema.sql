@@ -427,7 +427,7 @@ CREATE TABLE ProductPrice (
   MainPrice tinyint NOT NULL DEFAULT 1,
   SaleMode int NOT NULL DEFAULT 1,
   PriceRemark varchar(255) NOT NULL DEFAULT '',
-  PrepaidPrice decimal(18,4) NOT NULL DEFAULT 0,
+  PrepaidPrice decimal(18,4) NULL DEFAULT 0,
   FromDate date NOT NULL,
   ToDate date NOT NULL,
   PRIMARY KEY (ProductPriceID, ProductID, SaleMode)
@@ -604,7 +604,6 @@ CREATE TABLE Materials (
 CREATE TABLE ProductType (
   ProductTypeID int NOT NULL,
   ComponentLevel int NOT NULL DEFAULT 0,
-  ProductTypeName varchar(255) NOT NULL DEFAULT '',
   ProductType int NOT NULL DEFAULT 0,
   Description varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (ProductTypeID)
@@ -1586,3 +1585,7 @@ CREATE TABLE SubRoom (
 CREATE TABLE DummyDate (
   DummyDate date NULL
 ) ENGINE=InnoDB;
+-- Area E2: staff, roles, texts and printers
+-- Area D: per-branch overrides, bulk edit, tablet menu, price groups, licences and minimum stock.
+-- Area C
+-- Area F

@@ -233,8 +233,8 @@ Public Class StockDocumentTests
     <Fact>
     Public Sub J11_ExportLists()
         SeedProducts()
-        db.Execute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,FromDate,ToDate) VALUES (1,100,5,1,@p0,@p0),(2,100,4,0,@p0,@p0),(3,300,2,1,@p0,@p0); INSERT INTO ProductType (ProductTypeID,ProductTypeName) VALUES (0,'Normal'),(7,'Set'); INSERT INTO MaterialPrice (MaterialID,MaterialPrice) VALUES (11,7); INSERT INTO MaterialType (MaterialTypeID,LangID,MaterialTypeName) VALUES (0,1,'Raw'),(0,2,'Roh')", "2026-01-01")
-        Assert.Equal("P100:5:Normal,P200::,P300:2:Normal,P302::,P700::Set", R(cat.ExportProductData("2", 0, 0, 0, "", "", "p.ProductCode", cn), "ProductCode", "ProductPrice", "ProductTypeName"))
+        db.Execute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,FromDate,ToDate) VALUES (1,100,5,1,@p0,@p0),(2,100,4,0,@p0,@p0),(3,300,2,1,@p0,@p0); INSERT INTO ProductType (ProductTypeID,Description) VALUES (0,'Normal'),(7,'Set'); INSERT INTO MaterialPrice (MaterialID,MaterialPrice) VALUES (11,7); INSERT INTO MaterialType (MaterialTypeID,LangID,MaterialTypeName) VALUES (0,1,'Raw'),(0,2,'Roh')", "2026-01-01")
+        Assert.Equal("P100:5:Normal,P200::,P300:2:Normal,P302::,P700::Set", R(cat.ExportProductData("2", 0, 0, 0, "", "", "p.ProductCode", cn), "ProductCode", "ProductPrice", "Description"))
         Assert.Equal("P300,P302|P100,P200", R(cat.ExportProductData("2,3", 2, 3, 0, "", "", "", cn), "ProductCode") & "|" & R(cat.ExportProductData("2", 1, 0, 0, "", "P", "p.ProductCode", "7,2,x", cn), "ProductCode"))
         Assert.Equal("M11:7:Raw:g:Baking,M12::Raw:g:Baking", R(cat.ExportMaterialData(0, 0, 0, "", "", "", 1, cn), "MaterialCode", "MaterialPrice", "MaterialTypeName", "UnitSmallName", "MaterialDeptName"))
         Assert.Equal("M12", R(cat.ExportMaterialData(1, 1, 0, "sugar", "M1", "m.MaterialCode", 2, cn), "MaterialCode"))
