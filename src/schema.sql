@@ -1023,7 +1023,7 @@ CREATE TABLE PayByCreditMoney (
   MemberID int NOT NULL DEFAULT 0,
   PayAmount decimal(18,4) NOT NULL DEFAULT 0,
   PayDate date NULL,
-  PRIMARY KEY (PayID)
+  PRIMARY KEY (PayID, CMTransactionID, CMComputerID)
 ) ENGINE=InnoDB;
 
 CREATE TABLE PayDetail (
@@ -1065,7 +1065,7 @@ CREATE TABLE PackageHistory (
   TransactionID int NOT NULL DEFAULT 0,
   ComputerID int NOT NULL DEFAULT 0,
   OrderDetailID int NOT NULL DEFAULT 0,
-  PRIMARY KEY (PackageHistoryID)
+  PRIMARY KEY (PackageHistoryID, PackageID, ProductLevelID)
 ) ENGINE=InnoDB;
 
 CREATE TABLE StaffAccess (

@@ -3,7 +3,7 @@ Public Class MembersTests
     Private Shared Sub Seed(db As TestDatabase)
         db.Execute("INSERT INTO MemberGroup (MemberGroupID, MemberGroupName) VALUES (1,'System'),(2,'Gold'),(3,'Silver')")
         db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, ProductLevelOrder) VALUES (1,'Shop A',2),(2,'Shop B',1)")
-        db.Execute("INSERT INTO Provinces VALUES (5,1,'North'),(6,1,'South')")
+        db.Execute("INSERT INTO Provinces (ProvinceID, LangID, ProvinceName) VALUES (5,1,'North'),(6,1,'South')")
         db.Execute("INSERT INTO Members (MemberID, MemberCode, MemberGroupID, MemberFirstName, MemberLastName, MemberMobile, MemberCity, MemberProvince, MemberGender, MemberBirthDay, InputDate, MemberExpiration, UpdateDate) VALUES " &
                    "(10,'10',2,'Ann','Lee','0811','Hilltown',5,1,'1990-03-05','2024-01-10','2030-01-01',NOW())," &
                    "(11,'9',3,'Bob','Lee','0822','Hilltown',6,2,'1985-07-20','2024-02-10',NULL,NULL)," &
@@ -13,11 +13,11 @@ Public Class MembersTests
     ' Checkbox field 1 "Hobby" (Golf 1, Chess 2) and menu field 2 "Size" (S 3, L 4); staff 7 searches by both.
     ' Member 10 likes Golf and Chess, size S; member 11 likes Golf and Chess, size L.
     Private Shared Sub SeedDynamic(db As TestDatabase)
-        db.Execute("INSERT INTO UDDType VALUES (1,'Text'),(2,'Number'),(3,'Menu'),(4,'Checkbox'),(5,'Date')")
-        db.Execute("INSERT INTO UserDefineData (UDDID, UDDGID, UDDTypeID, UDDPropID, UDDName) VALUES (1,1,4,1,'Hobby'),(2,1,3,3,'Size')")
-        db.Execute("INSERT INTO UserDefineOption VALUES (1,1,'Golf'),(2,1,'Chess'),(3,2,'S'),(4,2,'L')")
-        db.Execute("INSERT INTO MemberSearchColumn VALUES (7,1,1),(7,2,2)")
-        db.Execute("INSERT INTO UserDefineValue (MemberStaffID, UDDID, OptionID) VALUES (10,1,1),(10,1,2),(10,2,3),(11,1,1),(11,1,2),(11,2,4)")
+        db.Execute("INSERT INTO UDDType (UDDTypeID, UDDTypeName) VALUES (1,'Text'),(2,'Number'),(3,'Menu'),(4,'Checkbox'),(5,'Date')")
+        db.Execute("INSERT INTO UserDefineData (UDDID, UDDGID, UDDTypeID, UDDPropID, UDDName, MemberOrStaff) VALUES (1,1,4,1,'Hobby',1),(2,1,3,3,'Size',1)")
+        db.Execute("INSERT INTO UserDefineOption (OptionID, UDDID, OptionName) VALUES (1,1,'Golf'),(2,1,'Chess'),(3,2,'S'),(4,2,'L')")
+        db.Execute("INSERT INTO MemberSearchColumn (StaffID, UDDID, Ordering) VALUES (7,1,1),(7,2,2)")
+        db.Execute("INSERT INTO UserDefineValue (MemberStaffID, UDDID, OptionID, MemberOrStaff) VALUES (10,1,1,1),(10,1,2,1),(10,2,3,1),(11,1,1,1),(11,1,2,1),(11,2,4,1)")
     End Sub
 
     Private Shared Function Col(t As DataTable, name As String) As String()
@@ -36,7 +36,7 @@ Public Class MembersTests
     Public Sub J1_MemberAndGroupLists()
         Using db As New TestDatabase
             Seed(db)
-            db.Execute("INSERT INTO MemberGroupProp VALUES (2,1),(3,2)")
+            db.Execute("INSERT INTO MemberGroupProp (MemberGroupID, MemberShopID) VALUES (2,1),(3,2)")
             Dim m As New CMembers
             Dim t As DataTable = m.GetMemberInfo(1, -1, -1, -1, "CodeOrder", db.Connection)
             Assert.Equal({"9", "10", "12"}, Col(t, "MemberCode"))
@@ -71,7 +71,7 @@ Public Class MembersTests
         Using db As New TestDatabase
             Seed(db)
             db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, ProductLevelOrder) VALUES (3,'Shop C',3)")
-            db.Execute("INSERT INTO MemberGroupProp VALUES (2,1)")
+            db.Execute("INSERT INTO MemberGroupProp (MemberGroupID, MemberShopID) VALUES (2,1)")
             Dim m As New CMembers
             Assert.Equal({"Shop B", "Shop C"}, Col(m.GetShopInfo(2, -1, "", db.Connection), "ProductLevelName"))
             Assert.True(m.AddMemberAccess(2, 1, db.Connection))
@@ -90,7 +90,7 @@ Public Class MembersTests
     Public Sub J4_SearchWithTextsAndGroups()
         Using db As New TestDatabase
             Seed(db)
-            db.Execute("INSERT INTO HistoryOfChangeMemberCode VALUES (12,'OLD7')")
+            db.Execute("INSERT INTO HistoryOfChangeMemberCode (MemberID, ChangeFromMemberCode) VALUES (12,'OLD7')")
             Dim m As New CMembers
             Assert.Equal({"Ann", "Bob"}, Col(m.SearchMember("", "", "", "Lee", "", "", "MemberID", db.Connection), "MemberFirstName"))
             Assert.Equal({"Bob", "Cid"}, Col(m.SearchMember("3", "", "", "", "", "", "MemberID", db.Connection), "MemberFirstName"))
@@ -191,11 +191,13 @@ Public Class MembersTests
         Using db As New TestDatabase
             Seed(db)
             db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ReceiptID, SaleDate, MemberDiscountID) VALUES (1,1,1,'2024-01-05',10),(2,1,2,'2024-01-06',11)")
-            db.Execute("INSERT INTO PayDetail VALUES (1,1,1,5,'Ann',100,0),(2,2,1,5,'Bob',80,0),(3,2,1,1,'Cash',5,0)")
+            db.Execute("INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, PaidByName, Amount, Paid) VALUES (1,1,1,5,'Ann',100,0),(2,2,1,5,'Bob',80,0),(3,2,1,1,'Cash',5,0)")
+            ' PayIDs count per credit-money bill: bill 9 has its own PayID 1
+            db.Execute("INSERT INTO PayByCreditMoney (PayID, CMTransactionID) VALUES (1,9)")
             Dim m As New CMembers
             Dim request As New FakeRequest("StaffID", "3", "ID:1:1:100:10:1", "40", "ID:1:2:80:11:2", "80", "ID:1:2:80:11:9", " ")
             Assert.Equal("OK", m.UpdateCreditMoney(request, 3, db.Connection))
-            Dim pays As DataTable = db.Query("SELECT PayID, TransactionID, MemberID, PaidStaffID, PayAmount FROM PayByCreditMoney ORDER BY PayID")
+            Dim pays As DataTable = db.Query("SELECT PayID, TransactionID, MemberID, PaidStaffID, PayAmount FROM PayByCreditMoney WHERE CMTransactionID=0 ORDER BY PayID")
             Assert.Equal({"1:1:10:3:40.0000", "2:2:11:3:80.0000"}, pays.AsEnumerable().Select(Function(r) String.Join(":", r.ItemArray)).ToArray())
             Dim none() As String = {"", "", ""}
             Dim t As DataTable = m.SearchCreditMoney("'2024-01-01'", "'2024-01-31'", none, 1, "", db.Connection)
@@ -207,7 +209,7 @@ Public Class MembersTests
             ' Wrong amounts: nothing is written
             Assert.Equal("Error1", m.UpdateCreditMoney(New FakeRequest("ID:1:1:100:10:1", "ten"), 3, db.Connection))
             Assert.Equal("Error2", m.UpdateCreditMoney(New FakeRequest("ID:1:1:60:10:1", "20", "ID:1:2:0:11:2", "5"), 3, db.Connection))
-            Assert.Equal(2, db.Query("SELECT * FROM PayByCreditMoney").Rows.Count)
+            Assert.Equal(2, db.Query("SELECT * FROM PayByCreditMoney WHERE CMTransactionID=0").Rows.Count)
             Assert.Equal("OK", m.UpdateCreditMoney(New FakeRequest("ID:1:1:60:10:1", "60"), 3, db.Connection))
             Assert.Equal(3, CInt(db.Query("SELECT MAX(PayID) FROM PayByCreditMoney").Rows(0)(0)))
             ' Status by PayDetailID list
@@ -223,9 +225,9 @@ Public Class MembersTests
     <Fact>
     Public Sub J8_SmartCards()
         Using db As New TestDatabase
-            db.Execute("INSERT INTO SmartcardUserType VALUES (1,'Member'),(2,'Staff')")
+            db.Execute("INSERT INTO SmartcardUserType (SmartcardTypeID, Description) VALUES (1,'Member'),(2,'Staff')")
             db.Execute("INSERT INTO SmartCard (SmartcardID, UserType, UserID, Deleted) VALUES (1,1,10,0),(2,1,11,0),(3,2,5,0),(4,1,12,1)")
-            db.Execute("INSERT INTO SmartcardHistory VALUES (1,1,100),(1,1,-30),(3,2,20),(4,1,50),(1,2,7)")
+            db.Execute("INSERT INTO SmartcardHistory (SmartcardID, UserType, MoneyValue) VALUES (1,1,100),(1,1,-30),(3,2,20),(4,1,50),(1,2,7)")
             Dim m As New CMembers
             Dim t As DataTable = m.GetSmartCardInfo({-1}, {}, db.Connection)
             Assert.Equal({"1", "2", "3"}, Col(t, "SmartcardID"))
@@ -240,7 +242,7 @@ Public Class MembersTests
         Using db As New TestDatabase
             Seed(db)
             SeedDynamic(db)
-            db.Execute("INSERT INTO UserDefineData (UDDID, UDDGID, UDDTypeID, UDDPropID, UDDName) VALUES (5,1,1,2,'Note'),(6,1,2,2,'Weight'),(7,1,5,3,'Visit')")
+            db.Execute("INSERT INTO UserDefineData (UDDID, UDDGID, UDDTypeID, UDDPropID, UDDName, MemberOrStaff) VALUES (5,1,1,2,'Note',1),(6,1,2,2,'Weight',1),(7,1,5,3,'Visit',1)")
             db.Execute("INSERT INTO Staffs (StaffID, StaffFirstName, StaffLastName) VALUES (4,'Dee','Roe')")
             db.Execute("UPDATE Property SET YearSetting=1")
             Dim m As New CMembers
@@ -252,7 +254,7 @@ Public Class MembersTests
                                           "c_ID:4:1", "2", "dd_ID:5:7", "31", "mm_ID:5:7", "2", "yy_ID:5:7", "2567")
             Assert.Equal("Success", m.AddUpdateUDDHistory(second, db.Connection))
             Dim t As DataTable = db.Query("SELECT UDDID, OptionID, UDVText, UDVValue, UDVDate, HistoryGroupID, InputStaff FROM UserDefineValue WHERE MemberStaffID=12 ORDER BY HistoryGroupID, UDDID, OptionID")
-            Assert.Equal({"1:1:::|1:4", "1:2:::|1:4", "5:0:it's::|1:4", "6:0::12.5000:|1:4", "7:0:::2024-06-15|1:4", "1:2:::|2:4"},
+            Assert.Equal({"1:1::0.0000:|1:4", "1:2::0.0000:|1:4", "5:0:it's:0.0000:|1:4", "6:0::12.5000:|1:4", "7:0::0.0000:2024-06-15|1:4", "1:2::0.0000:|2:4"},
                          t.AsEnumerable().Select(Function(r) String.Join(":", r.ItemArray.Take(4)) & ":" & If(IsDBNull(r(4)), "", CDate(r(4)).ToString("yyyy-MM-dd")) & "|" & r(5).ToString & ":" & r(6).ToString).ToArray())
             Assert.False(IsDBNull(db.Query("SELECT UpdateDate FROM Members WHERE MemberID=12").Rows(0)(0)))
 
@@ -308,7 +310,7 @@ Public Class MembersTests
             Assert.Equal(groupLink, m.ChkDynamicGroupAdd(1, "Add", db.Connection))
             db.Execute("UPDATE Property SET SystemEditionID=1")
             Assert.Equal("<span class=""redText"">You can add only 0 dynamic member data</span>", m.ChkDynamicAdd(1, 3, "Add", db.Connection))
-            db.Execute("INSERT INTO ProgramPropertyValue VALUES (2,6,1,'2')")
+            db.Execute("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (2,6,1,2)")
             Assert.Equal("<span class=""redText"">You can add only 2 dynamic member data</span>", m.ChkDynamicAdd(1, 3, "Add", db.Connection))
             Assert.Equal(groupLink, m.ChkDynamicGroupAdd(1, "Add", db.Connection))
             db.Execute("UPDATE Property SET SystemEditionID=2")
@@ -322,16 +324,16 @@ Public Class MembersTests
     ' Shop 1 (VAT 7%) sells the package P1 and the services S1 Massage (107 with VAT) and S2 Facial (50, no VAT); staff 4.
     ' Bill 1/1 line 2 is a Massage by staff 4, and member 10 bought package 1 on line 1 for 150.
     Private Shared Sub SeedSales(db As TestDatabase)
-        db.Execute("INSERT INTO CompanyProfile VALUES (1,7)")
+        db.Execute("INSERT INTO CompanyProfile (CompanyID, CompanyVAT) VALUES (1,7)")
         db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductLevelID) VALUES (1,1)")
         db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductGroupID) VALUES (1,1)")
         db.Execute("INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName, ProductSet, VATType) VALUES (20,1,'P1','Spa pack',2,1),(21,1,'S1','Massage',3,1),(22,1,'S2','Facial',3,0),(23,1,'T1','Tea',0,1)")
-        db.Execute("INSERT INTO ProductPrice (ProductID, ProductPrice, MainPrice) VALUES (21,107,1),(21,99,0),(22,50,1)")
+        db.Execute("INSERT INTO ProductPrice (ProductPriceID, ProductID, ProductPrice, MainPrice, FromDate, ToDate) VALUES (1,21,107,1,'2024-01-01','2030-01-01'),(2,21,99,0,'2024-01-01','2030-01-01'),(3,22,50,1,'2024-01-01','2030-01-01')")
         db.Execute("INSERT INTO Staffs (StaffID, StaffFirstName, StaffLastName) VALUES (4,'Dee','Roe'),(5,'Eve','Poe')")
         db.Execute("INSERT INTO DocumentType (DocumentTypeID, LangID, ShopID, ComputerID, DocumentTypeName, DocumentTypeHeader) VALUES (8,1,0,1,'Receipt','RC')")
         db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, CloseComputerID, ReceiptID, ReceiptYear, SaleDate, MemberDiscountID) VALUES (1,1,1,5,2024,'2024-01-05',10)")
         db.Execute("INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, ProductSetType, Amount, StaffID, StartTime) VALUES (1,1,1,20,2,1,4,NULL),(2,1,1,21,3,1,4,'2024-01-05 10:00')")
-        db.Execute("INSERT INTO OrderDiscountDetail VALUES (1,1,1,150,150),(2,1,1,0,0)")
+        db.Execute("INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, SalePrice, TotalRetailPrice) VALUES (1,1,1,150,150),(2,1,1,0,0)")
         db.Execute("INSERT INTO OrderStaffDetail (OrderDetailID, TransactionID, ComputerID, StaffID, StartTime, DurationTime) VALUES (2,1,1,4,'2024-01-05 10:00',60)")
     End Sub
 
@@ -341,8 +343,9 @@ Public Class MembersTests
             Seed(db)
             SeedSales(db)
             db.Execute("INSERT INTO PackageDetail (PackageID, ProductLevelID, MemberID, ProductCode, VATType, OrderDetailID, TransactionID, ComputerID, ExpireDate) VALUES (1,1,10,'P1',1,1,1,1,'2025-01-01')")
+            ' Package 2 numbers its items on its own
             db.Execute("INSERT INTO PackageHistory (PackageID, ProductLevelID, PackageHistoryID, ProductCode, PackageStatus, CommissionPrice, CommissionPriceVAT, TransactionID, ComputerID, OrderDetailID) VALUES " &
-                       "(1,1,1,'S1',1,60,4.2,1,1,2),(1,1,2,'S1',0,60,4.2,0,0,0),(1,1,3,'S2',0,30,0,0,0,0)")
+                       "(1,1,1,'S1',1,60,4.2,1,1,2),(1,1,2,'S1',0,60,4.2,0,0,0),(1,1,3,'S2',0,30,0,0,0,0),(2,1,4,'S1',1,0,0,0,0,0)")
             Dim m As New CMembers
             Dim t As DataTable = m.GetPackageData(1, 1, 10, db.Connection)
             Assert.Equal({"1:2:1:1", "2:0:0:0", "3:0:0:0"}, Col(t, "PrimaryKey"))
@@ -357,7 +360,7 @@ Public Class MembersTests
 
             ' Two more Facials: the unused total 90 is shared by main price before VAT (100, 50, 50, 50)
             Assert.True(m.AddServiceToPackage(22, 1, 1, 2, 4, "extra", db.Connection))
-            Dim history = Function() db.Query("SELECT PackageHistoryID, PackageStatus, CommissionPrice, CommissionPriceVAT FROM PackageHistory ORDER BY PackageHistoryID").AsEnumerable().Select(Function(r) String.Join(":", r.ItemArray.Select(Function(v) CDec(v).ToString("0.##")))).ToArray()
+            Dim history = Function() db.Query("SELECT PackageHistoryID, PackageStatus, CommissionPrice, CommissionPriceVAT FROM PackageHistory WHERE PackageID=1 ORDER BY PackageHistoryID").AsEnumerable().Select(Function(r) String.Join(":", r.ItemArray.Select(Function(v) CDec(v).ToString("0.##")))).ToArray()
             Assert.Equal({"1:1:60:4.2", "2:0:36:2.52", "3:0:18:0", "4:0:18:0", "5:0:18:0"}, history())
             ' Dropping two unused items restores the unused total 90 over the rest; the used item keeps its price
             Assert.True(m.AlterPackageInfo("3,4", 1, 1, 5, "drop", db.Connection))
@@ -378,7 +381,7 @@ Public Class MembersTests
             db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ReceiptID, SaleDate, MemberDiscountID) VALUES (2,1,6,'2024-02-01',10),(3,1,7,'2024-02-02',11)")
             db.Execute("INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, OtherFoodName, ProductSetType, OrderStatusID, Amount, StaffID) VALUES " &
                        "(1,2,1,22,'',3,1,1,5),(2,2,1,23,'',0,1,2,4),(3,2,1,0,'Cake',1,5,1,4),(4,2,1,21,'',3,3,1,5),(5,2,1,21,'',-1,1,1,4),(1,3,1,21,'',3,1,1,4)")
-            db.Execute("INSERT INTO OrderDiscountDetail VALUES (1,2,1,50,50),(2,2,1,20,20),(3,2,1,5,5),(4,2,1,107,107),(5,2,1,107,107),(1,3,1,107,107)")
+            db.Execute("INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, SalePrice, TotalRetailPrice) VALUES (1,2,1,50,50),(2,2,1,20,20),(3,2,1,5,5),(4,2,1,107,107),(5,2,1,107,107),(1,3,1,107,107)")
             db.Execute("INSERT INTO OrderStaffDetail (OrderDetailID, TransactionID, ComputerID, StaffID) VALUES (1,2,1,5),(4,2,1,5),(5,2,1,4),(1,3,1,4)")
             Dim m As New CMembers
             Dim pairs = Function(d As DataTable, a As String, b As String) d.AsEnumerable().Select(Function(r) r(a).ToString & ":" & CDec(r(b)).ToString("0.##")).ToArray()
