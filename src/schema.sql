@@ -606,6 +606,7 @@ CREATE TABLE ProductType (
   ComponentLevel int NOT NULL DEFAULT 0,
   ProductType int NOT NULL DEFAULT 0,
   Description varchar(255) NOT NULL DEFAULT '',
+  ProductTypeName varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (ProductTypeID)
 ) ENGINE=InnoDB;
 
@@ -1043,7 +1044,7 @@ CREATE TABLE PayByCreditMoney (
   MemberID int NOT NULL DEFAULT 0,
   PayAmount decimal(18,4) NOT NULL DEFAULT 0,
   PayDate date NULL,
-  PRIMARY KEY (PayID)
+  PRIMARY KEY (PayID, CMTransactionID, CMComputerID)
 ) ENGINE=InnoDB;
 
 CREATE TABLE PayDetail (
@@ -1085,7 +1086,7 @@ CREATE TABLE PackageHistory (
   TransactionID int NOT NULL DEFAULT 0,
   ComputerID int NOT NULL DEFAULT 0,
   OrderDetailID int NOT NULL DEFAULT 0,
-  PRIMARY KEY (PackageHistoryID)
+  PRIMARY KEY (PackageHistoryID, PackageID, ProductLevelID)
 ) ENGINE=InnoDB;
 
 CREATE TABLE StaffAccess (
@@ -1589,3 +1590,4 @@ CREATE TABLE DummyDate (
 -- Area D: per-branch overrides, bulk edit, tablet menu, price groups, licences and minimum stock.
 -- Area C
 -- Area F
+-- Area E1: members, member groups, dynamic member data, on-account payments, smart cards and service packages
