@@ -606,7 +606,6 @@ CREATE TABLE ProductType (
   ComponentLevel int NOT NULL DEFAULT 0,
   ProductType int NOT NULL DEFAULT 0,
   Description varchar(255) NOT NULL DEFAULT '',
-  ProductTypeName varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (ProductTypeID)
 ) ENGINE=InnoDB;
 
