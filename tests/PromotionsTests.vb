@@ -33,4 +33,99 @@ Public Class PromotionsTests
             Assert.StartsWith("INSERT INTO PromotionPriceGroup", AddPromo(db, 0, "Bad", "NoSuchDate"))
         End Using
     End Sub
+
+    Private Shared Function Checks(ParamArray items() As String) As CheckBoxList
+        ' "v" is an item, "v*" a selected item
+        Dim list As New CheckBoxList
+        For Each item As String In items
+            list.Items.Add(New ListItem(item.TrimEnd("*"c), item.TrimEnd("*"c)) With {.Selected = item.EndsWith("*")})
+        Next
+        Return list
+    End Function
+
+    <Fact>
+    Public Sub DiscountRule_LinksGroupsAndKeepsBonusForRedeem()
+        Using db As New TestDatabase
+            AddPromo(db, 0, "P", "NULL")
+            Dim unit As RadioButtonList = New RadioButtonList
+            unit.Items.Add(New ListItem("%", "1") With {.Selected = True})
+            unit.Items.Add(New ListItem("amount", "2"))
+            db.Execute("INSERT INTO PromotionBonusProduct (PriceGroupID, ProductID) VALUES (1, 9)")
+            db.Execute("INSERT INTO PromotionProducts (PriceGroupID, ProductID) VALUES (1, 9)")
+            ' Member groups, percent discount
+            Assert.True(promo.PromoPriceUpdate(1, 1, True, False, False, False, "12.5", "0", "100", Nothing, Nothing, "", "", Checks("1*", "2", "3*"), Nothing,
+                False, False, False, False, False, False, False, False, "", "", "", "", "", Nothing, "", "", Nothing, db.Connection))
+            Assert.Equal({"1", "3"}, Ids(promo.GetSelGroup(1, db.Connection), "LinkID"))
+            Dim row As DataRow = promo.PromotionData(1, db.Connection).Rows(0)
+            Assert.Equal({12.5D, 0D, 100D}, {CDec(row("PercentDiscount")), CDec(row("DiscountAmount")), CDec(row("OverPrice"))})
+            Assert.Equal(0, db.Query("SELECT * FROM PromotionBonusProduct").Rows.Count)
+            Assert.Equal(0, db.Query("SELECT * FROM PromotionProducts").Rows.Count)
+            ' Staff groups, redeem: every 3 products, bonus product at 50 %
+            db.Execute("INSERT INTO PromotionBonusProduct (PriceGroupID, ProductID) VALUES (1, 9)")
+            Assert.True(promo.PromoPriceUpdate(1, 3, False, False, True, False, "", "", "", Nothing, Nothing, "", "", Nothing, Checks("4*", "5*"),
+                True, False, False, False, True, False, False, True, "3", "", "", "", "", Nothing, "1", "50", unit, db.Connection))
+            row = promo.PromotionData(1, db.Connection).Rows(0)
+            Assert.Equal({3D, 3D, 1D, 50D}, {CDec(row("AmountType")), CDec(row("ProductAmount")), CDec(row("BonusProductAmount")), CDec(row("BonusProductDiscountPercent"))})
+            Assert.Equal({"4", "5"}, Ids(promo.GetSelGroup(1, db.Connection), "LinkID"))
+            Assert.Equal(1, db.Query("SELECT * FROM PromotionBonusProduct").Rows.Count)
+            ' No links (type 2), each product: PromotionDiscount goes, links stay
+            db.Execute("INSERT INTO PromotionDiscount VALUES (1, 9)")
+            Assert.True(promo.PromoPriceUpdate(1, 2, False, False, False, True, "", "", "0", Nothing, Nothing, "", "", Nothing, Nothing,
+                False, False, False, False, False, False, False, False, "", "", "", "", "", Nothing, "", "", Nothing, db.Connection))
+            Assert.Equal(100, CInt(promo.PromotionData(1, db.Connection).Rows(0)("AmountType")))
+            Assert.Equal(0, db.Query("SELECT * FROM PromotionDiscount").Rows.Count)
+            Assert.Equal(2, promo.GetSelGroup(1, db.Connection).Rows.Count)
+            ' Voucher types
+            db.Execute("INSERT INTO VoucherDetail (VoucherTypeID, VoucherTypeName, TypeID, Activated) VALUES (7, 'B', 5, 1), (8, 'A', 5, 1), (9, 'C', 4, 1), (10, 'D', 5, 0)")
+            Assert.Equal({"8", "7"}, Ids(promo.CVDataPromo(5, db.Connection), "VoucherTypeID"))
+            Assert.True(promo.PromoPriceUpdate(1, 5, False, False, False, False, "", "", "0", Nothing, Checks("7*", "8"), "", "30", Nothing, Nothing,
+                False, False, False, False, False, False, False, False, "", "", "", "", "", Nothing, "", "", Nothing, db.Connection))
+            Assert.Equal(30D, CDec(promo.PromotionData(1, db.Connection).Rows(0)("DiscountAmount")))
+            Assert.Equal({"7"}, Ids(promo.GetSelGroup(1, db.Connection), "LinkID"))
+            ' A bad number, no rule chosen or no promotion: False, nothing changed
+            Assert.False(promo.PromoPriceUpdate(1, 1, True, False, False, False, "abc", "0", "0", Nothing, Nothing, "", "", Checks(), Nothing,
+                False, False, False, False, False, False, False, False, "", "", "", "", "", Nothing, "", "", Nothing, db.Connection))
+            Assert.False(promo.PromoPriceUpdate(1, 1, False, False, False, False, "1", "0", "0", Nothing, Nothing, "", "", Checks(), Nothing,
+                False, False, False, False, False, False, False, False, "", "", "", "", "", Nothing, "", "", Nothing, db.Connection))
+            Assert.False(promo.PromoPriceUpdate(0, 1, True, False, False, False, "1", "0", "0", Nothing, Nothing, "", "", Checks(), Nothing,
+                False, False, False, False, False, False, False, False, "", "", "", "", "", Nothing, "", "", Nothing, db.Connection))
+            Assert.Equal({"7"}, Ids(promo.GetSelGroup(1, db.Connection), "LinkID"))
+            Assert.Equal(0, promo.GetSelGroup(0, db.Connection).Rows.Count)
+        End Using
+    End Sub
+
+    ' Level 1 > groups 1, 2 > depts 1 (group 1), 2 (group 2) > products 1, 2 (dept 1), 3 (dept 2); 4 is a ProductSet 2, 5 deleted
+    Private Shared Sub SeedProducts(db As TestDatabase)
+        db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, ProductLevelName) VALUES (1, 'S1', 'Shop 1'), (2, 'S2', 'Shop 2')")
+        db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductGroupCode, ProductGroupName, ProductLevelID) VALUES (1, '1', 'Food', 1), (2, '2', 'Drinks', 1)")
+        db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductDeptCode, ProductDeptName, ProductGroupID) VALUES (1, '1', 'Mains', 1), (2, '2', 'Soft', 2)")
+        db.Execute("INSERT INTO Products (ProductID, ProductCode, ProductName, ProductDeptID, ProductSet, Deleted) VALUES (1, '10', 'Burger', 1, 0, 0), (2, '9', 'Pizza', 1, 1, 0), (3, '11', 'Cola', 2, 0, 0), (4, '12', 'Set', 1, 2, 0), (5, '13', 'Old', 1, 0, 1)")
+    End Sub
+
+    <Fact>
+    Public Sub ProductValues_SaveFromFormAndShowInTree()
+        Using db As New TestDatabase
+            SeedProducts(db)
+            ' Commission 1 by dept: dept 1 an amount of 10, dept 2 5 percent; bad keys are skipped
+            Dim form As New FakeRequest("ID_1", "10", "APID1", "1", "ID_2", "5", "APID2", "0", "ID_x", "3", "ID_3", "abc", "APID3", "1")
+            Assert.Equal("Success", promo.AddUpdateCommProduct(0, 0, 1, 2, form, db.Connection))
+            Dim tree As DataTable = promo.CommProduct(1, 0, 0, 0, 1, db.Connection)
+            Assert.Equal({"9", "10", "11"}, Ids(tree, "ProductCode"))
+            Assert.Equal({"10.00", "10.00", "0.00"}, Ids(tree, "CommAmount"))
+            Assert.Equal({"0.00", "0.00", "5.00"}, Ids(tree, "CommPercent"))
+            Assert.Equal({"3"}, Ids(promo.CommProduct(1, 2, 0, 0, 1, db.Connection), "ProductID"))
+            ' Saving again replaces; "0" only clears
+            promo.AddUpdateCommProduct(0, 0, 1, 2, New FakeRequest("ID_1", "7", "APID1", "1", "ID_2", "0", "APID2", "0"), db.Connection)
+            Assert.Equal({"1:7.00", "2:7.00"}, Ids(db.Query("SELECT CONCAT(ProductID, ':', CommAmount) AS x FROM CommissionProducts ORDER BY ProductID"), "x"))
+            ' Promotion products by product, bonus products by group (ProductSet 0/1/3), reward points for all products
+            promo.AddUpdateCommProduct(0, 100, 4, 3, New FakeRequest("ID_1", "2.5", "APID1", "0", "ID_3", "1", "APID3", "1"), db.Connection)
+            Dim promoTree As DataTable = promo.PromoProduct(1, 0, 0, 0, 4, 0, db.Connection)
+            Assert.Equal({"", "2.50", "0.00"}, Ids(promoTree, "DiscountPercent"))
+            Assert.Equal({"", "0.00", "1.00"}, Ids(promoTree, "DiscountAmount"))
+            promo.AddUpdateCommProduct(0, 6, 4, 1, New FakeRequest("ID_1", "50", "APID1", "0"), db.Connection)
+            Assert.Equal({"9", "10"}, Ids(promo.PromoProduct(1, 1, 0, 0, 4, 6, db.Connection).Select("PriceGroupID IS NOT NULL").CopyToDataTable(), "ProductCode"))
+            promo.AddUpdateCommProduct(0, 10, 3, 9, New FakeRequest("ID_0", "4", "APID0", "1"), db.Connection)
+            Assert.Equal({"1:4.0000", "2:4.0000", "3:4.0000"}, Ids(db.Query("SELECT CONCAT(ProductID, ':', ProductPoints) AS x FROM RewardProducts WHERE RewardPointID=3 ORDER BY ProductID"), "x"))
+        End Using
+    End Sub
 End Class
