@@ -226,6 +226,7 @@ Partial Public Class CPromotions
 
             'Grab product that used in promotion
             ProductListStr = objDB.GetDBList("select distinct(ProductID) AS ProductID from PromotionDiscount where PriceGroupID=" & PriceGroupID.ToString, "ProductID", objCnn)
+            If ProductListStr = "" Then ProductListStr = "0"
 
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromoProduct", objCnn)
             objDB.sqlExecute("create table DummyPromoProduct (NumRecord int, ProductCode varchar(100), ProductName varchar(255))", objCnn)

@@ -128,4 +128,30 @@ Public Class PromotionsTests
             Assert.Equal({"1:4.0000", "2:4.0000", "3:4.0000"}, Ids(db.Query("SELECT CONCAT(ProductID, ':', ProductPoints) AS x FROM RewardProducts WHERE RewardPointID=3 ORDER BY ProductID"), "x"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub LinkedProducts_NewProductJoinsPromotionsAndDetailsList()
+        Using db As New TestDatabase
+            SeedProducts(db)
+            AddPromo(db, 0, "Each", "NULL")
+            AddPromo(db, 0, "Bill", "NULL")
+            AddPromo(db, 0, "Gone", "NULL")
+            db.Execute("UPDATE PromotionPriceGroup SET AmountType=100 WHERE PriceGroupID=1")
+            db.Execute("UPDATE PromotionPriceGroup SET Deleted=1 WHERE PriceGroupID=3")
+            Assert.True(promo.PromoProduct(True, db.Connection))
+            Assert.Equal({"2:5"}, Ids(db.Query("SELECT CONCAT(PriceGroupID, ':', ProductID) AS x FROM PromotionDiscount"), "x"))
+            db.Execute("INSERT INTO PromotionDiscount VALUES (2, 1), (2, 3)")
+            db.Execute("INSERT INTO PromotionProducts (PriceGroupID, ProductID, DiscountPercent) VALUES (1, 3, 5), (1, 1, 10)")
+            Dim shops As DataTable = Nothing
+            Dim list As DataTable = promo.PromotionDetails(shops, 1, 100, db.Connection)
+            Assert.Equal({"Burger", "Cola"}, Ids(list, "ProductName"))
+            Assert.Equal({"Food", "Drinks"}, Ids(list, "ProductGroupName"))
+            list = promo.PromotionDetails(shops, 2, 2, db.Connection)
+            Assert.Equal({"Burger", "Cola"}, Ids(list, "ProductName"))
+            Assert.Equal({"10", "11"}, Ids(list, "ProductCode1"))
+            Assert.Equal({"1:Shop 1"}, shops.AsEnumerable().Select(Function(r) r("ShopID").ToString() & ":" & r("ProductLevelName").ToString()).ToArray())
+            ' A promotion with no linked products lists none
+            Assert.Equal(0, promo.PromotionDetails(shops, 3, 2, db.Connection).Rows.Count)
+        End Using
+    End Sub
 End Class
