@@ -32,9 +32,7 @@ Partial Public Class CPromotions
                     PromoDeleteSQL = "DELETE FROM PromotionProducts WHERE PriceGroupID=" & PriceGroupID & " AND ProductID=" & ProductID
                     PromoInsertSQL = ""
                     If IsNumeric(Request.Form(AllValues(k))) Then
-                        ' CInt rounds half to even, so "0.5" gives 0 and inserts nothing, while
-                        ' "0.6" gives 1.
-                        If CInt(Request.Form(AllValues(k))) > 0 Then
+                        If CDbl(Request.Form(AllValues(k))) > 0 Then
                             ' A unit value of 1 stores an amount with AmountOrPercent=1. Any other
                             ' number, or a missing Unit field (CInt gives 0), stores a percent
                             ' with flag 0.
@@ -123,7 +121,7 @@ Partial Public Class CPromotions
         Dim SQL, SQLInv, SQLOutv, Joins, JoinsInv As String
         Dim a As Integer
         Dim objDTProducts As DataTable
-        SQL = "select PriceGroupID,PromotionPriceName,IF(AmountType = 100,1,2) AS PromotionType,TypeID from PromotionPriceGroup where Deleted=0 AND Activated=1 AND (PriceFromDate is not NULL OR PriceFromDate >= CURDATE()) AND (PriceToDate is NULL OR PriceToDate >= CURDATE())"
+        SQL = "select PriceGroupID,PromotionPriceName,IF(AmountType = 100,1,2) AS PromotionType,TypeID from PromotionPriceGroup where Deleted=0 AND Activated=1 AND (PriceFromDate IS NULL OR PriceFromDate <= CURDATE()) AND (PriceToDate is NULL OR PriceToDate >= CURDATE())"
 
         ' These are permanent tables with fixed names, dropped again at the end, so calls must not
         ' overlap on one database. The drop first stops a leftover table from making the create

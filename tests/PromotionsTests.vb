@@ -154,4 +154,35 @@ Public Class PromotionsTests
             Assert.Equal(0, promo.PromotionDetails(shops, 3, 2, db.Connection).Rows.Count)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PromotionsByProduct_UpdateFromFormAndPivot()
+        Using db As New TestDatabase
+            SeedProducts(db)
+            AddPromo(db, 0, "Each", "NULL")
+            AddPromo(db, 0, "Bill", "'2020-01-01'")
+            AddPromo(db, 0, "Later", "'2999-01-01'")
+            db.Execute("UPDATE PromotionPriceGroup SET AmountType=100 WHERE PriceGroupID=1")
+            db.Execute("INSERT INTO PromotionDiscount VALUES (2, 2)")
+            Dim form As New FakeRequest("Discount:1:1", "0.5", "Unit:1:1", "2", "Discount:1:2", "1,250.50", "Unit:1:2", "1", "Discount:x:1", "3",
+                                        "PromoIDList", "0,2", "PIDList", "1,2,3", "DiscountInv:2", "1,3")
+            Assert.Equal("Success", promo.PromoByProductUpdate(form, db.Connection))
+            Assert.Equal({"1:0.0000:0.5000:0", "2:1250.5000:0.0000:1"}, Ids(db.Query("SELECT CONCAT_WS(':', ProductID, DiscountAmount, DiscountPercent, AmountOrPercent) AS x FROM PromotionProducts ORDER BY ProductID"), "x"))
+            Assert.Equal({"1", "3"}, Ids(db.Query("SELECT ProductID FROM PromotionDiscount WHERE PriceGroupID=2 ORDER BY ProductID"), "ProductID"))
+
+            Dim inv, products, promotions As DataTable
+            Dim pivot As DataTable = promo.PromoByProduct(inv, products, promotions, "", "1", "", "", db.Connection)
+            Assert.Equal({"Bill", "Each"}, Ids(promotions, "PromotionName"))
+            Assert.Equal({"Burger", "Pizza", "Set"}, Ids(products, "ProductName"))
+            Assert.Equal({"Each"}, Ids(pivot, "PromotionName"))
+            Assert.Equal({"0.5000", "1250.5000"}, {pivot.Rows(0)("DiscountPercent1").ToString(), pivot.Rows(0)("DiscountAmount2").ToString()})
+            Assert.Equal({"1"}, Ids(inv, "InvProductID1"))
+            Assert.True(IsDBNull(inv.Rows(0)("InvProductID2")))
+            ' Dept list, then product list; bad lists pick no products
+            promo.PromoByProduct(inv, products, promotions, "", "0", "2", "1", db.Connection)
+            Assert.Equal({"Cola"}, Ids(products, "ProductName"))
+            promo.PromoByProduct(inv, products, promotions, "", "", "", "1,x", db.Connection)
+            Assert.Equal(0, products.Rows.Count)
+        End Using
+    End Sub
 End Class
