@@ -185,4 +185,25 @@ Public Class PromotionsTests
             Assert.Equal(0, products.Rows.Count)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PromotionGroups_AddRenameCountDelete()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO PromotionGroup (PromotionGroupID, PromotionGroupName) VALUES (0, '')")
+            Assert.Equal("Success", promo.AddUpdatePromotionGroup(0, "Summer", db.Connection))
+            Assert.Equal("Success", promo.AddUpdatePromotionGroup(0, "Winter", db.Connection))
+            Assert.Equal("Success", promo.AddUpdatePromotionGroup(2, "Winter's", db.Connection))
+            Assert.Equal("Success", promo.AddUpdatePromotionGroup(0, " ", db.Connection))
+            AddPromo(db, 0, "A", "NULL")
+            AddPromo(db, 0, "B", "NULL")
+            AddPromo(db, 0, "C", "NULL")
+            promo.DelPromo(3, db.Connection)
+            Dim groups As DataTable = promo.PromotionGroup(0, db.Connection)
+            Assert.Equal({"--- Please Select Promotion Group ---", "Summer", "Winter's"}, Ids(groups, "PromotionGroupName"))
+            Assert.Equal({"0", "2", "0"}, Ids(groups, "totalRecord"))
+            Assert.True(promo.DelPromotionGroup(1, db.Connection))
+            Assert.Equal({"Winter's"}, Ids(promo.PromotionGroup(2, db.Connection), "PromotionGroupName"))
+            Assert.Equal(0, promo.PromotionGroup(1, db.Connection).Rows.Count)
+        End Using
+    End Sub
 End Class
