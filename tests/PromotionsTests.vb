@@ -206,4 +206,36 @@ Public Class PromotionsTests
             Assert.Equal(0, promo.PromotionGroup(1, db.Connection).Rows.Count)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub VoucherCampaigns_OneRowPerVoucher()
+        Using db As New TestDatabase
+            Assert.Equal("Success", promo.AddUpdateCVPromo(0, 0, "Coupon", "CP", 0, "NULL", 1, 1, "NOW()", "NOW()", 1, 0, 3, 0, 4, db.Connection))
+            Assert.Equal("Success", promo.AddUpdateCVPromo(0, 0, "Cash", "CV", 1, "'2999-12-31'", 1, 1, "NOW()", "NOW()", 1, 0, 1, 1, 5, db.Connection))
+            Assert.Equal("Success", promo.AddUpdateCVPromo(0, 0, "Old cash", "OC", 1, "'2000-01-01'", 1, 1, "NOW()", "NOW()", 1, 0, 1, 1, 5, db.Connection))
+            Assert.Equal("Success", promo.AddUpdateCVPromo(1, 1, "", "", 0, "NULL", 1, 1, "NOW()", "NOW()", 1, 0, 2, 0, 4, db.Connection))
+            Assert.Equal("Success", promo.AddUpdateCVPromo(0, 1, "Coupon 10%", "CP", 0, "NULL", 1, 1, "NOW()", "NOW()", 1, 0, 0, 0, 4, db.Connection))
+            Assert.Equal({"1", "2", "3", "4", "5"}, Ids(db.Query("SELECT VoucherID FROM Vouchers WHERE VoucherTypeID=1 ORDER BY VoucherID"), "VoucherID"))
+            Dim info As DataTable = promo.GetCVPromoInfo(4, -1, -1, db.Connection)
+            Assert.Equal({"Coupon 10%:5"}, info.AsEnumerable().Select(Function(r) r("VoucherTypeName").ToString() & ":" & r("totalAmount").ToString()).ToArray())
+            Assert.Equal({"2", "3"}, Ids(promo.GetCVPromoInfo(5, -1, -1, db.Connection), "VoucherTypeID"))
+            Assert.Equal({"CV"}, Ids(promo.GetCVPromo(-1, -1, "CV", db.Connection), "VoucherHeader"))
+            Assert.Equal(5, promo.GetCVPromoDetails(-1, 1, "", -1, 0, db.Connection).Rows.Count)
+            ' A reusable voucher counts its uses
+            db.Execute("INSERT INTO PayByVoucher VALUES (1, 1, 2, 1), (2, 1, 2, 1)")
+            Assert.Equal("2", promo.GetCVPromoDetails(-1, 2, "", -1, 0, db.Connection).Rows(0)("NumUse").ToString())
+            Assert.Equal({"2", "3"}, Ids(promo.GetCVPromoInfo1(5, db.Connection), "VoucherTypeID"))
+            Assert.Equal({"2"}, Ids(promo.GetCVPromoFront(5, db.Connection), "VoucherTypeID"))
+            Assert.Equal(0, promo.GetCVPromoFront(3, db.Connection).Rows.Count)
+            ' Delete vouchers; a list with no ID gives the error text
+            Assert.Equal("Success", promo.ModifyVouchers(1, "4,5", db.Connection))
+            Assert.Equal(3, promo.GetCVPromoDetails(-1, 1, "", -1, 0, db.Connection).Rows.Count)
+            Assert.NotEqual("Success", promo.ModifyVouchers(1, "x", db.Connection))
+            Assert.Equal("Success", promo.ModifyCV(1, 1, 0, db.Connection))
+            Assert.Equal("0", promo.GetCVPromo(-1, 1, "", db.Connection).Rows(0)("Activated").ToString())
+            Assert.Equal("Success", promo.ModifyCV(2, 1, 0, db.Connection))
+            Assert.Equal(0, promo.GetCVPromoInfo(4, -1, -1, db.Connection).Rows.Count)
+            Assert.Equal("3", db.Query("SELECT SUM(Used) AS n FROM Vouchers WHERE VoucherTypeID=1").Rows(0)("n").ToString())
+        End Using
+    End Sub
 End Class
