@@ -238,4 +238,35 @@ Public Class PromotionsTests
             Assert.Equal("3", db.Query("SELECT SUM(Used) AS n FROM Vouchers WHERE VoucherTypeID=1").Rows(0)("n").ToString())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub VoucherRanges_MergeMarkUsedAndCount()
+        Using db As New TestDatabase
+            Assert.Equal("Success", promo.AddUpdateCVPromo_New(0, 0, "Range", "RG", 1, "NULL", 1, 1, "NOW()", "NOW()", 1, 0, 1, 10, 0, 5, db.Connection))
+            For Each range As Integer() In {({21, 10}), ({8, 16}), ({35, 5}), ({31, 6}), ({38, 5})}
+                Assert.Equal("Success", promo.AddMoreCV(1, range(0), range(1), db.Connection))
+            Next
+            Assert.Equal({"1-30", "31-42"}, Ids(db.Query("SELECT CONCAT(StartNo, '-', EndNo) AS x FROM VoucherRange ORDER BY StartNo"), "x"))
+            Assert.Equal("Success", promo.ModifyVouchers_New(1, "3,5-6,99,x", db.Connection))
+            Dim total, used As Integer
+            promo.GetCVPromoRecord(total, used, 1, 0, db.Connection)
+            Assert.Equal({42, 3}, {total, used})
+            ' By numbers: only the missing ones are added
+            Assert.Equal("Success", promo.AddUpdateCVPromo(0, 0, "Numbers", "NB", 1, "NULL", 1, 1, "NOW()", "NOW()", 1, 0, 5, 3, 0, 5, db.Connection))
+            Assert.Equal("Success", promo.AddUpdateCVPromo(1, 2, "", "", 1, "NULL", 1, 1, "NOW()", "NOW()", 1, 0, 6, 3, 0, 5, db.Connection))
+            Assert.Equal({"5", "6", "7", "8"}, Ids(db.Query("SELECT VoucherID FROM Vouchers WHERE VoucherTypeID=2 ORDER BY VoucherID"), "VoucherID"))
+            Assert.Equal({"Range", "Numbers"}, Ids(promo.GetCVPromoInfo_New(5, -1, -1, db.Connection), "VoucherTypeName"))
+            ' Uses come from paid bills
+            db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ReceiptID, TransactionStatusID) VALUES (1, 1, 5, 2), (2, 1, 6, 2), (3, 1, 0, 2)")
+            db.Execute("INSERT INTO PayByVoucher VALUES (1, 1, 1, 7), (2, 1, 1, 7), (3, 1, 1, 8), (2, 1, 1, 9)")
+            Dim totals As DataTable = Nothing
+            Assert.Equal("3", promo.ListCVTotalUseRecord(5, totals, db.Connection).Rows(0)("TotalNumberOfUse").ToString())
+            Assert.Equal("42", totals.Rows(0)("TotalNumber").ToString())
+            Dim ranges As DataTable = Nothing
+            Dim uses As Integer
+            Assert.Equal({"7:2", "9:1"}, promo.GetCVPromoDetails_New(ranges, uses, -1, 1, "", -1, 0, db.Connection).AsEnumerable().Select(Function(r) r("VoucherID").ToString() & ":" & r("NumUse").ToString()).ToArray())
+            Assert.Equal({2, 3}, {ranges.Rows.Count, uses})
+            Assert.Equal(0, promo.GetCVPromoDetails_New(ranges, uses, -1, 99, "", -1, 0, db.Connection).Rows.Count)
+        End Using
+    End Sub
 End Class
