@@ -269,4 +269,84 @@ Public Class PromotionsTests
             Assert.Equal(0, promo.GetCVPromoDetails_New(ranges, uses, -1, 99, "", -1, 0, db.Connection).Rows.Count)
         End Using
     End Sub
+
+    Private Function AddCommission(db As TestDatabase, name As String, typeID As Integer, basedOn As Integer, staffPercent As Integer, Optional staffType As Integer = 1) As String
+        Return promo.AddUpdateCommission(0, name, "NULL", "NULL", "NULL", "NULL", "", "", 1, 1, 1, "NOW()", "NOW()", 0, typeID, basedOn, 0, staffPercent, staffType, db.Connection)
+    End Function
+
+    <Fact>
+    Public Sub CommissionDefinitions_AddUpdateActivateDelete()
+        Using db As New TestDatabase
+            db.Execute("INSERT INTO CommissionType (TypeID, TypeName) VALUES (1, 'Flat'), (2, 'Per product')")
+            Assert.Equal("Success", AddCommission(db, "Flat", 1, 0, 5))
+            Assert.Equal("Success", promo.AddUpdateCommission(0, "Tiers", "'2024-01-01'", "'2024-12-31'", "'2000-01-01 14:00:00'", "NULL", "1,7", "", 0, 1, 1, "NOW()", "NOW()", 0, 3, 1, 0, 0, 0, db.Connection))
+            Assert.Equal("Success", promo.AddUpdateCommission(1, "Flat's", "NULL", "NULL", "NULL", "NULL", "", "15", 1, 1, 2, "NOW()", "NOW()", 0, 1, 0, 0, 7, 1, db.Connection))
+            Assert.Equal({"Flat's", "Tiers"}, Ids(promo.GetCommissionInfo(-1, -1, 0, "", db.Connection), "CommissionName"))
+            Assert.Equal({"Tiers", "Flat's"}, Ids(promo.GetCommissionInfo(-1, -1, 0, "CommissionName DESC", db.Connection), "CommissionName"))
+            Dim row As DataRow = promo.GetCommissionInfo(1, 1, 0, "", db.Connection).Rows(0)
+            Assert.Equal({"7.0000", "15"}, {row("StaffPercent").ToString(), row("MonthlyString").ToString()})
+            Assert.Equal("Success", promo.ActivateCommission(2, 1, db.Connection))
+            Assert.Equal(2, promo.GetCommissionInfo(-1, 1, 0, "", db.Connection).Rows.Count)
+            Assert.Equal("Success", promo.DelCommission(1, db.Connection))
+            Assert.Equal({"Tiers"}, Ids(promo.GetCommissionInfo(-1, -1, 0, "", db.Connection), "CommissionName"))
+            Assert.Equal({"Per product"}, Ids(promo.GetCommType(2, db.Connection), "TypeName"))
+            Assert.Equal(2, promo.GetCommType(0, db.Connection).Rows.Count)
+            Assert.StartsWith("UPDATE Commission", promo.AddUpdateCommission(2, "X", "NoSuchDate", "NULL", "NULL", "NULL", "", "", 1, 1, 1, "NOW()", "NOW()", 0, 1, 0, 0, 0, 1, db.Connection))
+        End Using
+    End Sub
+
+    Private Shared Sub SeedStaff(db As TestDatabase)
+        db.Execute("INSERT INTO StaffRole (StaffRoleID, StaffRoleName) VALUES (1, 'Chef'), (2, 'Waiter'), (3, 'Cashier')")
+        db.Execute("INSERT INTO Staffs (StaffID, StaffRoleID, StaffFirstName, StaffLastName, Activated, MinPerDay) VALUES (1, 1, 'Ann', 'A', 1, 0), (2, 1, 'Bob', 'B', 1, 0), (3, 2, 'Cy', 'C', 1, 0), (4, 2, 'Di', 'D', 0, 0), (5, 3, 'Ed', 'E', 1, 0)")
+    End Sub
+
+    <Fact>
+    Public Sub CommissionStaff_ByRoleAndByStaff()
+        Using db As New TestDatabase
+            SeedStaff(db)
+            ' By roles: Chef and Waiter join with their active staff
+            Assert.Equal("Success", promo.AddUpdateStaffComm(0, 0, 1, 1, "1,2", db.Connection))
+            Assert.Equal({"1", "2", "3"}, Ids(promo.GetCommissionStaff(0, "0", 1, db.Connection), "StaffID"))
+            ' Chef leaves, Cashier joins, Waiter stays
+            Assert.Equal("Success", promo.AddUpdateStaffComm(0, 0, 1, 1, "2,3", db.Connection))
+            Assert.Equal({"3", "5"}, Ids(promo.GetCommissionStaff(0, "0", 1, db.Connection), "StaffID").OrderBy(Function(x) x).ToArray())
+            ' Staff of one role: keep Bob only; an empty list removes the role's staff
+            Assert.Equal("Success", promo.AddUpdateStaffComm(1, 0, 2, 2, "2,x", db.Connection))
+            Assert.Equal({"2"}, Ids(promo.GetCommissionStaff(1, "0", 2, db.Connection), "StaffID"))
+            Assert.Equal("Success", promo.AddUpdateStaffComm(1, 0, 2, 2, "", db.Connection))
+            Assert.Equal(0, promo.GetCommissionStaff(0, "0", 2, db.Connection).Rows.Count)
+            ' Any other category: all active staff
+            Assert.Equal("Success", promo.AddUpdateStaffComm(0, 0, 3, 0, "", db.Connection))
+            Assert.Equal({"1", "2", "3", "5"}, Ids(promo.GetCommissionStaff(0, "0", 3, db.Connection), "StaffID").OrderBy(Function(x) x).ToArray())
+            Assert.Equal({"Bob"}, Ids(promo.GetCommissionStaff(1, "2", 3, db.Connection), "StaffFirstName"))
+            Assert.Equal({"3"}, Ids(promo.GetStaffData(2, -1, db.Connection), "StaffID"))
+            Assert.Equal(4, promo.GetStaffData(-2, -1, db.Connection).Rows.Count)
+        End Using
+    End Sub
+
+    Private Function Tier(db As TestDatabase, action As String, id As Integer, start As String, finish As String, Optional percent As String = "3") As String
+        Return promo.AUDCommLevel(action, id, 1, New FakeRequest("CommissionID", "1", "CommLevelStart", start, "CommLevelEnd", finish, "CommLevelPercent", percent,
+                                                               "CommExtraAOrP", "0", "CommLevelOverPercent", "1,5", "CommExtra", "x"), db.Connection)
+    End Function
+
+    <Fact>
+    Public Sub CommissionTiers_StayContinuous()
+        Using db As New TestDatabase
+            Assert.Equal("Success", Tier(db, "Add", 0, "0", "1,000"))
+            Assert.Equal("Success", Tier(db, "Add", 0, "1000", "5000", "5"))
+            Assert.Equal("Success", Tier(db, "Add", 0, "5000", "10000", "7"))
+            Assert.Equal("Success", Tier(db, "Update", 1, "0", "2000.5"))
+            Assert.Equal({"0.00-2000.50", "2000.50-5000.00", "5000.00-10000.00"}, Ids(db.Query("SELECT CONCAT(CommLevelStart, '-', CommLevelEnd) AS x FROM CommissionLevels ORDER BY CommLevelStart"), "x"))
+            Assert.Equal({"15.00", "0.00"}, {promo.CommLevel(1, 1, db.Connection).Rows(0)("CommLevelOverPercent").ToString(), promo.CommLevel(1, 1, db.Connection).Rows(0)("CommExtra").ToString()})
+            Dim max As DataRow = promo.MaxCommLevel(2, 1, db.Connection).Rows(0)
+            Assert.Equal({"5000.00", "10000.00"}, {max("CommLevelStart").ToString(), max("CommLevelEnd").ToString()})
+            Assert.Equal(1, promo.MaxCommLevel(1, 1, db.Connection).Columns.Count)
+            Assert.Equal("Success", Tier(db, "Delete", 2, "", ""))
+            Assert.Equal({"0.00", "2000.50"}, Ids(promo.CommLevel(0, 1, db.Connection), "CommLevelStart"))
+            Assert.Equal("Success", Tier(db, "Delete", 1, "", ""))
+            Assert.Equal({"3:0.00"}, promo.CommLevel(0, 1, db.Connection).AsEnumerable().Select(Function(r) r("CommLevelID").ToString() & ":" & r("CommLevelStart").ToString()).ToArray())
+            Assert.Equal("Invalid input", Tier(db, "Add", 0, "", "100"))
+            Assert.Equal(1, promo.CommLevel(0, -2, db.Connection).Rows.Count)
+        End Using
+    End Sub
 End Class
