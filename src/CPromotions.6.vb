@@ -101,7 +101,7 @@ Partial Public Class CPromotions
                         "d.StaffID,d.StaffRoleID,e.StaffRoleName,d.StaffFirstName,d.StaffLastName," & _
                         "IF(c.SalePrice=0 AND g.CommPrice>0,IF(b.VATType=1,g.CommPrice+g.CommPriceVAT,g.CommPrice),c.SalePrice) AS SalePrice,b.ProductID,b.Amount," & _
                         "a.SaleDate,x.StartTime,x.DurationTime,'" & SafeSessionID & "' " & _
-                        "FROM OrderTransaction a, OrderDetail b , OrderDiscountDetail c, Products p, ProductDept pd, ProductGroup pg " & _
+                        "FROM (OrderTransaction a, OrderDetail b , OrderDiscountDetail c, Products p, ProductDept pd, ProductGroup pg) " & _
                         "LEFT OUTER JOIN OrderCommissionDetail g ON c.OrderDetailID=g.OrderDetailID AND c.TransactionID=g.TransactionID AND c.ComputerID=g.ComputerID " & _
                         "LEFT OUTER JOIN OrderStaffDetail x ON b.OrderDetailID=x.OrderDetailID AND b.TransactionID=x.TransactionID AND b.ComputerID=x.ComputerID " & _
                         "LEFT OUTER JOIN Staffs d ON x.StaffID=d.StaffID " & _
@@ -150,7 +150,7 @@ Partial Public Class CPromotions
             strSearch = "SELECT " & _
                         "cs.CommissionID,a.ShopID,0,1,d.StaffID,d.StaffRoleID,e.StaffRoleName,d.StaffFirstName,d.StaffLastName,SalePrice,b.ProductID,b.Amount," & _
                         "a.SaleDate,b.StartTime,b.DurationTime,'" & SafeSessionID & "' " & _
-                        "FROM OrderTransaction a, OrderDetail b , OrderDiscountDetail c , DummySaleReportForComm1 f, CommissionStaff cs LEFT OUTER JOIN OrderCommissionDetail g ON c.OrderDetailID=g.OrderDetailID AND c.TransactionID=g.TransactionID AND c.ComputerID=g.ComputerID " & _
+                        "FROM (OrderTransaction a, OrderDetail b , OrderDiscountDetail c , DummySaleReportForComm1 f, CommissionStaff cs) LEFT OUTER JOIN OrderCommissionDetail g ON c.OrderDetailID=g.OrderDetailID AND c.TransactionID=g.TransactionID AND c.ComputerID=g.ComputerID " & _
                         "LEFT OUTER JOIN Staffs d ON a.CommStaffID=d.StaffID " & _
                         "LEFT OUTER JOIN StaffRole e ON d.StaffRoleID=e.StaffRoleID  " & _
                         "WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID " & _

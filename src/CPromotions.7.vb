@@ -51,12 +51,12 @@ Partial Public Class CPromotions
                 If IsDate(objCommList.Rows(0).Item("FromTime")) Then
                     ' Only the time of day is compared, as seconds since midnight; the date part
                     ' of FromTime is ignored.
-                    UniqSQL &= " AND TIME_TO_SEC(TIME_FORMAT(StartTime,'%T')) >= TIME_TO_SEC('" & CDate(objCommList.Rows(0).Item("FromTime")).ToString("T") & "')"
+                    UniqSQL &= " AND TIME_TO_SEC(TIME_FORMAT(StartTime,'%T')) >= TIME_TO_SEC('" & CDate(objCommList.Rows(0).Item("FromTime")).ToString("HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
                 End If
             End If
             If Not IsDBNull(objCommList.Rows(0).Item("ToTime")) Then
                 If IsDate(objCommList.Rows(0).Item("ToTime")) Then
-                    UniqSQL &= " AND TIME_TO_SEC(TIME_FORMAT(StartTime,'%T')) <= TIME_TO_SEC('" & CDate(objCommList.Rows(0).Item("ToTime")).ToString("T") & "')"
+                    UniqSQL &= " AND TIME_TO_SEC(TIME_FORMAT(StartTime,'%T')) <= TIME_TO_SEC('" & CDate(objCommList.Rows(0).Item("ToTime")).ToString("HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
                 End If
             End If
             SummarySQL = ""
@@ -171,7 +171,7 @@ Partial Public Class CPromotions
                                 "SUM((IF(AmountOrPercent=1,CommAmount/TotalStaff,IF((CommPercent*SalePrice/100)" & _
                                 " >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),(CommPercent*SalePrice/100)/TotalStaff," & _
                                 "c.MiniMumAmount/TotalStaff)))*a.Amount) " & _
-                                "AS CommValue, 2 As TypeID,'" & SessionID & "',a.ProductLevelID FROM CommReports_Temp a, CommissionProducts b LEFT OUTER JOIN CommissionMinimum c ON a.ProductID=c.ProductID " & _
+                                "AS CommValue, 2 As TypeID,'" & SessionID & "',a.ProductLevelID FROM (CommReports_Temp a, CommissionProducts b) LEFT OUTER JOIN CommissionMinimum c ON b.ProductID=c.ProductID " & _
                                 "WHERE a.ProductID=b.ProductID AND " & _
                                 "a.CommissionID=b.CommissionID AND b.CommissionID=" & CommissionID.ToString & " AND a.SessionID='" & SessionID & "' " & _
                                 "GROUP BY b.CommissionID, StaffID, StaffRoleID, StaffRoleName, StaffFirstName, StaffLastName, ProductLevelID"

@@ -61,7 +61,7 @@ Partial Public Class CPromotions
             SQL = "SELECT b.CommissionID, a.ProductID, StaffID, TotalStaff, StaffRoleID, StaffRoleName, StaffFirstName, StaffLastName, SalePrice as SubTotalSale, Amount AS TotalAmount, IF(AmountOrPercent=1,CommAmount/TotalStaff,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),(CommPercent*SalePrice/100)/TotalStaff,c.MiniMumAmount/TotalStaff))*Amount AS CommValue, " & _
                 "IF(b.AmountOrPercent=1,b.AmountOrPercent,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),0,1)) AS AmountOrPercent, IF(b.AmountOrPercent=1,b.CommAmount,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),b.CommAmount,c.MinimumAmount)) AS CommAmount, " & _
                 "b.CommPercent " & _
-                "FROM CommReports_Temp a, CommissionProducts b LEFT OUTER JOIN CommissionMinimum c ON a.ProductID=c.ProductID WHERE a.ProductID=b.ProductID AND a.CommissionID=b.CommissionID AND b.CommissionID=" & CommissionID.ToString & " AND a.SessionID='" & SafeSessionID & "' AND a.StaffID='" & SafeStaffID & "'"
+                "FROM (CommReports_Temp a, CommissionProducts b) LEFT OUTER JOIN CommissionMinimum c ON b.ProductID=c.ProductID WHERE a.ProductID=b.ProductID AND a.CommissionID=b.CommissionID AND b.CommissionID=" & CommissionID.ToString & " AND a.SessionID='" & SafeSessionID & "' AND a.StaffID='" & SafeStaffID & "'"
             objDB.sqlExecute("INSERT INTO CommItem_Temp " & SQL, objCnn)
 
             ' Rows whose CommValue or CommAmount is NULL are left out of both the listing and
@@ -315,7 +315,7 @@ Partial Public Class CPromotions
         SQL = "SELECT a.SaleDate, b.CommissionID, a.ProductID, StaffID, TotalStaff, StaffRoleID, StaffRoleName, StaffFirstName, StaffLastName, SalePrice as SubTotalSale, Amount AS TotalAmount, IF(AmountOrPercent=1,CommAmount/TotalStaff,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),(CommPercent*SalePrice/100)/TotalStaff,c.MiniMumAmount/TotalStaff)) AS CommValue, " & _
                 "IF(b.AmountOrPercent=1,b.AmountOrPercent,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),0,1)) AS AmountOrPercent, IF(b.AmountOrPercent=1,b.CommAmount,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),b.CommAmount,c.MinimumAmount)) AS CommAmount, " & _
                 "b.CommPercent " & _
-                "FROM CommReports_Temp a, CommissionProducts b LEFT OUTER JOIN CommissionMinimum c ON a.ProductID=c.ProductID WHERE a.ProductID=b.ProductID AND a.CommissionID=b.CommissionID " & WhereString
+                "FROM (CommReports_Temp a, CommissionProducts b) LEFT OUTER JOIN CommissionMinimum c ON b.ProductID=c.ProductID WHERE a.ProductID=b.ProductID AND a.CommissionID=b.CommissionID " & WhereString
         objDB.sqlExecute("INSERT INTO CommItem_Temp " & SQL, objCnn)
 
         SQL = "SELECT SUM(a.Amount) AS TotalAmount, SUM(SalePrice) AS TotalPrice, SUM(CommValue) AS CommValue,a.TotalStaff,b.ProductName,a.SaleDate,c.CommissionName,a.AmountOrPercent,a.CommAmount,a.CommPercent" & _

@@ -119,7 +119,7 @@ Partial Public Class CPromotions
 
         sInsertSummary = "SELECT 0,a.StaffID,b.StaffRoleID,StaffRoleName,StaffFirstName,StaffLastName,0,SUM(CompensateAmount) AS TotalCompensate,0,SessionID,ProductLevelID" & _
         " FROM CommCompensate_Temp a, Staffs b, StaffRole c" & _
-        " WHERE a.StaffID=b.StaffID AND b.StaffRoleID=c.StaffRoleID" & _
+        " WHERE a.StaffID=b.StaffID AND b.StaffRoleID=c.StaffRoleID AND a.SessionID='" & EscapeSql(SessionID) & "'" & _
         " GROUP BY a.StaffID,b.StaffRoleID,SessionID"
 
         objDB.sqlExecute("insert into CommSummary " & sInsertSummary, objCnn)
@@ -437,7 +437,7 @@ Partial Public Class CPromotions
         sSQLString = "select a.TransactionID,a.ComputerID,b.OrderDetailID,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear,DocumentTypeHeader,a.SaleDate,f.SalePrice,c.StaffID,c.StaffFirstName,c.StaffLastName,b.ProductID, " &
             "IF(d.ProductName is NULL, CONCAT(""**"",b.OtherFoodName),d.ProductName) AS ProductName," &
             "b.Amount,b.StartTime,b.DurationTime,b.OrderStatusID, IF(a.MemberDiscountID = 0, CONCAT(""**"",a.TransactionName), CONCAT( e.MemberFirstName, "" "", e.MemberLastName)) AS MemberFullName, a.MemberDiscountID" &
-            " from ordertransaction" & shopcode & " a, orderdetail" & shopcode & " b, orderdiscountdetail" & shopcode & " f" &
+            " from (ordertransaction" & shopcode & " a, orderdetail" & shopcode & " b, orderdiscountdetail" & shopcode & " f)" &
             " left outer join staffs c on b.StaffID=c.StaffID" &
             " left outer join products d ON b.ProductID = d.ProductID" &
             " left outer join Members e ON a.MemberDiscountID=e.MemberID" &

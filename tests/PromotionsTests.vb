@@ -349,4 +349,62 @@ Public Class PromotionsTests
             Assert.Equal(1, promo.CommLevel(0, -2, db.Connection).Rows.Count)
         End Using
     End Sub
+
+    ' Bill 1 (shop 1, paid, bill staff 5): line 1 two Burgers 100 served by staff 1 and 3 at 15:00, line 2 a Cola 50 by staff 1
+    ' at 15:30, line 3 a Pizza 200 by staff 1, line 4 a Burger 50 by staff 3 at 10:00; bill 2 is unpaid. Commissions: 1 per product (Burger 10 each, Cola
+    ' 10 % with minimum 8; staff 1, 3, from 14:00), 2 flat 5 % (staff 1; Burger, Pizza), 3 tiers (staff 1; all), 4 flat 5 %
+    ' for the bill's staff (staff 5; all).
+    Private Sub SeedSales(db As TestDatabase, session As String)
+        SeedProducts(db)
+        SeedStaff(db)
+        db.Execute("UPDATE Staffs SET MinPerDay=25 WHERE StaffID=3")
+        promo.AddUpdateCommission(0, "Items", "NULL", "NULL", "'2000-01-01 14:00:00'", "NULL", "", "", 1, 1, 1, "NOW()", "NOW()", 0, 2, 0, 0, 0, 1, db.Connection)
+        AddCommission(db, "Flat", 1, 0, 5)
+        AddCommission(db, "Tiers", 3, 0, 0)
+        AddCommission(db, "Bill", 1, 0, 5, 0)
+        db.Execute("INSERT INTO CommissionStaff VALUES (1, 1), (1, 3), (2, 1), (3, 1), (4, 5)")
+        db.Execute("INSERT INTO CommissionProducts VALUES (1, 1, 10, 0, 1), (1, 3, 0, 10, 0), (2, 1, 0, 0, 0), (2, 2, 0, 0, 0), (3, 1, 0, 0, 0), (3, 2, 0, 0, 0), (3, 3, 0, 0, 0), (4, 1, 0, 0, 0), (4, 2, 0, 0, 0), (4, 3, 0, 0, 0)")
+        db.Execute("INSERT INTO CommissionMinimum VALUES (3, 8)")
+        db.Execute("INSERT INTO CommissionLevels (CommissionID, CommLevelStart, CommLevelEnd, CommLevelPercent, CommExtra, CommExtraAOrP) VALUES (3, 0, 250, 3, 0, 0), (3, 250, 1000, 5, 2, 1)")
+        db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, ReceiptID, TransactionStatusID, SaleDate, CommStaffID) VALUES (1, 1, 1, 1, 2, '2024-03-05', 5), (2, 1, 1, 0, 1, '2024-03-05', 5)")
+        db.Execute("INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount, StartTime) VALUES (1, 1, 1, 1, 2, '2024-03-05 15:00'), (2, 1, 1, 3, 1, '2024-03-05 15:30'), (3, 1, 1, 2, 1, '2024-03-05 16:00'), (4, 1, 1, 1, 1, '2024-03-05 10:00'), (1, 2, 1, 1, 1, NULL)")
+        db.Execute("INSERT INTO OrderDiscountDetail VALUES (1, 1, 1, 100), (2, 1, 1, 50), (3, 1, 1, 200), (4, 1, 1, 50), (1, 2, 1, 100)")
+        db.Execute("INSERT INTO OrderStaffDetail (OrderDetailID, TransactionID, ComputerID, StaffID, StartTime) VALUES (1, 1, 1, 1, '2024-03-05 15:00'), (1, 1, 1, 3, '2024-03-05 15:00'), (2, 1, 1, 1, '2024-03-05 15:30'), (3, 1, 1, 1, '2024-03-05 16:00'), (4, 1, 1, 3, '2024-03-05 10:00'), (1, 2, 1, 1, NULL)")
+        BuildReport(db, session)
+    End Sub
+
+    Private Sub BuildReport(db As TestDatabase, session As String)
+        Assert.True(promo.ClearCommReports(session, db.Connection))
+        Assert.True(promo.GenCommReports(session, False, True, 0, 0, "0", "", "", "'2024-03-01'", "'2024-03-31'", "1", 0, db.Connection))
+        For id As Integer = 1 To 4
+            Assert.True(promo.GenCommSummary(session, id, id = 1, False, 0, 0, "", db.Connection))
+        Next
+        Assert.True(promo.GenCommCompensate(session, db.Connection))
+    End Sub
+
+    Private Shared Function Summary(db As TestDatabase, session As String) As String()
+        Return Ids(db.Query("SELECT CONCAT_WS(':', CommissionID, StaffID, SubTotalSale + 0e0, CommValue + 0e0) AS x FROM CommSummary WHERE SessionID='" & session & "' ORDER BY CommissionID, StaffID"), "x")
+    End Function
+
+    <Fact>
+    Public Sub CommissionReport_BuildsPerSession()
+        Using db As New TestDatabase
+            Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+            Try
+                SeedSales(db, "S1")
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
+            ' Compensation for staff 3: 25 - 10
+            Dim expected As String() = {"0:3:0:15", "1:1:150:18", "1:3:100:10", "2:1:300:15", "3:1:350:24.5", "4:5:400:20"}
+            Assert.Equal(expected, Summary(db, "S1"))
+            BuildReport(db, "S2")
+            Assert.Equal(expected, Summary(db, "S2"))
+            Assert.Equal(expected, Summary(db, "S1"))
+            Assert.False(promo.GenCommSummary("S1", 99, True, False, 0, 0, "", db.Connection))
+            Assert.Equal("Success", promo.ClearTempComm(db.Connection))
+            Assert.Equal(0, db.Query("SELECT * FROM CommReports").Rows.Count + db.Query("SELECT * FROM CommSummary").Rows.Count)
+        End Using
+    End Sub
 End Class
