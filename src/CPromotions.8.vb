@@ -167,7 +167,7 @@ Partial Public Class CPromotions
             objRsList = objDB.List(SQL, objCnn)
 
             For i = 0 To objRsList.Rows.Count - 1 Step 1
-                SQL = "select SUM(SalePrice) AS TotalPrice, SUM(Amount) AS TotalAmount,a.TotalStaff,a.ProductID,p.ProductName from commreports_temp a, commissionproducts b, products p where a.commissionid=b.commissionid and a.productid=b.productid and a.productid=p.productid and a.commissionid=" & CommissionID.ToString & " AND staffid='" & SafeStaffID & "' AND ProductLevelID=" & objRsList.Rows(i)("ProductLevelID").ToString & " group by a.ProductID,p.ProductName,a.TotalStaff"
+                SQL = "select SUM(SalePrice) AS TotalPrice, SUM(Amount) AS TotalAmount,a.TotalStaff,a.ProductID,p.ProductName from commreports_temp a, commissionproducts b, products p where a.commissionid=b.commissionid and a.productid=b.productid and a.productid=p.productid and a.commissionid=" & CommissionID.ToString & " AND staffid='" & SafeStaffID & "' AND ProductLevelID=" & objRsList.Rows(i)("ProductLevelID").ToString & " AND a.SessionID='" & SafeSessionID & "' group by a.ProductID,p.ProductName,a.TotalStaff"
                 objRsList2 = objDB.List(SQL, objCnn)
                 ' Levels where this staff member sold nothing produce no rows at all, not even
                 ' the summary.
@@ -180,7 +180,7 @@ Partial Public Class CPromotions
                     ' Only the first matching target is used. If no target exists for
                     ' CommMonth/CommYear, the level shows dashes and a "Targeting is not set"
                     ' row.
-                    objRsList3 = objDB.List("select * from CommissionBrachTotalTemp a, CommissionTarget b where a.CommissionID=b.CommissionID AND a.ProductLevelID=b.ProductLevelID AND a.CommissionID=" & CommissionID.ToString & " AND b.TargetMonth=" & CommMonth.ToString & " AND b.TargetYear=" & CommYear.ToString & " AND a.ProductLevelID=" & objRsList.Rows(i)("ProductLevelID").ToString, objCnn)
+                    objRsList3 = objDB.List("select * from CommissionBrachTotalTemp a, CommissionTarget b where a.CommissionID=b.CommissionID AND a.ProductLevelID=b.ProductLevelID AND a.CommissionID=" & CommissionID.ToString & " AND b.TargetMonth=" & CommMonth.ToString & " AND b.TargetYear=" & CommYear.ToString & " AND a.ProductLevelID=" & objRsList.Rows(i)("ProductLevelID").ToString & " AND a.SessionID='" & SafeSessionID & "'", objCnn)
                     If objRsList3.Rows.Count > 0 Then
                         ' Reaching the target exactly counts as above it.
                         If objRsList3.Rows(0)("BranchTotalSale") >= objRsList3.Rows(0)("TargetAmount") Then

@@ -12,6 +12,7 @@ Partial Public Class CPromotions
 
         'Get Products From Commission Products
         CommPIDList = objDB.GetDBList("select * from CommReports_Temp a, commissionproducts b where a.commissionid=b.commissionid and a.productid=b.productid and a.staffid=" & StaffID.ToString & " AND b.commissionid IN (" & CommIDList & ") Order By b.ProductID", "ProductID", objCnn)
+        If CommPIDList = "" Then CommPIDList = "0"
         'Sum Saleprice & Amount Per Product for NO comm Products
         NoCommProducts = "SELECT SUM(SalePrice) AS SubTotalPrice, SUM(Amount) As TotalAmount,a.ProductID,b.ProductID,b.ProductName" & _
                 " FROM CommReports a LEFT OUTER JOIN Products b ON a.ProductID=b.ProductID" & _
@@ -96,7 +97,7 @@ Partial Public Class CPromotions
             sSQL = sSQL & " AND a.CommissionID=" & CommissionID.ToString
         End If
 
-        Dim sSQLString As String = "SELECT a.* FROM CommSummary a, Commission b WHERE a.SessionID='" & EscapeSql(SessionID) & "'" & sSQL
+        Dim sSQLString As String = "SELECT a.* FROM CommSummary a WHERE a.SessionID='" & EscapeSql(SessionID) & "'" & sSQL
 
         Return objDB.List(sSQLString, objCnn)
     End Function

@@ -407,4 +407,39 @@ Public Class PromotionsTests
             Assert.Equal(0, db.Query("SELECT * FROM CommReports").Rows.Count + db.Query("SELECT * FROM CommSummary").Rows.Count)
         End Using
     End Sub
+
+    Private Shared Function Cells(html As String) As String
+        Return Text.RegularExpressions.Regex.Replace(html.Replace("</td>", "|").Replace("</tr>", "/"), "<[^>]+>", "")
+    End Function
+
+    <Fact>
+    Public Sub CommissionReport_ReadAndRender()
+        Using db As New TestDatabase
+            SeedSales(db, "S1")
+            Dim sums, commissions As DataTable
+            Assert.Equal({"1", "3", "5"}, Ids(promo.FinalCommReports(sums, commissions, "S1", db.Connection), "StaffID"))
+            Assert.Equal({"Items", "Flat", "Tiers", "Bill"}, Ids(commissions, "CommissionName"))
+            Assert.Equal({"15.0000", "28.0000", "15.0000", "24.5000", "20.0000"}, Ids(sums, "TotalCommValue"))
+            Assert.Equal({"Items", "Compensate Amount"}, Ids(promo.CommStaffSummary("S1", 3, db.Connection), "CommissionName"))
+            Assert.Equal({"0", "1"}, Ids(promo.CommStaffData("S1", 3, 0, db.Connection), "CommissionID").OrderBy(Function(x) x).ToArray())
+            Assert.Equal({"15.0000"}, Ids(promo.CommCompensate(3, "S1", db.Connection), "CompensateAmount"))
+            Assert.Equal({"1:1", "1:3"}, promo.ChkCommItem(0, db.Connection).AsEnumerable().Select(Function(r) r("CommissionID").ToString() & ":" & r("StaffID").ToString()).OrderBy(Function(x) x).ToArray())
+            Assert.Equal({"Burger", "Cola"}, Ids(promo.CommLevelDetails(1, "S1", 1, 1, db.Connection), "ProductName"))
+            Assert.Equal({"5.0000:2", "8.0000:1"}, promo.CommItemDetails("S1", 1, 1, db.Connection).AsEnumerable().Select(Function(r) r("CommValue").ToString() & ":" & r("TotalAmount").ToString()).ToArray())
+            Assert.Equal("300.00|5.00%|15.00|/", Cells(promo.CommDetailText("S1", 1, 2, "1", 300, 5, "THB", 0, 3, 2024, db.Connection)))
+            Assert.Equal("Cola|50.00|1.00|8.00 THB|1|8.00|/Burger|100.00|2.00|10.00 THB|2|10.00|/Total|18.00|/", Cells(promo.CommDetailText("S1", 2, 1, "1", 0, 0, "THB", 0, 3, 2024, db.Connection)))
+            Assert.Equal("350.00|5.00%|0.00%|2.00%|24.50|/(350.00x5.00/100)+(0.00*(0.00/100))+(350.00x2.00/100) = 24.50|/", Cells(promo.CommDetailText("S1", 3, 3, "1", 350, 0, "THB", 0, 3, 2024, db.Connection)))
+            ' Branch target: only this session's rows count
+            BuildReport(db, "S2")
+            db.Execute("INSERT INTO CommissionBrachTotalTemp VALUES (4, 1, 'S2', 100), (4, 1, 'S1', 1000)")
+            db.Execute("INSERT INTO CommissionTarget VALUES (4, 1, 3, 2024, 500, 4, 1)")
+            Assert.Equal("Shop 1|Burger|3.00|150.00|4.00%|1|6.00|/&nbsp;|Pizza|1.00|200.00|4.00%|1|8.00|/&nbsp;|Cola|1.00|50.00|4.00%|1|2.00|/" &
+                         "Summary for Shop 1|Target = 500.00: Total Sale = 1,000.00|5.00|400.00|4.00%|&nbsp;|16.00|/", Cells(promo.CommDetailText("S1", 4, 4, "5", 0, 0, "", 0, 3, 2024, db.Connection)))
+            Assert.EndsWith("Targeting is not set.|/", Cells(promo.CommDetailText("S1", 4, 4, "5", 0, 0, "", 0, 4, 2024, db.Connection)))
+            ' Products outside the commissions; none staged for the staff
+            Dim total As Double
+            Assert.Equal("Burger|150.00|3.00|0.00|0.00|/Total|150.00|-|0.00|0.00|/", Cells(promo.NoCommText("2", "S1", "3", 0, total, db.Connection)))
+            Assert.Equal(150, total)
+        End Using
+    End Sub
 End Class
