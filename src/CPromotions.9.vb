@@ -261,7 +261,7 @@ Partial Public Class CPromotions
                 Return "Selected staff promotion already exists"
             End If
         ElseIf TypeID = 5 Then
-            MySQLQuery = "SELECT * From DiscountButton WHERE CouponHeader='" & EscapeSql(ItemValue) & "'"
+            MySQLQuery = "SELECT * From DiscountButton WHERE CouponTypeName='" & EscapeSql(ItemValue) & "'"
             dtb1 = objDB.List(MySQLQuery, objCnn)
 
             If dtb1.Rows.Count = 0 Then
@@ -273,7 +273,7 @@ Partial Public Class CPromotions
                 Return "Selected coupon promotion already exists"
             End If
         ElseIf TypeID = 6 Then
-            MySQLQuery = "SELECT * From DiscountButton WHERE CouponHeader='" & EscapeSql(ItemValue) & "'"
+            MySQLQuery = "SELECT * From DiscountButton WHERE CouponTypeName='" & EscapeSql(ItemValue) & "'"
             dtb1 = objDB.List(MySQLQuery, objCnn)
 
             If dtb1.Rows.Count = 0 Then

@@ -442,4 +442,31 @@ Public Class PromotionsTests
             Assert.Equal(150, total)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub DiscountButtons_AddOnceMoveAndDelete()
+        Using db As New TestDatabase
+            Assert.Equal("Success", promo.AddDiscountButton(1, "10", "", db.Connection))
+            Assert.Equal("Success", promo.AddDiscountButton(2, "25.5", "", db.Connection))
+            Assert.Equal("Success", promo.AddDiscountButton(3, "M01", "", db.Connection))
+            Assert.Equal("Success", promo.AddDiscountButton(5, "Coupon A", "CA", db.Connection))
+            Assert.Equal("Success", promo.AddDiscountButton(6, "Voucher B", "VB", db.Connection))
+            Assert.Equal("Selected member promotion already exists", promo.AddDiscountButton(3, "M01", "", db.Connection))
+            Assert.Equal("Selected staff promotion already exists", promo.AddDiscountButton(4, "M01", "", db.Connection))
+            Assert.Equal("Selected coupon promotion already exists", promo.AddDiscountButton(5, "Coupon A", "CA", db.Connection))
+            Assert.Equal("Selected voucher promotion already exists", promo.AddDiscountButton(6, "Voucher B", "VB", db.Connection))
+            Assert.Equal("Percent discount value must be the number between 0 and 100", promo.AddDiscountButton(1, "150", "", db.Connection))
+            Assert.Equal("Discount value must be numeric number", promo.AddDiscountButton(2, "abc", "", db.Connection))
+            Assert.Equal("No Data", promo.AddDiscountButton(7, "1", "", db.Connection))
+            Assert.Equal({"2:Discount 10.00 %", "4:Discount Amunt 25.50 ", "6:Member: M01", "8:Coupon: Coupon A", "10:Voucher: Voucher B"}, Ids(promo.DiscountButton(db.Connection), "DiscountName"))
+            Assert.True(promo.OrderingButton("DiscountButton", 5, "Up", db.Connection))
+            Assert.True(promo.OrderingButton("DiscountButton", 1, "Down", db.Connection))
+            Assert.True(promo.OrderingButton("DiscountButton", 3, "1", db.Connection))
+            Assert.True(promo.OrderingButton("Other", 3, "Up", db.Connection))
+            Assert.Equal({"3", "2", "1", "5", "4"}, Ids(promo.DiscountButton(db.Connection), "ID"))
+            Assert.True(promo.DelDiscountButton(1, db.Connection))
+            Assert.True(promo.ReOrderingButton("DiscountButton", db.Connection))
+            Assert.Equal({"2:Member: M01", "4:Discount Amunt 25.50 ", "6:Voucher: Voucher B", "8:Coupon: Coupon A"}, Ids(promo.DiscountButton(db.Connection), "DiscountName"))
+        End Using
+    End Sub
 End Class
