@@ -469,4 +469,27 @@ Public Class PromotionsTests
             Assert.Equal({"2:Member: M01", "4:Discount Amunt 25.50 ", "6:Voucher: Voucher B", "8:Coupon: Coupon A"}, Ids(promo.DiscountButton(db.Connection), "DiscountName"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ServiceReport_PaidLinesWithMemberAndDocument()
+        Using db As New TestDatabase
+            SeedSales(db, "S1")
+            db.Execute("INSERT INTO DocumentType (DocumentTypeID, LangID, DocumentTypeHeader) VALUES (0, 1, 'INV'), (0, 2, 'FAC')")
+            db.Execute("INSERT INTO Members VALUES (1, 'Mia', 'Moe')")
+            db.Execute("UPDATE OrderTransaction SET MemberDiscountID=1")
+            db.Execute("UPDATE OrderDetail SET StaffID=3, ProductSetType=3 WHERE OrderDetailID=4")
+            Dim report As DataTable = promo.ServiceReports("Mi", "Mo", True, False, False, False, True, 3, 2024, "", "", 1, 1, db.Connection)
+            Assert.Equal({"Burger", "Cola", "Pizza", "Burger"}, Ids(report, "ProductName"))
+            Assert.Equal({"INV:Mia Moe"}, report.AsEnumerable().Select(Function(r) r("DocumentTypeHeader").ToString() & ":" & r("MemberFullName").ToString()).Distinct().ToArray())
+            report = promo.ServiceReports("", "", False, True, False, False, False, 0, 0, "'2024-03-01'", "'2024-03-31'", 0, 2, db.Connection)
+            Assert.Equal({"Cy:50.0000"}, report.AsEnumerable().Select(Function(r) r("StaffFirstName").ToString() & ":" & r("SalePrice").ToString()).ToArray())
+            Assert.Equal(0, promo.ServiceReports("Zed", "", False, False, False, False, True, 0, 0, "", "", 0, 1, db.Connection).Rows.Count)
+            ' Per-shop copy tables
+            db.Execute("UPDATE Property SET ImportDataToCopyTable=1")
+            For Each table As String In {"OrderTransaction", "OrderDetail", "OrderDiscountDetail"}
+                db.Execute("CREATE TABLE " & table & "0001 SELECT * FROM " & table & " WHERE TransactionID=1 AND ComputerID=1" & If(table = "OrderTransaction", "", " AND OrderDetailID=2"))
+            Next
+            Assert.Equal({"Cola"}, Ids(promo.ServiceReports("", "", False, False, False, False, True, 0, 0, "", "", 1, 1, db.Connection), "ProductName"))
+        End Using
+    End Sub
 End Class
