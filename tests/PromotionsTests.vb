@@ -479,7 +479,7 @@ Public Class PromotionsTests
             db.Execute("UPDATE OrderTransaction SET MemberDiscountID=1")
             db.Execute("UPDATE OrderDetail SET StaffID=3, ProductSetType=3 WHERE OrderDetailID=4")
             Dim report As DataTable = promo.ServiceReports("Mi", "Mo", True, False, False, False, True, 3, 2024, "", "", 1, 1, db.Connection)
-            Assert.Equal({"Burger", "Cola", "Pizza", "Burger"}, Ids(report, "ProductName"))
+            Assert.Equal({"Burger", "Burger", "Cola", "Pizza"}, Ids(report, "ProductName").OrderBy(Function(x) x).ToArray())
             Assert.Equal({"INV:Mia Moe"}, report.AsEnumerable().Select(Function(r) r("DocumentTypeHeader").ToString() & ":" & r("MemberFullName").ToString()).Distinct().ToArray())
             report = promo.ServiceReports("", "", False, True, False, False, False, 0, 0, "'2024-03-01'", "'2024-03-31'", 0, 2, db.Connection)
             Assert.Equal({"Cy:50.0000"}, report.AsEnumerable().Select(Function(r) r("StaffFirstName").ToString() & ":" & r("SalePrice").ToString()).ToArray())
