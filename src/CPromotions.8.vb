@@ -61,7 +61,7 @@ Partial Public Class CPromotions
             SQL = "SELECT b.CommissionID, a.ProductID, StaffID, TotalStaff, StaffRoleID, StaffRoleName, StaffFirstName, StaffLastName, SalePrice as SubTotalSale, Amount AS TotalAmount, IF(AmountOrPercent=1,CommAmount/TotalStaff,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),(CommPercent*SalePrice/100)/TotalStaff,c.MiniMumAmount/TotalStaff))*Amount AS CommValue, " & _
                 "IF(b.AmountOrPercent=1,b.AmountOrPercent,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),0,1)) AS AmountOrPercent, IF(b.AmountOrPercent=1,b.CommAmount,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),b.CommAmount,c.MinimumAmount)) AS CommAmount, " & _
                 "b.CommPercent " & _
-                "FROM CommReports_Temp a, CommissionProducts b LEFT OUTER JOIN CommissionMinimum c ON a.ProductID=c.ProductID WHERE a.ProductID=b.ProductID AND a.CommissionID=b.CommissionID AND b.CommissionID=" & CommissionID.ToString & " AND a.SessionID='" & SafeSessionID & "' AND a.StaffID='" & SafeStaffID & "'"
+                "FROM (CommReports_Temp a, CommissionProducts b) LEFT OUTER JOIN CommissionMinimum c ON b.ProductID=c.ProductID WHERE a.ProductID=b.ProductID AND a.CommissionID=b.CommissionID AND b.CommissionID=" & CommissionID.ToString & " AND a.SessionID='" & SafeSessionID & "' AND a.StaffID='" & SafeStaffID & "'"
             objDB.sqlExecute("INSERT INTO CommItem_Temp " & SQL, objCnn)
 
             ' Rows whose CommValue or CommAmount is NULL are left out of both the listing and
@@ -167,7 +167,7 @@ Partial Public Class CPromotions
             objRsList = objDB.List(SQL, objCnn)
 
             For i = 0 To objRsList.Rows.Count - 1 Step 1
-                SQL = "select SUM(SalePrice) AS TotalPrice, SUM(Amount) AS TotalAmount,a.TotalStaff,a.ProductID,p.ProductName from commreports_temp a, commissionproducts b, products p where a.commissionid=b.commissionid and a.productid=b.productid and a.productid=p.productid and a.commissionid=" & CommissionID.ToString & " AND staffid='" & SafeStaffID & "' AND ProductLevelID=" & objRsList.Rows(i)("ProductLevelID").ToString & " group by a.ProductID,p.ProductName,a.TotalStaff"
+                SQL = "select SUM(SalePrice) AS TotalPrice, SUM(Amount) AS TotalAmount,a.TotalStaff,a.ProductID,p.ProductName from commreports_temp a, commissionproducts b, products p where a.commissionid=b.commissionid and a.productid=b.productid and a.productid=p.productid and a.commissionid=" & CommissionID.ToString & " AND staffid='" & SafeStaffID & "' AND ProductLevelID=" & objRsList.Rows(i)("ProductLevelID").ToString & " AND a.SessionID='" & SafeSessionID & "' group by a.ProductID,p.ProductName,a.TotalStaff"
                 objRsList2 = objDB.List(SQL, objCnn)
                 ' Levels where this staff member sold nothing produce no rows at all, not even
                 ' the summary.
@@ -180,7 +180,7 @@ Partial Public Class CPromotions
                     ' Only the first matching target is used. If no target exists for
                     ' CommMonth/CommYear, the level shows dashes and a "Targeting is not set"
                     ' row.
-                    objRsList3 = objDB.List("select * from CommissionBrachTotalTemp a, CommissionTarget b where a.CommissionID=b.CommissionID AND a.ProductLevelID=b.ProductLevelID AND a.CommissionID=" & CommissionID.ToString & " AND b.TargetMonth=" & CommMonth.ToString & " AND b.TargetYear=" & CommYear.ToString & " AND a.ProductLevelID=" & objRsList.Rows(i)("ProductLevelID").ToString, objCnn)
+                    objRsList3 = objDB.List("select * from CommissionBrachTotalTemp a, CommissionTarget b where a.CommissionID=b.CommissionID AND a.ProductLevelID=b.ProductLevelID AND a.CommissionID=" & CommissionID.ToString & " AND b.TargetMonth=" & CommMonth.ToString & " AND b.TargetYear=" & CommYear.ToString & " AND a.ProductLevelID=" & objRsList.Rows(i)("ProductLevelID").ToString & " AND a.SessionID='" & SafeSessionID & "'", objCnn)
                     If objRsList3.Rows.Count > 0 Then
                         ' Reaching the target exactly counts as above it.
                         If objRsList3.Rows(0)("BranchTotalSale") >= objRsList3.Rows(0)("TargetAmount") Then
@@ -315,7 +315,7 @@ Partial Public Class CPromotions
         SQL = "SELECT a.SaleDate, b.CommissionID, a.ProductID, StaffID, TotalStaff, StaffRoleID, StaffRoleName, StaffFirstName, StaffLastName, SalePrice as SubTotalSale, Amount AS TotalAmount, IF(AmountOrPercent=1,CommAmount/TotalStaff,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),(CommPercent*SalePrice/100)/TotalStaff,c.MiniMumAmount/TotalStaff)) AS CommValue, " & _
                 "IF(b.AmountOrPercent=1,b.AmountOrPercent,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),0,1)) AS AmountOrPercent, IF(b.AmountOrPercent=1,b.CommAmount,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),b.CommAmount,c.MinimumAmount)) AS CommAmount, " & _
                 "b.CommPercent " & _
-                "FROM CommReports_Temp a, CommissionProducts b LEFT OUTER JOIN CommissionMinimum c ON a.ProductID=c.ProductID WHERE a.ProductID=b.ProductID AND a.CommissionID=b.CommissionID " & WhereString
+                "FROM (CommReports_Temp a, CommissionProducts b) LEFT OUTER JOIN CommissionMinimum c ON b.ProductID=c.ProductID WHERE a.ProductID=b.ProductID AND a.CommissionID=b.CommissionID " & WhereString
         objDB.sqlExecute("INSERT INTO CommItem_Temp " & SQL, objCnn)
 
         SQL = "SELECT SUM(a.Amount) AS TotalAmount, SUM(SalePrice) AS TotalPrice, SUM(CommValue) AS CommValue,a.TotalStaff,b.ProductName,a.SaleDate,c.CommissionName,a.AmountOrPercent,a.CommAmount,a.CommPercent" & _

@@ -12,6 +12,7 @@ Partial Public Class CPromotions
 
         'Get Products From Commission Products
         CommPIDList = objDB.GetDBList("select * from CommReports_Temp a, commissionproducts b where a.commissionid=b.commissionid and a.productid=b.productid and a.staffid=" & StaffID.ToString & " AND b.commissionid IN (" & CommIDList & ") Order By b.ProductID", "ProductID", objCnn)
+        If CommPIDList = "" Then CommPIDList = "0"
         'Sum Saleprice & Amount Per Product for NO comm Products
         NoCommProducts = "SELECT SUM(SalePrice) AS SubTotalPrice, SUM(Amount) As TotalAmount,a.ProductID,b.ProductID,b.ProductName" & _
                 " FROM CommReports a LEFT OUTER JOIN Products b ON a.ProductID=b.ProductID" & _
@@ -96,7 +97,7 @@ Partial Public Class CPromotions
             sSQL = sSQL & " AND a.CommissionID=" & CommissionID.ToString
         End If
 
-        Dim sSQLString As String = "SELECT a.* FROM CommSummary a, Commission b WHERE a.SessionID='" & EscapeSql(SessionID) & "'" & sSQL
+        Dim sSQLString As String = "SELECT a.* FROM CommSummary a WHERE a.SessionID='" & EscapeSql(SessionID) & "'" & sSQL
 
         Return objDB.List(sSQLString, objCnn)
     End Function
@@ -119,7 +120,7 @@ Partial Public Class CPromotions
 
         sInsertSummary = "SELECT 0,a.StaffID,b.StaffRoleID,StaffRoleName,StaffFirstName,StaffLastName,0,SUM(CompensateAmount) AS TotalCompensate,0,SessionID,ProductLevelID" & _
         " FROM CommCompensate_Temp a, Staffs b, StaffRole c" & _
-        " WHERE a.StaffID=b.StaffID AND b.StaffRoleID=c.StaffRoleID" & _
+        " WHERE a.StaffID=b.StaffID AND b.StaffRoleID=c.StaffRoleID AND a.SessionID='" & EscapeSql(SessionID) & "'" & _
         " GROUP BY a.StaffID,b.StaffRoleID,SessionID"
 
         objDB.sqlExecute("insert into CommSummary " & sInsertSummary, objCnn)
@@ -260,7 +261,7 @@ Partial Public Class CPromotions
                 Return "Selected staff promotion already exists"
             End If
         ElseIf TypeID = 5 Then
-            MySQLQuery = "SELECT * From DiscountButton WHERE CouponHeader='" & EscapeSql(ItemValue) & "'"
+            MySQLQuery = "SELECT * From DiscountButton WHERE CouponTypeName='" & EscapeSql(ItemValue) & "'"
             dtb1 = objDB.List(MySQLQuery, objCnn)
 
             If dtb1.Rows.Count = 0 Then
@@ -272,7 +273,7 @@ Partial Public Class CPromotions
                 Return "Selected coupon promotion already exists"
             End If
         ElseIf TypeID = 6 Then
-            MySQLQuery = "SELECT * From DiscountButton WHERE CouponHeader='" & EscapeSql(ItemValue) & "'"
+            MySQLQuery = "SELECT * From DiscountButton WHERE CouponTypeName='" & EscapeSql(ItemValue) & "'"
             dtb1 = objDB.List(MySQLQuery, objCnn)
 
             If dtb1.Rows.Count = 0 Then
@@ -437,7 +438,7 @@ Partial Public Class CPromotions
         sSQLString = "select a.TransactionID,a.ComputerID,b.OrderDetailID,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear,DocumentTypeHeader,a.SaleDate,f.SalePrice,c.StaffID,c.StaffFirstName,c.StaffLastName,b.ProductID, " &
             "IF(d.ProductName is NULL, CONCAT(""**"",b.OtherFoodName),d.ProductName) AS ProductName," &
             "b.Amount,b.StartTime,b.DurationTime,b.OrderStatusID, IF(a.MemberDiscountID = 0, CONCAT(""**"",a.TransactionName), CONCAT( e.MemberFirstName, "" "", e.MemberLastName)) AS MemberFullName, a.MemberDiscountID" &
-            " from ordertransaction" & shopcode & " a, orderdetail" & shopcode & " b, orderdiscountdetail" & shopcode & " f" &
+            " from (ordertransaction" & shopcode & " a, orderdetail" & shopcode & " b, orderdiscountdetail" & shopcode & " f)" &
             " left outer join staffs c on b.StaffID=c.StaffID" &
             " left outer join products d ON b.ProductID = d.ProductID" &
             " left outer join Members e ON a.MemberDiscountID=e.MemberID" &
