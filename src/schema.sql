@@ -1836,7 +1836,6 @@ CREATE TABLE DiscountButton (
 ) ENGINE=InnoDB;
 
 -- ServiceReports reads the row with ID 1.
-INSERT INTO Property (ID, ImportDataToCopyTable) VALUES (1, 0);
 
 CREATE TABLE BankName (
   BankNameID int NOT NULL,
