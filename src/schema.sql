@@ -627,10 +627,11 @@ CREATE TABLE UnitRatio (
   UnitSmallID int NOT NULL,
   UnitSmallRatio decimal(18,4) NOT NULL DEFAULT 1,
   UnitLargeRatio decimal(18,4) NOT NULL DEFAULT 1,
-  UnitID int NOT NULL,
+  UnitID int NOT NULL AUTO_INCREMENT,
   MaterialUnitRatioCode varchar(50) NOT NULL DEFAULT '',
   Deleted tinyint NOT NULL DEFAULT 0,
-  PRIMARY KEY (UnitLargeID, UnitSmallID)
+  PRIMARY KEY (UnitLargeID, UnitSmallID),
+  KEY (UnitID)
 ) ENGINE=InnoDB;
 
 CREATE TABLE ProductLevelLinkProductGroup (

@@ -57,8 +57,8 @@ Public Class CategoryTests
             db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductLevelID) VALUES (10,2)")
             db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductGroupID) VALUES (20,10),(21,10)")
             db.Execute("INSERT INTO Products (ProductID, ProductCode, ProductDeptID) VALUES (1001,'P1',20),(1002,'P2',21)")
-            db.Execute("INSERT INTO IDRangeType VALUES (1,'Products')")
-            db.Execute("INSERT INTO IDRange VALUES (2,1,1000,1999)")
+            db.Execute("INSERT INTO IDRangeType (IDRangeTypeID, Description) VALUES (1,'Products')")
+            db.Execute("INSERT INTO IDRange (ProductLevelID, IDRangeTypeID, MinID, MaxID) VALUES (2,1,1000,1999)")
             db.Execute("INSERT INTO PComponentGroup (PGroupID, SaleMode, ProductID, StartDate, EndDate) VALUES (5,1,1001,'2000-01-01','2020-12-31'),(6,1,1001,'2021-01-01',NULL),(6,2,1001,'2021-01-01',NULL)")
             db.Execute("INSERT INTO ProductComponent (PGroupID, ProductID, SaleMode, MaterialID, MaterialAmount) VALUES (5,1001,1,1002,1),(6,1001,1,1002,2),(6,1001,2,1002,3)")
             db.Execute("INSERT INTO ProductShopOverwrite (ProductID, ProductDeptID) VALUES (1001,20)")
@@ -87,7 +87,7 @@ Public Class CategoryTests
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, IsShop, MasterShop, MasterShopLink, ShopType, ProductLevelOrder) VALUES " &
                        "(1,'HQ',0,0,0,0,0),(2,'Two',1,0,7,1,1),(3,'Three',1,7,0,2,2),(4,'Four',1,0,0,3,3)")
-            db.Execute("INSERT INTO StaffAccess VALUES (1,2),(1,4)")
+            db.Execute("INSERT INTO StaffAccess (StaffRoleID, ProductLevelID) VALUES (1,2),(1,4)")
             Dim masters As DataTable = c.ListMasterShop(1, cn)
             Assert.Equal({"0:No Master", "3:Three"}, Col(masters, "ProductLevelID", "ProductLevelName"))
             Assert.Equal({"2", "3", "4"}, Col(c.GetProductLevel(-999, cn), "ProductLevelID"))
@@ -99,7 +99,7 @@ Public Class CategoryTests
             db.Execute("INSERT INTO SaleMode (SaleModeID, SaleModeName, Deleted) VALUES (2,'Take away',0),(1,'Eat in',0),(3,'Old',1)")
             Assert.Equal({"1", "2"}, Col(c.GetSaleMode(cn), "SaleModeID"))
             Assert.Equal(0, c.IsDisplayShopByMasterShop(cn))
-            db.Execute("INSERT INTO ProgramPropertyValue VALUES (2,20,1)")
+            db.Execute("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (2,20,0,1)")
             Assert.Equal(1, c.IsDisplayShopByMasterShop(cn))
         End Using
     End Sub
@@ -160,8 +160,8 @@ Public Class CategoryTests
         db.Execute("INSERT INTO MaterialDept (MaterialDeptID, MaterialDeptCode, MaterialGroupID) VALUES (1,'1',1),(2,'2',2)")
         db.Execute("INSERT INTO Materials (MaterialID, MaterialCode, MaterialName, MaterialDeptID, UnitLargeID, UnitSmallID, MaterialCost, Deleted) VALUES " &
                    "(1,'M1','Flour',1,1,1,0.002,0),(2,'M2','Milk',2,2,2,0.5,0),(3,'M3','Old',1,1,1,0,1)")
-        db.Execute("INSERT INTO UnitLarge VALUES (1,'kg'),(2,'box'),(3,'g'),(4,'piece')")
-        db.Execute("INSERT INTO UnitSmall VALUES (1,'g'),(2,'piece')")
+        db.Execute("INSERT INTO UnitLarge (UnitLargeID, UnitLargeName) VALUES (1,'kg'),(2,'box'),(3,'g'),(4,'piece')")
+        db.Execute("INSERT INTO UnitSmall (UnitSmallID, UnitSmallName) VALUES (1,'g'),(2,'piece')")
         db.Execute("INSERT INTO UnitRatio (UnitID, UnitLargeID, UnitSmallID, UnitLargeRatio, UnitSmallRatio) VALUES (1,1,1,1,1000),(2,2,2,1,12),(3,3,1,1,1),(4,4,2,1,1)")
     End Sub
 
@@ -170,7 +170,7 @@ Public Class CategoryTests
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
-            db.Execute("INSERT INTO MaterialType VALUES (1,1,'Raw'),(2,1,'Prepared'),(1,2,'Other')")
+            db.Execute("INSERT INTO MaterialType (MaterialTypeID, LangID, MaterialTypeName) VALUES (1,1,'Raw'),(2,1,'Prepared'),(1,2,'Other')")
             Assert.Equal({"1"}, Col(c.GetMaterialLevel(0, cn), "MaterialLevelID"))
             Assert.Equal({"1", "2"}, Col(c.GetMaterialGroup(1, 0, cn), "MaterialGroupID"))
             Assert.Equal({"2"}, Col(c.GetMaterialDept(2, 0, cn), "MaterialDeptID"))
@@ -216,7 +216,7 @@ Public Class CategoryTests
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
-            db.Execute("INSERT INTO UnitLarge VALUES (5,'pack')")
+            db.Execute("INSERT INTO UnitLarge (UnitLargeID, UnitLargeName) VALUES (5,'pack')")
             db.Execute("INSERT INTO UnitRatio (UnitID, UnitLargeID, UnitSmallID, UnitLargeRatio, UnitSmallRatio) VALUES (5,5,2,1,6)")
             db.Execute("INSERT INTO Document (DocumentID, ShopID, DocumentTypeID, DocumentDate, ProductLevelID) VALUES (1,1,2,'2024-03-05',5),(2,1,7,'2024-03-31',5)")
             ' Stock count (type 1), then lines of document 1: Type -1 takes the argument, Type 2 the form field or else the argument.
@@ -263,13 +263,13 @@ Public Class CategoryTests
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
             db.Execute("INSERT INTO DocumentType (DocumentTypeID, LangID, ShopID, DocumentTypeName, DocumentTypeHeader) VALUES (2,1,1,'Receive','RE'),(7,1,1,'Count','CO'),(8,1,0,'Receipt','RC')")
-            db.Execute("INSERT INTO VendorGroup VALUES (1,1,'VG','Farms',0)")
-            db.Execute("INSERT INTO Vendors VALUES (1,1,1,'V1','North',0),(2,1,1,'V2','South',0)")
-            db.Execute("INSERT INTO TermOfPayment VALUES (1,1,'30 days'),(2,1,'Cash')")
+            db.Execute("INSERT INTO VendorGroup (VendorGroupID, ShopID, VendorGroupCode, VendorGroupName, Deleted) VALUES (1,1,'VG','Farms',0)")
+            db.Execute("INSERT INTO Vendors (VendorID, ShopID, VendorGroupID, VendorCode, VendorName, Deleted) VALUES (1,1,1,'V1','North',0),(2,1,1,'V2','South',0)")
+            db.Execute("INSERT INTO TermOfPayment (TermOfPaymentID, LangID, TermHeader) VALUES (1,1,'30 days'),(2,1,'Cash')")
             db.Execute("INSERT INTO Document (DocumentID, ShopID, DocumentTypeID, DocumentDate, ProductLevelID, VendorID, DocumentStatus) VALUES (1,1,2,'2024-03-05',1,2,1),(2,1,7,'2024-03-31',1,0,2)")
             db.Execute("INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductAmount) VALUES (1,1,1,1,5),(2,1,1,2,8)")
             db.Execute("INSERT INTO DocDetailTemp (DocDetailID, DocumentTypeID, DocumentID, ShopID, ProductID, ProductAmount) VALUES (1,2,1,1,1,6)")
-            db.Execute("INSERT INTO OrderTransaction VALUES (10,0,8,2024,3,55),(11,0,8,2024,3,56)")
+            db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, DocType, ReceiptYear, ReceiptMonth, ReceiptID) VALUES (10,0,8,2024,3,55),(11,0,8,2024,3,56)")
             Assert.Equal({"V1", "V2"}, Col(c.GetVendorInfo(1, 2, 0, "", 0, "", cn), "VendorCode"))
             Assert.Equal({"Farms"}, Col(c.GetVendorInfo(0, 1, 0, "", 0, "", cn), "VendorGroupName"))
             Assert.Equal({"Count", "Receipt", "Receive"}, Col(c.GetDocumentType(0, 1, cn), "DocumentTypeName"))
@@ -363,7 +363,7 @@ Public Class CategoryTests
             db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductLevelID) VALUES (10,2)")
             db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductGroupID) VALUES (20,10)")
             db.Execute("INSERT INTO Products (ProductID, ProductDeptID) VALUES (101,20)")
-            db.Execute("INSERT INTO IDRange VALUES (2,3,1,999)")
+            db.Execute("INSERT INTO IDRange (ProductLevelID, IDRangeTypeID, MinID, MaxID) VALUES (2,3,1,999)")
             db.Execute("INSERT INTO ProductPrice (ProductPriceID, ProductID, MainPrice) VALUES (40,101,1)")
             Ok(c.ProductAction(New FakeRequest("ProductPriceID", "0", "ProductID", "101", "ProductPrice", "9", "MainPrice", "1"), {",ProductPriceID", ",50"}, "ProductPrice", "ProductPriceID", 1, cn))
             Ok(c.ProductAction(New FakeRequest("ProductPriceID", "50", "ProductPrice", "9.5"), {"", ""}, "ProductPrice", "ProductPriceID", 0, cn))
