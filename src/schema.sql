@@ -627,10 +627,11 @@ CREATE TABLE UnitRatio (
   UnitSmallID int NOT NULL,
   UnitSmallRatio decimal(18,4) NOT NULL DEFAULT 1,
   UnitLargeRatio decimal(18,4) NOT NULL DEFAULT 1,
-  UnitID int NOT NULL,
+  UnitID int NOT NULL AUTO_INCREMENT,
   MaterialUnitRatioCode varchar(50) NOT NULL DEFAULT '',
   Deleted tinyint NOT NULL DEFAULT 0,
-  PRIMARY KEY (UnitLargeID, UnitSmallID)
+  PRIMARY KEY (UnitLargeID, UnitSmallID),
+  KEY (UnitID)
 ) ENGINE=InnoDB;
 
 CREATE TABLE ProductLevelLinkProductGroup (
@@ -1842,3 +1843,10 @@ CREATE TABLE BankName (
   BankName varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (BankNameID)
 ) ENGINE=InnoDB;
+-- Area E2: staff, roles, texts and printers
+-- Area D: per-branch overrides, bulk edit, tablet menu, price groups, licences and minimum stock.
+-- Area C
+-- Area F
+-- Area E1: members, member groups, dynamic member data, on-account payments, smart cards and service packages
+-- Area A: catalogue, units, stock documents, components and prices (src/CCategory.vb, .2 .. .8).
+-- Area G
