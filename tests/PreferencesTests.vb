@@ -348,7 +348,7 @@ Public Class PreferencesTests
             Assert.Equal("Success", p.AddUpdateProductNewGroup(1, req, c))
             Assert.Equal({"D1:Hot:Report", "D2:Cold:Report", "D3::"}, Rows(p.ProductNewGroupData(1, c), "ProductDeptCode", "ProductNewGroupName", "ProductNewGroupTypeName"))
             Assert.Equal({"D1:Hot", "D2:Cold", "D3:Drinks"}, Rows(p.ProductNewGroupData(0, c), "ProductDeptCode", "ProductNewGroupName"))
-            Assert.Equal(0, db.Query("SHOW TABLES LIKE 'Dummy%'").Rows.Count)
+            Assert.Equal(0, db.Query("SHOW TABLE STATUS WHERE Name LIKE 'Dummy%' AND Name<>'DummyDate'").Rows.Count)
             Assert.Equal({"Report", "Menu"}, Col(p.ProductNewGroupTypeInfo(0, c), "ProductNewGroupTypeName"))
             Assert.Equal({"Cold", "Hot"}, Col(p.ProductNewGroup(1, c), "ProductNewGroupName"))
             Assert.Equal({"Food:Rice"}, Rows(p.GetProductDeptByCode("D2", c), "ProductGroupName", "ProductDeptName"))

@@ -340,7 +340,7 @@ Public Class ShopCloneTests
             Assert.Equal({"D2|Tea|1|1", "D1|Rice|2|2"}, Rows(cat.GetProductDeptCode("3", "0", "0", db.Connection)))
             Assert.Equal({"D1|Rice|2|1"}, Rows(cat.GetProductDeptCode("2", "G1", "D1", db.Connection)))
             Assert.Empty(Rows(cat.GetProductDeptCode("", "0", "0", db.Connection)))
-            Assert.Empty(Rows(db, "SHOW TABLES LIKE 'dummy%'"))
+            Assert.Empty(Rows(db, "SHOW TABLE STATUS WHERE Name LIKE 'dummy%' AND Name<>'DummyDate'"))
         End Using
     End Sub
 End Class

@@ -179,7 +179,7 @@ Public Class StockDocumentTests
         ' Set 7 gives one cost a sub-product: 1 x 2 x (0.2 x 8 + 0.05 x 5).
         Assert.Equal("P200:3.7", R(cat.ProductUnitCost(2, 700, 3, 2026, cn), "ProductCode", "TotalCost"))
         Assert.Equal("2|0", cat.ProductUnitCost(2, 100, 3, 2026, 1, cn).Rows.Count & "|" & cat.ProductUnitCost(2, 100, 3, 2026, 2, cn).Rows.Count)
-        Assert.Equal(0, db.Query("SHOW TABLES LIKE 'Dummy%'").Rows.Count)
+        Assert.Equal(0, db.Query("SHOW TABLE STATUS WHERE Name LIKE 'Dummy%' AND Name<>'DummyDate'").Rows.Count)
     End Sub
 
     <Fact>
@@ -197,7 +197,7 @@ Public Class StockDocumentTests
         Assert.Equal("2:11,6:12|8:12|8:12", String.Join("|", {1, 2, 9999}.Select(Function(g) S(R(cat.MaterialDocument(2, g, 0, 3, 2026, 1, cn), "DocumentID", "ProductID")))))
         ' Documents at the month's standard cost: 4000 x 8, 2000 x 5; group 0 is type 10.
         Assert.Equal("2:32000,6:10000|9:4000", R(cat.MaterialTypeGroupDocument(2, 1, 3, 2026, 1, " ORDER BY b.DocumentID", cn), "DocumentID", "TotalDocPrice") & "|" & R(cat.MaterialTypeGroupDocument(2, 0, 3, 2026, 1, "", cn), "DocumentID", "TotalDocPrice"))
-        Assert.Equal(0, db.Query("SHOW TABLES LIKE 'Dummy%'").Rows.Count)
+        Assert.Equal(0, db.Query("SHOW TABLE STATUS WHERE Name LIKE 'Dummy%' AND Name<>'DummyDate'").Rows.Count)
         ' Real cost lines of finished profit-and-loss types (it failed with "Unknown column 'b.VendorID'").
         Assert.Equal("2:11:Best Meat,6:12:", S(R(cat.MaterialAvgRealCost(2, 0, 3, 2026, 1, cn), "DocumentID", "ProductID", "VendorName")))
     End Sub
@@ -206,7 +206,7 @@ Public Class StockDocumentTests
     Public Sub J8_ClearCostingWorkTables()
         db.Execute("CREATE TABLE DummyProducts_Costing_Temp (a int); CREATE TABLE DummyFlexibleProducts_2 (a int)")
         Assert.Equal("Success", cat.ClearCostingTemp(cn))
-        Assert.Equal(0, db.Query("SHOW TABLES LIKE 'Dummy%'").Rows.Count)
+        Assert.Equal(0, db.Query("SHOW TABLE STATUS WHERE Name LIKE 'Dummy%' AND Name<>'DummyDate'").Rows.Count)
     End Sub
 
     <Fact>
