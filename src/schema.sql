@@ -1195,7 +1195,7 @@ CREATE TABLE ReceiptHeaderFooterDescription (
 ) ENGINE=InnoDB;
 
 CREATE TABLE PromotionPriceGroup (
-  PriceGroupID int NOT NULL,
+  PriceGroupID int NOT NULL AUTO_INCREMENT,
   Deleted tinyint NOT NULL DEFAULT 0,
   PromotionPriceName varchar(255) NOT NULL DEFAULT '',
   Activated tinyint NOT NULL DEFAULT 0,

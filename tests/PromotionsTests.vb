@@ -35,7 +35,7 @@ Public Class PromotionsTests
         Assert.Equal({"O'Brien hour", "Lunch"}, Col(promo.GetPromotionInfo(-1, 1, "", c), "PromotionPriceName"))
         Assert.Equal({"1,7::0"}, Col(promo.PromotionData(1, c), "WeeklyString", "MonthlyString", "CalculateVATWhenFreeBill"))
         Assert.Equal({"1"}, Col(promo.PromotionData(2, c), "CalculateVATWhenFreeBill"))
-        db.Execute("INSERT INTO PromotionDiscount VALUES (1, 5)")
+        db.Execute("INSERT INTO PromotionDiscount (PriceGroupID, ProductID) VALUES (1, 5)")
         Ok(promo.DelPromo(1, c))
         Assert.Equal({"Lunch"}, Col(promo.GetPromotionInfo(-1, -1, "", c), "PromotionPriceName"))
         Assert.Empty(Q("SELECT * FROM PromotionDiscount"))
@@ -78,7 +78,7 @@ Public Class PromotionsTests
         Assert.Equal({"4", "5"}, Col(promo.GetSelGroup(1, c), "LinkID"))
         Assert.Single(Q("SELECT * FROM PromotionBonusProduct"))
         ' No links (type 2), each product: PromotionDiscount goes, links stay
-        db.Execute("INSERT INTO PromotionDiscount VALUES (1, 9)")
+        db.Execute("INSERT INTO PromotionDiscount (PriceGroupID, ProductID) VALUES (1, 9)")
         Assert.True(Rule(2, "E", "0"))
         Assert.Equal({"100"}, Col(promo.PromotionData(1, c), "AmountType"))
         Assert.Empty(Q("SELECT * FROM PromotionDiscount"))
@@ -132,7 +132,7 @@ Public Class PromotionsTests
         db.Execute("UPDATE PromotionPriceGroup SET Deleted=1 WHERE PriceGroupID=3")
         Assert.True(promo.PromoProduct(True, c))
         Assert.Equal({"2:5"}, Q("SELECT CONCAT(PriceGroupID, ':', ProductID) FROM PromotionDiscount"))
-        db.Execute("INSERT INTO PromotionDiscount VALUES (2, 1), (2, 3)")
+        db.Execute("INSERT INTO PromotionDiscount (PriceGroupID, ProductID) VALUES (2, 1), (2, 3)")
         db.Execute("INSERT INTO PromotionProducts (PriceGroupID, ProductID, DiscountPercent) VALUES (1, 3, 5), (1, 1, 10)")
         Dim shops As DataTable = Nothing
         Assert.Equal({"Burger:Food", "Cola:Drinks"}, Col(promo.PromotionDetails(shops, 1, 100, c), "ProductName", "ProductGroupName"))
@@ -149,16 +149,16 @@ Public Class PromotionsTests
         AddPromo(0, "Bill", "'2020-01-01'")
         AddPromo(0, "Later", "'2999-01-01'")
         db.Execute("UPDATE PromotionPriceGroup SET AmountType=100 WHERE PriceGroupID=1")
-        db.Execute("INSERT INTO PromotionDiscount VALUES (2, 2)")
+        db.Execute("INSERT INTO PromotionDiscount (PriceGroupID, ProductID) VALUES (2, 2)")
         Ok(promo.PromoByProductUpdate(New FakeRequest("Discount:1:1", "0.5", "Unit:1:1", "2", "Discount:1:2", "1,250.50", "Unit:1:2", "1", "Discount:x:1", "3",
                                                       "PromoIDList", "0,2", "PIDList", "1,2,3", "DiscountInv:2", "1,3"), c))
-        Assert.Equal({"1:0.0000:0.5000:0", "2:1250.5000:0.0000:1"}, Q("SELECT CONCAT_WS(':', ProductID, DiscountAmount, DiscountPercent, AmountOrPercent) FROM PromotionProducts ORDER BY ProductID"))
+        Assert.Equal({"1:0.0000:0.5000:0", "2:1250.5000:0.0000:1"}, Q("SELECT CONCAT_WS(':', ProductID, CAST(DiscountAmount AS DECIMAL(18,4)), CAST(DiscountPercent AS DECIMAL(18,4)), AmountOrPercent) FROM PromotionProducts ORDER BY ProductID"))
         Assert.Equal({"1", "3"}, Q("SELECT ProductID FROM PromotionDiscount WHERE PriceGroupID=2 ORDER BY ProductID"))
         Dim inv, products, promotions As DataTable
         Dim pivot As DataTable = promo.PromoByProduct(inv, products, promotions, "", "1", "", "", c)
         Assert.Equal({"Bill", "Each"}, Col(promotions, "PromotionName"))
         Assert.Equal({"Burger", "Pizza", "Set"}, Col(products, "ProductName"))
-        Assert.Equal({"Each:0.5000:1250.5000"}, Col(pivot, "PromotionName", "DiscountPercent1", "DiscountAmount2"))
+        Assert.Equal({"Each:0.5000:1250.5000"}, pivot.AsEnumerable().Select(Function(r) $"{r("PromotionName")}:{r("DiscountPercent1"):0.0000}:{r("DiscountAmount2"):0.0000}"))
         Assert.Equal({"Bill:1:"}, Col(inv, "PromotionName", "InvProductID1", "InvProductID2"))
         ' Dept list, then product list; a bad list picks no products
         promo.PromoByProduct(inv, products, promotions, "", "0", "2", "1", c)
@@ -200,7 +200,7 @@ Public Class PromotionsTests
         Assert.Equal({"2", "3"}, Col(promo.GetCVPromoInfo(5, -1, -1, c), "VoucherTypeID"))
         Assert.Equal(5, promo.GetCVPromoDetails(-1, 1, "", -1, 0, c).Rows.Count)
         ' A reusable voucher counts its uses
-        db.Execute("INSERT INTO PayByVoucher VALUES (1, 1, 2, 1), (2, 1, 2, 1)")
+        db.Execute("INSERT INTO PayByVoucher (TransactionID, ComputerID, VoucherTypeID, VoucherID) VALUES (1, 1, 2, 1), (2, 1, 2, 1)")
         Assert.Equal({"1:2"}, Col(promo.GetCVPromoDetails(-1, 2, "", -1, 0, c), "VoucherID", "NumUse"))
         Assert.Equal({"2", "3"}, Col(promo.GetCVPromoInfo1(5, c), "VoucherTypeID"))
         Assert.Equal({"2"}, Col(promo.GetCVPromoFront(5, c), "VoucherTypeID"))
@@ -232,7 +232,7 @@ Public Class PromotionsTests
         Assert.Equal({"Range", "Numbers"}, Col(promo.GetCVPromoInfo_New(5, -1, -1, c), "VoucherTypeName"))
         ' Uses come from paid bills
         db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ReceiptID, TransactionStatusID) VALUES (1, 1, 5, 2), (2, 1, 6, 2), (3, 1, 0, 2)")
-        db.Execute("INSERT INTO PayByVoucher VALUES (1, 1, 1, 7), (2, 1, 1, 7), (3, 1, 1, 8), (2, 1, 1, 9)")
+        db.Execute("INSERT INTO PayByVoucher (TransactionID, ComputerID, VoucherTypeID, VoucherID) VALUES (1, 1, 1, 7), (2, 1, 1, 7), (3, 1, 1, 8), (2, 1, 1, 9)")
         Dim totals, ranges As DataTable
         Assert.Equal({"1:3"}, Col(promo.ListCVTotalUseRecord(5, totals, c), "VoucherTypeID", "TotalNumberOfUse"))
         Assert.Equal({"1:42"}, Col(totals, "VoucherTypeID", "TotalNumber"))
@@ -320,13 +320,13 @@ Public Class PromotionsTests
         AddCommission("Flat", 1, 5)
         AddCommission("Tiers", 3, 0)
         AddCommission("Bill", 1, 5, 0)
-        db.Execute("INSERT INTO CommissionStaff VALUES (1, 1), (1, 3), (2, 1), (3, 1), (4, 5)")
-        db.Execute("INSERT INTO CommissionProducts VALUES (1, 1, 10, 0, 1), (1, 3, 0, 10, 0), (2, 1, 0, 0, 0), (2, 2, 0, 0, 0), (3, 1, 0, 0, 0), (3, 2, 0, 0, 0), (3, 3, 0, 0, 0), (4, 1, 0, 0, 0), (4, 2, 0, 0, 0), (4, 3, 0, 0, 0)")
-        db.Execute("INSERT INTO CommissionMinimum VALUES (3, 8)")
+        db.Execute("INSERT INTO CommissionStaff (CommissionID, StaffID) VALUES (1, 1), (1, 3), (2, 1), (3, 1), (4, 5)")
+        db.Execute("INSERT INTO CommissionProducts (CommissionID, ProductID, CommAmount, CommPercent, AmountOrPercent) VALUES (1, 1, 10, 0, 1), (1, 3, 0, 10, 0), (2, 1, 0, 0, 0), (2, 2, 0, 0, 0), (3, 1, 0, 0, 0), (3, 2, 0, 0, 0), (3, 3, 0, 0, 0), (4, 1, 0, 0, 0), (4, 2, 0, 0, 0), (4, 3, 0, 0, 0)")
+        db.Execute("INSERT INTO CommissionMinimum (ProductID, MinimumAmount) VALUES (3, 8)")
         db.Execute("INSERT INTO CommissionLevels (CommissionID, CommLevelStart, CommLevelEnd, CommLevelPercent, CommExtra, CommExtraAOrP) VALUES (3, 0, 250, 3, 0, 0), (3, 250, 1000, 5, 2, 1)")
-        db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, ReceiptID, TransactionStatusID, SaleDate, CommStaffID) VALUES (1, 1, 1, 1, 2, '2024-03-05', 5), (2, 1, 1, 0, 1, '2024-03-05', 5)")
+        db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, ReceiptID, TransactionStatusID, SaleDate, CommStaffID, DocType) VALUES (1, 1, 1, 1, 2, '2024-03-05', 5, 0), (2, 1, 1, 0, 1, '2024-03-05', 5, 0)")
         db.Execute("INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount) VALUES (1, 1, 1, 1, 2), (2, 1, 1, 3, 1), (3, 1, 1, 2, 1), (4, 1, 1, 1, 1), (1, 2, 1, 1, 1)")
-        db.Execute("INSERT INTO OrderDiscountDetail VALUES (1, 1, 1, 100), (2, 1, 1, 50), (3, 1, 1, 200), (4, 1, 1, 50), (1, 2, 1, 100)")
+        db.Execute("INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, SalePrice) VALUES (1, 1, 1, 100), (2, 1, 1, 50), (3, 1, 1, 200), (4, 1, 1, 50), (1, 2, 1, 100)")
         db.Execute("INSERT INTO OrderStaffDetail (OrderDetailID, TransactionID, ComputerID, StaffID, StartTime) VALUES (1, 1, 1, 1, '2024-03-05 15:00'), (1, 1, 1, 3, '2024-03-05 15:00'), (2, 1, 1, 1, '2024-03-05 15:30'), (3, 1, 1, 1, '2024-03-05 16:00'), (4, 1, 1, 3, '2024-03-05 10:00'), (1, 2, 1, 1, NULL)")
         BuildReport(session)
     End Sub
@@ -383,8 +383,8 @@ Public Class PromotionsTests
         Assert.Equal("350.00|5.00%|0.00%|2.00%|24.50|/(350.00x5.00/100)+(0.00*(0.00/100))+(350.00x2.00/100) = 24.50|/", Cells(promo.CommDetailText("S1", 3, 3, "1", 350, 0, "THB", 0, 3, 2024, c)))
         ' Branch target: only this session's rows count
         BuildReport("S2")
-        db.Execute("INSERT INTO CommissionBrachTotalTemp VALUES (4, 1, 'S2', 100), (4, 1, 'S1', 1000)")
-        db.Execute("INSERT INTO CommissionTarget VALUES (4, 1, 3, 2024, 500, 4, 1)")
+        db.Execute("INSERT INTO CommissionBrachTotalTemp (CommissionID, ProductLevelID, SessionID, BranchTotalSale) VALUES (4, 1, 'S2', 100), (4, 1, 'S1', 1000)")
+        db.Execute("INSERT INTO CommissionTarget (CommissionID, ProductLevelID, TargetMonth, TargetYear, TargetAmount, AboveTargetPercent, BelowTargetPercent) VALUES (4, 1, 3, 2024, 500, 4, 1)")
         Assert.Equal("Shop 1|Burger|3.00|150.00|4.00%|1|6.00|/&nbsp;|Pizza|1.00|200.00|4.00%|1|8.00|/&nbsp;|Cola|1.00|50.00|4.00%|1|2.00|/" &
                      "Summary for Shop 1|Target = 500.00: Total Sale = 1,000.00|5.00|400.00|4.00%|&nbsp;|16.00|/", Cells(promo.CommDetailText("S1", 4, 4, "5", 0, 0, "", 0, 3, 2024, c)))
         Assert.EndsWith("Targeting is not set.|/", Cells(promo.CommDetailText("S1", 4, 4, "5", 0, 0, "", 0, 4, 2024, c)))
@@ -419,13 +419,13 @@ Public Class PromotionsTests
     Public Sub ServiceReport_PaidLinesWithMemberAndDocument()
         SeedSales("S1")
         db.Execute("INSERT INTO DocumentType (DocumentTypeID, LangID, DocumentTypeHeader) VALUES (0, 1, 'INV'), (0, 2, 'FAC')")
-        db.Execute("INSERT INTO Members VALUES (1, 'Mia', 'Moe')")
+        db.Execute("INSERT INTO Members (MemberID, MemberFirstName, MemberLastName) VALUES (1, 'Mia', 'Moe')")
         db.Execute("UPDATE OrderTransaction a, OrderDetail b SET MemberDiscountID=1, StaffID=3, ProductSetType=3 WHERE OrderDetailID=4")
         Assert.Equal({"Burger:INV:Mia Moe", "Burger:INV:Mia Moe", "Cola:INV:Mia Moe", "Pizza:INV:Mia Moe"},
                      Sorted(promo.ServiceReports("Mi", "Mo", True, False, False, False, True, 3, 2024, "", "", 1, 1, c), "ProductName", "DocumentTypeHeader", "MemberFullName"))
         Assert.Equal({"Cy:50.0000:FAC"}, Col(promo.ServiceReports("", "", False, True, False, False, False, 0, 0, "'2024-03-01'", "'2024-03-31'", 0, 2, c), "StaffFirstName", "SalePrice", "DocumentTypeHeader"))
         ' Per-shop copy tables
-        db.Execute("UPDATE Property SET ImportDataToCopyTable=1")
+        db.Execute("UPDATE Property SET ImportDataToCopyTable=1 WHERE ID=1")
         For Each table As String In {"OrderTransaction", "OrderDetail", "OrderDiscountDetail"}
             db.Execute("CREATE TABLE " & table & "0001 SELECT * FROM " & table & " WHERE TransactionID=1" & If(table = "OrderTransaction", "", " AND OrderDetailID=2"))
         Next
