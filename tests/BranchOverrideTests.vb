@@ -10,10 +10,6 @@ Public Class BranchOverrideTests
         db.Execute("INSERT INTO ProductPrice (ProductPriceID, ProductID, ProductPrice, MainPrice, SaleMode, FromDate, ToDate) VALUES (1,100,50,1,1,'2020-01-01','9999-01-01'),(2,101,60,1,1,'2020-01-01','9999-01-01')")
     End Sub
 
-    Private Shared Function Col(table As DataTable, column As String) As String()
-        Return table.AsEnumerable().Select(Function(r) r(column).ToString()).ToArray()
-    End Function
-
     Private Shared Function Req(query As String(), ParamArray fields() As String) As FakeRequest
         Dim r As New FakeRequest(fields)
         For i As Integer = 0 To query.Length - 2 Step 2
@@ -30,7 +26,7 @@ Public Class BranchOverrideTests
             Assert.Equal("Success", c.PriceSetUp(shops, products, prices, shopList, pidList, "1", "", "", "", 1, db.Connection))
             Assert.Equal("0,1,2,3", shopList)
             Assert.Equal("0,100,101,102", pidList)
-            Assert.Equal({"100", "101"}, Col(prices, "ProductID"))
+            Assert.Equal({"100", "101"}, Column(prices, "ProductID"))
             ' An older open override of shop 2 is closed the day before the master price starts.
             db.Execute("INSERT INTO ProductPriceOverwrite (ProductLevelID, ProductPriceID, ProductID, ProductPrice, SaleMode, FromDate, ToDate) VALUES (2,9,100,40,1,'2019-01-01','9999-01-01')")
             Dim r = Req({}, "PIDList", "100,101", "Price:2:1:100", "55.5", "Price:3:2:101", "60", "Price:3:1:100", "abc", "Price:2:9:100", "70")
@@ -134,12 +130,12 @@ Public Class BranchOverrideTests
             Assert.Equal("Success", c.MultiProductData(products, depts, prices, pidList, "1", "-1", "-1", "", db.Connection))
             Assert.Equal("100,101,102", pidList)
             Assert.Equal({"20:2", "21:1"}, depts.AsEnumerable().Select(Function(x) x("ProductDeptID").ToString() & ":" & x(0).ToString()).ToArray())
-            Assert.Equal({"100", "101"}, Col(prices, "ProductID"))
+            Assert.Equal({"100", "101"}, Column(prices, "ProductID"))
             Dim r = Req({"ProductLevelID", "1"}, "PIDList", "100,101", "AV:1:100", "1", "VT:1:100", "7", "PT:1:100", "x", "EI:1:100", "1", "PP:1:100:1", "52.5", "RT:1:101", "P2")
             Assert.Equal("Success", c.MultiProductDataUpdate(r, db.Connection))
             Dim p = db.Query("SELECT ProductID, ProductActivate, VATType, PrintGroup, SaleMode1, SaleMode2, PrinterID FROM Products ORDER BY ProductID")
             Assert.Equal({"100:1:7:0:1:0:-1", "101:0:0:0:0:0:P2", "102:1:0:0:1:1:"}, p.AsEnumerable().Select(Function(x) String.Join(":", x.ItemArray)).ToArray())
-            Assert.Equal({"1", "0"}, Col(db.Query("SELECT Activate FROM MenuItem ORDER BY ProductID"), "Activate"))
+            Assert.Equal({"1", "0"}, Column(db.Query("SELECT Activate FROM MenuItem ORDER BY ProductID"), "Activate"))
             Assert.Equal(52.5D, CDec(db.Query("SELECT ProductPrice FROM ProductPrice WHERE ProductPriceID=1").Rows(0)(0)))
         End Using
     End Sub
@@ -201,7 +197,7 @@ Public Class BranchOverrideTests
             Dim list = c.ProductComponent(1, 0, 0, 12, 2024, db.Connection)
             Assert.Equal({"1:103:1:500:Sugar:g", "1:103:1:501:Milk:g", "2:104:1:100:Tea:-"}, list.AsEnumerable().Select(Function(x) x("PComponentID").ToString() & ":" & x("MaterialName").ToString() & ":" & x("UnitSmallName").ToString()).OrderBy(Function(t) t).ToArray())
             Assert.Equal(3, c.ProductComponent(0, 0, 103, 0, 0, db.Connection).Rows.Count)
-            Assert.Equal({"1:103:1:500", "1:103:1:501", "1:103:2:500"}, Col(c.ProductComponentForAutoMaterialInFlexibleProduct(0, 0, 0, 0, db.Connection), "PComponentID").OrderBy(Function(t) t).ToArray())
+            Assert.Equal({"1:103:1:500", "1:103:1:501", "1:103:2:500"}, Column(c.ProductComponentForAutoMaterialInFlexibleProduct(0, 0, 0, 0, db.Connection), "PComponentID").OrderBy(Function(t) t).ToArray())
             Assert.Equal(0, c.ProductComponentForAutoMaterialInFlexibleProduct(1, 0, 104, 0, db.Connection).Rows.Count)
         End Using
     End Sub
@@ -219,7 +215,7 @@ Public Class BranchOverrideTests
             Assert.Equal({"2:1:500:1250.5000", "3:2:500:7.0000"}, ow.AsEnumerable().Select(Function(x) String.Join(":", x("ProductLevelID"), x("SaleMode"), x("MaterialID"), x("FlexibleProductPrice"))).OrderBy(Function(t) t).ToArray())
             ' Sale mode 2 only: its overrides are rebuilt, sale mode 1's stay.
             Assert.Equal("Success", c.PriceComponentByBranchUpdate(Req({"ProductID", "103", "SubProductID", "500", "PGroupID", "1"}, "ShopIDList", "2,3"), 2, db.Connection))
-            Assert.Equal({"2"}, Col(db.Query("SELECT ProductLevelID FROM ProductComponentOverwrite"), "ProductLevelID"))
+            Assert.Equal({"2"}, Column(db.Query("SELECT ProductLevelID FROM ProductComponentOverwrite"), "ProductLevelID"))
             ' A master with no shops lists none.
             db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, MasterShop) VALUES (4,'HQ2',4)")
             Assert.Equal("Success", c.PriceComponentByBranch(shops, ow, shopList, 4, 0, 0, 0, db.Connection))
@@ -280,8 +276,8 @@ Public Class BranchOverrideTests
             Dim groups As DataTable = Nothing, dates As DataTable = Nothing, prices As DataTable = Nothing
             Dim result = c.PriceGroupProduct(groups, dates, prices, 100, db.Connection)
             Assert.Same(prices, result)
-            Assert.Equal({"1", "2"}, Col(groups, "PriceGroupID"))
-            Assert.Equal({"01/01/2024", "01/01/2025"}, Col(dates, "FromDateText"))
+            Assert.Equal({"1", "2"}, Column(groups, "PriceGroupID"))
+            Assert.Equal({"01/01/2024", "01/01/2025"}, Column(dates, "FromDateText"))
             Assert.Equal({"1:1:45.0000", "2:2:46.0000"}, prices.AsEnumerable().Select(Function(x) String.Join(":", x("ProductPriceID"), x("PriceGroupID"), x("ProductPrice"))).OrderBy(Function(t) t).ToArray())
             Assert.Equal("Success", c.PriceRegionUpdate(New FakeRequest("Price:1:1:1:100:1", "47.25"), 1, db.Connection))
             c.PriceGroupProduct(groups, dates, prices, 100, db.Connection)
@@ -302,11 +298,11 @@ Public Class BranchOverrideTests
             Dim open = c.GetProductPriceInfo(0, 0, 0, 1, db.Connection)
             Assert.Equal({"1:100:1:56.0000:5.0000:2020-01-01", "2:101:1:60.0000:0.0000:2020-01-01", "3:100:2:30.0000:5.0000:2020-01-01", "4:102:2:20.0000:0.0000:2000-01-01"},
                          open.AsEnumerable().Select(Function(x) String.Join(":", x("ProductPriceID"), x("ProductID"), x("SaleMode"), x("ProductPrice"), x("PrepaidPrice"), CDate(x("FromDate")).ToString("yyyy-MM-dd"))).OrderBy(Function(t) t).ToArray())
-            Assert.Equal({"3"}, Col(c.GetProductPriceInfo(100, 2, 0, 1, db.Connection), "ProductPriceID"))
-            Assert.Equal({"9999"}, Col(c.GetProductPriceInfo(100, 3, db.Connection), "YearToDate"))
-            Assert.Equal({"3", "1"}, Col(c.GetProductPriceInfo(100, 0, 1, db.Connection), "ProductPriceID"))
+            Assert.Equal({"3"}, Column(c.GetProductPriceInfo(100, 2, 0, 1, db.Connection), "ProductPriceID"))
+            Assert.Equal({"9999"}, Column(c.GetProductPriceInfo(100, 3, db.Connection), "YearToDate"))
+            Assert.Equal({"3", "1"}, Column(c.GetProductPriceInfo(100, 0, 1, db.Connection), "ProductPriceID"))
             Assert.Equal("Success", c.DelProductPrice(100, 2, 1, db.Connection))
-            Assert.Equal({"1"}, Col(c.GetProductPriceInfo(100, 0, 0, 0, db.Connection), "ProductPriceID"))
+            Assert.Equal({"1"}, Column(c.GetProductPriceInfo(100, 0, 0, 0, db.Connection), "ProductPriceID"))
             Assert.Equal("Success", c.UpdateProductPrice_Old(101, 1, 61.5D, "", db.Connection))
             Assert.Equal("Success", c.UpdateProductPrice_Old(101, 2, 40D, "1,000.5", db.Connection))
             Assert.Equal({"2:61.5000:0.0000", "5:40.0000:1000.5000"}, c.GetProductPriceInfo(101, 0, 0, 0, db.Connection).AsEnumerable().Select(Function(x) String.Join(":", x("ProductPriceID"), x("ProductPrice"), x("PrepaidPrice"))).OrderBy(Function(t) t).ToArray())
@@ -328,13 +324,13 @@ Public Class BranchOverrideTests
             db.Execute("ALTER TABLE ShopExtData DROP COLUMN DeviceCode, DROP COLUMN LicenseStatus")
             db.Execute("INSERT INTO ShopExtData (ShopID) VALUES (2)")
             Assert.True(c.CheckShopLicense(db.Connection))
-            Assert.Equal({"ShopID", "UUID", "DeviceCode", "LicenseCode", "RegisterCode", "LicenseExpireDate", "LicenseStatus"}, Col(db.Query("DESCRIBE ShopExtData"), "Field"))
+            Assert.Equal({"ShopID", "UUID", "DeviceCode", "LicenseCode", "RegisterCode", "LicenseExpireDate", "LicenseStatus"}, Column(db.Query("DESCRIBE ShopExtData"), "Field"))
             Dim codes = db.Query("SELECT ShopID, UUID, DeviceCode FROM ShopExtData ORDER BY ShopID")
-            Assert.Equal({"2", "3"}, Col(codes, "ShopID"))
+            Assert.Equal({"2", "3"}, Column(codes, "ShopID"))
             Assert.All(codes.AsEnumerable(), Sub(x) Assert.Matches("^[0-9a-f]{32}$", x("UUID").ToString()))
             Assert.All(codes.AsEnumerable(), Sub(x) Assert.NotEqual("", x("DeviceCode").ToString()))
             Assert.True(c.CheckShopLicense(db.Connection))
-            Assert.Equal(Col(codes, "UUID"), Col(db.Query("SELECT UUID FROM ShopExtData ORDER BY ShopID"), "UUID"))
+            Assert.Equal(Column(codes, "UUID"), Column(db.Query("SELECT UUID FROM ShopExtData ORDER BY ShopID"), "UUID"))
             ' Any posted code is refused: every shop ends at status 0 with its codes cleared.
             db.Execute("UPDATE ShopExtData SET LicenseCode='L', RegisterCode='R', LicenseStatus=1")
             db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, IsShop) VALUES (4,'S4',1)")
@@ -364,8 +360,8 @@ Public Class BranchOverrideTests
             Dim stock = c.GetMaterialMinimumStock(1, 1, 1, 0, "", "", db.Connection)
             Assert.Equal({"500:4.0000:Box", "501:3.0000:Box"}, stock.AsEnumerable().Select(Function(x) String.Join(":", x("MaterialID"), x("MinimumStockAmount"), x("UnitLargeName"))).ToArray())
             Assert.Equal({"3:12.0000"}, db.Query("SELECT DISTINCT UnitSmallID, UnitSmallRatio FROM MaterialMinimumStockTable").AsEnumerable().Select(Function(x) String.Join(":", x.ItemArray)).ToArray())
-            Assert.Equal({"501"}, Col(c.GetMaterialMinimumStock(1, 0, 0, 0, "Mil", "a.MaterialName", db.Connection), "MaterialID"))
-            Assert.Equal({"", ""}, Col(c.GetMaterialMinimumStock(2, 0, 0, 0, "", "", db.Connection), "MinimumStockAmount"))
+            Assert.Equal({"501"}, Column(c.GetMaterialMinimumStock(1, 0, 0, 0, "Mil", "a.MaterialName", db.Connection), "MaterialID"))
+            Assert.Equal({"", ""}, Column(c.GetMaterialMinimumStock(2, 0, 0, 0, "", "", db.Connection), "MinimumStockAmount"))
             Assert.Equal(6, CInt(db.Query("SELECT UpdateStaffID FROM MaterialMinimumStockGroup WHERE MinimumStockGroupID=1").Rows(0)(0)))
         End Using
     End Sub

@@ -20,10 +20,6 @@ Public Class MembersTests
         db.Execute("INSERT INTO UserDefineValue (MemberStaffID, UDDID, OptionID, MemberOrStaff) VALUES (10,1,1,1),(10,1,2,1),(10,2,3,1),(11,1,1,1),(11,1,2,1),(11,2,4,1)")
     End Sub
 
-    Private Shared Function Col(t As DataTable, name As String) As String()
-        Return t.AsEnumerable().Select(Function(r) r(name).ToString()).ToArray()
-    End Function
-
     Private Shared Function ListOf(ParamArray selected() As String) As System.Web.UI.WebControls.ListBox
         Dim list As New System.Web.UI.WebControls.ListBox
         For Each v As String In selected
@@ -39,12 +35,12 @@ Public Class MembersTests
             db.Execute("INSERT INTO MemberGroupProp (MemberGroupID, MemberShopID) VALUES (2,1),(3,2)")
             Dim m As New CMembers
             Dim t As DataTable = m.GetMemberInfo(1, -1, -1, -1, "CodeOrder", db.Connection)
-            Assert.Equal({"9", "10", "12"}, Col(t, "MemberCode"))
-            Assert.Equal({"Bob", "Cid"}, Col(m.GetMemberInfo(1, 3, -1, -1, "", db.Connection), "MemberFirstName"))
-            Assert.Equal({"Shop A", "Shop B", ""}, Col(m.GetMemberInfo(2, -1, -1, -1, "", db.Connection), "ProductLevelName"))
-            Assert.Equal({"Silver"}, Col(m.GetMemberInfo(3, -1, -1, 2, "", db.Connection), "MemberGroupName"))
-            Assert.Equal({"Gold", "Silver"}, Col(m.GetMemberInfo(4, -1, -1, -1, "", db.Connection), "MemberGroupName"))
-            Assert.Equal({"Ann"}, Col(m.GetMemberInfo(5, -1, 10, -1, "MemberID", db.Connection), "MemberFirstName"))
+            Assert.Equal({"9", "10", "12"}, Column(t, "MemberCode"))
+            Assert.Equal({"Bob", "Cid"}, Column(m.GetMemberInfo(1, 3, -1, -1, "", db.Connection), "MemberFirstName"))
+            Assert.Equal({"Shop A", "Shop B", ""}, Column(m.GetMemberInfo(2, -1, -1, -1, "", db.Connection), "ProductLevelName"))
+            Assert.Equal({"Silver"}, Column(m.GetMemberInfo(3, -1, -1, 2, "", db.Connection), "MemberGroupName"))
+            Assert.Equal({"Gold", "Silver"}, Column(m.GetMemberInfo(4, -1, -1, -1, "", db.Connection), "MemberGroupName"))
+            Assert.Equal({"Ann"}, Column(m.GetMemberInfo(5, -1, 10, -1, "MemberID", db.Connection), "MemberFirstName"))
             Assert.Equal(3, m.GetMemberInfo(0, -1, -1, -1, "", db.Connection).Rows.Count)
             Assert.Equal(3, CInt(m.GetMaxMemberGroup(db.Connection).Rows(0)("MaxID")))
         End Using
@@ -57,7 +53,7 @@ Public Class MembersTests
             Dim m As New CMembers
             Assert.Equal("Success", m.DeleteMemberData(11, db.Connection))
             Assert.Equal("Success", m.ChangeMemberPassword(12, "it's new", db.Connection))
-            Assert.Equal({"10", "12"}, Col(m.GetMemberInfo(1, -1, -1, -1, "MemberID", db.Connection), "MemberID"))
+            Assert.Equal({"10", "12"}, Column(m.GetMemberInfo(1, -1, -1, -1, "MemberID", db.Connection), "MemberID"))
             Dim t As DataTable = db.Query("SELECT MemberPassword, Deleted, UpdateDate FROM Members WHERE MemberID IN (11,12) ORDER BY MemberID")
             Assert.Equal(1, CInt(t.Rows(0)("Deleted")))
             Assert.Equal("it's new", t.Rows(1)("MemberPassword"))
@@ -73,13 +69,13 @@ Public Class MembersTests
             db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, ProductLevelOrder) VALUES (3,'Shop C',3)")
             db.Execute("INSERT INTO MemberGroupProp (MemberGroupID, MemberShopID) VALUES (2,1)")
             Dim m As New CMembers
-            Assert.Equal({"Shop B", "Shop C"}, Col(m.GetShopInfo(2, -1, "", db.Connection), "ProductLevelName"))
+            Assert.Equal({"Shop B", "Shop C"}, Column(m.GetShopInfo(2, -1, "", db.Connection), "ProductLevelName"))
             Assert.True(m.AddMemberAccess(2, 1, db.Connection))
             Assert.True(m.AddMemberAccess(2, 2, db.Connection))
             Assert.True(m.AddMemberAccess(3, 2, db.Connection))
             Assert.False(m.AddMemberAccess(0, 2, db.Connection))
-            Assert.Equal({"Shop A", "Shop B"}, Col(m.MemberAccessInfo(2, 0, db.Connection), "ProductLevelName"))
-            Assert.Equal({"Gold", "Silver"}, Col(m.MemberAccessInfo(0, 2, db.Connection), "MemberGroupName"))
+            Assert.Equal({"Shop A", "Shop B"}, Column(m.MemberAccessInfo(2, 0, db.Connection), "ProductLevelName"))
+            Assert.Equal({"Gold", "Silver"}, Column(m.MemberAccessInfo(0, 2, db.Connection), "MemberGroupName"))
             Assert.True(m.DelMemberAccess(2, 2, db.Connection))
             Assert.False(m.DelMemberAccess(2, -1, db.Connection))
             Assert.Equal(2, m.MemberAccessInfo(0, 0, db.Connection).Rows.Count)
@@ -92,21 +88,21 @@ Public Class MembersTests
             Seed(db)
             db.Execute("INSERT INTO HistoryOfChangeMemberCode (MemberID, ChangeFromMemberCode) VALUES (12,'OLD7')")
             Dim m As New CMembers
-            Assert.Equal({"Ann", "Bob"}, Col(m.SearchMember("", "", "", "Lee", "", "", "MemberID", db.Connection), "MemberFirstName"))
-            Assert.Equal({"Bob", "Cid"}, Col(m.SearchMember("3", "", "", "", "", "", "MemberID", db.Connection), "MemberFirstName"))
+            Assert.Equal({"Ann", "Bob"}, Column(m.SearchMember("", "", "", "Lee", "", "", "MemberID", db.Connection), "MemberFirstName"))
+            Assert.Equal({"Bob", "Cid"}, Column(m.SearchMember("3", "", "", "", "", "", "MemberID", db.Connection), "MemberFirstName"))
             Assert.Equal(3, m.SearchMember("-1", "", "", "", "", "", "", db.Connection).Rows.Count)
             Assert.Empty(m.SearchMember("0", "", "", "", "", "", "", db.Connection).Rows)
             ' 12-arg: old member codes, province names, and the input-date range with its end day included
-            Assert.Equal({"Cid"}, Col(m.SearchMember("", "OLD7", "", "", "", "", True, "", 1, db.Connection), "MemberFirstName"))
-            Assert.Equal({"North", "South"}, Col(m.SearchMember("", "", "", "Lee", "", "", "MemberID", 1, db.Connection), "ProvinceName"))
+            Assert.Equal({"Cid"}, Column(m.SearchMember("", "OLD7", "", "", "", "", True, "", 1, db.Connection), "MemberFirstName"))
+            Assert.Equal({"North", "South"}, Column(m.SearchMember("", "", "", "Lee", "", "", "MemberID", 1, db.Connection), "ProvinceName"))
             Dim t As DataTable = m.SearchMember("-1", "", "", "", "", "", New DateTime(2024, 2, 1), New DateTime(2024, 3, 10), False, "MemberID", 1, db.Connection)
-            Assert.Equal({"Bob", "Cid"}, Col(t, "MemberFirstName"))
+            Assert.Equal({"Bob", "Cid"}, Column(t, "MemberFirstName"))
             ' No criteria and no group: no rows, as the 8-arg overload gives
             Assert.Empty(m.SearchMember("", "", "", "", "", "", "", 1, db.Connection).Rows)
             ' Head office hides members never updated
             db.Execute("UPDATE Property SET HeadOrBranch=1")
-            Assert.Equal({"Ann"}, Col(m.SearchMember("", "", "", "Lee", "", "", "", db.Connection), "MemberFirstName"))
-            Assert.Equal({"Ann"}, Col(m.SearchMember("", "", "", "Lee", "", "", "", 1, db.Connection), "MemberFirstName"))
+            Assert.Equal({"Ann"}, Column(m.SearchMember("", "", "", "Lee", "", "", "", db.Connection), "MemberFirstName"))
+            Assert.Equal({"Ann"}, Column(m.SearchMember("", "", "", "Lee", "", "", "", 1, db.Connection), "MemberFirstName"))
         End Using
     End Sub
 
@@ -119,21 +115,21 @@ Public Class MembersTests
             Dim ids As String = ""
             Dim none() As String = {"", ""}
             Dim t As DataTable = m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", none, 7, ListOf(), "", 0, False, 1, db.Connection)
-            Assert.Equal({"Ann", "Bob", "Cid"}, Col(t, "MemberFirstName"))
+            Assert.Equal({"Ann", "Bob", "Cid"}, Column(t, "MemberFirstName"))
             Assert.Equal("-1,10,11,12", ids)
             t = m.SearchMember(ids, ListOf("3"), "", "", "", "", "", 1, " ORDER BY MemberID", 0, "", "", "", "", "", "", "", "", none, 7, ListOf("5", "6"), "", 0, False, 1, db.Connection)
-            Assert.Equal({"Cid"}, Col(t, "MemberFirstName"))
+            Assert.Equal({"Cid"}, Column(t, "MemberFirstName"))
             Assert.Equal("North", t.Rows(0)("ProvinceName"))
             Assert.Empty(m.SearchMember(ids, ListOf(), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", none, 7, ListOf(), "", 0, False, 0, db.Connection).Rows)
             Dim age As String = (Now.Year - 1990).ToString
-            Dim byAge = Function(sel As Integer, a() As String) Col(m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, " ORDER BY MemberID", sel, a(0), a(1), a(2), a(3), a(4), a(5), a(6), a(7), none, 7, ListOf(), "", 0, False, 0, db.Connection), "MemberID")
+            Dim byAge = Function(sel As Integer, a() As String) Column(m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, " ORDER BY MemberID", sel, a(0), a(1), a(2), a(3), a(4), a(5), a(6), a(7), none, 7, ListOf(), "", 0, False, 0, db.Connection), "MemberID")
             Assert.Equal({"10", "12"}, byAge(1, {age, age, "", "", "", "", "", ""}))
             Assert.Equal({"12"}, byAge(2, {"", "", "11", "1990", "", "", "", ""}))
             Assert.Equal({"10", "11"}, byAge(3, {"", "", "", "", "3", "1985", "3", "1990"}))
             Assert.Equal({"11", "12"}, byAge(3, {"", "", "", "", "7", "", "12", ""}))
             Assert.Equal({"11"}, byAge(3, {"", "", "", "", "", "1980", "", "1989"}))
             ' Still valid or no expiry; expiring soon; city
-            Dim find = Function(city As String, expire As Integer, notExpired As Boolean, dyn() As String) Col(m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", dyn, 7, ListOf(), city, expire, notExpired, 0, db.Connection), "MemberFirstName")
+            Dim find = Function(city As String, expire As Integer, notExpired As Boolean, dyn() As String) Column(m.SearchMember(ids, ListOf("-1"), "", "", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", dyn, 7, ListOf(), city, expire, notExpired, 0, db.Connection), "MemberFirstName")
             Assert.Equal({"Ann", "Bob"}, find("", 0, True, none))
             Assert.Equal({"Cid"}, find("", 30, False, none))
             Assert.Equal({"Ann", "Bob"}, find("Hill", 0, False, none))
@@ -180,9 +176,9 @@ Public Class MembersTests
                        "(1,1,1,1,8,2,'2024-01-05',10,2,100),(2,1,1,2,8,2,'2024-01-06',10,1,50),(3,1,1,3,8,2,'2024-01-07',11,3,200)," &
                        "(4,1,1,0,8,2,'2024-01-07',11,1,999),(5,1,1,5,8,9,'2024-01-07',11,1,999),(6,1,1,6,8,2,'2024-02-01',11,1,999),(7,1,2,7,8,2,'2024-01-07',11,1,999)")
             Dim t As DataTable = New CMembers().MemberSaleReports(0, "'2024-01-01'", "'2024-02-01'", "1", "10,11,12", db.Connection)
-            Assert.Equal({"Bob Lee", "Ann Lee"}, Col(t, "MemberFullName"))
+            Assert.Equal({"Bob Lee", "Ann Lee"}, Column(t, "MemberFullName"))
             Assert.Equal({200D, 150D, 3D, 3D}, t.AsEnumerable().Select(Function(r) CDec(r("TotalSale"))).Concat(t.AsEnumerable().Select(Function(r) CDec(r("TotalQty")))).ToArray())
-            Assert.Equal({"1", "2"}, Col(t, "TotalBill"))
+            Assert.Equal({"1", "2"}, Column(t, "TotalBill"))
         End Using
     End Sub
 
@@ -201,11 +197,11 @@ Public Class MembersTests
             Assert.Equal({"1:1:10:3:40.0000", "2:2:11:3:80.0000"}, pays.AsEnumerable().Select(Function(r) String.Join(":", r.ItemArray)).ToArray())
             Dim none() As String = {"", "", ""}
             Dim t As DataTable = m.SearchCreditMoney("'2024-01-01'", "'2024-01-31'", none, 1, "", db.Connection)
-            Assert.Equal({"Ann", "Bob"}, Col(t, "PaidByName"))
+            Assert.Equal({"Ann", "Bob"}, Column(t, "PaidByName"))
             Assert.Equal({40D, 80D}, t.AsEnumerable().Select(Function(r) CDec(r("AmountPaid"))).ToArray())
-            Assert.Equal({"0", "1"}, Col(t, "Paid"))
-            Assert.Equal({"Ann"}, Col(m.SearchCreditMoney("", "", {"", "", "0"}, 1, "", db.Connection), "PaidByName"))
-            Assert.Equal({"Bob"}, Col(m.SearchCreditMoney("", "", {"o", "1,2", "x"}, 1, "", db.Connection), "PaidByName"))
+            Assert.Equal({"0", "1"}, Column(t, "Paid"))
+            Assert.Equal({"Ann"}, Column(m.SearchCreditMoney("", "", {"", "", "0"}, 1, "", db.Connection), "PaidByName"))
+            Assert.Equal({"Bob"}, Column(m.SearchCreditMoney("", "", {"o", "1,2", "x"}, 1, "", db.Connection), "PaidByName"))
             ' Wrong amounts: nothing is written
             Assert.Equal("Error1", m.UpdateCreditMoney(New FakeRequest("ID:1:1:100:10:1", "ten"), 3, db.Connection))
             Assert.Equal("Error2", m.UpdateCreditMoney(New FakeRequest("ID:1:1:60:10:1", "20", "ID:1:2:0:11:2", "5"), 3, db.Connection))
@@ -214,11 +210,11 @@ Public Class MembersTests
             Assert.Equal(3, CInt(db.Query("SELECT MAX(PayID) FROM PayByCreditMoney").Rows(0)(0)))
             ' Status by PayDetailID list
             Assert.True(m.ChangeCreditMoneyStatus(2, "1,2", db.Connection))
-            Assert.Equal({"0", "0"}, Col(m.SearchCreditMoney("", "", none, 1, "", db.Connection), "Paid"))
+            Assert.Equal({"0", "0"}, Column(m.SearchCreditMoney("", "", none, 1, "", db.Connection), "Paid"))
             Assert.True(m.ChangeCreditMoneyStatus(1, "2", db.Connection))
             Assert.False(m.ChangeCreditMoneyStatus(3, "2", db.Connection))
             Assert.False(m.ChangeCreditMoneyStatus(1, "", db.Connection))
-            Assert.Equal({"0", "1"}, Col(m.SearchCreditMoney("", "", none, 1, "", db.Connection), "Paid"))
+            Assert.Equal({"0", "1"}, Column(m.SearchCreditMoney("", "", none, 1, "", db.Connection), "Paid"))
         End Using
     End Sub
 
@@ -230,10 +226,10 @@ Public Class MembersTests
             db.Execute("INSERT INTO SmartcardHistory (SmartcardID, UserType, MoneyValue) VALUES (1,1,100),(1,1,-30),(3,2,20),(4,1,50),(1,2,7)")
             Dim m As New CMembers
             Dim t As DataTable = m.GetSmartCardInfo({-1}, {}, db.Connection)
-            Assert.Equal({"1", "2", "3"}, Col(t, "SmartcardID"))
-            Assert.Equal({"70.0000", "", "20.0000"}, Col(t, "TotalValue"))
-            Assert.Equal({"Member", "Member", "Staff"}, Col(t, "Description"))
-            Assert.Equal({"3"}, Col(m.GetSmartCardInfo({2}, Nothing, db.Connection), "SmartcardID"))
+            Assert.Equal({"1", "2", "3"}, Column(t, "SmartcardID"))
+            Assert.Equal({"70.0000", "", "20.0000"}, Column(t, "TotalValue"))
+            Assert.Equal({"Member", "Member", "Staff"}, Column(t, "Description"))
+            Assert.Equal({"3"}, Column(m.GetSmartCardInfo({2}, Nothing, db.Connection), "SmartcardID"))
         End Using
     End Sub
 
@@ -258,7 +254,7 @@ Public Class MembersTests
                          t.AsEnumerable().Select(Function(r) String.Join(":", r.ItemArray.Take(4)) & ":" & If(IsDBNull(r(4)), "", CDate(r(4)).ToString("yyyy-MM-dd")) & "|" & r(5).ToString & ":" & r(6).ToString).ToArray())
             Assert.False(IsDBNull(db.Query("SELECT UpdateDate FROM Members WHERE MemberID=12").Rows(0)(0)))
 
-            Assert.Equal({"5", "6", "7"}, Col(m.UserDefineDataHistory(0, 0, 1, 12, db.Connection), "UDDID"))
+            Assert.Equal({"5", "6", "7"}, Column(m.UserDefineDataHistory(0, 0, 1, 12, db.Connection), "UDDID"))
             t = m.UserDefineDataHistory1(1, 1, 1, 12, db.Connection)
             Assert.Equal({"Golf:1:Dee", "Chess:1:Dee", "Chess:2:Dee"}, t.AsEnumerable().Select(Function(r) r("OptionName").ToString & ":" & r("HistoryGroupID").ToString & ":" & r("StaffFirstName").ToString).ToArray())
             Assert.Equal(2, CInt(m.GetMaxHistory(0, 1, 1, 12, db.Connection).Rows(0)("MaxHistoryGroupID")))
@@ -277,22 +273,22 @@ Public Class MembersTests
             SeedDynamic(db)
             db.Execute("INSERT INTO UserDefineData (UDDID, UDDTypeID, UDDPropID, UDDName, Deleted) VALUES (8,3,1,'Area',0),(9,1,1,'Code',0),(10,4,2,'Inner',0),(11,3,1,'Gone',1)")
             Dim m As New CMembers
-            Assert.Equal({"Area"}, Col(m.UDDForDynamic(7, db.Connection), "UDDName"))
-            Assert.Equal({"Area", "Hobby", "Size"}, Col(m.UDDForDynamic(8, db.Connection), "UDDName"))
-            Assert.Equal({"Area", "Hobby", "Size"}, Col(m.UDDSelection(8, db.Connection), "UDDName"))
-            Assert.Equal({"Chess", "Golf"}, Col(m.UDDOption(1, db.Connection), "OptionName"))
+            Assert.Equal({"Area"}, Column(m.UDDForDynamic(7, db.Connection), "UDDName"))
+            Assert.Equal({"Area", "Hobby", "Size"}, Column(m.UDDForDynamic(8, db.Connection), "UDDName"))
+            Assert.Equal({"Area", "Hobby", "Size"}, Column(m.UDDSelection(8, db.Connection), "UDDName"))
+            Assert.Equal({"Chess", "Golf"}, Column(m.UDDOption(1, db.Connection), "OptionName"))
             Assert.True(m.AddUDDForDynamic(8, 8, db.Connection))
             Assert.True(m.AddUDDForDynamic(8, 2, db.Connection))
             Assert.True(m.AddUDDForDynamic(8, 8, db.Connection))
-            Assert.Equal({"Area", "Size"}, Col(m.SelUDDForDynamic(8, db.Connection), "UDDName"))
+            Assert.Equal({"Area", "Size"}, Column(m.SelUDDForDynamic(8, db.Connection), "UDDName"))
             Assert.True(m.DelUDDForDynamic(8, 8, db.Connection))
             Assert.Equal({"2:1"}, db.Query("SELECT UDDID, Ordering FROM MemberSearchColumn WHERE StaffID=8").AsEnumerable().Select(Function(r) r(0).ToString & ":" & r(1).ToString).ToArray())
 
             Assert.True(m.AddUDDForFront(9, 1, db.Connection))
             Assert.True(m.AddUDDForFront(2, 0, db.Connection))
             Assert.True(m.AddUDDForFront(9, 0, db.Connection))
-            Assert.Equal({"Code*", "Size"}, Col(m.SelUDDForFront(db.Connection), "UDDName"))
-            Assert.Equal({"Area", "Hobby"}, Col(m.UDDForFront(db.Connection), "UDDName"))
+            Assert.Equal({"Code*", "Size"}, Column(m.SelUDDForFront(db.Connection), "UDDName"))
+            Assert.Equal({"Area", "Hobby"}, Column(m.UDDForFront(db.Connection), "UDDName"))
             Assert.True(m.DelUDDForFront(9, db.Connection))
             Assert.Equal({"2:1"}, db.Query("SELECT UDDID, Ordering FROM MemberFrontUDD").AsEnumerable().Select(Function(r) r(0).ToString & ":" & r(1).ToString).ToArray())
         End Using
@@ -348,14 +344,14 @@ Public Class MembersTests
                        "(1,1,1,'S1',1,60,4.2,1,1,2),(1,1,2,'S1',0,60,4.2,0,0,0),(1,1,3,'S2',0,30,0,0,0,0),(2,1,4,'S1',1,0,0,0,0,0)")
             Dim m As New CMembers
             Dim t As DataTable = m.GetPackageData(1, 1, 10, db.Connection)
-            Assert.Equal({"1:2:1:1", "2:0:0:0", "3:0:0:0"}, Col(t, "PrimaryKey"))
+            Assert.Equal({"1:2:1:1", "2:0:0:0", "3:0:0:0"}, Column(t, "PrimaryKey"))
             Assert.Equal({64.2D, 64.2D, 30D}, t.AsEnumerable().Select(Function(r) CDec(r("EachPackagePrice"))).ToArray())
-            Assert.Equal({"Dee", "", ""}, Col(t, "StaffFirstName"))
-            Assert.Equal({"RC", "", ""}, Col(t, "DocumentTypeHeader"))
+            Assert.Equal({"Dee", "", ""}, Column(t, "StaffFirstName"))
+            Assert.Equal({"RC", "", ""}, Column(t, "DocumentTypeHeader"))
             Assert.Empty(m.GetPackageData(0, 0, 11, db.Connection).Rows)
             t = m.GetMemberPackage(10, db.Connection)
             Assert.Equal({"P1:1:3:150.0000"}, t.AsEnumerable().Select(Function(r) r("ProductCode").ToString & ":" & r("totalUsed").ToString & ":" & r("totalNum").ToString & ":" & r("SalePrice").ToString).ToArray())
-            Assert.Equal({"Facial", "Massage"}, Col(m.ServiceData(1, db.Connection), "ProductName"))
+            Assert.Equal({"Facial", "Massage"}, Column(m.ServiceData(1, db.Connection), "ProductName"))
             Assert.Equal({"Dee:60"}, m.GetServiceStaff(1, 1, 2, db.Connection).AsEnumerable().Select(Function(r) r("StaffFirstName").ToString & ":" & r("DurationTime").ToString).ToArray())
 
             ' Two more Facials: the unused total 90 is shared by main price before VAT (100, 50, 50, 50)

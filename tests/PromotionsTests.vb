@@ -8,11 +8,6 @@ Public Class PromotionsTests
         db.Dispose()
     End Sub
 
-    ' Each row's values of the columns, joined with ":"
-    Private Shared Function Col(table As DataTable, ParamArray columns() As String) As String()
-        Return table.AsEnumerable().Select(Function(r) String.Join(":", columns.Select(Function(k) r(k).ToString()))).ToArray()
-    End Function
-
     Private Function Q(sql As String) As String()
         Return db.Query(sql).AsEnumerable().Select(Function(r) r(0).ToString()).ToArray()
     End Function
@@ -29,15 +24,15 @@ Public Class PromotionsTests
     Public Sub PriceGroupPromotions_AddUpdateActivateDelete()
         Ok(AddPromo(0, "Happy hour", "'2024-01-01'"))
         Ok(promo.AddUpdatePromo(1, 0, "Lunch", "NULL", "NULL", "NULL", "NULL", "0", "20", "", "", 0, 0, 1, 1, "NOW()", "NOW()", 0, 0, "", 0, 0, 1, c))
-        Assert.Equal({"Happy hour", "Lunch"}, Col(promo.GetPromotionInfo(-1, -1, "", c), "PromotionPriceName"))
+        Assert.Equal({"Happy hour", "Lunch"}, Column(promo.GetPromotionInfo(-1, -1, "", c), "PromotionPriceName"))
         Ok(AddPromo(1, "O'Brien hour", "'2024-02-01'"))
         Ok(promo.ActivatePromo(2, 1, c))
-        Assert.Equal({"O'Brien hour", "Lunch"}, Col(promo.GetPromotionInfo(-1, 1, "", c), "PromotionPriceName"))
-        Assert.Equal({"1,7::0"}, Col(promo.PromotionData(1, c), "WeeklyString", "MonthlyString", "CalculateVATWhenFreeBill"))
-        Assert.Equal({"1"}, Col(promo.PromotionData(2, c), "CalculateVATWhenFreeBill"))
+        Assert.Equal({"O'Brien hour", "Lunch"}, Column(promo.GetPromotionInfo(-1, 1, "", c), "PromotionPriceName"))
+        Assert.Equal({"1,7::0"}, Column(promo.PromotionData(1, c), "WeeklyString", "MonthlyString", "CalculateVATWhenFreeBill"))
+        Assert.Equal({"1"}, Column(promo.PromotionData(2, c), "CalculateVATWhenFreeBill"))
         db.Execute("INSERT INTO PromotionDiscount (PriceGroupID, ProductID) VALUES (1, 5)")
         Ok(promo.DelPromo(1, c))
-        Assert.Equal({"Lunch"}, Col(promo.GetPromotionInfo(-1, -1, "", c), "PromotionPriceName"))
+        Assert.Equal({"Lunch"}, Column(promo.GetPromotionInfo(-1, -1, "", c), "PromotionPriceName"))
         Assert.Empty(Q("SELECT * FROM PromotionDiscount"))
         ' A bad literal returns the SQL text
         Assert.StartsWith("INSERT INTO PromotionPriceGroup", AddPromo(0, "Bad", "NoSuchDate"))
@@ -66,33 +61,33 @@ Public Class PromotionsTests
         db.Execute("INSERT INTO PromotionProducts (PriceGroupID, ProductID) VALUES (1, 9)")
         ' Member groups, percent
         Assert.True(Rule(1, "P", "12.5", Checks("1*", "2", "3*")))
-        Assert.Equal({"1", "3"}, Col(promo.GetSelGroup(1, c), "LinkID"))
-        Assert.Equal({"12.5000:0.0000:12.5000"}, Col(promo.PromotionData(1, c), "PercentDiscount", "DiscountAmount", "OverPrice"))
+        Assert.Equal({"1", "3"}, Column(promo.GetSelGroup(1, c), "LinkID"))
+        Assert.Equal({"12.5000:0.0000:12.5000"}, Column(promo.PromotionData(1, c), "PercentDiscount", "DiscountAmount", "OverPrice"))
         Assert.Empty(Q("SELECT * FROM PromotionBonusProduct UNION ALL SELECT * FROM PromotionProducts"))
         ' Staff groups, redeem with a bonus product: the bonus products stay
         db.Execute("INSERT INTO PromotionBonusProduct (PriceGroupID, ProductID) VALUES (1, 9)")
         Dim unit As New Web.UI.WebControls.RadioButtonList
         unit.Items.Add(New Web.UI.WebControls.ListItem("%", "1") With {.Selected = True})
         Assert.True(Rule(3, "R", "3", Checks("4*", "5*"), unit))
-        Assert.Equal({"3:3.0000:1.0000:3.0000"}, Col(promo.PromotionData(1, c), "AmountType", "ProductAmount", "BonusProductAmount", "BonusProductDiscountPercent"))
-        Assert.Equal({"4", "5"}, Col(promo.GetSelGroup(1, c), "LinkID"))
+        Assert.Equal({"3:3.0000:1.0000:3.0000"}, Column(promo.PromotionData(1, c), "AmountType", "ProductAmount", "BonusProductAmount", "BonusProductDiscountPercent"))
+        Assert.Equal({"4", "5"}, Column(promo.GetSelGroup(1, c), "LinkID"))
         Assert.Single(Q("SELECT * FROM PromotionBonusProduct"))
         ' No links (type 2), each product: PromotionDiscount goes, links stay
         db.Execute("INSERT INTO PromotionDiscount (PriceGroupID, ProductID) VALUES (1, 9)")
         Assert.True(Rule(2, "E", "0"))
-        Assert.Equal({"100"}, Col(promo.PromotionData(1, c), "AmountType"))
+        Assert.Equal({"100"}, Column(promo.PromotionData(1, c), "AmountType"))
         Assert.Empty(Q("SELECT * FROM PromotionDiscount"))
         ' Voucher types
         db.Execute("INSERT INTO VoucherDetail (VoucherTypeID, VoucherTypeName, TypeID, Activated) VALUES (7, 'B', 5, 1), (8, 'A', 5, 1), (9, 'C', 4, 1), (10, 'D', 5, 0)")
-        Assert.Equal({"8", "7"}, Col(promo.CVDataPromo(5, c), "VoucherTypeID"))
+        Assert.Equal({"8", "7"}, Column(promo.CVDataPromo(5, c), "VoucherTypeID"))
         Assert.True(Rule(5, "", "30", Checks("7*", "8")))
-        Assert.Equal({"30.0000"}, Col(promo.PromotionData(1, c), "DiscountAmount"))
-        Assert.Equal({"7"}, Col(promo.GetSelGroup(1, c), "LinkID"))
+        Assert.Equal({"30.0000"}, Column(promo.PromotionData(1, c), "DiscountAmount"))
+        Assert.Equal({"7"}, Column(promo.GetSelGroup(1, c), "LinkID"))
         ' A bad number, no rule chosen or no promotion: False, nothing changed
         Assert.False(Rule(1, "P", "abc", Checks()))
         Assert.False(Rule(1, "", "1", Checks()))
         Assert.False(Rule(1, "P", "1", Checks(), id:=0))
-        Assert.Equal({"7"}, Col(promo.GetSelGroup(1, c), "LinkID"))
+        Assert.Equal({"7"}, Column(promo.GetSelGroup(1, c), "LinkID"))
         Assert.Equal(0, promo.GetSelGroup(0, c).Rows.Count)
     End Sub
 
@@ -109,15 +104,15 @@ Public Class PromotionsTests
         SeedProducts()
         ' Commission 1 by dept: dept 1 an amount of 10, dept 2 5 percent; bad keys are skipped
         Ok(promo.AddUpdateCommProduct(0, 0, 1, 2, New FakeRequest("ID_1", "10", "APID1", "1", "ID_2", "5", "APID2", "0", "ID_x", "3", "ID_3", "abc", "APID3", "1"), c))
-        Assert.Equal({"9:10.00:0.00", "10:10.00:0.00", "11:0.00:5.00"}, Col(promo.CommProduct(1, 0, 0, 0, 1, c), "ProductCode", "CommAmount", "CommPercent"))
+        Assert.Equal({"9:10.00:0.00", "10:10.00:0.00", "11:0.00:5.00"}, Column(promo.CommProduct(1, 0, 0, 0, 1, c), "ProductCode", "CommAmount", "CommPercent"))
         ' Saving again replaces; "0" only clears
         promo.AddUpdateCommProduct(0, 0, 1, 2, New FakeRequest("ID_1", "7", "APID1", "1", "ID_2", "0", "APID2", "0"), c)
         Assert.Equal({"1:7.00", "2:7.00"}, Q("SELECT CONCAT(ProductID, ':', CommAmount) FROM CommissionProducts ORDER BY ProductID"))
         ' Promotion products by product, bonus products by group (ProductSet 0/1/3), reward points for all products
         promo.AddUpdateCommProduct(0, 100, 4, 3, New FakeRequest("ID_1", "2.5", "APID1", "0", "ID_3", "1", "APID3", "1"), c)
-        Assert.Equal({":", "2.50:0.00", "0.00:1.00"}, Col(promo.PromoProduct(1, 0, 0, 0, 4, 0, c), "DiscountPercent", "DiscountAmount"))
+        Assert.Equal({":", "2.50:0.00", "0.00:1.00"}, Column(promo.PromoProduct(1, 0, 0, 0, 4, 0, c), "DiscountPercent", "DiscountAmount"))
         promo.AddUpdateCommProduct(0, 6, 4, 1, New FakeRequest("ID_1", "50", "APID1", "0"), c)
-        Assert.Equal({"9:50.00", "10:50.00"}, Col(promo.PromoProduct(1, 1, 0, 0, 4, 6, c), "ProductCode", "DiscountPercent"))
+        Assert.Equal({"9:50.00", "10:50.00"}, Column(promo.PromoProduct(1, 1, 0, 0, 4, 6, c), "ProductCode", "DiscountPercent"))
         promo.AddUpdateCommProduct(0, 10, 3, 9, New FakeRequest("ID_0", "4", "APID0", "1"), c)
         Assert.Equal({"1:4.0000", "2:4.0000", "3:4.0000"}, Q("SELECT CONCAT(ProductID, ':', ProductPoints) FROM RewardProducts WHERE RewardPointID=3 ORDER BY ProductID"))
     End Sub
@@ -135,9 +130,9 @@ Public Class PromotionsTests
         db.Execute("INSERT INTO PromotionDiscount (PriceGroupID, ProductID) VALUES (2, 1), (2, 3)")
         db.Execute("INSERT INTO PromotionProducts (PriceGroupID, ProductID, DiscountPercent) VALUES (1, 3, 5), (1, 1, 10)")
         Dim shops As DataTable = Nothing
-        Assert.Equal({"Burger:Food", "Cola:Drinks"}, Col(promo.PromotionDetails(shops, 1, 100, c), "ProductName", "ProductGroupName"))
-        Assert.Equal({"Burger:10", "Cola:11"}, Col(promo.PromotionDetails(shops, 2, 2, c), "ProductName", "ProductCode1"))
-        Assert.Equal({"1:Shop 1"}, Col(shops, "ShopID", "ProductLevelName"))
+        Assert.Equal({"Burger:Food", "Cola:Drinks"}, Column(promo.PromotionDetails(shops, 1, 100, c), "ProductName", "ProductGroupName"))
+        Assert.Equal({"Burger:10", "Cola:11"}, Column(promo.PromotionDetails(shops, 2, 2, c), "ProductName", "ProductCode1"))
+        Assert.Equal({"1:Shop 1"}, Column(shops, "ShopID", "ProductLevelName"))
         ' A promotion with no linked products lists none
         Assert.Equal(0, promo.PromotionDetails(shops, 3, 2, c).Rows.Count)
     End Sub
@@ -156,13 +151,13 @@ Public Class PromotionsTests
         Assert.Equal({"1", "3"}, Q("SELECT ProductID FROM PromotionDiscount WHERE PriceGroupID=2 ORDER BY ProductID"))
         Dim inv, products, promotions As DataTable
         Dim pivot As DataTable = promo.PromoByProduct(inv, products, promotions, "", "1", "", "", c)
-        Assert.Equal({"Bill", "Each"}, Col(promotions, "PromotionName"))
-        Assert.Equal({"Burger", "Pizza", "Set"}, Col(products, "ProductName"))
+        Assert.Equal({"Bill", "Each"}, Column(promotions, "PromotionName"))
+        Assert.Equal({"Burger", "Pizza", "Set"}, Column(products, "ProductName"))
         Assert.Equal({"Each:0.5000:1250.5000"}, pivot.AsEnumerable().Select(Function(r) $"{r("PromotionName")}:{r("DiscountPercent1"):0.0000}:{r("DiscountAmount2"):0.0000}"))
-        Assert.Equal({"Bill:1:"}, Col(inv, "PromotionName", "InvProductID1", "InvProductID2"))
+        Assert.Equal({"Bill:1:"}, Column(inv, "PromotionName", "InvProductID1", "InvProductID2"))
         ' Dept list, then product list; a bad list picks no products
         promo.PromoByProduct(inv, products, promotions, "", "0", "2", "1", c)
-        Assert.Equal({"Cola"}, Col(products, "ProductName"))
+        Assert.Equal({"Cola"}, Column(products, "ProductName"))
         promo.PromoByProduct(inv, products, promotions, "", "", "", "1,x", c)
         Assert.Equal(0, products.Rows.Count)
     End Sub
@@ -178,9 +173,9 @@ Public Class PromotionsTests
             AddPromo(0, name, "NULL")
         Next
         promo.DelPromo(3, c)
-        Assert.Equal({"--- Please Select Promotion Group ---:0", "Summer:2", "Winter's:0"}, Col(promo.PromotionGroup(0, c), "PromotionGroupName", "totalRecord"))
+        Assert.Equal({"--- Please Select Promotion Group ---:0", "Summer:2", "Winter's:0"}, Column(promo.PromotionGroup(0, c), "PromotionGroupName", "totalRecord"))
         Assert.True(promo.DelPromotionGroup(1, c))
-        Assert.Equal({"Winter's"}, Col(promo.PromotionGroup(2, c), "PromotionGroupName"))
+        Assert.Equal({"Winter's"}, Column(promo.PromotionGroup(2, c), "PromotionGroupName"))
         Assert.Equal(0, promo.PromotionGroup(1, c).Rows.Count)
     End Sub
 
@@ -196,19 +191,19 @@ Public Class PromotionsTests
         Ok(AddVouchers(1, 1, "", "NULL", 2, 0, 4))
         Ok(AddVouchers(0, 1, "Coupon 10%", "NULL", 0, 0, 4))
         Assert.Equal({"1", "2", "3", "4", "5"}, Q("SELECT VoucherID FROM Vouchers WHERE VoucherTypeID=1 ORDER BY VoucherID"))
-        Assert.Equal({"Coupon 10%:5"}, Col(promo.GetCVPromoInfo(4, -1, -1, c), "VoucherTypeName", "totalAmount"))
-        Assert.Equal({"2", "3"}, Col(promo.GetCVPromoInfo(5, -1, -1, c), "VoucherTypeID"))
+        Assert.Equal({"Coupon 10%:5"}, Column(promo.GetCVPromoInfo(4, -1, -1, c), "VoucherTypeName", "totalAmount"))
+        Assert.Equal({"2", "3"}, Column(promo.GetCVPromoInfo(5, -1, -1, c), "VoucherTypeID"))
         Assert.Equal(5, promo.GetCVPromoDetails(-1, 1, "", -1, 0, c).Rows.Count)
         ' A reusable voucher counts its uses
         db.Execute("INSERT INTO PayByVoucher (TransactionID, ComputerID, VoucherTypeID, VoucherID) VALUES (1, 1, 2, 1), (2, 1, 2, 1)")
-        Assert.Equal({"1:2"}, Col(promo.GetCVPromoDetails(-1, 2, "", -1, 0, c), "VoucherID", "NumUse"))
-        Assert.Equal({"2", "3"}, Col(promo.GetCVPromoInfo1(5, c), "VoucherTypeID"))
-        Assert.Equal({"2"}, Col(promo.GetCVPromoFront(5, c), "VoucherTypeID"))
+        Assert.Equal({"1:2"}, Column(promo.GetCVPromoDetails(-1, 2, "", -1, 0, c), "VoucherID", "NumUse"))
+        Assert.Equal({"2", "3"}, Column(promo.GetCVPromoInfo1(5, c), "VoucherTypeID"))
+        Assert.Equal({"2"}, Column(promo.GetCVPromoFront(5, c), "VoucherTypeID"))
         ' Delete vouchers; a list with no ID gives the error text
         Ok(promo.ModifyVouchers(1, "4,5", c))
         Assert.NotEqual("Success", promo.ModifyVouchers(1, "x", c))
         Ok(promo.ModifyCV(1, 1, 0, c))
-        Assert.Equal({"0"}, Col(promo.GetCVPromo(-1, 1, "", c), "Activated"))
+        Assert.Equal({"0"}, Column(promo.GetCVPromo(-1, 1, "", c), "Activated"))
         Ok(promo.ModifyCV(2, 1, 0, c))
         Assert.Equal(0, promo.GetCVPromoInfo(4, -1, -1, c).Rows.Count)
         Assert.Equal({"3"}, Q("SELECT SUM(Used) FROM Vouchers WHERE VoucherTypeID=1"))
@@ -229,15 +224,15 @@ Public Class PromotionsTests
         Ok(promo.AddUpdateCVPromo(0, 0, "Numbers", "NB", 1, "NULL", 1, 1, "NOW()", "NOW()", 1, 0, 5, 3, 0, 5, c))
         Ok(promo.AddUpdateCVPromo(1, 2, "", "", 1, "NULL", 1, 1, "NOW()", "NOW()", 1, 0, 6, 3, 0, 5, c))
         Assert.Equal({"5", "6", "7", "8"}, Q("SELECT VoucherID FROM Vouchers WHERE VoucherTypeID=2 ORDER BY VoucherID"))
-        Assert.Equal({"Range", "Numbers"}, Col(promo.GetCVPromoInfo_New(5, -1, -1, c), "VoucherTypeName"))
+        Assert.Equal({"Range", "Numbers"}, Column(promo.GetCVPromoInfo_New(5, -1, -1, c), "VoucherTypeName"))
         ' Uses come from paid bills
         db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ReceiptID, TransactionStatusID) VALUES (1, 1, 5, 2), (2, 1, 6, 2), (3, 1, 0, 2)")
         db.Execute("INSERT INTO PayByVoucher (TransactionID, ComputerID, VoucherTypeID, VoucherID) VALUES (1, 1, 1, 7), (2, 1, 1, 7), (3, 1, 1, 8), (2, 1, 1, 9)")
         Dim totals, ranges As DataTable
-        Assert.Equal({"1:3"}, Col(promo.ListCVTotalUseRecord(5, totals, c), "VoucherTypeID", "TotalNumberOfUse"))
-        Assert.Equal({"1:42"}, Col(totals, "VoucherTypeID", "TotalNumber"))
+        Assert.Equal({"1:3"}, Column(promo.ListCVTotalUseRecord(5, totals, c), "VoucherTypeID", "TotalNumberOfUse"))
+        Assert.Equal({"1:42"}, Column(totals, "VoucherTypeID", "TotalNumber"))
         Dim uses As Integer
-        Assert.Equal({"7:2", "9:1"}, Col(promo.GetCVPromoDetails_New(ranges, uses, -1, 1, "", -1, 0, c), "VoucherID", "NumUse"))
+        Assert.Equal({"7:2", "9:1"}, Column(promo.GetCVPromoDetails_New(ranges, uses, -1, 1, "", -1, 0, c), "VoucherID", "NumUse"))
         Assert.Equal({2, 3}, {ranges.Rows.Count, uses})
         Assert.Equal(0, promo.GetCVPromoDetails_New(ranges, uses, -1, 99, "", -1, 0, c).Rows.Count)
     End Sub
@@ -252,12 +247,12 @@ Public Class PromotionsTests
         Ok(AddCommission("Flat", 1, 5))
         Ok(promo.AddUpdateCommission(0, "Tiers", "'2024-01-01'", "'2024-12-31'", "'2000-01-01 14:00:00'", "NULL", "1,7", "", 0, 1, 1, "NOW()", "NOW()", 0, 3, 1, 0, 0, 0, c))
         Ok(promo.AddUpdateCommission(1, "Flat's", "NULL", "NULL", "NULL", "NULL", "", "15", 1, 1, 2, "NOW()", "NOW()", 0, 1, 0, 0, 7, 1, c))
-        Assert.Equal({"Flat's", "Tiers"}, Col(promo.GetCommissionInfo(-1, -1, 0, "", c), "CommissionName"))
-        Assert.Equal({"7.0000:15"}, Col(promo.GetCommissionInfo(1, 1, 0, "", c), "StaffPercent", "MonthlyString"))
+        Assert.Equal({"Flat's", "Tiers"}, Column(promo.GetCommissionInfo(-1, -1, 0, "", c), "CommissionName"))
+        Assert.Equal({"7.0000:15"}, Column(promo.GetCommissionInfo(1, 1, 0, "", c), "StaffPercent", "MonthlyString"))
         Ok(promo.ActivateCommission(2, 1, c))
         Ok(promo.DelCommission(1, c))
-        Assert.Equal({"Tiers"}, Col(promo.GetCommissionInfo(-1, -1, 0, "", c), "CommissionName"))
-        Assert.Equal({"Per product"}, Col(promo.GetCommType(2, c), "TypeName"))
+        Assert.Equal({"Tiers"}, Column(promo.GetCommissionInfo(-1, -1, 0, "", c), "CommissionName"))
+        Assert.Equal({"Per product"}, Column(promo.GetCommType(2, c), "TypeName"))
         Assert.StartsWith("UPDATE Commission", promo.AddUpdateCommission(2, "X", "NoSuchDate", "NULL", "NULL", "NULL", "", "", 1, 1, 1, "NOW()", "NOW()", 0, 1, 0, 0, 0, 1, c))
     End Sub
 
@@ -267,7 +262,7 @@ Public Class PromotionsTests
     End Sub
 
     Private Shared Function Sorted(table As DataTable, ParamArray columns() As String) As String()
-        Return Col(table, columns).OrderBy(Function(x) x).ToArray()
+        Return Column(table, columns).OrderBy(Function(x) x).ToArray()
     End Function
 
     <Fact>
@@ -280,14 +275,14 @@ Public Class PromotionsTests
         Assert.Equal({"3", "5"}, Sorted(promo.GetCommissionStaff(0, "0", 1, c), "StaffID"))
         ' Staff of one role: keep Bob only; an empty list removes the role's staff
         Ok(promo.AddUpdateStaffComm(1, 0, 2, 2, "2,x", c))
-        Assert.Equal({"2"}, Col(promo.GetCommissionStaff(1, "0", 2, c), "StaffID"))
+        Assert.Equal({"2"}, Column(promo.GetCommissionStaff(1, "0", 2, c), "StaffID"))
         Ok(promo.AddUpdateStaffComm(1, 0, 2, 2, "", c))
         Assert.Equal(0, promo.GetCommissionStaff(0, "0", 2, c).Rows.Count)
         ' Any other category: all active staff
         Ok(promo.AddUpdateStaffComm(0, 0, 3, 0, "", c))
         Assert.Equal({"1", "2", "3", "5"}, Sorted(promo.GetCommissionStaff(0, "0", 3, c), "StaffID"))
-        Assert.Equal({"Bob"}, Col(promo.GetCommissionStaff(1, "2", 3, c), "StaffFirstName"))
-        Assert.Equal({"3"}, Col(promo.GetStaffData(2, -1, c), "StaffID"))
+        Assert.Equal({"Bob"}, Column(promo.GetCommissionStaff(1, "2", 3, c), "StaffFirstName"))
+        Assert.Equal({"3"}, Column(promo.GetStaffData(2, -1, c), "StaffID"))
     End Sub
 
     Private Function Tier(action As String, id As Integer, start As String, finish As String) As String
@@ -301,12 +296,12 @@ Public Class PromotionsTests
         Ok(Tier("Add", 0, "1000", "5000"))
         Ok(Tier("Add", 0, "5000", "10000"))
         Ok(Tier("Update", 1, "0", "2000.5"))
-        Assert.Equal({"0.00:2000.50:15.00:0.00", "2000.50:5000.00:15.00:0.00", "5000.00:10000.00:15.00:0.00"}, Col(promo.CommLevel(0, 1, c), "CommLevelStart", "CommLevelEnd", "CommLevelOverPercent", "CommExtra"))
-        Assert.Equal({"5000.00:10000.00"}, Col(promo.MaxCommLevel(2, 1, c), "CommLevelStart", "CommLevelEnd"))
+        Assert.Equal({"0.00:2000.50:15.00:0.00", "2000.50:5000.00:15.00:0.00", "5000.00:10000.00:15.00:0.00"}, Column(promo.CommLevel(0, 1, c), "CommLevelStart", "CommLevelEnd", "CommLevelOverPercent", "CommExtra"))
+        Assert.Equal({"5000.00:10000.00"}, Column(promo.MaxCommLevel(2, 1, c), "CommLevelStart", "CommLevelEnd"))
         Ok(Tier("Delete", 2, "", ""))
-        Assert.Equal({"1:0.00", "3:2000.50"}, Col(promo.CommLevel(0, 1, c), "CommLevelID", "CommLevelStart"))
+        Assert.Equal({"1:0.00", "3:2000.50"}, Column(promo.CommLevel(0, 1, c), "CommLevelID", "CommLevelStart"))
         Ok(Tier("Delete", 1, "", ""))
-        Assert.Equal({"3:0.00"}, Col(promo.CommLevel(0, 1, c), "CommLevelID", "CommLevelStart"))
+        Assert.Equal({"3:0.00"}, Column(promo.CommLevel(0, 1, c), "CommLevelID", "CommLevelStart"))
         Assert.Equal("Invalid input", Tier("Add", 0, "", "100"))
     End Sub
 
@@ -370,14 +365,14 @@ Public Class PromotionsTests
     Public Sub CommissionReport_ReadAndRender()
         SeedSales("S1")
         Dim sums, commissions As DataTable
-        Assert.Equal({"1", "3", "5"}, Col(promo.FinalCommReports(sums, commissions, "S1", c), "StaffID"))
-        Assert.Equal({"0:15.0000", "1:28.0000", "2:15.0000", "3:24.5000", "4:20.0000"}, Col(sums, "CommissionID", "TotalCommValue"))
-        Assert.Equal({"Items", "Compensate Amount"}, Col(promo.CommStaffSummary("S1", 3, c), "CommissionName"))
+        Assert.Equal({"1", "3", "5"}, Column(promo.FinalCommReports(sums, commissions, "S1", c), "StaffID"))
+        Assert.Equal({"0:15.0000", "1:28.0000", "2:15.0000", "3:24.5000", "4:20.0000"}, Column(sums, "CommissionID", "TotalCommValue"))
+        Assert.Equal({"Items", "Compensate Amount"}, Column(promo.CommStaffSummary("S1", 3, c), "CommissionName"))
         Assert.Equal({"0", "1"}, Sorted(promo.CommStaffData("S1", 3, 0, c), "CommissionID"))
-        Assert.Equal({"15.0000"}, Col(promo.CommCompensate(3, "S1", c), "CompensateAmount"))
+        Assert.Equal({"15.0000"}, Column(promo.CommCompensate(3, "S1", c), "CompensateAmount"))
         Assert.Equal({"1:1", "1:3"}, Sorted(promo.ChkCommItem(0, c), "CommissionID", "StaffID"))
-        Assert.Equal({"Burger", "Cola"}, Col(promo.CommLevelDetails(1, "S1", 1, 1, c), "ProductName"))
-        Assert.Equal({"Burger:5.0000:2", "Cola:8.0000:1"}, Col(promo.CommItemDetails("S1", 1, 1, c), "ProductName", "CommValue", "TotalAmount"))
+        Assert.Equal({"Burger", "Cola"}, Column(promo.CommLevelDetails(1, "S1", 1, 1, c), "ProductName"))
+        Assert.Equal({"Burger:5.0000:2", "Cola:8.0000:1"}, Column(promo.CommItemDetails("S1", 1, 1, c), "ProductName", "CommValue", "TotalAmount"))
         Assert.Equal("300.00|5.00%|15.00|/", Cells(promo.CommDetailText("S1", 1, 2, "1", 300, 5, "THB", 0, 3, 2024, c)))
         Assert.Equal("Cola|50.00|1.00|8.00 THB|1|8.00|/Burger|100.00|2.00|10.00 THB|2|10.00|/Total|18.00|/", Cells(promo.CommDetailText("S1", 2, 1, "1", 0, 0, "THB", 0, 3, 2024, c)))
         Assert.Equal("350.00|5.00%|0.00%|2.00%|24.50|/(350.00x5.00/100)+(0.00*(0.00/100))+(350.00x2.00/100) = 24.50|/", Cells(promo.CommDetailText("S1", 3, 3, "1", 350, 0, "THB", 0, 3, 2024, c)))
@@ -405,14 +400,14 @@ Public Class PromotionsTests
         Assert.Equal("Percent discount value must be the number between 0 and 100", promo.AddDiscountButton(1, "150", "", c))
         Assert.Equal("Discount value must be numeric number", promo.AddDiscountButton(2, "abc", "", c))
         Assert.Equal("No Data", promo.AddDiscountButton(7, "1", "", c))
-        Assert.Equal({"2:Discount 10.00 %", "4:Discount Amunt 25.50 ", "6:Member: M01", "8:Coupon: Coupon A", "10:Voucher: Voucher B"}, Col(promo.DiscountButton(c), "DiscountName"))
+        Assert.Equal({"2:Discount 10.00 %", "4:Discount Amunt 25.50 ", "6:Member: M01", "8:Coupon: Coupon A", "10:Voucher: Voucher B"}, Column(promo.DiscountButton(c), "DiscountName"))
         Assert.True(promo.OrderingButton("DiscountButton", 5, "Up", c))
         Assert.True(promo.OrderingButton("DiscountButton", 1, "Down", c))
         Assert.True(promo.OrderingButton("DiscountButton", 3, "1", c))
-        Assert.Equal({"3", "2", "1", "5", "4"}, Col(promo.DiscountButton(c), "ID"))
+        Assert.Equal({"3", "2", "1", "5", "4"}, Column(promo.DiscountButton(c), "ID"))
         Assert.True(promo.DelDiscountButton(1, c))
         Assert.True(promo.ReOrderingButton("DiscountButton", c))
-        Assert.Equal({"2:Member: M01", "4:Discount Amunt 25.50 ", "6:Voucher: Voucher B", "8:Coupon: Coupon A"}, Col(promo.DiscountButton(c), "DiscountName"))
+        Assert.Equal({"2:Member: M01", "4:Discount Amunt 25.50 ", "6:Voucher: Voucher B", "8:Coupon: Coupon A"}, Column(promo.DiscountButton(c), "DiscountName"))
     End Sub
 
     <Fact>
@@ -423,12 +418,12 @@ Public Class PromotionsTests
         db.Execute("UPDATE OrderTransaction a, OrderDetail b SET MemberDiscountID=1, StaffID=3, ProductSetType=3 WHERE OrderDetailID=4")
         Assert.Equal({"Burger:INV:Mia Moe", "Burger:INV:Mia Moe", "Cola:INV:Mia Moe", "Pizza:INV:Mia Moe"},
                      Sorted(promo.ServiceReports("Mi", "Mo", True, False, False, False, True, 3, 2024, "", "", 1, 1, c), "ProductName", "DocumentTypeHeader", "MemberFullName"))
-        Assert.Equal({"Cy:50.0000:FAC"}, Col(promo.ServiceReports("", "", False, True, False, False, False, 0, 0, "'2024-03-01'", "'2024-03-31'", 0, 2, c), "StaffFirstName", "SalePrice", "DocumentTypeHeader"))
+        Assert.Equal({"Cy:50.0000:FAC"}, Column(promo.ServiceReports("", "", False, True, False, False, False, 0, 0, "'2024-03-01'", "'2024-03-31'", 0, 2, c), "StaffFirstName", "SalePrice", "DocumentTypeHeader"))
         ' Per-shop copy tables
         db.Execute("UPDATE Property SET ImportDataToCopyTable=1 WHERE ID=1")
         For Each table As String In {"OrderTransaction", "OrderDetail", "OrderDiscountDetail"}
             db.Execute("CREATE TABLE " & table & "0001 SELECT * FROM " & table & " WHERE TransactionID=1" & If(table = "OrderTransaction", "", " AND OrderDetailID=2"))
         Next
-        Assert.Equal({"Cola"}, Col(promo.ServiceReports("", "", False, False, False, False, True, 0, 0, "", "", 1, 1, c), "ProductName"))
+        Assert.Equal({"Cola"}, Column(promo.ServiceReports("", "", False, False, False, False, True, 0, 0, "", "", 1, 1, c), "ProductName"))
     End Sub
 End Class

@@ -1,10 +1,6 @@
 Public Class ShopCloneTests
     Private ReadOnly cat As New CCategory
 
-    Private Shared Function Column(table As DataTable, name As String) As String()
-        Return table.AsEnumerable().Select(Function(r) r(name).ToString()).ToArray()
-    End Function
-
     ' Each row's values (of the named columns, if any) joined with "|", in the invariant culture.
     Private Shared Function Rows(table As DataTable, ParamArray names() As String) As String()
         If names.Length > 0 Then table = table.DefaultView.ToTable(False, names)

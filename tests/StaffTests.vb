@@ -1,8 +1,4 @@
 Public Class StaffTests
-    Private Shared Function Column(ByVal table As DataTable, ByVal name As String) As String()
-        Return table.AsEnumerable().Select(Function(r) r(name).ToString()).ToArray()
-    End Function
-
     ' Roles 1 (admin), 2 Cashier, 3 Waiter; staff 1 admin, 2 Ann (Cashier), 3 Bob (Waiter, inactive) and 4 Cid (Waiter).
     Private Shared Sub SeedStaff(ByVal db As TestDatabase)
         db.Execute("INSERT INTO StaffRole (StaffRoleID, StaffRoleName) VALUES (1,'Admin'),(2,'Cashier'),(3,'Waiter')")

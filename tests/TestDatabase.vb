@@ -56,3 +56,10 @@ Public Class FakeRequest
         Next
     End Sub
 End Class
+
+Public Module TableText
+    ' Each row's named columns as text, joined with ":" (with one name, just that column's values).
+    Public Function Column(ByVal table As DataTable, ParamArray names() As String) As String()
+        Return table.AsEnumerable().Select(Function(r) String.Join(":", names.Select(Function(n) r(n).ToString()))).ToArray()
+    End Function
+End Module
