@@ -117,7 +117,7 @@ CREATE TABLE ErrorDetail (
   PRIMARY KEY (ErrorID)
 ) ENGINE=InnoDB;
 
--- Area E2: staff, roles, texts and printers
+-- Staff, roles, texts and printers
 
 CREATE TABLE Property (
   ID int NOT NULL,
@@ -287,7 +287,7 @@ CREATE TABLE PrinterByTableZone (
   PRIMARY KEY (ZoneID, PrinterID)
 ) ENGINE=InnoDB;
 
--- Area D: per-branch overrides, bulk edit, tablet menu, price groups, licences and minimum stock.
+-- Per-branch overrides, bulk edit, tablet menu, price groups, licences and minimum stock.
 -- Each *Overwrite table holds ProductLevelID plus every column of its source table (copied by name).
 
 CREATE TABLE Products (
@@ -743,7 +743,7 @@ CREATE TABLE ShopExtData (
   LicenseStatus tinyint NOT NULL DEFAULT 0,
   PRIMARY KEY (ShopID)
 ) ENGINE=InnoDB;
--- Area B: stock documents, costing, exports, product links and inventory access
+-- Stock documents, costing, exports, product links and inventory access
 INSERT INTO Property (ID) VALUES (1);
 
 CREATE TABLE Document (
@@ -1140,7 +1140,7 @@ CREATE TABLE InventoryViewForStaffRoleView (
   PRIMARY KEY (ViewType, ViewFromProductLevelID, InventoryID)
 ) ENGINE=InnoDB;
 
--- Area C
+-- Shop cloning, document types, prices, material units and shop lists
 CREATE TABLE CompanyProfile (
   CompanyID int NOT NULL,
   CompanyProvince varchar(100) NOT NULL DEFAULT '',
@@ -1360,7 +1360,7 @@ CREATE TABLE ProductFixCommentData (
   CommentCode varchar(50) NOT NULL,
   PRIMARY KEY (ProductCode, CommentCode)
 ) ENGINE=InnoDB;
--- Area F
+-- Preferences
 
 CREATE TABLE SystemType (
   SystemTypeID int NOT NULL,
@@ -1518,7 +1518,7 @@ CREATE TABLE ExpenseProduct (
   PMProductGroupCode varchar(50) NOT NULL,
   PRIMARY KEY (PMGroupID, PMProductGroupCode)
 ) ENGINE=InnoDB;
--- Area E1: members, member groups, dynamic member data, on-account payments, smart cards and service packages
+-- Members, member groups, dynamic member data, on-account payments, smart cards and service packages
 
 CREATE TABLE MemberGroup (
   MemberGroupID int NOT NULL,
@@ -1602,7 +1602,7 @@ CREATE TABLE PackageHistoryRecord (
   Comment varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (HistoryRecordID, PackageID, ProductLevelID)
 ) ENGINE=InnoDB;
--- Area A: catalogue, units, stock documents, components and prices (src/CCategory.vb, .2 .. .8).
+-- Catalogue, units, stock documents, components and prices (src/CCategory.vb, .2 .. .8).
 
 CREATE TABLE VendorGroup (
   VendorGroupID int NOT NULL,
@@ -1623,7 +1623,6 @@ CREATE TABLE DummyDate (
   DummyDate date NULL
 ) ENGINE=InnoDB;
 
--- Area G
 -- Promotions, vouchers and commissions (src/CPromotions*.vb). Columns named unqualified in joins stay unique
 -- across the joined tables; positional INSERTs rely on the column order of CommReports_Temp, CommSummary and
 -- CommCompensate_Temp.
@@ -1843,10 +1842,3 @@ CREATE TABLE BankName (
   BankName varchar(255) NOT NULL DEFAULT '',
   PRIMARY KEY (BankNameID)
 ) ENGINE=InnoDB;
--- Area E2: staff, roles, texts and printers
--- Area D: per-branch overrides, bulk edit, tablet menu, price groups, licences and minimum stock.
--- Area C
--- Area F
--- Area E1: members, member groups, dynamic member data, on-account payments, smart cards and service packages
--- Area A: catalogue, units, stock documents, components and prices (src/CCategory.vb, .2 .. .8).
--- Area G
