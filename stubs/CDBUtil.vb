@@ -28,7 +28,7 @@ Namespace POSMySQL.POSControl
         End Function
 
         Public Function sqlExecute(ByVal sql As String, ByVal cnn As MySqlConnection, ByVal trans As MySqlTransaction) As Integer
-            If String.IsNullOrEmpty(sql) OrElse sql.Trim() = "" Then Return 0
+            If String.IsNullOrWhiteSpace(sql) Then Return 0
             Using cmd As New MySqlCommand(sql, cnn, trans)
                 Return cmd.ExecuteNonQuery()
             End Using
