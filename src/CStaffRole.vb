@@ -335,6 +335,7 @@ Public Class CStaffRole
             ' The roles this role may manage come from StaffRoleAccessUser and are joined into the
             ' IN list below.
             strStaffRoleID = objDB.GetDBList("SELECT StaffRoleIDAccess FROM StaffRoleAccessUser WHERE StaffRoleID=" & StaffRoleID.ToString, "StaffRoleIDAccess", objCnn)
+            If strStaffRoleID = "" Then strStaffRoleID = "0"
             sSQL = "SELECT * FROM StaffRole WHERE Deleted=0 AND StaffRoleID IN (" & strStaffRoleID & ") ORDER BY StaffRoleName"
         End If
 

@@ -34,8 +34,10 @@ Public Class CStaffs
             If IsNumeric(RoleProp) Then
                 Dim SQL As String = ""
                 SQL = objDB.GetDBList("SELECT StaffRoleIDAccess FROM StaffRoleAccessUser WHERE StaffRoleID=" & RoleProp.ToString, "StaffRoleIDAccess", objCnn)
+                If SQL = "" Then SQL = "0"
                 Dim sID As String = ""
                 sID = objDB.GetDBList("SELECT StaffRoleID FROM StaffRole WHERE StaffRoleID IN (" & SQL & ")", "StaffRoleID", objCnn)
+                If sID = "" Then sID = "0"
                 tmpWhere = tmpWhere & " AND Staffs.StaffRoleID IN (" & sID & ")"
             End If
         End If
@@ -67,8 +69,10 @@ Public Class CStaffs
             If IsNumeric(RoleProp) Then
                 Dim SQL As String = ""
                 SQL = objDB.GetDBList("SELECT StaffRoleIDAccess FROM StaffRoleAccessUser WHERE StaffRoleID=" & RoleProp.ToString, "StaffRoleIDAccess", objCnn)
+                If SQL = "" Then SQL = "0"
                 Dim sID As String = ""
                 sID = objDB.GetDBList("SELECT StaffRoleID FROM StaffRole WHERE StaffRoleID IN (" & SQL & ")", "StaffRoleID", objCnn)
+                If sID = "" Then sID = "0"
                 TmpWhere = TmpWhere & " AND Staffs.StaffRoleID IN (" & sID & ")"
             End If
         End If

@@ -107,6 +107,19 @@ Public Class StaffTests
     End Sub
 
     <Fact>
+    Public Sub RoleWithNoManagedRoles_ListsNoRolesAndNoStaff()
+        Using db As New TestDatabase
+            SeedStaff(db)
+            Dim role As New CStaffRole
+            Assert.Equal("", role.Add("Manager", "", db.Connection))
+            Assert.Empty(role.GetAccessStaffRole(role.StaffRoleID, db.Connection).Rows)
+            Dim staffs As New CStaffs
+            Assert.Empty(staffs.GetStaffs(role.StaffRoleID, 0, db.Connection).Rows)
+            Assert.Empty(staffs.GetStaffs(role.StaffRoleID, 0, "", "", "", "", db.Connection).Rows)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Staff_ListsAndLogIn()
         Using db As New TestDatabase
             SeedStaff(db)
