@@ -133,6 +133,20 @@ Public Class SynDataTests
         End Using
     End Sub
     <Fact>
+    Public Sub J6_PushProductDetails_NoPrinterAndNoPrepaidPrice()
+        Using db As New TestDatabase
+            Seed(db)
+            Dim sync As New SynData
+            sync.SynCopyProduct(2, List({2}), List({3}), db.Connection) ' shop 3 gets 4=ABC1
+            db.Execute("UPDATE Products SET PrinterID='' WHERE ProductID=2")
+            db.Execute("UPDATE ProductPrice SET PrepaidPrice=NULL WHERE ProductID=2")
+            Assert.True(sync.SynProductInfo(2, List({2}), List({0, 1, 2, 3, 4}), List({3}), db.Connection))
+            Assert.Equal({"4|"}, Col(db, "select ProductID,PrinterID from Products where ProductID=4"))
+            Assert.Equal({"80.0000|1|"}, Col(db, "select ProductPrice,SaleMode,PrepaidPrice from ProductPrice where ProductID=4"))
+            Assert.Equal("Success", sync.SynProductAll(New ListBox, New ListBox, List({0, 1, 2, 3, 4}), 2, List({3, 4}), db.Connection))
+        End Using
+    End Sub
+    <Fact>
     Public Sub J7_RenameProductCodes_OnlyWhereNewCodeIsFree()
         Using db As New TestDatabase
             Seed(db)
