@@ -113,7 +113,7 @@ Partial Public Class CCategory
 
         If dt.Rows(0)("ProductSet") = 7 Then
             strSQL = "SELECT a.ProductCode,a.ProductName,a.MaterialAmount,a.FlexibleProductIncludePrice,a.FlexibleProductPrice,SUM(aa.MaterialAmount*b.TotalPrice/b.TotalAmount) As TotalCost" & _
-                " FROM DummyProducts a left outer join PComponentGroup pg ON a.MaterialID = pg.ProductID" & _
+                " FROM DummyProducts a left outer join PComponentGroup pg ON a.MaterialID = pg.ProductID AND pg.EndDate IS NULL" & _
                 " LEFT OUTER JOIN ProductComponent aa ON pg.ProductID = aa.ProductID AND pg.PGroupID = aa.PGroupID AND aa.SaleMode = a.SaleMode" & _
                 " LEFT OUTER JOIN DummyMaterialCost b ON aa.MaterialID=b.MaterialID" & _
                 " LEFT OUTER JOIN Materials c ON aa.MaterialID=c.MaterialID " & _

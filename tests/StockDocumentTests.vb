@@ -183,6 +183,16 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
+    Public Sub ProductUnitCost_SetLeavesOutMembersEndedRecipe()
+        SeedProducts()
+        ' Set 701 of one bun (100), whose recipe of March 2026 costs 0.2 x 8 + 0.05 x 5; its ended recipe is left out.
+        db.Execute("INSERT INTO Products (ProductID,ProductDeptID,ProductCode,ProductName,ProductSet) VALUES (701,2,'P701','Bun set',7);" &
+            "INSERT INTO PComponentGroup (PGroupID,ProductID,EndDate) VALUES (1,701,NULL),(3,100,'2025-01-01');" &
+            "INSERT INTO ProductComponent (PGroupID,ProductID,SaleMode,MaterialID,MaterialAmount,UnitSmallID,Ordering) VALUES (1,701,1,100,1,0,1),(3,100,1,12,7,1,1)")
+        Assert.Equal("P100:1.85", R(cat.ProductUnitCost(2, 701, 3, 2026, 1, cn), "ProductCode", "TotalCost"))
+    End Sub
+
+    <Fact>
     Public Sub J7_MaterialReportsForAMonth()
         SeedProducts()
         db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentDate,DocumentStatus,ProductLevelID,FromInvID) VALUES (8,2,25,'2026-03-09',2,2,3),(9,2,10,'2026-03-09',2,2,0);" &
