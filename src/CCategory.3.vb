@@ -193,13 +193,13 @@ Partial Public Class CCategory
             ' Type 1 reads the stock count rows written by AddUpdateStockCard. Other types read
             ' the lines of the given document.
             sql = "SELECT CAST(MaterialCode AS UNSIGNED INTEGER) AS CodeOrder,a.*,b.*,c.*,d.*,e.* FROM Materials a LEFT OUTER JOIN DocDetailTemp b ON a.MaterialID=b.ProductID AND b.DocumentTypeID=7 " & _
-              " LEFT OUTER JOIN UnitSmall c ON a.UnitLargeID=c.UnitSmallID " & _
+              " LEFT OUTER JOIN UnitSmall c ON (SELECT UnitSmallID FROM UnitRatio WHERE UnitLargeID=a.UnitLargeID)=c.UnitSmallID " & _
                " LEFT OUTER JOIN UnitLarge d ON a.UnitLargeID=d.UnitLargeID " & _
                " LEFT OUTER JOIN UnitRatio e ON a.UnitLargeID=e.UnitLargeID AND c.UnitSmallID=e.UnitSmallID " & _
                " WHERE a.Deleted=0 " & Value & " ORDER BY CodeOrder,MaterialCode"
         Else
             sql = "SELECT CAST(MaterialCode AS UNSIGNED INTEGER) AS CodeOrder,a.*,b.*,c.*,d.*,e.* FROM Materials a LEFT OUTER JOIN DocDetail b ON a.MaterialID=b.ProductID AND b.DocumentID=" & DocumentID.ToString & _
-             " LEFT OUTER JOIN UnitSmall c ON a.UnitLargeID=c.UnitSmallID " & _
+             " LEFT OUTER JOIN UnitSmall c ON (SELECT UnitSmallID FROM UnitRatio WHERE UnitLargeID=a.UnitLargeID)=c.UnitSmallID " & _
                " LEFT OUTER JOIN UnitLarge d ON a.UnitLargeID=d.UnitLargeID " & _
                " LEFT OUTER JOIN UnitRatio e ON a.UnitLargeID=e.UnitLargeID AND c.UnitSmallID=e.UnitSmallID " & _
                " WHERE a.Deleted=0 " & Value & " ORDER BY CodeOrder,MaterialCode"

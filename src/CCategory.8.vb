@@ -358,20 +358,20 @@ Partial Public Class CCategory
             strSQL = "SELECT *,d.UnitSmallName As UnitName " & _
                     "FROM DocumentType a, DocDetailTemp b, Materials c, UnitSmall d, UnitLarge e, UnitRatio f " & _
                     "WHERE a.DocumentTypeID=b.DocumentTypeID AND a.ShopID=b.ShopID " & _
-                        "AND b.ProductID=c.MaterialID AND c.UnitLargeID=d.UnitSmallID " & _
-                        "AND d.UnitSmallID=e.UnitLargeID AND e.UnitLargeID=f.UnitLargeID" & Condition & _
+                        "AND b.ProductID=c.MaterialID AND c.UnitLargeID=e.UnitLargeID " & _
+                        "AND e.UnitLargeID=f.UnitLargeID AND f.UnitSmallID=d.UnitSmallID" & Condition & _
                     " ORDER BY DocumentTypeName,DocDetailID" & Order
         ElseIf Type = 5 Then
             strSQL = "SELECT *,e.UnitSmallName As UnitName " & _
                     "FROM DocumentType a, Document b, DocDetail c, Materials d, UnitSmall e, UnitLarge f, UnitRatio g " & _
-                    "WHERE a.DocumentTypeID=b.DocumentTypeID AND b.DocumentID=c.DocumentID " & _
-                        "AND c.ProductID=d.MaterialID AND d.UnitLargeID=e.UnitSmallID " & _
-                        "AND e.UnitSmallID=f.UnitLargeID AND f.UnitLargeID=g.UnitLargeID" & Condition & _
+                    "WHERE a.DocumentTypeID=b.DocumentTypeID AND a.ShopID=b.ShopID AND b.DocumentID=c.DocumentID " & _
+                        "AND c.ProductID=d.MaterialID AND d.UnitLargeID=f.UnitLargeID " & _
+                        "AND f.UnitLargeID=g.UnitLargeID AND g.UnitSmallID=e.UnitSmallID" & Condition & _
                     " ORDER BY DocumentTypeName,b.DocumentID,DocDetailID" & Order
         ElseIf Type = 6 Then
             strSQL = "SELECT *,e.UnitLargeName As UnitName " & _
                     "FROM DocumentType a, Document b, DocDetail c, Materials d, UnitLarge e, UnitSmall f, UnitRatio g " & _
-                    "WHERE a.DocumentTypeID=b.DocumentTypeID AND b.DocumentID=c.DocumentID " & _
+                    "WHERE a.DocumentTypeID=b.DocumentTypeID AND a.ShopID=b.ShopID AND b.DocumentID=c.DocumentID " & _
                         "AND c.ProductID=d.MaterialID AND d.UnitLargeID=e.UnitLargeID " & _
                         "AND e.UnitLargeID=g.UnitLargeID AND g.UnitSmallID=f.UnitSmallID" & Condition & _
                     " ORDER BY DocumentTypeName,b.DocumentID,DocDetailID" & Order
@@ -385,9 +385,9 @@ Partial Public Class CCategory
                 year = DocumentID
             End If
             strSQL = "SELECT * FROM DocumentType a, Document b " & _
-                    "WHERE a.DocumentTypeID=b.DocumentTypeID AND b.DocumentTypeID=7 " & _
+                    "WHERE a.DocumentTypeID=b.DocumentTypeID AND a.ShopID=b.ShopID AND b.DocumentTypeID=7 " & _
                     "AND MONTH(DocumentDate)=" & DocumentTypeID.ToString() & " AND YEAR(DocumentDate)=" & year.ToString() & _
-                    " AND ProductLevelID=" & DocDetailID.ToString()
+                    " AND ProductLevelID=" & DocDetailID.ToString() & IIf(LangID > 0, " AND a.LangID=" & LangID.ToString(), "")
         Else
             strSQL = ""
         End If

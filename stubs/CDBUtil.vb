@@ -1,5 +1,6 @@
 ' Stand-in for POSMySQL.POSControl.CDBUtil (an outside assembly the library names but the repository lacks):
-' runs the caller's SQL through MySql.Data on the caller's connection and lets every SQL error throw.
+' runs the caller's SQL through MySql.Data on the caller's connection and lets every SQL error throw;
+' a blank statement runs nothing (List gives an empty table).
 Namespace POSMySQL.POSControl
     Public Class CDBUtil
         ' The back-office database that EstablishConnection opens; the setting points at this machine by default.
@@ -17,6 +18,7 @@ Namespace POSMySQL.POSControl
 
         Public Function List(ByVal sql As String, ByVal cnn As MySqlConnection, ByVal trans As MySqlTransaction) As DataTable
             Dim table As New DataTable
+            If String.IsNullOrWhiteSpace(sql) Then Return table
             Using adapter As New MySqlDataAdapter(New MySqlCommand(sql, cnn, trans))
                 adapter.Fill(table)
             End Using

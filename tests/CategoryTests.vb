@@ -253,6 +253,51 @@ Public Class CategoryTests
         End Using
     End Sub
 
+    ' Units made as a user makes them: Box of 12 Piece (large 1, plus 1:1 large 2 'Piece', small 1), then Kg of 1000 g
+    ' (large 3, plus 1:1 large 4 'g', small 2). Materials 1 (Kg, small g) and 2 (Piece, small Piece): large ID <> small ID.
+    Private Shared Sub AddUnitsAndMaterials(ByVal c As CCategory, ByVal db As TestDatabase)
+        Ok(c.AUDUnit("Add", New FakeRequest("UnitLargeName", "Box", "UnitSmallName", "Piece", "UnitLargeRatio", "1", "UnitSmallRatio", "12"), 0, 0, 0, db.Connection))
+        Ok(c.AUDUnit("Add", New FakeRequest("UnitLargeName", "Kg", "UnitSmallName", "g", "UnitLargeRatio", "1", "UnitSmallRatio", "1000"), 0, 0, 0, db.Connection))
+        db.Execute("INSERT INTO Materials (MaterialID, MaterialCode, MaterialName, MaterialDeptID, UnitLargeID, UnitSmallID) VALUES (1,'M1','Flour',1,3,2),(2,'M2','Egg',1,2,1)")
+    End Sub
+
+    <Fact>
+    Public Sub BlankLookUps_GiveNoRows()
+        Using db As New TestDatabase
+            Dim c As New CCategory
+            Assert.Empty(c.GetMaterialSel(0, 0, 0, 1, 0, 2024, 5, 0, db.Connection).Rows)
+            Assert.Empty(c.GetDocumentInfo(8, 1, 2, 1, 0, 0, 1, 0, db.Connection).Rows)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MaterialDocInfo_ShowsEachMaterialsOwnSmallUnit()
+        Using db As New TestDatabase
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
+            AddUnitsAndMaterials(c, db)
+            db.Execute("INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductAmount) VALUES (1,1,1,1,5),(2,1,1,2,8)")
+            db.Execute("INSERT INTO DocDetailTemp (DocDetailID, DocumentTypeID, DocumentID, ShopID, ProductID, ProductAmount) VALUES (1,7,0,1,1,6),(2,7,0,1,2,9)")
+            Assert.Equal({"g:1000.0000", "Piece:1.0000"}, Column(c.GetMaterialDocInfo(1, 0, 0, 0, 0, cn), "UnitSmallName", "UnitSmallRatio"))
+            Assert.Equal({"g:1000.0000", "Piece:1.0000"}, Column(c.GetMaterialDocInfo(2, 0, 0, 1, 0, cn), "UnitSmallName", "UnitSmallRatio"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DocumentInfo_EachLineAndDocumentOnceWithItsOwnUnit()
+        Using db As New TestDatabase
+            Dim c As New CCategory, cn As MySqlConnection = db.Connection
+            AddUnitsAndMaterials(c, db)
+            db.Execute("INSERT INTO DocumentType (DocumentTypeID, LangID, ShopID, DocumentTypeName) VALUES (2,1,1,'Receive'),(2,2,1,'Receive 2'),(2,1,2,'Receive'),(2,2,2,'Receive 2'),(7,1,1,'Count'),(7,2,1,'Count 2'),(7,1,2,'Count'),(7,2,2,'Count 2')")
+            db.Execute("INSERT INTO Document (DocumentID, ShopID, DocumentTypeID, DocumentDate, ProductLevelID) VALUES (1,1,2,'2024-03-05',1),(2,1,7,'2024-03-31',1),(3,1,7,'2024-03-31',1)")
+            db.Execute("INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductAmount) VALUES (1,1,1,1,5),(2,1,1,2,8)")
+            db.Execute("INSERT INTO DocDetailTemp (DocDetailID, DocumentTypeID, DocumentID, ShopID, ProductID, ProductAmount) VALUES (1,2,1,1,1,6),(2,2,1,1,2,9)")
+            Assert.Equal({"2:Piece", "1:g"}, Column(c.GetDocumentInfo(4, 1, 2, 0, 0, 0, 1, 0, cn), "ProductID", "UnitSmallName"))
+            Assert.Equal({"1:g", "2:Piece"}, Column(c.GetDocumentInfo(5, 1, 2, 1, 0, 0, 1, 0, cn), "ProductID", "UnitSmallName"))
+            Assert.Equal({"1:Kg", "2:Piece"}, Column(c.GetDocumentInfo(6, 1, 2, 1, 0, 0, 1, 0, cn), "ProductID", "UnitLargeName"))
+            Assert.Equal({"2", "3"}, Column(c.GetDocumentInfo(7, 0, 3, 2024, 1, 0, 1, 0, cn), "DocumentID"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub J9_DocumentVendorAndReceiptLookups()
         Using db As New TestDatabase
