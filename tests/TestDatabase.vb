@@ -1,3 +1,6 @@
+' The tests run one at a time: run in parallel under Mono 6.8, MySqlConnectionStringBuilder's type initializer sometimes failed ("Method has zero rva"), and every test with it.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' A fresh database made from src/schema.sql on the server that the BACKOFFICE_DB setting names; dropped at the end.
 Public Class TestDatabase
     Implements IDisposable
