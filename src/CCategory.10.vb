@@ -158,11 +158,11 @@ Partial Public Class CCategory
         End If
 
         If DocumentTypeID = 3 Or DocumentTypeID = 5 Or DocumentTypeID = 6 Or DocumentTypeID = 7 Then
-            strSQL1 = "SELECT * FROM Document LEFT OUTER JOIN DocumentType ON Document.DocumentTypeID=DocumentType.DocumentTypeID AND Document.ShopID=DocumentType.ShopID LEFT OUTER JOIN ProductLevel ON Document.ProductLevelID=ProductLevel.ProductLevelID WHERE 0=0 " & strSearch & " Order By DocumentMonth,DocumentYear,DocumentNumber"
+            strSQL1 = "SELECT * FROM Document LEFT OUTER JOIN DocumentType ON Document.DocumentTypeID=DocumentType.DocumentTypeID AND Document.ShopID=DocumentType.ShopID LEFT OUTER JOIN ProductLevel ON Document.ProductLevelID=ProductLevel.ProductLevelID WHERE 0=0 " & strSearch & " Order By DocumentYear,DocumentMonth,DocumentNumber"
         ElseIf DocumentTypeID <> 1 Then
-            strSQL1 = "SELECT * FROM Document, DocumentType, Vendors, ProductLevel WHERE Document.DocumentTypeID=DocumentType.DocumentTypeID AND Document.ShopID=DocumentType.ShopID And Document.VendorID=Vendors.VendorID AND Document.VendorShopID=Vendors.ShopID AND Document.ProductLevelID=ProductLevel.ProductLevelID " & strSearch & " Order By DocumentMonth,DocumentYear,DocumentNumber"
+            strSQL1 = "SELECT * FROM Document, DocumentType, Vendors, ProductLevel WHERE Document.DocumentTypeID=DocumentType.DocumentTypeID AND Document.ShopID=DocumentType.ShopID And Document.VendorID=Vendors.VendorID AND Document.VendorShopID=Vendors.ShopID AND Document.ProductLevelID=ProductLevel.ProductLevelID " & strSearch & " Order By DocumentYear,DocumentMonth,DocumentNumber"
         Else
-            strSQL1 = "SELECT * FROM Document, DocumentType, Vendors WHERE Document.DocumentTypeID=DocumentType.DocumentTypeID AND Document.ShopID=DocumentType.ShopID And Document.VendorID=Vendors.VendorID AND Document.VendorShopID=Vendors.ShopID " & strSearch & " Order By DocumentMonth,DocumentYear,DocumentNumber"
+            strSQL1 = "SELECT * FROM Document, DocumentType, Vendors WHERE Document.DocumentTypeID=DocumentType.DocumentTypeID AND Document.ShopID=DocumentType.ShopID And Document.VendorID=Vendors.VendorID AND Document.VendorShopID=Vendors.ShopID " & strSearch & " Order By DocumentYear,DocumentMonth,DocumentNumber"
         End If
 
         Return objDB.List(strSQL1, objCnn)
@@ -216,9 +216,7 @@ Partial Public Class CCategory
             strSearch = " AND 0=1"
         End If
 
-        If Trim(OrderParam) = "" Then
-            OrderParam = "OtherFoodName"
-        End If
+        OrderParam = OrderColumnsOrDefault(OrderParam, "OtherFoodName")
 
         strSQL1 = "SELECT * FROM OrderTransaction a, OrderDetail b left outer join OrderBookRecord c ON b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID  WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.ProductID=0 AND b.OrderStatusID=1 " & strSearch & strArraySearch & " Order By " & OrderParam
 
@@ -329,9 +327,9 @@ Partial Public Class CCategory
         End If
 
         If DocumentTypeID = 3 Or DocumentTypeID = 5 Or DocumentTypeID = 6 Or DocumentTypeID = 7 Then
-            strSQL1 = "SELECT * FROM Document, DocumentType WHERE Document.DocumentTypeID=DocumentType.DocumentTypeID " & strSearch & " Order By DocumentMonth,DocumentYear,DocumentNumber"
+            strSQL1 = "SELECT * FROM Document, DocumentType WHERE Document.DocumentTypeID=DocumentType.DocumentTypeID " & strSearch & " Order By DocumentYear,DocumentMonth,DocumentNumber"
         Else
-            strSQL1 = "SELECT * FROM Document, DocumentType, Vendors WHERE Document.DocumentTypeID=DocumentType.DocumentTypeID And Document.VendorID=Vendors.VendorID " & strSearch & " Order By DocumentMonth,DocumentYear,DocumentNumber"
+            strSQL1 = "SELECT * FROM Document, DocumentType, Vendors WHERE Document.DocumentTypeID=DocumentType.DocumentTypeID And Document.VendorID=Vendors.VendorID " & strSearch & " Order By DocumentYear,DocumentMonth,DocumentNumber"
         End If
 
         Return strSQL1
@@ -346,28 +344,28 @@ Partial Public Class CCategory
         strSQL = ""
         strSQL1 = ""
         strLocation = ""
-        strLocation = "DELETE FROM DocDetailTemp WHERE DocumentTypeID=" & DocumentTypeID.ToString & " AND DocumentID > 0"
-        objDB.sqlExecute(strLocation, objCnn)
-
-        intDocDetailID = 1
-        rs = objDB.List("SELECT MAX(DocDetailID) AS MaxID FROM DocDetailTemp", objCnn)
-
-        If IsDBNull(rs.Rows(0).Item("MaxID")) = False Then
-
-            If IsNumeric(rs.Rows(0).Item("MaxID")) = True And rs.Rows(0).Item("MaxID") > 0 Then
-
-                intDocDetailID = rs.Rows(0).Item("MaxID") + 1
-
-            End If
-
-        End If
-
-        strSQL = "SELECT * FROM Document a, DocDetail b WHERE a.DocumentID=b.DocumentID AND a.DocumentID=" & DocumentID.ToString
-        rs1 = objDB.List(strSQL, objCnn)
-
         objTrans = objCnn.BeginTransaction(IsolationLevel.Serializable)
 
         Try
+            strLocation = "DELETE FROM DocDetailTemp WHERE DocumentTypeID=" & DocumentTypeID.ToString & " AND DocumentID > 0"
+            objDB.sqlExecute(strLocation, objCnn, objTrans)
+
+            intDocDetailID = 1
+            rs = objDB.List("SELECT MAX(DocDetailID) AS MaxID FROM DocDetailTemp", objCnn)
+
+            If IsDBNull(rs.Rows(0).Item("MaxID")) = False Then
+
+                If IsNumeric(rs.Rows(0).Item("MaxID")) = True And rs.Rows(0).Item("MaxID") > 0 Then
+
+                    intDocDetailID = rs.Rows(0).Item("MaxID") + 1
+
+                End If
+
+            End If
+
+            strSQL = "SELECT * FROM Document a, DocDetail b WHERE a.DocumentID=b.DocumentID AND a.DocumentID=" & DocumentID.ToString
+            rs1 = objDB.List(strSQL, objCnn)
+
             For data = 0 To rs1.Rows.Count - 1
 
                 If Type = 0 Then
