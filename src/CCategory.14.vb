@@ -41,8 +41,8 @@ Partial Public Class CCategory
         str_where & _
         " UNION select CONCAT(c.PGroupID,':',c.ProductID,':',c.SaleMode,':',c.MaterialID) As PComponentID,c.PGroupID,c.SaleMode,c.ShowOnOrder,p.ProductID,0 AS SubProductID,p.ProductDeptID,p.ProductCode,p.ProductName,p.ProductSet, c.MaterialID, c.MaterialAmount, c.UnitSmallID, a.Deleted, c.Ordering, c.FlexibleProductIncludePrice, c.FlexibleProductPrice from Products a left outer join pcomponentgroup b on a.productid=b.productid left outer join productcomponent c on b.pgroupid=c.pgroupid and b.productid=c.productid left outer join Products p ON c.MaterialID=p.ProductID where b.EndDate is NULL and a.ProductSet IN (7) " & _
         str_where
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyProducts", objCnn)
-        objDB.sqlExecute("create table DummyProducts (PComponentID varchar(100),PGroupID int, SaleMode tinyint, ShowOnOrder tinyint,ProductID int, SubProductID int, ProductDeptID int, ProductCode varchar(50), ProductName varchar(100), ProductSet tinyint, MaterialID int, MaterialAmount decimal(18,4), UnitSmallID int, Deleted bit, Ordering int, FlexibleProductIncludePrice tinyint, FlexibleProductPrice decimal(18,4))", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyProducts", objCnn)
+        objDB.sqlExecute("create temporary table DummyProducts (PComponentID varchar(100),PGroupID int, SaleMode tinyint, ShowOnOrder tinyint,ProductID int, SubProductID int, ProductDeptID int, ProductCode varchar(50), ProductName varchar(100), ProductSet tinyint, MaterialID int, MaterialAmount decimal(18,4), UnitSmallID int, Deleted bit, Ordering int, FlexibleProductIncludePrice tinyint, FlexibleProductPrice decimal(18,4))", objCnn)
         objDB.sqlExecute("insert into DummyProducts " & strSQL, objCnn)
 
         'call costing here
@@ -50,7 +50,7 @@ Partial Public Class CCategory
 
         Dim dt As DataTable = objDB.List("select * from Products where ProductID=" & ProductID.ToString, objCnn)
 
-        If dt.Rows(0)("ProductSet") = 7 Then
+        If dt.Rows.Count > 0 AndAlso dt.Rows(0)("ProductSet") = 7 Then
             strSQL = "SELECT a.ProductCode,a.ProductName,a.MaterialAmount,a.FlexibleProductIncludePrice,a.FlexibleProductPrice,SUM(a.MaterialAmount*aa.MaterialAmount*aaa.MaterialAmount*b.TotalPrice/b.TotalAmount) As TotalCost" & _
                 " FROM DummyProducts a left outer join ProductComponent aa ON a.MaterialID=aa.ProductID left outer join productcomponent aaa ON aa.MaterialID=aaa.ProductID" & _
                 " LEFT OUTER JOIN DummyMaterialCost b ON aaa.MaterialID=b.MaterialID" & _
@@ -102,8 +102,8 @@ Partial Public Class CCategory
         str_where & _
         " UNION select CONCAT(c.PGroupID,':',c.ProductID,':',c.SaleMode,':',c.MaterialID) As PComponentID,c.PGroupID,c.SaleMode,c.ShowOnOrder,p.ProductID,0 AS SubProductID,p.ProductDeptID,p.ProductCode,p.ProductName,p.ProductSet, c.MaterialID, c.MaterialAmount, c.UnitSmallID, a.Deleted, c.Ordering, c.FlexibleProductIncludePrice, c.FlexibleProductPrice from Products a left outer join pcomponentgroup b on a.productid=b.productid left outer join productcomponent c on b.pgroupid=c.pgroupid and b.productid=c.productid left outer join Products p ON c.MaterialID=p.ProductID where b.EndDate is NULL and a.ProductSet IN (7) " & _
         str_where
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyProducts", objCnn)
-        objDB.sqlExecute("create table DummyProducts (PComponentID varchar(100),PGroupID int, SaleMode tinyint, ShowOnOrder tinyint,ProductID int, SubProductID int, ProductDeptID int, ProductCode varchar(50), ProductName varchar(100), ProductSet tinyint, MaterialID int, MaterialAmount decimal(18,4), UnitSmallID int, Deleted bit, Ordering int, FlexibleProductIncludePrice tinyint, FlexibleProductPrice decimal(18,4))", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyProducts", objCnn)
+        objDB.sqlExecute("create temporary table DummyProducts (PComponentID varchar(100),PGroupID int, SaleMode tinyint, ShowOnOrder tinyint,ProductID int, SubProductID int, ProductDeptID int, ProductCode varchar(50), ProductName varchar(100), ProductSet tinyint, MaterialID int, MaterialAmount decimal(18,4), UnitSmallID int, Deleted bit, Ordering int, FlexibleProductIncludePrice tinyint, FlexibleProductPrice decimal(18,4))", objCnn)
         objDB.sqlExecute("insert into DummyProducts " & strSQL, objCnn)
 
         'call costing here
@@ -111,7 +111,7 @@ Partial Public Class CCategory
 
         Dim dt As DataTable = objDB.List("select * from Products where ProductID=" & ProductID.ToString, objCnn)
 
-        If dt.Rows(0)("ProductSet") = 7 Then
+        If dt.Rows.Count > 0 AndAlso dt.Rows(0)("ProductSet") = 7 Then
             strSQL = "SELECT a.ProductCode,a.ProductName,a.MaterialAmount,a.FlexibleProductIncludePrice,a.FlexibleProductPrice,SUM(aa.MaterialAmount*b.TotalPrice/b.TotalAmount) As TotalCost" & _
                 " FROM DummyProducts a left outer join PComponentGroup pg ON a.MaterialID = pg.ProductID AND pg.EndDate IS NULL" & _
                 " LEFT OUTER JOIN ProductComponent aa ON pg.ProductID = aa.ProductID AND pg.PGroupID = aa.PGroupID AND aa.SaleMode = a.SaleMode" & _
