@@ -80,7 +80,7 @@ Partial Public Class CCategory
             ' matches anywhere in the code or the name.
             strAns &= " AND (p.ProductCode LIKE '%" & Replace(Keywords, "'", "''") & "%' OR p.ProductName LIKE '%" & Replace(Keywords, "'", "''") & "%')"
         End If
-        If ProductLevelID > 0 Then
+        If Val(ProductLevelID) > 0 Then
             Dim levelList As String = NumericIDList(ProductLevelID)
             If levelList <> "" Then
                 strAns &= " AND pg.ProductLevelID IN (" & levelList & ")"
