@@ -214,17 +214,17 @@ Partial Public Class CCategory
 
         num = 1
         If IsNumeric(Staff1Duration) Then
-            objDB.sqlExecute("insert into SpaProductStaffNumber (ProductID,StaffNumber,DurationTime) values (" & FromID.ToString & "," & num.ToString & "," & Staff1Duration & ")", objCnn)
+            objDB.sqlExecute("insert into SpaProductStaffNumber (ProductID,StaffNumber,DurationTime) values (" & FromID.ToString & "," & num.ToString & "," & CDbl(Staff1Duration).ToString(System.Globalization.CultureInfo.InvariantCulture) & ")", objCnn)
             num += 1
         End If
 
         If IsNumeric(Staff2Duration) Then
-            objDB.sqlExecute("insert into SpaProductStaffNumber (ProductID,StaffNumber,DurationTime) values (" & FromID.ToString & "," & num.ToString & "," & Staff2Duration & ")", objCnn)
+            objDB.sqlExecute("insert into SpaProductStaffNumber (ProductID,StaffNumber,DurationTime) values (" & FromID.ToString & "," & num.ToString & "," & CDbl(Staff2Duration).ToString(System.Globalization.CultureInfo.InvariantCulture) & ")", objCnn)
             num += 1
         End If
 
         If IsNumeric(Staff3Duration) Then
-            objDB.sqlExecute("insert into SpaProductStaffNumber (ProductID,StaffNumber,DurationTime) values (" & FromID.ToString & "," & num.ToString & "," & Staff3Duration & ")", objCnn)
+            objDB.sqlExecute("insert into SpaProductStaffNumber (ProductID,StaffNumber,DurationTime) values (" & FromID.ToString & "," & num.ToString & "," & CDbl(Staff3Duration).ToString(System.Globalization.CultureInfo.InvariantCulture) & ")", objCnn)
             num += 1
         End If
 
