@@ -66,9 +66,10 @@ Partial Public Class CCategory
             If bIsMultiBranch Then
                 ' Level 1 comes first, then levels with a master, then levels without one. UNION
                 ' also drops rows that repeat across the parts.
-                sSQL = "select * from (select * from ProductLevel where ProductLevelID=1) cc" _
+                sSQL = "select * from (select * from (select * from ProductLevel where ProductLevelID=1) cc" _
                 & " UNION select * from (SELECT * FROM ProductLevel WHERE Deleted=0 AND ProductLevelID > 1 AND MasterShop>0 Order By MasterShop,ProductLevelOrder,ProductLevelCode) aa" _
-                & " UNION select * from (SELECT * FROM ProductLevel WHERE Deleted=0 AND ProductLevelID > 1 AND MasterShop=0 ORDER BY ProductLevelOrder,ProductLevelCode) bb"
+                & " UNION select * from (SELECT * FROM ProductLevel WHERE Deleted=0 AND ProductLevelID > 1 AND MasterShop=0 ORDER BY ProductLevelOrder,ProductLevelCode) bb) uu" _
+                & " ORDER BY (CASE WHEN ProductLevelID=1 THEN 0 WHEN MasterShop>0 THEN 1 ELSE 2 END),MasterShop,ProductLevelOrder,ProductLevelCode"
             Else
                 sSQL = "SELECT * FROM ProductLevel WHERE Deleted=0 ORDER BY ProductLevelOrder,ProductLevelCode"
             End If
