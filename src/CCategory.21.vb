@@ -147,7 +147,7 @@ Partial Public Class CCategory
         Return New DataTable
     End Function
     ''' <summary>
-    ''' Clears a material's settings only when no setting row uses its current UnitSmallID, for
+    ''' Clears a material's settings only when none of its setting rows uses its current UnitSmallID, for
     ''' example after its small unit was changed. A MaterialID of zero or less, or an unknown one,
     ''' does nothing.
     ''' </summary>
@@ -158,7 +158,7 @@ Partial Public Class CCategory
         If MaterialID > 0 Then
             dt = objDB.List("SELECT * FROM Materials WHERE MaterialID=" & MaterialID.ToString, objCnn)
             If dt.Rows.Count > 0 Then
-                dtUnitSetting = objDB.List("select * from materialdocumenttypeunitsetting where UnitSmallID=" & dt.Rows(0)("UnitSmallID").ToString, objCnn)
+                dtUnitSetting = objDB.List("select * from materialdocumenttypeunitsetting where MaterialID=" & MaterialID.ToString & " AND UnitSmallID=" & dt.Rows(0)("UnitSmallID").ToString, objCnn)
                 If dtUnitSetting.Rows.Count = 0 Then
                     objDB.sqlExecute("delete from materialdocumenttypeunitsetting where MaterialID=" & MaterialID.ToString, objCnn)
                 End If
