@@ -43,10 +43,10 @@ Partial Public Class CCategory
         End If
 
 
-        ' DummyMaterialUnit is an ordinary table, rebuilt on every call and dropped at the end.
+        ' DummyMaterialUnit is a temporary table private to this connection, rebuilt on every call and dropped at the end.
         ' AddNewUnitData reads it, so it must be filled before that call.
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyMaterialUnit", objCnn)
-        objDB.sqlExecute("create table DummyMaterialUnit (ID int, MaterialID int, UnitName varchar(100), UnitRatio decimal(18,4), UnitBarCode varchar(50))", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyMaterialUnit", objCnn)
+        objDB.sqlExecute("create temporary table DummyMaterialUnit (ID int, MaterialID int, UnitName varchar(100), UnitRatio decimal(18,4), UnitBarCode varchar(50))", objCnn)
         If Trim(Request.Form("USmall")) <> "" Then
             ' Row ID 0 is the base unit with ratio 1. Large units take IDs 1 to 5 from their form
             ' slot, so a blank slot leaves a gap in the IDs.
@@ -154,7 +154,7 @@ Partial Public Class CCategory
         End If
 
         'Drop the temporary DummyMaterialUnit table
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyMaterialUnit", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyMaterialUnit", objCnn)
         Return True
     End Function
 
