@@ -236,7 +236,7 @@ Partial Public Class CCategory
                     ' immediately and are not part of the batched Products update. Both the value
                     ' and the price ID must be numeric.
                     If IsNumeric(Request.Form(AllKeys(j))) = True AndAlso IsNumeric(strSplit(3)) Then
-                        objDB.sqlExecute("UPDATE ProductPrice SET ProductPrice=" + Request.Form(AllKeys(j)).ToString() + " WHERE ProductID=" + intProductLevelID.ToString() +
+                        objDB.sqlExecute("UPDATE ProductPrice SET ProductPrice=" + CDbl(Request.Form(AllKeys(j))).ToString(System.Globalization.CultureInfo.InvariantCulture) + " WHERE ProductID=" + intProductLevelID.ToString() +
                             " AND ProductPriceID=" + strSplit(3).ToString(), objCnn)
                     End If
                 Else
