@@ -43,9 +43,8 @@ Partial Public Class CCategory
         SQL = ""
         Dim StrMaterialID As String
         Dim strDate As String = DateTimeUtil.CurrentDateTime
-        ' MaxID is set once, not per sale mode. A sale mode with no existing components keeps
-        ' the value left by the previous loop pass, and the main insert below can inherit it
-        ' too.
+        ' MaxID is set for each sale mode. A sale mode with no existing components starts
+        ' at 1, both in the loop and in the main insert below.
         Dim MaxID As Integer = 1
         If Action = "Add" Or Action = "Update" Or Action = "Delete" Then
             If Action = "Add" Then
@@ -63,12 +62,14 @@ Partial Public Class CCategory
 
                         ' -1 means append: the new component gets the highest Ordering for
                         ' this product, sale mode and group plus one. A maximum of 4 gives 5.
-                        ' With no rows, MAX is NULL and MaxID is not changed.
+                        ' With no rows, MAX is NULL and MaxID is 1.
                         If flexOrdering = -1 Then
                             SQL = "select MAX(Ordering) As MaxID from ProductComponent WHERE ProductID=" & ProductID.ToString & " AND SaleMode=" & dt1.Rows(I).Item("SaleModeID").ToString & " AND PGroupID=" & PGroupID.ToString
                             dt = objDB.List(SQL, objCnn)
                             If Not IsDBNull(dt.Rows(0).Item("MaxID")) Then
                                 MaxID = dt.Rows(0).Item("MaxID") + 1
+                            Else
+                                MaxID = 1
                             End If
                         Else
                             MaxID = flexOrdering
@@ -94,6 +95,8 @@ Partial Public Class CCategory
                     dt = objDB.List(SQL, objCnn)
                     If Not IsDBNull(dt.Rows(0).Item("MaxID")) Then
                         MaxID = dt.Rows(0).Item("MaxID") + 1
+                    Else
+                        MaxID = 1
                     End If
                 Else
                     MaxID = flexOrdering
