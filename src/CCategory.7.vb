@@ -42,8 +42,8 @@ Partial Public Class CCategory
 			PrepaidPriceLocal = "0"
 			PrepaidPriceUpdate = ",PrepaidPrice=0"
 		Else
-			PrepaidPriceLocal = PrepaidPrice
-			PrepaidPriceUpdate = ",PrepaidPrice=" & PrepaidPrice
+			PrepaidPriceLocal = CDec(PrepaidPrice).ToString(CultureInfo)
+			PrepaidPriceUpdate = ",PrepaidPrice=" & PrepaidPriceLocal
 		End If
 
 		PreviousData = objDB.List("SELECT * FROM ProductPrice WHERE ProductID=" & ProductID.ToString & " ORDER BY ToDate DESC", objCnn)
@@ -75,23 +75,23 @@ Partial Public Class CCategory
 				ProductPriceLocal = ""
 				If SMData.Rows(i)("SaleModeID") = 1 Then
 					If IsNumeric(ProductPrice) Then
-						ProductPriceLocal = ProductPrice.ToString
+						ProductPriceLocal = ProductPrice.ToString(CultureInfo)
 					End If
 				ElseIf SMData.Rows(i)("SaleModeID") = 2 Then
 					If IsNumeric(ProductPriceSM2) Then
-						ProductPriceLocal = ProductPriceSM2.ToString
+						ProductPriceLocal = CDec(ProductPriceSM2).ToString(CultureInfo)
 					End If
 				ElseIf SMData.Rows(i)("SaleModeID") = 3 Then
 					If IsNumeric(ProductPriceSM3) Then
-						ProductPriceLocal = ProductPriceSM3.ToString
+						ProductPriceLocal = CDec(ProductPriceSM3).ToString(CultureInfo)
 					End If
 				ElseIf SMData.Rows(i)("SaleModeID") = 4 Then
 					If IsNumeric(ProductPriceSM4) Then
-						ProductPriceLocal = ProductPriceSM4.ToString
+						ProductPriceLocal = CDec(ProductPriceSM4).ToString(CultureInfo)
 					End If
 				ElseIf SMData.Rows(i)("SaleModeID") = 5 Then
 					If IsNumeric(ProductPriceSM5) Then
-						ProductPriceLocal = ProductPriceSM5.ToString
+						ProductPriceLocal = CDec(ProductPriceSM5).ToString(CultureInfo)
 					End If
 				End If
 
@@ -115,23 +115,23 @@ Partial Public Class CCategory
 				ProductPriceLocal = ""
 				If SMData.Rows(i)("SaleModeID") = 1 Then
 					If IsNumeric(ProductPrice) Then
-						ProductPriceLocal = ProductPrice.ToString
+						ProductPriceLocal = ProductPrice.ToString(CultureInfo)
 					End If
 				ElseIf SMData.Rows(i)("SaleModeID") = 2 Then
 					If IsNumeric(ProductPriceSM2) Then
-						ProductPriceLocal = ProductPriceSM2.ToString
+						ProductPriceLocal = CDec(ProductPriceSM2).ToString(CultureInfo)
 					End If
 				ElseIf SMData.Rows(i)("SaleModeID") = 3 Then
 					If IsNumeric(ProductPriceSM3) Then
-						ProductPriceLocal = ProductPriceSM3.ToString
+						ProductPriceLocal = CDec(ProductPriceSM3).ToString(CultureInfo)
 					End If
 				ElseIf SMData.Rows(i)("SaleModeID") = 4 Then
 					If IsNumeric(ProductPriceSM4) Then
-						ProductPriceLocal = ProductPriceSM4.ToString
+						ProductPriceLocal = CDec(ProductPriceSM4).ToString(CultureInfo)
 					End If
 				ElseIf SMData.Rows(i)("SaleModeID") = 5 Then
 					If IsNumeric(ProductPriceSM5) Then
-						ProductPriceLocal = ProductPriceSM5.ToString
+						ProductPriceLocal = CDec(ProductPriceSM5).ToString(CultureInfo)
 					End If
 				End If
 				SQLTxt = "Select * from ProductPrice Where ProductID=" & ProductID.ToString & " AND SaleMode=" & SMData.Rows(i)("SaleModeID").ToString & " AND  FromDate=" & FromDateString & " AND ToDate=" & ToDateString
@@ -141,9 +141,10 @@ Partial Public Class CCategory
 					If ProductPriceData.Rows.Count = 0 Then
 						PriceID = GetInsertPriceID(ProductID, objCnn)
 						SQLTxt = _
-							"INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,FromDate,ToDate,SaleMode) " & _
+							"INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,PrepaidPrice,FromDate,ToDate,SaleMode) " & _
 								" values (" & PriceID.ToString & "," & ProductID.ToString & "," & ProductPriceLocal.ToString & "," & _
 								"1," & _
+								PrepaidPriceLocal & "," & _
 								FromDateString & "," & _
 								ToDateString & "," & _
 								SMData.Rows(i)("SaleModeID").ToString & _
@@ -151,7 +152,7 @@ Partial Public Class CCategory
 
 					Else
 						SQLTxt = _
-							"UPDATE ProductPrice SET ProductPrice=" & ProductPriceLocal.ToString & _
+							"UPDATE ProductPrice SET ProductPrice=" & ProductPriceLocal.ToString & PrepaidPriceUpdate & _
 								" WHERE ProductPriceID=" & ProductPriceData.Rows(0)("ProductPriceID").ToString
 
 					End If
