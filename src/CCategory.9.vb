@@ -205,7 +205,7 @@ Partial Public Class CCategory
                 objDB.sqlExecute(strSQL, objCnn, sqlTrans)
                 If Trim(strSQLTemp) <> "" Then
                     Dim rRow As Integer = 0
-                    If Not IsDBNull(rRS.Rows(rRow)("MaxNumber")) Then
+                    If rRS.Rows.Count > 0 AndAlso Not IsDBNull(rRS.Rows(rRow)("MaxNumber")) Then
                         If IsNumeric(rRS.Rows(rRow)("MaxNumber")) Then
                             rRow = rRS.Rows(rRow)("MaxNumber")
                         End If
