@@ -143,7 +143,7 @@ Partial Public Class CCategory
                         enddate = "NULL"
                     End If
                     If Not IsDBNull(PComGroupTbl.Rows(d)("SetGroupName")) Then
-                        setgroupname = "'" & Replace(PComGroupTbl.Rows(d)("SetGroupName"), "'", "''") & "'"
+                        setgroupname = "'" & MySqlHelper.EscapeString(Convert.ToString(PComGroupTbl.Rows(d)("SetGroupName"))) & "'"
                     Else
                         setgroupname = "NULL"
                     End If
