@@ -75,7 +75,7 @@ Partial Public Class CPreferences
     Public Function GetFolder(ByVal TableName As String, ByVal TableKey As String, ByVal IDValue As Integer,
                               ByVal objCnn As MySqlConnection) As Integer
         Dim dt, dtMax As DataTable
-        dtMax = objDB.List("SELECT MAX(ImageFolder) AS MaxFolderID FROM " + TableName, objCnn)
+        dtMax = objDB.List("SELECT IFNULL(MAX(ImageFolder),0) AS MaxFolderID FROM " + TableName, objCnn)
         ' A new record (ID 0), a record whose folder is 0, or an ID with no row all get a fresh
         ' folder one past the table maximum. For example, a maximum of 12 gives folder 13. A
         ' nonzero folder is reused.
@@ -170,10 +170,10 @@ Partial Public Class CPreferences
         End If
 
         strSql = "select PayTypeGroupID,count(*) as totalRecord from PayType where Deleted=0 " + strSqlPro1 + " group by PayTypeGroupID"
-        ' Per-group counts are staged in a real table. It is dropped first so that a leftover copy
+        ' Per-group counts are staged in a temporary table of this connection. It is dropped first so that a leftover copy
         ' cannot make the CREATE fail.
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyPayTypeGroup", objCnn)
-        objDB.sqlExecute("create table DummyPayTypeGroup (PayTypeGroupID int, totalRecord int)", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyPayTypeGroup", objCnn)
+        objDB.sqlExecute("create temporary table DummyPayTypeGroup (PayTypeGroupID int, totalRecord int)", objCnn)
         objDB.sqlExecute("insert into DummyPayTypeGroup " + strSql, objCnn)
 
         ' Groups with no live pay types have no staged row, so their count becomes 0 instead of
@@ -345,6 +345,7 @@ Partial Public Class CPreferences
                 tr.Commit()
             Catch ex As Exception
                 tr.Rollback()
+                Throw
             End Try
         Else
             ' Unlike the insert branch, the update runs outside any transaction. Only the listed
@@ -401,6 +402,7 @@ Partial Public Class CPreferences
                 tr.Commit()
             Catch ex As Exception
                 tr.Rollback()
+                Throw
             End Try
         Else
             objDB.sqlExecute("update PayType set PayType='" + EscapeSqlText(PayType) + "',PayTypeGroupID=" + PayTypeGroupID.ToString + "," + _
@@ -450,6 +452,7 @@ Partial Public Class CPreferences
                 tr.Commit()
             Catch ex As Exception
                 tr.Rollback()
+                Throw
             End Try
         Else
             objDB.sqlExecute("update PayType set PayType='" + EscapeSqlText(PayType) + "',PayTypeGroupID=" + PayTypeGroupID.ToString + "," + _
@@ -504,6 +507,7 @@ Partial Public Class CPreferences
                 tr.Commit()
             Catch ex As Exception
                 tr.Rollback()
+                Throw
             End Try
         Else
             objDB.sqlExecute("update PayType set PayType='" + EscapeSqlText(PayType) + "',PayTypeGroupID=" + PayTypeGroupID.ToString + "," + _
