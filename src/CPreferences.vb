@@ -512,12 +512,16 @@ Partial Public Class CPreferences
 
     Public Function ReceiptUpdate(ByVal ProductLevelID As Integer, ByVal ID As Integer, ByVal TextInLine As String, ByVal objCnn As MySqlConnection) As Boolean
         If ID > 0 Then
-            ' Blank text clears the line to NULL. Otherwise the text is trimmed and single quotes
-            ' are doubled before it is embedded.
+            ' Blank text clears the line to NULL. Otherwise the text is trimmed and passed as a
+            ' query parameter.
             If Trim(TextInLine) = "" Then
                 objDB.sqlExecute("UPDATE ReceiptHeaderFooter SET TextInLine=NULL WHERE ID=" & ID.ToString, objCnn)
             Else
-                objDB.sqlExecute("UPDATE ReceiptHeaderFooter SET TextInLine='" & Trim(Replace(TextInLine, "'", "''")) & "' WHERE ID=" & ID.ToString, objCnn)
+                Using objCmd As New MySqlCommand("UPDATE ReceiptHeaderFooter SET TextInLine=@TextInLine WHERE ID=@ID", objCnn)
+                    objCmd.Parameters.AddWithValue("@TextInLine", Trim(TextInLine))
+                    objCmd.Parameters.AddWithValue("@ID", ID)
+                    objCmd.ExecuteNonQuery()
+                End Using
             End If
             Return True
         Else
