@@ -106,7 +106,7 @@ Partial Public Class CPromotions
         ElseIf VoucherTypeID > 0 And Type = 0 Then
             Sql = "UPDATE VoucherDetail SET VoucherTypeName='" & MySqlHelper.EscapeString(If(VoucherTypeName, "")) & "',ExpireDate=" & ExpireDate & ",VoucherHeader='" & MySqlHelper.EscapeString(If(VoucherHeader, "")) & "',Activated=" & _
                 Activated.ToString & ",UpdateBy=" & UpdateBy.ToString & ",UpdateDate=" & _
-                UpdateDate & ",SoldVoucher=" & SoldVoucher.ToString & " WHERE VoucherTypeID=" & VoucherTypeID.ToString
+                UpdateDate & ",SoldVoucher=" & SoldVoucher.ToString & ",ReuseCoupon=" & ReuseCoupon.ToString & " WHERE VoucherTypeID=" & VoucherTypeID.ToString
         Else
             MaxID = VoucherTypeID
         End If
