@@ -256,7 +256,7 @@ Partial Public Class CPromotions
         Else
             sCommFilter = " CommissionID=0"
         End If
-        objDB.sqlExecute("CREATE TABLE IF NOT EXISTS commissionproducts_temp (" & _
+        objDB.sqlExecute("CREATE TEMPORARY TABLE IF NOT EXISTS commissionproducts_temp (" & _
         "CommissionID int(11) NOT NULL default '0'," & _
         "ProductID int(11) NOT NULL default '0'," & _
         "CommAmount decimal(18,2) NOT NULL default '0.00'," & _
@@ -305,7 +305,7 @@ Partial Public Class CPromotions
         Else
             sPriceGroupFilter = " PriceGroupID=0"
         End If
-        objDB.sqlExecute("CREATE TABLE IF NOT EXISTS promoproducts_temp (" & _
+        objDB.sqlExecute("CREATE TEMPORARY TABLE IF NOT EXISTS promoproducts_temp (" & _
         "PriceGroupID int(11) NOT NULL default '0'," & _
         "ProductID int(11) NOT NULL default '0'," & _
         "DiscountAmount decimal(18,2) NOT NULL default '0.00'," & _
