@@ -79,9 +79,9 @@ Partial Public Class CPromotions
                     ' amount.
                     If dblAmOrPr = 0 Then
                         strAmount = "0"
-                        strInPercent = Request.Form(arrKeys(i)).ToString
+                        strInPercent = CDbl(Request.Form(arrKeys(i))).ToString(System.Globalization.CultureInfo.InvariantCulture)
                     Else
-                        strAmount = Request.Form(arrKeys(i)).ToString
+                        strAmount = CDbl(Request.Form(arrKeys(i))).ToString(System.Globalization.CultureInfo.InvariantCulture)
                         strInPercent = "0"
                     End If
                     tblTemp = objDB.List(strInAmOrPr & CompareLocation, objCnn)
