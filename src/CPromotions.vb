@@ -242,7 +242,7 @@ Partial Public Class CPromotions
                 objDB.sqlExecute("DROP TABLE IF EXISTS Voucher_Temp", objCnn)
                 objDB.sqlExecute("create table Voucher_Temp (VoucherID INT NOT NULL, VoucherTypeID INT NOT NULL, NumUse INT NOT NULL DEFAULT '0')", objCnn)
                 'Count pay by voucher and pass to temp table
-                objDB.sqlExecute("insert into Voucher_Temp SELECT VoucherID,VoucherTypeID,count(*) As NumUse FROM PayByVoucher WHERE VoucherTypeID=" & VoucherTypeID.ToString & " GROUP BY VoucherID,VoucherTypeID", objCnn)
+                objDB.sqlExecute("insert into Voucher_Temp SELECT VoucherID,VoucherTypeID,count(*) As NumUse FROM PayByVoucher" & If(VoucherTypeID >= 0, " WHERE VoucherTypeID=" & VoucherTypeID.ToString, "") & " GROUP BY VoucherID,VoucherTypeID", objCnn)
                 'Get All data for form
                 Dim SelectCommand2 As String = "SELECT a.ReuseCoupon,a.VoucherTypeName,a.VoucherHeader,a.SoldVoucher,a.ExpireDate,b.VoucherID,b.Used,c.NumUse " & _
                                               " FROM VoucherDetail a LEFT OUTER JOIN Vouchers b ON a.VoucherTypeID=b.VoucherTypeID LEFT OUTER JOIN Voucher_Temp c ON b.VoucherID=c.VoucherID AND b.VoucherTypeID=c.VoucherTypeID WHERE a.Deleted=0 " & strCondition & " ORDER BY a.VoucherTypeID,b.VoucherID"
