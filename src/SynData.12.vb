@@ -23,8 +23,8 @@ Partial Public Class SynData
                         " AND (PriceToDate is NULL OR PriceToDate >= " & currentDatetime & ") "
             t = objDB.List(sqlStatus, objCnn)
 
-            objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromoProducts", objCnn)
-            objDB.sqlExecute("create table DummyPromoProducts (PriceGroupID int,ProductID int)", objCnn)
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyPromoProducts", objCnn)
+            objDB.sqlExecute("create temporary table DummyPromoProducts (PriceGroupID int,ProductID int)", objCnn)
 
             For i = 0 To t.Rows.Count - 1
                 sqlStatus = " select " & t.Rows(i).Item("PriceGroupID").ToString & " AS PriceGroupID, ProductID from Products p, ProductDept pd, productgroup pg" & _
@@ -39,8 +39,8 @@ Partial Public Class SynData
 
             sqlStatus = " select a.PriceGroupID,a.ProductID from DummyPromoProducts a left outer join PromotionDiscount b" & _
                         " ON a.PriceGroupID=b.PriceGroupID AND a.ProductID=b.ProductID where b.productid is NULL"
-            objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromoProducts1", objCnn)
-            objDB.sqlExecute("create table DummyPromoProducts1 (PriceGroupID int,ProductID int)", objCnn)
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyPromoProducts1", objCnn)
+            objDB.sqlExecute("create temporary table DummyPromoProducts1 (PriceGroupID int,ProductID int)", objCnn)
             objDB.sqlExecute("insert into DummyPromoProducts1 " & sqlStatus, objCnn)
 
 
@@ -80,7 +80,7 @@ Partial Public Class SynData
         sqlWhere = ""
 
         If ProductGroupID > 0 And IsNumeric(ProductGroupID) Then
-            sqlWhere = sqlWhere & " AND c.ProductGroupID=" & ProductGroupID.ToString
+            sqlWhere = sqlWhere & " AND b.ProductGroupID=" & ProductGroupID.ToString
         End If
 
 
