@@ -48,11 +48,12 @@ Partial Public Class SynData
                 DeptFrontEnd = 2
             End If
         End If
+        ProductGroupName = Replace(ProductGroupName, "'", "''")
         sqlOutOfSyn = ""
         GroupColl = ""
         ' The next ID is read once as MAX+1. It is then advanced after each insert, so the
         ' rows inserted in this run get consecutive IDs.
-        NewPG = objDB.List("select MAX(ProductGroupID)+1 AS MaxID from ProductGroup", objCnn)
+        NewPG = objDB.List("select IFNULL(MAX(ProductGroupID),0)+1 AS MaxID from ProductGroup", objCnn)
         ProductGroupID = NewPG.Rows(0).Item("MaxID")
         For i = 0 To objPG.Rows.Count - 1
             ' Single quotes are doubled because the code is spliced into an SQL string
@@ -143,6 +144,7 @@ Partial Public Class SynData
                 DeptFrontEnd = 2
             End If
         End If
+        ProductGroupName = Replace(ProductGroupName, "'", "''")
 
         objPD = objDB.List("select distinct(pd.ProductDeptCode),pg.ProductGroupCode,pd.* from ProductGroup pg, " _
             & "ProductDept pd, Products p where pg.ProductGroupID=pd.ProductGroupID " _
@@ -151,7 +153,7 @@ Partial Public Class SynData
 
         sqlOutOfSyn = ""
         RowColl = ""
-        NewPD = objDB.List("select MAX(ProductDeptID)+1 AS MaxID from ProductDept", objCnn)
+        NewPD = objDB.List("select IFNULL(MAX(ProductDeptID),0)+1 AS MaxID from ProductDept", objCnn)
         ProductDeptID = NewPD.Rows(0).Item("MaxID")
         For i = 0 To objPD.Rows.Count - 1
             ProductDeptCode = "TW:" & Replace(objPD.Rows(i).Item("ProductDeptCode"), "'", "''")
