@@ -25,13 +25,13 @@ Partial Public Class SynData
                         voDs2 = objDB.List("select * from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND ProductDeptID=" & (SelColList.Items(0).Value - 9000000).ToString, objCnn)
                         voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & Replace(voDs2.Rows(0)("ProductDeptCode"), "'", "''") & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
                         If voDs.Rows.Count > 0 Then
-                            objDB.sqlExecute("update ProductDept set ProductDeptCode='" & Trim(Replace(NewProductCode1.Text, "'", "''")) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
+                            objDB.sqlExecute("update ProductDept set ProductDeptCode='" & MySqlHelper.EscapeString(Trim(NewProductCode1.Text)) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
                         End If
                     Else
                         voDs2 = objDB.List("select * from ProductGroup pg WHERE ProductGroupID=" & SelColList.Items(0).Value.ToString, objCnn)
                         voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & Replace(voDs2.Rows(0)("ProductGroupCode"), "'", "''") & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
                         If voDs.Rows.Count > 0 Then
-                            objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & Trim(Replace(NewProductCode1.Text, "'", "''")) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
+                            objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & MySqlHelper.EscapeString(Trim(NewProductCode1.Text)) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
                         End If
                     End If
                 End If
@@ -40,13 +40,13 @@ Partial Public Class SynData
                         voDs2 = objDB.List("select * from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND ProductDeptID=" & (SelColList.Items(1).Value - 9000000).ToString, objCnn)
                         voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & Replace(voDs2.Rows(0)("ProductDeptCode"), "'", "''") & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
                         If voDs.Rows.Count > 0 Then
-                            objDB.sqlExecute("update ProductDept set ProductDeptCode='" & Trim(Replace(NewProductCode2.Text, "'", "''")) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
+                            objDB.sqlExecute("update ProductDept set ProductDeptCode='" & MySqlHelper.EscapeString(Trim(NewProductCode2.Text)) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
                         End If
                     Else
                         voDs2 = objDB.List("select * from ProductGroup pg WHERE ProductGroupID=" & SelColList.Items(1).Value.ToString, objCnn)
                         voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & Replace(voDs2.Rows(0)("ProductGroupCode"), "'", "''") & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
                         If voDs.Rows.Count > 0 Then
-                            objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & Trim(Replace(NewProductCode2.Text, "'", "''")) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
+                            objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & MySqlHelper.EscapeString(Trim(NewProductCode2.Text)) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
                         End If
                     End If
 
@@ -56,13 +56,13 @@ Partial Public Class SynData
                         voDs2 = objDB.List("select * from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND ProductDeptID=" & (SelColList.Items(2).Value - 9000000).ToString, objCnn)
                         voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & Replace(voDs2.Rows(0)("ProductDeptCode"), "'", "''") & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
                         If voDs.Rows.Count > 0 Then
-                            objDB.sqlExecute("update ProductDept set ProductDeptCode='" & Trim(Replace(NewProductCode3.Text, "'", "''")) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
+                            objDB.sqlExecute("update ProductDept set ProductDeptCode='" & MySqlHelper.EscapeString(Trim(NewProductCode3.Text)) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
                         End If
                     Else
                         voDs2 = objDB.List("select * from ProductGroup pg WHERE ProductGroupID=" & SelColList.Items(2).Value.ToString, objCnn)
                         voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & Replace(voDs2.Rows(0)("ProductGroupCode"), "'", "''") & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
                         If voDs.Rows.Count > 0 Then
-                            objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & Trim(Replace(NewProductCode3.Text, "'", "''")) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
+                            objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & MySqlHelper.EscapeString(Trim(NewProductCode3.Text)) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
                         End If
                     End If
                 End If
@@ -75,13 +75,13 @@ Partial Public Class SynData
                 voDs2 = objDB.List("select * from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND ProductDeptID=" & (SelColList.Items(0).Value - 9000000).ToString, objCnn)
                 voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & Replace(voDs2.Rows(0)("ProductDeptCode"), "'", "''") & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
                 If voDs.Rows.Count > 0 Then
-                    objDB.sqlExecute("update ProductDept set ProductDeptCode='" & Trim(Replace(NewProductCode1.Text, "'", "''")) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
+                    objDB.sqlExecute("update ProductDept set ProductDeptCode='" & MySqlHelper.EscapeString(Trim(NewProductCode1.Text)) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
                 End If
             Else
                 voDs2 = objDB.List("select * from ProductGroup pg WHERE ProductGroupID=" & SelColList.Items(0).Value.ToString, objCnn)
                 voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & Replace(voDs2.Rows(0)("ProductGroupCode"), "'", "''") & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
                 If voDs.Rows.Count > 0 Then
-                    objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & Trim(Replace(NewProductCode1.Text, "'", "''")) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
+                    objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & MySqlHelper.EscapeString(Trim(NewProductCode1.Text)) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
                 End If
             End If
         End If
@@ -90,13 +90,13 @@ Partial Public Class SynData
                 voDs2 = objDB.List("select * from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND ProductDeptID=" & (SelColList.Items(1).Value - 9000000).ToString, objCnn)
                 voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & Replace(voDs2.Rows(0)("ProductDeptCode"), "'", "''") & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
                 If voDs.Rows.Count > 0 Then
-                    objDB.sqlExecute("update ProductDept set ProductDeptCode='" & Trim(Replace(NewProductCode2.Text, "'", "''")) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
+                    objDB.sqlExecute("update ProductDept set ProductDeptCode='" & MySqlHelper.EscapeString(Trim(NewProductCode2.Text)) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
                 End If
             Else
                 voDs2 = objDB.List("select * from ProductGroup pg WHERE ProductGroupID=" & SelColList.Items(1).Value.ToString, objCnn)
                 voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & Replace(voDs2.Rows(0)("ProductGroupCode"), "'", "''") & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
                 If voDs.Rows.Count > 0 Then
-                    objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & Trim(Replace(NewProductCode2.Text, "'", "''")) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
+                    objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & MySqlHelper.EscapeString(Trim(NewProductCode2.Text)) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
                 End If
             End If
 
@@ -106,13 +106,13 @@ Partial Public Class SynData
                 voDs2 = objDB.List("select * from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND ProductDeptID=" & (SelColList.Items(2).Value - 9000000).ToString, objCnn)
                 voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & Replace(voDs2.Rows(0)("ProductDeptCode"), "'", "''") & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
                 If voDs.Rows.Count > 0 Then
-                    objDB.sqlExecute("update ProductDept set ProductDeptCode='" & Trim(Replace(NewProductCode3.Text, "'", "''")) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
+                    objDB.sqlExecute("update ProductDept set ProductDeptCode='" & MySqlHelper.EscapeString(Trim(NewProductCode3.Text)) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
                 End If
             Else
                 voDs2 = objDB.List("select * from ProductGroup pg WHERE ProductGroupID=" & SelColList.Items(2).Value.ToString, objCnn)
                 voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & Replace(voDs2.Rows(0)("ProductGroupCode"), "'", "''") & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
                 If voDs.Rows.Count > 0 Then
-                    objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & Trim(Replace(NewProductCode3.Text, "'", "''")) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
+                    objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & MySqlHelper.EscapeString(Trim(NewProductCode3.Text)) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
                 End If
             End If
         End If
