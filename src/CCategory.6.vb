@@ -363,7 +363,7 @@ Partial Public Class CCategory
 
     Private Function StringForAddNewProductPrice(ByVal productPriceID As Integer, ByVal productID As Integer, _
     ByVal productPrice As Decimal, ByVal isMainPrice As Integer, ByVal prepaidPrice As Decimal, ByVal fromDate As String, ByVal toDate As String, ByVal saleMode As Integer, ByVal remark As String) As String
-        Return "(" & CStr(productPriceID) & ", " & CStr(productID) & ", " & CStr(productPrice) & ", " & CStr(isMainPrice) & ", " & CStr(prepaidPrice) & _
+        Return "(" & CStr(productPriceID) & ", " & CStr(productID) & ", " & productPrice.ToString(CultureInfo.InvariantCulture) & ", " & CStr(isMainPrice) & ", " & prepaidPrice.ToString(CultureInfo.InvariantCulture) & _
             ", " & fromDate & ", " & toDate & ", " & CStr(saleMode) & ", '" & ReplaceSuitableStringForSQL(remark) & "') "
     End Function
 
