@@ -12,7 +12,7 @@ Partial Public Class CCategory
     ''' appended to ORDER BY unquoted. For example "p.ProductCode DESC, pg.ProductGroupName" passes,
     ''' but anything with a semicolon, quote or parenthesis does not.
     ''' </summary>
-    Private Shared Function OrderColumnsOrDefault(ByVal OrderParam As String, ByVal DefaultOrder As String) As String
+    Friend Shared Function OrderColumnsOrDefault(ByVal OrderParam As String, ByVal DefaultOrder As String) As String
         Const pattern As String = "^\s*[`\w.]+(\s+(ASC|DESC))?(\s*,\s*[`\w.]+(\s+(ASC|DESC))?)*\s*$"
         If Trim(OrderParam) = "" OrElse Not Regex.IsMatch(OrderParam, pattern, RegexOptions.IgnoreCase) Then
             Return DefaultOrder

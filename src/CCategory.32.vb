@@ -62,7 +62,7 @@ Partial Public Class CCategory
 
     Public Function GetMaterialMinimumStock(ByVal minimumStockGroupID As Integer, ByVal materialGroupID As Integer, ByVal materialDeptID As Integer, ByVal materialID As Integer, ByVal Keywords As String, ByVal OrderParam As String, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As DataTable
         Dim sql, sqlKeywords As String
-        If Trim(OrderParam) = "" Then OrderParam = " a.MaterialCode"
+        OrderParam = OrderColumnsOrDefault(OrderParam, " a.MaterialCode")
 
         sqlKeywords = ""
         If materialID > 0 And IsNumeric(materialID) = True Then sqlKeywords = sqlKeywords & " AND a.MaterialID=" & materialID.ToString

@@ -122,9 +122,7 @@ Partial Public Class CPreferences
         Dim strSQL As String
         Dim strSQLC As String
 
-        If Trim(OrderParam) = "" Then
-            OrderParam = " a.ProductLevelName"
-        End If
+        OrderParam = CCategory.OrderColumnsOrDefault(OrderParam, " a.ProductLevelName")
 
         strSQLC = ""
         If ShopID > 0 And IsNumeric(ShopID) Then
@@ -171,9 +169,7 @@ Partial Public Class CPreferences
         Dim strSQL As String
         Dim strSQLC As String
 
-        If Trim(OrderParam) = "" Then
-            OrderParam = " a.ProductLevelName"
-        End If
+        OrderParam = CCategory.OrderColumnsOrDefault(OrderParam, " a.ProductLevelName")
 
         strSQLC = ""
         If ShopID > 0 And IsNumeric(ShopID) Then
