@@ -35,7 +35,7 @@ Partial Public Class SynData
 
       Productdb = objDB.List("select * from ProductGroup pg, ProductDept pd, Products p, ProductType pt where pg.ProductGroupID=pd.ProductGroupID AND pd.ProductDeptID=p.ProductDeptID AND p.ProductSet=pt.ProductTypeID AND p.Deleted=0 AND p.TakeAway=1 AND pg.IsComment=0 AND p.ProductCode NOT LIKE 'TW:%' AND pg.ProductLevelID=" & DestinationShopID.ToString(), objCnn)
 
-      NewProductDB = objDB.List("select MAX(ProductID)+1 AS MaxID From Products", objCnn)
+      NewProductDB = objDB.List("select IFNULL(MAX(ProductID),0)+1 AS MaxID From Products", objCnn)
       ' Product IDs are handed out here by adding 1 for each insert, not by the database.
       ' Another writer inserting at the same time could take the same ID.
       NewProductID = CInt(NewProductDB.Rows(0)("MaxID"))
