@@ -137,6 +137,9 @@ Public Class BranchOverrideTests
             Assert.Equal({"100:1:7:0:1:0:-1", "101:0:0:0:0:0:P2", "102:1:0:0:1:1:"}, p.AsEnumerable().Select(Function(x) String.Join(":", x.ItemArray)).ToArray())
             Assert.Equal({"1", "0"}, Column(db.Query("SELECT Activate FROM MenuItem ORDER BY ProductID"), "Activate"))
             Assert.Equal(52.5D, CDec(db.Query("SELECT ProductPrice FROM ProductPrice WHERE ProductPriceID=1").Rows(0)(0)))
+            ' A price typed with a thousands separator is saved.
+            Assert.Equal("Success", c.MultiProductDataUpdate(Req({"ProductLevelID", "1"}, "PIDList", "100", "PP:1:100:1", "1,052.5"), db.Connection))
+            Assert.Equal(1052.5D, CDec(db.Query("SELECT ProductPrice FROM ProductPrice WHERE ProductPriceID=1").Rows(0)(0)))
         End Using
     End Sub
 

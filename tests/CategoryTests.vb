@@ -89,6 +89,10 @@ Public Class CategoryTests
             Assert.Equal({"2", "3", "4"}, Column(c.GetProductLevel(-999, cn), "ProductLevelID"))
             db.Execute("UPDATE Property SET MultiBranch=1")
             Assert.Equal({"2", "4"}, Column(c.GetProductLevel(-999, cn), "ProductLevelID"))
+            ' Preset -1: level 1, the levels with a master, then the others, each part in its order.
+            db.Execute("UPDATE ProductLevel SET ProductLevelOrder=0 WHERE ProductLevelID=4")
+            Assert.Equal({"1", "3", "4", "2"}, Column(c.GetProductLevel(-1, cn), "ProductLevelID"))
+            db.Execute("UPDATE ProductLevel SET ProductLevelOrder=3 WHERE ProductLevelID=4")
             Assert.Empty(c.GetProductLevel(77, cn).Rows)
             Assert.Equal({"2", "4"}, Column(c.GetPLevel(0, "1, '3'", cn), "ProductLevelID"))
             Assert.Equal({"2", "3", "4"}, Column(c.GetPLevel(-999, "", cn), "ProductLevelID"))
@@ -375,6 +379,10 @@ Public Class CategoryTests
             Assert.Equal("No Data Found", c.DelComponentGroup(0, 1, 0, cn))
             Ok(c.DelComponentGroup(101, 2, 0, cn))
             Assert.Equal("0", Scalar(db, "SELECT COUNT(*) FROM ProductComponent WHERE ProductID=101"))
+            ' Copied to all sale modes, a component starts at 1 in a sale mode whose group is empty.
+            Ok(c.AUDComponent("Add", "", 101, 1, 5, 1, True, 1, 1, False, 0, 0, cn))
+            Ok(c.AUDComponent("Add", "", 101, 2, 5, 1, True, 1, 2, False, 0, 1, cn))
+            Assert.Equal({"1:1:1", "1:2:2", "2:1:2"}, Q(db, "SaleMode,Ordering,MaterialID", "ProductComponent WHERE ProductID=101 ORDER BY SaleMode, Ordering"))
         End Using
     End Sub
 

@@ -375,6 +375,8 @@ Public Class PreferencesTests
             db.Execute("CREATE TABLE Photos (PhotoID int, ImageFolder int NOT NULL DEFAULT 0); INSERT INTO Photos (PhotoID, ImageFolder) VALUES (1,12), (2,0), (3,7)")
             Dim p As New CPreferences, c = db.Connection
             Assert.Equal({13, 13, 7, 13}, {0, 2, 3, 99}.Select(Function(id) p.GetFolder("Photos", "PhotoID", id, c)).ToArray())
+            db.Execute("DELETE FROM Photos")
+            Assert.Equal(1, p.GetFolder("Photos", "PhotoID", 0, c))
         End Using
     End Sub
 

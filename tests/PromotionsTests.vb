@@ -197,6 +197,7 @@ Public Class PromotionsTests
         ' A reusable voucher counts its uses
         db.Execute("INSERT INTO PayByVoucher (TransactionID, ComputerID, VoucherTypeID, VoucherID) VALUES (1, 1, 2, 1), (2, 1, 2, 1)")
         Assert.Equal({"1:2"}, Column(promo.GetCVPromoDetails(-1, 2, "", -1, 0, c), "VoucherID", "NumUse"))
+        Assert.Equal({"1:2"}, Column(promo.GetCVPromoDetails(-1, -1, "Ca", -1, 0, c), "VoucherID", "NumUse"))
         Assert.Equal({"2", "3"}, Column(promo.GetCVPromoInfo1(5, c), "VoucherTypeID"))
         Assert.Equal({"2"}, Column(promo.GetCVPromoFront(5, c), "VoucherTypeID"))
         ' Delete vouchers; a list with no ID gives the error text
@@ -235,6 +236,9 @@ Public Class PromotionsTests
         Assert.Equal({"7:2", "9:1"}, Column(promo.GetCVPromoDetails_New(ranges, uses, -1, 1, "", -1, 0, c), "VoucherID", "NumUse"))
         Assert.Equal({2, 3}, {ranges.Rows.Count, uses})
         Assert.Equal(0, promo.GetCVPromoDetails_New(ranges, uses, -1, 99, "", -1, 0, c).Rows.Count)
+        ' Editing the campaign stores its new reuse setting.
+        Ok(promo.AddUpdateCVPromo_New(0, 1, "Range", "RG", 1, "NULL", 1, 1, "NOW()", "NOW()", 1, 0, 1, 0, 1, 5, c))
+        Assert.Equal({"1"}, Q("SELECT ReuseCoupon FROM VoucherDetail WHERE VoucherTypeID=1"))
     End Sub
 
     Private Function AddCommission(name As String, typeID As Integer, staffPercent As Integer, Optional staffType As Integer = 1, Optional fromTime As String = "NULL") As String

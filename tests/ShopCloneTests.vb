@@ -246,6 +246,8 @@ Public Class ShopCloneTests
             ' Settings stay while their small unit is current, and go once the material moves to another.
             Assert.True(cat.UpdateUnitSetting(50, db.Connection))
             Assert.Equal(4, Settings(db, 50).Length)
+            ' Another material's setting on the new small unit does not keep them.
+            db.Execute("INSERT INTO MaterialDocumentTypeUnitSetting (SettingGroupID,DocumentTypeID,MaterialID,SelectUnitLargeID,UnitSmallID) VALUES (9,2,900000,2,2)")
             db.Execute("UPDATE Materials SET UnitSmallID=2 WHERE MaterialID=50")
             Assert.True(cat.UpdateUnitSetting(50, db.Connection))
             Assert.Empty(Settings(db, 50))

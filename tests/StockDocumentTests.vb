@@ -102,6 +102,8 @@ Public Class StockDocumentTests
         Assert.Equal("Success", cat.DelDocument(4, "Document", "DocumentID", 2, cn))
         Assert.Contains("Exception", cat.DelDocument(1, "NoSuchTable", "DocumentID", 2, cn))
         Assert.Equal("1,2,3,5,6", Q("SELECT GROUP_CONCAT(DocumentID ORDER BY DocumentID) FROM Document"))
+        ' A document with no lines yet is saved too.
+        Assert.Equal("7|0", Doc("Add", 0, 1, 1, 0, 0, "", "NULL", "NULL", "NULL") & "|" & Q("SELECT COUNT(*) FROM DocDetail WHERE DocumentID=7"))
     End Sub
 
     <Fact>
@@ -124,6 +126,9 @@ Public Class StockDocumentTests
         Assert.Equal("1,2|1|2|", String.Join("|", Search(1, "-1", ""), Search(1, "0, 1", "acme"), Search(1, "", "", "2", "2", "{ d '2026-03-10' }"), Search(2, "-1", "")))
         ' A vendor keyword on a type without vendors is ignored (it failed: "Unknown column 'VendorName'").
         Assert.Equal("3", Search(3, "", "Acme"))
+        ' Documents of several years come in date order.
+        db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentYear,DocumentMonth,DocumentNumber,VendorID,VendorShopID,ProductLevelID) VALUES (9,2,1,2025,12,1,1,2,2)")
+        Assert.Equal("9,1,2", Search(1, "-1", ""))
         Assert.Equal("Count,Receive|Transfer|3", R(cat.GetDocType(0, "", 1, cn), "DocumentTypeName") & "|" & R(cat.GetDocType(1, 0, "3", 1, cn), "DocumentTypeName") & "|" & cat.GetDocFrontType(2, "", 1, cn).Rows.Count)
         db.Execute("INSERT INTO DocTypeRI (DocTypeID,DocTypeName,Type,Deleted) VALUES (1,'Receive',0,0),(2,'Count',0,0),(3,'Consign',1,0),(4,'Old',0,1); INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID) VALUES (8,1,2),(1,2,2)")
         Assert.Equal("Count,Receive|Consign|1,3,7|", R(cat.GetDocTypeRI(0, "", cn), "DocTypeName") & "|" & R(cat.GetDocTypeRI(5, "", cn), "DocTypeName") & "|" & R(cat.DocumentInfo(2, 1, cn), "DocumentTypeID") & "|" & R(cat.DocumentInfo(0, 1, cn), "DocumentTypeID"))
@@ -179,6 +184,8 @@ Public Class StockDocumentTests
         ' Set 7 gives one cost a sub-product: 1 x 2 x (0.2 x 8 + 0.05 x 5).
         Assert.Equal("P200:3.7", R(cat.ProductUnitCost(2, 700, 3, 2026, cn), "ProductCode", "TotalCost"))
         Assert.Equal("2|0", cat.ProductUnitCost(2, 100, 3, 2026, 1, cn).Rows.Count & "|" & cat.ProductUnitCost(2, 100, 3, 2026, 2, cn).Rows.Count)
+        ' Product 0 costs every product.
+        Assert.Equal("True|True", R(cat.ProductUnitCost(2, 0, 3, 2026, cn), "MaterialID", "MaterialAmount").Contains("11:0.2") & "|" & R(cat.ProductUnitCost(2, 0, 3, 2026, 1, cn), "MaterialID", "MaterialAmount").Contains("11:0.2"))
         Assert.Equal(0, db.Query("SHOW TABLE STATUS WHERE Name LIKE 'Dummy%' AND Name<>'DummyDate'").Rows.Count)
     End Sub
 
@@ -246,6 +253,8 @@ Public Class StockDocumentTests
         db.Execute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,FromDate,ToDate) VALUES (1,100,5,1,@p0,@p0),(2,100,4,0,@p0,@p0),(3,300,2,1,@p0,@p0); INSERT INTO ProductType (ProductTypeID,Description) VALUES (0,'Normal'),(7,'Set'); INSERT INTO MaterialPrice (MaterialID,MaterialPrice) VALUES (11,7); INSERT INTO MaterialType (MaterialTypeID,LangID,MaterialTypeName) VALUES (0,1,'Raw'),(0,2,'Roh')", "2026-01-01")
         Assert.Equal("P100:5:Normal,P200::,P300:2:Normal,P302::,P700::Set", R(cat.ExportProductData("2", 0, 0, 0, "", "", "p.ProductCode", cn), "ProductCode", "ProductPrice", "Description"))
         Assert.Equal("P300,P302|P100,P200", R(cat.ExportProductData("2,3", 2, 3, 0, "", "", "", cn), "ProductCode") & "|" & R(cat.ExportProductData("2", 1, 0, 0, "", "P", "p.ProductCode", "7,2,x", cn), "ProductCode"))
+        ' A blank level list filters on no level.
+        Assert.Equal("P100,P200,P300,P302,P700", R(cat.ExportProductData("", 0, 0, 0, "", "", "p.ProductCode", cn), "ProductCode"))
         Assert.Equal("M11:7:Raw:g:Baking,M12::Raw:g:Baking", R(cat.ExportMaterialData(0, 0, 0, "", "", "", 1, cn), "MaterialCode", "MaterialPrice", "MaterialTypeName", "UnitSmallName", "MaterialDeptName"))
         Assert.Equal("M12", R(cat.ExportMaterialData(1, 1, 0, "sugar", "M1", "m.MaterialCode", 2, cn), "MaterialCode"))
     End Sub

@@ -43,6 +43,7 @@ Public Class SynDataTests
             Assert.Equal({"3"}, sync.GetDestinationShop(2, db.Connection).AsEnumerable().Select(Function(r) r("ProductLevelID").ToString()).ToArray())
             Dim groups As DataTable = sync.GetExportProduct(4, 1, 2, 0, 0, 0, "", db.Connection)
             Assert.Equal({"1|PG:Drinks", "2|PG:Food"}, groups.AsEnumerable().Select(Function(r) r("ProductID").ToString() & "|" & r("ProductName").ToString()).ToArray())
+            Assert.Equal({"PG:Food"}, sync.GetExportProduct(4, 1, 2, 2, 0, 0, "", db.Connection).AsEnumerable().Select(Function(r) r("ProductName").ToString()).ToArray())
             Dim depts As DataTable = sync.GetExportProduct(4, 2, 2, 0, 0, 0, "", db.Connection)
             Assert.Equal({"9000001|PD:Coffee", "9000002|PD:Rice"}, depts.AsEnumerable().Select(Function(r) r("ProductID").ToString() & "|" & r("ProductName").ToString()).ToArray())
             Dim products As DataTable = sync.GetExportProduct(1, 0, 2, 0, 2, 0, "", db.Connection)
@@ -210,8 +211,12 @@ Public Class SynDataTests
     <Fact>
     Public Sub J10_TakeAwayCopies_CreateThenUpdate()
         Using db As New TestDatabase
-            Seed(db)
             Dim sync As New SynData
+            ' A first run while no department exists yet copies nothing.
+            db.Execute("INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductLevelID) VALUES (1,'G1',2)")
+            Assert.Equal("Success|0", sync.SynTakeAway(List({2}), 0, db.Connection) & "|" & db.Query("select count(*) from ProductDept").Rows(0)(0).ToString())
+            db.Execute("DELETE FROM ProductGroup")
+            Seed(db)
             db.Execute("UPDATE Products SET TakeAway=1 WHERE ProductID=3")
             db.Execute("UPDATE Property SET SynTakeAwayServiceCharge=1")
             Assert.Equal("Success", sync.SynTakeAway(List({2, 3}, {2}), 0, db.Connection))
