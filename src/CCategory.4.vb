@@ -169,12 +169,12 @@ Partial Public Class CCategory
                     SaleMode.ToString & ",{ d '2000-01-01' },"
 
             strSql = strSql & SetGroupNo.ToString & "," & RequireAddAmountForProduct.ToString & ",'" & _
-                Replace(SetGroupName, "'", "''") & "')"
+                MySqlHelper.EscapeString(If(SetGroupName, "")) & "')"
 
         Else
             strSql = "UPDATE PComponentGroup SET SetGroupNo=" & SetGroupNo.ToString & _
                         ", RequireAddAmountForProduct=" & RequireAddAmountForProduct.ToString & _
-                        ", SetGroupName='" & Replace(SetGroupName, "'", "''") & "' WHERE PGroupID=" & _
+                        ", SetGroupName='" & MySqlHelper.EscapeString(If(SetGroupName, "")) & "' WHERE PGroupID=" & _
                         PGroupID.ToString & " AND ProductID=" & ProductID.ToString
 
         End If

@@ -296,9 +296,9 @@ Partial Public Class CPreferences
             newID = 1
         End If
         If AddPosition = -1 Then
-            ' Single quotes are doubled and the text is trimmed before it goes into the SQL
-            ' literal.
-            objDB.sqlExecute("INSERT INTO ReceiptHeaderFooter (ID,TextInLine,LineType,LineOrder,ProductLevelID) VALUES (" & newID.ToString & ",'" & Trim(Replace(TextInLine, "'", "''")) & "'," & LineType.ToString & ",0," & ProductLevelID.ToString & ")", objCnn)
+            ' The text is trimmed, and its quotes and backslashes escaped, before it goes into the
+            ' SQL literal.
+            objDB.sqlExecute("INSERT INTO ReceiptHeaderFooter (ID,TextInLine,LineType,LineOrder,ProductLevelID) VALUES (" & newID.ToString & ",'" & ReplaceSuitableStringForSQL(Trim(TextInLine)) & "'," & LineType.ToString & ",0," & ProductLevelID.ToString & ")", objCnn)
 
             ReceiptReOrder(ProductLevelID, LineType, objCnn)
             Return True
@@ -309,7 +309,7 @@ Partial Public Class CPreferences
             Else
                 lineOrder = 2
             End If
-            objDB.sqlExecute("INSERT INTO ReceiptHeaderFooter (ID,TextInLine,LineType,LineOrder,ProductLevelID) VALUES (" & newID.ToString & ",'" & Trim(Replace(TextInLine, "'", "''")) & "'," & LineType.ToString & "," & lineOrder.ToString & "," & ProductLevelID.ToString & ")", objCnn)
+            objDB.sqlExecute("INSERT INTO ReceiptHeaderFooter (ID,TextInLine,LineType,LineOrder,ProductLevelID) VALUES (" & newID.ToString & ",'" & ReplaceSuitableStringForSQL(Trim(TextInLine)) & "'," & LineType.ToString & "," & lineOrder.ToString & "," & ProductLevelID.ToString & ")", objCnn)
             ReceiptReOrder(ProductLevelID, LineType, objCnn)
             Return True
         Else
@@ -318,7 +318,7 @@ Partial Public Class CPreferences
             If objDR.Rows.Count > 0 Then
                 lineOrder = objDR.Rows(0)("LineOrder") - 1
 
-                objDB.sqlExecute("INSERT INTO ReceiptHeaderFooter (ID,TextInLine,LineType,LineOrder,ProductLevelID) VALUES (" & newID.ToString & ",'" & Trim(Replace(TextInLine, "'", "''")) & "'," & LineType.ToString & "," & lineOrder.ToString & "," & ProductLevelID.ToString & ")", objCnn)
+                objDB.sqlExecute("INSERT INTO ReceiptHeaderFooter (ID,TextInLine,LineType,LineOrder,ProductLevelID) VALUES (" & newID.ToString & ",'" & ReplaceSuitableStringForSQL(Trim(TextInLine)) & "'," & LineType.ToString & "," & lineOrder.ToString & "," & ProductLevelID.ToString & ")", objCnn)
 
                 ReceiptReOrder(ProductLevelID, LineType, objCnn)
 
