@@ -19,7 +19,7 @@ Public Class BranchOverrideTests
     End Function
 
     <Fact>
-    Public Sub J1_BranchPrices_OverrideOnlyWhatDiffers()
+    Public Sub BranchPrices_OverrideOnlyWhatDiffers()
         Using db As New TestDatabase
             Seed(db)
             Dim c As New CCategory, shops As DataTable = Nothing, products As DataTable = Nothing, prices As DataTable = Nothing, shopList As String = "", pidList As String = ""
@@ -47,7 +47,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J2_GroupActivationByBranch()
+    Public Sub GroupActivationByBranch()
         Using db As New TestDatabase
             Seed(db)
             Dim c As New CCategory, shops As DataTable = Nothing, groups As DataTable = Nothing, ow As DataTable = Nothing, shopList As String = "", pidList As String = ""
@@ -69,7 +69,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J3_DeptActivationByBranch()
+    Public Sub DeptActivationByBranch()
         Using db As New TestDatabase
             Seed(db)
             Dim c As New CCategory, shops As DataTable = Nothing, depts As DataTable = Nothing, ow As DataTable = Nothing, shopList As String = "", pidList As String = ""
@@ -88,7 +88,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J4_ProductSettingsByBranch()
+    Public Sub ProductSettingsByBranch()
         Using db As New TestDatabase
             Seed(db)
             db.Execute("UPDATE Products SET PrinterID='1'")
@@ -121,7 +121,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J5_BulkEditOfCentralProducts()
+    Public Sub BulkEditOfCentralProducts()
         Using db As New TestDatabase
             Seed(db)
             db.Execute("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (2,10,1,1)")
@@ -144,7 +144,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J6_TabletMenuSync()
+    Public Sub TabletMenuSync()
         Using db As New TestDatabase
             Seed(db)
             db.Execute("INSERT INTO MenuItem (MenuItemID, ProductID, MenuName_0) VALUES (100,100,'Old')")
@@ -164,7 +164,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J7_SaleModePropertiesPerShop()
+    Public Sub SaleModePropertiesPerShop()
         Using db As New TestDatabase
             Seed(db)
             db.Execute("INSERT INTO SaleMode (SaleModeID, SaleModeName, Deleted) VALUES (3,'Delivery',0),(4,'Old',1)")
@@ -192,7 +192,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J8_FlexibleProductComponents()
+    Public Sub FlexibleProductComponents()
         Using db As New TestDatabase
             Seed(db)
             SeedComponents(db)
@@ -206,7 +206,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J9_ComponentPricesByBranch()
+    Public Sub ComponentPricesByBranch()
         Using db As New TestDatabase
             Seed(db)
             SeedComponents(db)
@@ -227,7 +227,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J10_GroupShopAccess()
+    Public Sub GroupShopAccess()
         Using db As New TestDatabase
             Seed(db)
             Dim c As New CCategory
@@ -245,7 +245,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J11_CostTransferAndMinimumStockGroupLinks()
+    Public Sub CostTransferAndMinimumStockGroupLinks()
         Using db As New TestDatabase
             For Each t As String In {"MaterialCostGroup (MaterialCostGroupID", "ProductCostGroup (ProductCostGroupID", "MaterialMinimumStockGroup (MinimumStockGroupID", "MaterialTransferPriceGroup (MaterialCostGroupID"}
                 db.Execute("INSERT INTO " & t & ") VALUES (1),(2)")
@@ -268,7 +268,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J12_RegionalPriceGroups()
+    Public Sub RegionalPriceGroups()
         Using db As New TestDatabase
             Seed(db)
             db.Execute("INSERT INTO ProductPriceGroup (PriceGroupID, Deleted) VALUES (1,0),(2,0),(3,1)")
@@ -290,7 +290,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J13_CentralProductPrices()
+    Public Sub CentralProductPrices()
         Using db As New TestDatabase
             Seed(db)
             db.Execute("INSERT INTO IDRange (ProductLevelID, IDRangeTypeID, MinID, MaxID) VALUES (1,3,1,1000)")
@@ -313,7 +313,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J14_ShopLicencesStayRefused()
+    Public Sub ShopLicencesStayRefused()
         Using db As New TestDatabase
             Seed(db)
             Dim c As New CCategory, result As DataTable = Nothing
@@ -343,7 +343,7 @@ Public Class BranchOverrideTests
     End Sub
 
     <Fact>
-    Public Sub J15_MaterialMinimumStock()
+    Public Sub MaterialMinimumStock()
         Using db As New TestDatabase
             db.Execute("INSERT INTO MaterialGroup (MaterialGroupID) VALUES (1)")
             db.Execute("INSERT INTO MaterialDept (MaterialDeptID, MaterialGroupID) VALUES (1,1)")

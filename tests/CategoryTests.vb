@@ -28,7 +28,7 @@ Public Class CategoryTests
     End Function
 
     <Fact>
-    Public Sub J1_CompanyProfileAndInventoryView()
+    Public Sub CompanyProfileAndInventoryView()
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             db.Execute("INSERT INTO InventoryView (InventoryID, InventoryName) VALUES (1,'One'),(2,'Two')")
@@ -46,7 +46,7 @@ Public Class CategoryTests
     End Sub
 
     <Fact>
-    Public Sub J2_SaveAsCopiesComponentGroupsOnceAndDeleteCascades()
+    Public Sub SaveAsCopiesComponentGroupsOnceAndDeleteCascades()
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             db.Execute("INSERT INTO ProductLevel (ProductLevelID) VALUES (2)")
@@ -78,7 +78,7 @@ Public Class CategoryTests
     End Sub
 
     <Fact>
-    Public Sub J3_ShopsLevelsAndSaleModes()
+    Public Sub ShopsLevelsAndSaleModes()
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, IsShop, MasterShop, MasterShopLink, ShopType, ProductLevelOrder) VALUES " &
@@ -105,7 +105,7 @@ Public Class CategoryTests
     End Sub
 
     <Fact>
-    Public Sub J4_RoomCapacityReplacesSubRooms()
+    Public Sub RoomCapacityReplacesSubRooms()
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             Assert.NotEqual("Success", c.RoomCapacity(2, 0, cn))
@@ -131,7 +131,7 @@ Public Class CategoryTests
     End Sub
 
     <Fact>
-    Public Sub J5_ProductCatalogueLookups()
+    Public Sub ProductCatalogueLookups()
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddCatalogue(db)
@@ -166,7 +166,7 @@ Public Class CategoryTests
     End Sub
 
     <Fact>
-    Public Sub J6_MaterialCatalogueLookups()
+    Public Sub MaterialCatalogueLookups()
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
@@ -185,7 +185,7 @@ Public Class CategoryTests
     End Sub
 
     <Fact>
-    Public Sub J7_UnitsAddAddOldUpdateDelete()
+    Public Sub UnitsAddAddOldUpdateDelete()
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             Dim add As New FakeRequest("UnitLargeName", "Box", "UnitSmallName", "Piece", "UnitLargeRatio", "1", "UnitSmallRatio", "12")
@@ -212,7 +212,7 @@ Public Class CategoryTests
     End Sub
 
     <Fact>
-    Public Sub J8_StockPickListsCountAndDocumentLines()
+    Public Sub StockPickListsCountAndDocumentLines()
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
@@ -303,7 +303,7 @@ Public Class CategoryTests
     End Sub
 
     <Fact>
-    Public Sub J9_DocumentVendorAndReceiptLookups()
+    Public Sub DocumentVendorAndReceiptLookups()
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
@@ -338,7 +338,7 @@ Public Class CategoryTests
     End Sub
 
     <Fact>
-    Public Sub J10_ComponentGroupsAndSetMenu()
+    Public Sub ComponentGroupsAndSetMenu()
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
@@ -387,7 +387,7 @@ Public Class CategoryTests
     End Sub
 
     <Fact>
-    Public Sub J11_PreparedMaterialRecipes()
+    Public Sub PreparedMaterialRecipes()
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             AddMaterials(db)
@@ -406,7 +406,7 @@ Public Class CategoryTests
     End Sub
 
     <Fact>
-    Public Sub J12_ProductRecordAndPricePeriods()
+    Public Sub ProductRecordAndPricePeriods()
         Using db As New TestDatabase
             Dim c As New CCategory, cn As MySqlConnection = db.Connection
             db.Execute("INSERT INTO ProductGroup (ProductGroupID, ProductLevelID) VALUES (10,2)")

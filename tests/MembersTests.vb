@@ -29,7 +29,7 @@ Public Class MembersTests
     End Function
 
     <Fact>
-    Public Sub J1_MemberAndGroupLists()
+    Public Sub MemberAndGroupLists()
         Using db As New TestDatabase
             Seed(db)
             db.Execute("INSERT INTO MemberGroupProp (MemberGroupID, MemberShopID) VALUES (2,1),(3,2)")
@@ -47,7 +47,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J2_SoftDeleteAndPassword()
+    Public Sub SoftDeleteAndPassword()
         Using db As New TestDatabase
             Seed(db)
             Dim m As New CMembers
@@ -63,7 +63,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J3_ShopsOfAGroup()
+    Public Sub ShopsOfAGroup()
         Using db As New TestDatabase
             Seed(db)
             db.Execute("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, ProductLevelOrder) VALUES (3,'Shop C',3)")
@@ -83,7 +83,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J4_SearchWithTextsAndGroups()
+    Public Sub SearchWithTextsAndGroups()
         Using db As New TestDatabase
             Seed(db)
             db.Execute("INSERT INTO HistoryOfChangeMemberCode (MemberID, ChangeFromMemberCode) VALUES (12,'OLD7')")
@@ -107,7 +107,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J4_SearchWithListControlsAndDynamicData()
+    Public Sub SearchWithListControlsAndDynamicData()
         Using db As New TestDatabase
             Seed(db)
             SeedDynamic(db)
@@ -143,7 +143,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J5_ExportReaders()
+    Public Sub ExportReaders()
         Using db As New TestDatabase
             Seed(db)
             SeedDynamic(db)
@@ -169,7 +169,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J6_MemberSalesReport()
+    Public Sub MemberSalesReport()
         Using db As New TestDatabase
             Seed(db)
             db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, ReceiptID, DocType, TransactionStatusID, SaleDate, MemberDiscountID, ReceiptTotalAmount, ReceiptSalePrice) VALUES " &
@@ -183,7 +183,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J7_CreditMoneyPayments()
+    Public Sub CreditMoneyPayments()
         Using db As New TestDatabase
             Seed(db)
             db.Execute("INSERT INTO OrderTransaction (TransactionID, ComputerID, ReceiptID, SaleDate, MemberDiscountID) VALUES (1,1,1,'2024-01-05',10),(2,1,2,'2024-01-06',11)")
@@ -219,7 +219,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J8_SmartCards()
+    Public Sub SmartCards()
         Using db As New TestDatabase
             db.Execute("INSERT INTO SmartcardUserType (SmartcardTypeID, Description) VALUES (1,'Member'),(2,'Staff')")
             db.Execute("INSERT INTO SmartCard (SmartcardID, UserType, UserID, Deleted) VALUES (1,1,10,0),(2,1,11,0),(3,2,5,0),(4,1,12,1)")
@@ -234,7 +234,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J9_DynamicDataWithHistory()
+    Public Sub DynamicDataWithHistory()
         Using db As New TestDatabase
             Seed(db)
             SeedDynamic(db)
@@ -268,7 +268,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J10_J11_DynamicFieldsForSearchAndFront()
+    Public Sub DynamicFieldsForSearchAndFront()
         Using db As New TestDatabase
             SeedDynamic(db)
             db.Execute("INSERT INTO UserDefineData (UDDID, UDDTypeID, UDDPropID, UDDName, Deleted) VALUES (8,3,1,'Area',0),(9,1,1,'Code',0),(10,4,2,'Inner',0),(11,3,1,'Gone',1)")
@@ -295,7 +295,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J12_EditionLimitOnDynamicFields()
+    Public Sub EditionLimitOnDynamicFields()
         Using db As New TestDatabase
             SeedDynamic(db)
             db.Execute("INSERT INTO UserDefineDataGroup (UDDGID, UDDGName) VALUES (1,'Main')")
@@ -334,7 +334,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J13_ServicePackages()
+    Public Sub ServicePackages()
         Using db As New TestDatabase
             Seed(db)
             SeedSales(db)
@@ -369,7 +369,7 @@ Public Class MembersTests
     End Sub
 
     <Fact>
-    Public Sub J14_PurchaseHistory()
+    Public Sub PurchaseHistory()
         Using db As New TestDatabase
             Seed(db)
             SeedSales(db)

@@ -19,7 +19,7 @@ Public Class ShopCloneTests
     End Sub
 
     <Fact>
-    Public Sub J1_SaveAsProductLevel_ClonesTwoShopsWithTerminal()
+    Public Sub SaveAsProductLevel_ClonesTwoShopsWithTerminal()
         Using db As New TestDatabase
             SeedShops(db)
             db.Execute("INSERT INTO CompanyProfile (CompanyID,CompanyProvince,CompanyVAT) VALUES (2,'Bangkok',7);" &
@@ -56,7 +56,7 @@ Public Class ShopCloneTests
     End Sub
 
     <Fact>
-    Public Sub J1_SaveAsProductLevel_FailureRollsBackEveryShop()
+    Public Sub SaveAsProductLevel_FailureRollsBackEveryShop()
         Using db As New TestDatabase
             SeedShops(db)
             ' The second new shop (ID 5) collides with a region that already holds its ID.
@@ -74,7 +74,7 @@ Public Class ShopCloneTests
     End Sub
 
     <Fact>
-    Public Sub J2_ShopIDRanges()
+    Public Sub ShopIDRanges()
         Using db As New TestDatabase
             SeedShops(db)
             db.Execute("INSERT INTO IDRangeType (IDRangeTypeID,Description) VALUES (3,'ProductPrice'),(4,'UnitSmall')")
@@ -92,7 +92,7 @@ Public Class ShopCloneTests
     End Sub
 
     <Fact>
-    Public Sub J3_DocumentTypeGroups()
+    Public Sub DocumentTypeGroups()
         Using db As New TestDatabase
             Assert.Equal("Success", cat.AddUpdateDocumentTypeGroup(0, "PO", "Purchase", 1, db.Connection))
             Assert.Equal("Success", cat.AddUpdateDocumentTypeGroup(0, "TR", "Transfer", -2, "p", db.Connection))
@@ -111,7 +111,7 @@ Public Class ShopCloneTests
     End Sub
 
     <Fact>
-    Public Sub J4_DocumentTypes()
+    Public Sub DocumentTypes()
         Using db As New TestDatabase
             SeedShops(db)
             db.Execute("INSERT INTO DocumentTypeGroup (DocumentTypeGroupID,GroupName,Ordering) VALUES (21,'In',1),(22,'Out',-1);" &
@@ -136,7 +136,7 @@ Public Class ShopCloneTests
     End Sub
 
     <Fact>
-    Public Sub J5_SpaStaffDurations()
+    Public Sub SpaStaffDurations()
         Using db As New TestDatabase
             db.Execute("INSERT INTO SpaProductStaffNumber (ProductID,StaffNumber,DurationTime) VALUES (7,1,10),(7,2,20),(7,3,30),(8,1,60)")
             Assert.Equal("Success", cat.UpdateStaffDuration(7, "30", "", "45", db.Connection))
@@ -155,7 +155,7 @@ Public Class ShopCloneTests
     End Sub
 
     <Fact>
-    Public Sub J6_AdditionalProductPrices()
+    Public Sub AdditionalProductPrices()
         Using db As New TestDatabase
             SeedProduct(db)
             Assert.Equal(200001, cat.GetInsertPriceID(100, db.Connection))
@@ -172,7 +172,7 @@ Public Class ShopCloneTests
     End Sub
 
     <Fact>
-    Public Sub J7_ProductTypeList()
+    Public Sub ProductTypeList()
         Using db As New TestDatabase
             db.Execute("INSERT INTO ProductType (ProductTypeID,ProductType) VALUES (1,1),(2,2),(3,3),(4,4),(5,5);" &
                        "INSERT INTO ProductTypeName (ProductTypeID,LangID,ProductTypeName,DisplayOrder) VALUES (1,1,'Item',3),(2,1,'Set',2),(3,1,'Open',1),(4,1,'Comment',4),(5,1,'Note',5),(1,2,'Item TH',3)")
@@ -186,7 +186,7 @@ Public Class ShopCloneTests
     End Sub
 
     <Fact>
-    Public Sub J8_ShopListsForStaffRole()
+    Public Sub ShopListsForStaffRole()
         Using db As New TestDatabase
             SeedShops(db)
             ' Shop 4 stands alone and is ordered first; shop 2 is a master, hidden in multi-branch mode.
@@ -220,7 +220,7 @@ Public Class ShopCloneTests
     End Function
 
     <Fact>
-    Public Sub J9_UnitsPerStockDocument()
+    Public Sub UnitsPerStockDocument()
         Using db As New TestDatabase
             SeedShops(db)
             SeedMaterials(db, 50, 200007, 900000)
@@ -262,7 +262,7 @@ Public Class ShopCloneTests
     End Function
 
     <Fact>
-    Public Sub J10_MaterialUnitSet()
+    Public Sub MaterialUnitSet()
         Using db As New TestDatabase
             SeedMaterials(db, 50)
             Dim request As New FakeRequest("MaterialID", "50", "USmall", "gram", "BarcodeUnitSmall", "B0", "ULarge1", "kilo", "URatio1", "1000", "BarcodeUnitLarge1", "B1",
@@ -285,7 +285,7 @@ Public Class ShopCloneTests
     End Sub
 
     <Fact>
-    Public Sub J11_ProductFixedComments()
+    Public Sub ProductFixedComments()
         Using db As New TestDatabase
             SeedProduct(db)
             db.Execute("INSERT INTO Products (ProductID,ProductDeptID,ProductCode,ProductName,ProductSet,Deleted) VALUES (200,1,'C1','Hot',14,0),(201,1,'C2','Cold',15,0),(202,1,'C3','Old',14,1),(203,1,'P9','Tea',0,0)")
@@ -304,7 +304,7 @@ Public Class ShopCloneTests
     End Sub
 
     <Fact>
-    Public Sub J12_RecipeAmountsByMaterial()
+    Public Sub RecipeAmountsByMaterial()
         Using db As New TestDatabase
             SeedShops(db)
             SeedProduct(db)
@@ -324,7 +324,7 @@ Public Class ShopCloneTests
     End Sub
 
     <Fact>
-    Public Sub J13_GroupAndDepartmentCodesAcrossShops()
+    Public Sub GroupAndDepartmentCodesAcrossShops()
         Using db As New TestDatabase
             SeedShops(db)
             db.Execute("INSERT INTO ProductGroup (ProductGroupID,ProductGroupCode,ProductGroupName,ProductLevelID,ProductGroupOrdering) VALUES (1,'G1','Food',2,2),(2,'G2','Drink',2,1),(3,'G1','Food three',3,9),(4,'G4','Hq',1,0);" &

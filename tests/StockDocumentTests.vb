@@ -1,4 +1,4 @@
-' Area B: stock documents, costing, exports, product links and inventory access (CCategory parts 9 to 16).
+' Stock documents, costing, exports, product links and inventory access.
 Public Class StockDocumentTests
     Implements IDisposable
     Private Const Day1 As String = "{ d '2026-03-10' }"
@@ -64,7 +64,7 @@ Public Class StockDocumentTests
     End Function
 
     <Fact>
-    Public Sub J1_Documents_CreateEditSetStatusDelete()
+    Public Sub Documents_CreateEditSetStatusDelete()
         Seed()
         TempLine(1, 1, 0, 5, 11, 2, 30) : TempLine(2, 1, 0, 5, 12, 3, 10) : TempLine(3, 1, 0, 9, 12, 1, 1)
         ' A blank in place of a NULL literal fails and rolls back; an unknown action does nothing.
@@ -107,7 +107,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J2_CopyDocumentLines()
+    Public Sub CopyDocumentLines()
         SeedDocs()
         Assert.Equal("Success", cat.CopyDocument(0, 1, 1, cn))
         Assert.Equal("1:11:2.0000:30.0000:1.0000,1:12:3.0000:10.0000:0.0000", Q("SELECT GROUP_CONCAT(DocumentID,':',ProductID,':',ProductAmount,':',ProductPricePerUnit,':',ProductTax ORDER BY DocDetailID) FROM DocDetailTemp"))
@@ -121,10 +121,10 @@ Public Class StockDocumentTests
     End Function
 
     <Fact>
-    Public Sub J3_SearchDocumentsAndListTypes()
+    Public Sub SearchDocumentsAndListTypes()
         SeedDocs()
         Assert.Equal("1,2|1|2|", String.Join("|", Search(1, "-1", ""), Search(1, "0, 1", "acme"), Search(1, "", "", "2", "2", "{ d '2026-03-10' }"), Search(2, "-1", "")))
-        ' A vendor keyword on a type without vendors is ignored (it failed: "Unknown column 'VendorName'").
+        ' A vendor keyword on a type without vendors is ignored.
         Assert.Equal("3", Search(3, "", "Acme"))
         ' Documents of several years come in date order.
         db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentYear,DocumentMonth,DocumentNumber,VendorID,VendorShopID,ProductLevelID) VALUES (9,2,1,2025,12,1,1,2,2)")
@@ -138,7 +138,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J4_DocumentTypesPerLevelAndHeaders()
+    Public Sub DocumentTypesPerLevelAndHeaders()
         Seed()
         db.Execute("INSERT INTO DocumentType (DocumentTypeID,LangID,ShopID,DocumentTypeHeader,MovementInStock) VALUES (1,1,1,'HQRC',1),(3,1,1,'HQTR',-1),(8,1,1,'HQ8',0),(9,1,1,'HQ9',0),(1,2,1,'HQRC',1)")
         Dim types = Function(level As Integer) Q("SELECT GROUP_CONCAT(DocumentTypeID,'/',LangID,':',IFNULL(DocumentTypeHeader,'-'),':',MovementInStock ORDER BY DocumentTypeID,LangID) FROM DocumentType WHERE ShopID=" & level)
@@ -160,7 +160,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J5_DocumentViewData()
+    Public Sub DocumentViewData()
         SeedDocs()
         db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentYear,DocumentMonth,DocumentStatus) VALUES (5,2,1,2026,2,2); INSERT INTO DocDetail (DocDetailID,DocumentID,ShopID,ProductID,ProductAmount,ProductPricePerUnit) VALUES (6,5,2,12,2,5);" &
                    "UPDATE Document SET TermOfPayment=1 WHERE DocumentID=1; UPDATE Vendors SET VendorProvince=4; INSERT INTO DocumentStatus (DocumentStatusID,Description) VALUES (0,'Draft'),(1,'Approved'); INSERT INTO TermOfPayment (TermOfPaymentID,LangID,Description) VALUES (1,1,'Cash'); INSERT INTO Provinces (ProvinceID,LangID,ProvinceName) VALUES (4,1,'North')")
@@ -176,7 +176,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J6_ProductCostFromBillOfMaterials()
+    Public Sub ProductCostFromBillOfMaterials()
         SeedProducts()
         Assert.Equal("11:0.2:80:10:Flour,12:0.05:10:2:Sugar", R(cat.ProductUnitCost(2, 100, 3, 2026, cn), "MaterialID", "MaterialAmount", "TotalPrice", "TotalAmount", "MaterialName"))
         ' Set 1 goes through its sub-product; the ended component group is left out.
@@ -200,7 +200,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J7_MaterialReportsForAMonth()
+    Public Sub MaterialReportsForAMonth()
         SeedProducts()
         db.Execute("INSERT INTO Document (DocumentID,ShopID,DocumentTypeID,DocumentDate,DocumentStatus,ProductLevelID,FromInvID) VALUES (8,2,25,'2026-03-09',2,2,3),(9,2,10,'2026-03-09',2,2,0);" &
                    "INSERT INTO DocDetail (DocDetailID,DocumentID,ShopID,ProductID,ProductAmount,UnitSmallAmount,ProductPricePerUnit) VALUES (9,8,2,12,1,1000,5),(10,9,2,11,1,500,8);" &
@@ -215,19 +215,19 @@ Public Class StockDocumentTests
         ' Documents at the month's standard cost: 4000 x 8, 2000 x 5; group 0 is type 10.
         Assert.Equal("2:32000,6:10000|9:4000", R(cat.MaterialTypeGroupDocument(2, 1, 3, 2026, 1, " ORDER BY b.DocumentID", cn), "DocumentID", "TotalDocPrice") & "|" & R(cat.MaterialTypeGroupDocument(2, 0, 3, 2026, 1, "", cn), "DocumentID", "TotalDocPrice"))
         Assert.Equal(0, db.Query("SHOW TABLE STATUS WHERE Name LIKE 'Dummy%' AND Name<>'DummyDate'").Rows.Count)
-        ' Real cost lines of finished profit-and-loss types (it failed with "Unknown column 'b.VendorID'").
+        ' Real cost lines of finished profit-and-loss types.
         Assert.Equal("2:11:Best Meat,6:12:", S(R(cat.MaterialAvgRealCost(2, 0, 3, 2026, 1, cn), "DocumentID", "ProductID", "VendorName")))
     End Sub
 
     <Fact>
-    Public Sub J8_ClearCostingWorkTables()
+    Public Sub ClearCostingWorkTables()
         db.Execute("CREATE TABLE DummyProducts_Costing_Temp (a int); CREATE TABLE DummyFlexibleProducts_2 (a int)")
         Assert.Equal("Success", cat.ClearCostingTemp(cn))
         Assert.Equal(0, db.Query("SHOW TABLE STATUS WHERE Name LIKE 'Dummy%' AND Name<>'DummyDate'").Rows.Count)
     End Sub
 
     <Fact>
-    Public Sub J9_MaterialStandardCostEntry()
+    Public Sub MaterialStandardCostEntry()
         Seed()
         ' Only numeric units are saved; commas leave the price.
         Assert.Equal("Success", cat.UpdateMaterialCost(New FakeRequest("MaterialID:11", "1,250.50", "MaterialUnit:11", "2", "MaterialID:12", "3", "MaterialUnit:12", "", "MaterialID:x", "1", "Note", "y"), cn))
@@ -238,7 +238,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J10_MaterialChecks()
+    Public Sub MaterialChecks()
         SeedProducts()
         db.Execute("INSERT INTO ProductComponent (PGroupID,ProductID,MaterialID) VALUES (1,300,13); INSERT INTO MaterialComponent (MaterialID,SelMaterialID) VALUES (11,12),(11,13)")
         Assert.Equal("False|False|True", String.Join("|", cat.CheckUnit(11, cn), cat.CheckUnit(13, cn), cat.CheckUnit(99, cn)))
@@ -248,7 +248,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J11_ExportLists()
+    Public Sub ExportLists()
         SeedProducts()
         db.Execute("INSERT INTO ProductPrice (ProductPriceID,ProductID,ProductPrice,MainPrice,FromDate,ToDate) VALUES (1,100,5,1,@p0,@p0),(2,100,4,0,@p0,@p0),(3,300,2,1,@p0,@p0); INSERT INTO ProductType (ProductTypeID,Description) VALUES (0,'Normal'),(7,'Set'); INSERT INTO MaterialPrice (MaterialID,MaterialPrice) VALUES (11,7); INSERT INTO MaterialType (MaterialTypeID,LangID,MaterialTypeName) VALUES (0,1,'Raw'),(0,2,'Roh')", "2026-01-01")
         Assert.Equal("P100:5:Normal,P200::,P300:2:Normal,P302::,P700::Set", R(cat.ExportProductData("2", 0, 0, 0, "", "", "p.ProductCode", cn), "ProductCode", "ProductPrice", "Description"))
@@ -264,7 +264,7 @@ Public Class StockDocumentTests
     End Function
 
     <Fact>
-    Public Sub J12_LinkSelectedProductsByLevelGroupDept()
+    Public Sub LinkSelectedProductsByLevelGroupDept()
         SeedProducts()
         ' Listed groups (of level 2), depts (of group 1) or products (of dept 1) get linked; dropped ones unlinked.
         For Each c In {"1|1|100,200,700", "1|2|300", "2|1,2|100,200,300,700", "2|2|300,700", "3|100|100,300,700", "3||300,700"}
@@ -281,7 +281,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J12_LinkPromotionProductsOutsideTheList()
+    Public Sub LinkPromotionProductsOutsideTheList()
         SeedProducts()
         ' The list names what stays unlinked.
         For Each c In {"2|1||100,200,300,302,700", "2|1|2|100,200,700", "1|2|1|700", "2|2||300,302,700", "1|3|200|100,300,302,700"}
@@ -293,7 +293,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J13_SpaStaffAndRoomsPerProduct()
+    Public Sub SpaStaffAndRoomsPerProduct()
         SeedProducts()
         db.Execute("INSERT INTO TableZone (ZoneID,ZoneName) VALUES (1,'Z1'),(2,'Z2'); INSERT INTO TableNo (TableID,ZoneID,TableName) VALUES (1,1,'R1'),(2,2,'R2'),(3,2,'R3'); INSERT INTO SpaProductStaff (ProductID,StaffID) VALUES (300,6)")
         Dim room = Function(x As String) x.Replace("7", "3").Replace("6", "2").Replace("5", "1")
@@ -308,7 +308,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J14_FavouriteButtons()
+    Public Sub FavouriteButtons()
         SeedProducts()
         Assert.True(cat.FavoriteProductAction(2, 200, 2, 2, cn) And cat.FavoriteProductAction(2, 100, 2, 1, cn))
         Assert.Equal("2|1|P100,P200|", R(cat.FavoriteProduct(1, 2, 0, 0, cn), "maxsortorder") & "|" & R(cat.FavoriteProduct(2, 2, 100, 0, cn), "ButtonOrder") & "|" & R(cat.FavoriteProduct(4, 2, 0, 0, cn), "ProductCode") & "|" & R(cat.FavoriteProduct(3, 2, 0, 1, cn), "ProductCode"))
@@ -318,7 +318,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J15_ProductsNotOrderedTogether()
+    Public Sub ProductsNotOrderedTogether()
         SeedProducts()
         Assert.Equal(2, cat.AddNewProductNotOrderTogether(100, 200, cn) + cat.AddNewProductNotOrderTogether(100, 300, cn))
         Assert.Equal("P200,P300|P100", R(cat.ListProductNotOrderTogether(cn, 100), "ProductCode") & "|" & R(cat.ListProductNotOrderTogether(cn, 200), "ProductCode"))
@@ -335,7 +335,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J16_OtherFoodLines()
+    Public Sub OtherFoodLines()
         SeedBills()
         Dim find = Function(dFrom As String, name As String, items As String, order As String) R(cat.SearchOtherFood(dFrom, If(dFrom = "", "", "{ d '2026-03-31' }"), {name, items}, 1, order, cn), "OtherFoodName", "BookName")
         Assert.Equal("Fish cake:,Fish soup:|Crab:Book A,Fish soup:|", find("{ d '2026-03-01' }", "fish", "", "") & "|" & find("", "", "2:1:1, 1:1:1", "b.OrderDetailID DESC") & "|" & find("", "", "", ""))
@@ -344,7 +344,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J17_BillLookups()
+    Public Sub BillLookups()
         SeedBills()
         db.Execute("INSERT INTO PayByCreditMoney (TransactionID,ComputerID,PaidStaffID,Amount,InsertDate) VALUES (1,1,9,3,'2026-03-10 10:00'),(1,1,5,2,'2026-03-10 09:00'),(1,2,5,1,NULL);" &
                    "INSERT INTO PayType (TypeID,PayType) VALUES (1,'Cash'),(2,'Card'); INSERT INTO PayDetail (TransactionID,ComputerID,PayTypeID) VALUES (1,1,2),(1,1,1),(1,1,8),(2,1,1)")
@@ -354,7 +354,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J18_PackageAndVoucherCodes()
+    Public Sub PackageAndVoucherCodes()
         SeedBills()
         db.Execute("INSERT INTO PackageDetail (PackageID,ProductLevelID,ProductCode,OrderDetailID,TransactionID,ComputerID,Deleted) VALUES (1,2,'P100',3,1,1,0),(2,2,'P100',3,1,1,1),(3,3,'P100',0,0,0,0);" &
                    "INSERT INTO PackageHistory (PackageID,ProductLevelID,ProductCode,PackageStatus) VALUES (1,2,'P100',1),(1,2,'P100',0),(9,2,'GV1',0),(9,2,'GV1',1)")
@@ -368,7 +368,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J19_StaffRoleInventoryAccess()
+    Public Sub StaffRoleInventoryAccess()
         Seed()
         Assert.True(cat.AddStaffAccessInv(1, 2, cn) And cat.AddStaffAccessInv(1, 3, cn) And cat.AddStaffAccess(2, 2, cn) And cat.AddStaffAccess(1, 3, cn))
         Assert.False(cat.AddStaffAccessInv(0, 2, cn) OrElse cat.DelStaffAccess(1, 0, cn))
@@ -383,7 +383,7 @@ Public Class StockDocumentTests
     End Sub
 
     <Fact>
-    Public Sub J20_InventoryViewGrants()
+    Public Sub InventoryViewGrants()
         Seed()
         db.Execute("UPDATE ProductLevel SET ProductLevelName='Shop ''3' WHERE ProductLevelID=3")
         Assert.True(cat.AddInventoryView(2, 1, cn) And cat.AddInventoryView(2, 3, cn))

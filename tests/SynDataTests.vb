@@ -31,7 +31,7 @@ Public Class SynDataTests
     End Function
 
     <Fact>
-    Public Sub J1_PickLists()
+    Public Sub PickLists()
         Using db As New TestDatabase
             Seed(db)
             Dim sync As New SynData
@@ -52,7 +52,7 @@ Public Class SynDataTests
         End Using
     End Sub
     <Fact>
-    Public Sub J2_GroupsAndDepartments_AddUpdateDelete()
+    Public Sub GroupsAndDepartments_AddUpdateDelete()
         Using db As New TestDatabase
             Seed(db)
             Dim sync As New SynData
@@ -76,7 +76,7 @@ Public Class SynDataTests
     End Sub
 
     <Fact>
-    Public Sub J3_RenameGroupAndDepartmentCodes()
+    Public Sub RenameGroupAndDepartmentCodes()
         Using db As New TestDatabase
             Seed(db)
             Dim sync As New SynData
@@ -90,7 +90,7 @@ Public Class SynDataTests
     End Sub
 
     <Fact>
-    Public Sub J4_CopyProducts_WithPricesAndRecipes()
+    Public Sub CopyProducts_WithPricesAndRecipes()
         Using db As New TestDatabase
             Seed(db)
             Dim sync As New SynData
@@ -105,7 +105,7 @@ Public Class SynDataTests
     End Sub
 
     <Fact>
-    Public Sub J5_DeleteProducts()
+    Public Sub DeleteProducts()
         Using db As New TestDatabase
             Seed(db)
             Dim sync As New SynData
@@ -115,7 +115,7 @@ Public Class SynDataTests
         End Using
     End Sub
     <Fact>
-    Public Sub J6_PushProductDetails()
+    Public Sub PushProductDetails()
         Using db As New TestDatabase
             Seed(db)
             Dim sync As New SynData
@@ -134,7 +134,7 @@ Public Class SynDataTests
         End Using
     End Sub
     <Fact>
-    Public Sub J6_PushProductDetails_NoPrinterAndNoPrepaidPrice()
+    Public Sub PushProductDetails_NoPrinterAndNoPrepaidPrice()
         Using db As New TestDatabase
             Seed(db)
             Dim sync As New SynData
@@ -148,7 +148,7 @@ Public Class SynDataTests
         End Using
     End Sub
     <Fact>
-    Public Sub J7_RenameProductCodes_OnlyWhereNewCodeIsFree()
+    Public Sub RenameProductCodes_OnlyWhereNewCodeIsFree()
         Using db As New TestDatabase
             Seed(db)
             Dim sync As New SynData
@@ -160,7 +160,7 @@ Public Class SynDataTests
         End Using
     End Sub
     <Fact>
-    Public Sub J8_MirrorWholeShop()
+    Public Sub MirrorWholeShop()
         Using db As New TestDatabase
             Seed(db)
             Dim sync As New SynData
@@ -189,7 +189,7 @@ Public Class SynDataTests
         End Using
     End Sub
     <Fact>
-    Public Sub J9_PromotionListAndCopy()
+    Public Sub PromotionListAndCopy()
         Using db As New TestDatabase
             Seed(db)
             Dim sync As New SynData
@@ -209,7 +209,7 @@ Public Class SynDataTests
         End Using
     End Sub
     <Fact>
-    Public Sub J10_TakeAwayCopies_CreateThenUpdate()
+    Public Sub TakeAwayCopies_CreateThenUpdate()
         Using db As New TestDatabase
             Dim sync As New SynData
             ' A first run while no department exists yet copies nothing.
