@@ -24,8 +24,8 @@ Partial Public Class CCategory
         strSQL2 = ""
         strSQL3 = ""
         strSQL4 = ""
-        UnitLargeName = Replace(Replace(Trim(Request.Form("UnitLargeName")), "\", "\\"), "'", "''")
-        UnitSmallName = Replace(Replace(Trim(Request.Form("UnitSmallName")), "\", "\\"), "'", "''")
+        UnitLargeName = MySqlHelper.EscapeString(Trim(Request.Form("UnitLargeName")))
+        UnitSmallName = MySqlHelper.EscapeString(Trim(Request.Form("UnitSmallName")))
         SmallRatio = 1
         ' A page may pass the IDs as arguments only; they stand in for absent or empty fields.
         Dim FormUnitSmallID As String = If(IsNumeric(Request.Form("UnitSmallID")), Request.Form("UnitSmallID"), UnitSmallID.ToString())
