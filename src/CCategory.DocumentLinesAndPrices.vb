@@ -118,7 +118,7 @@ Partial Public Class CCategory
             SQL = getDB.AddUpdateQuery(TableName, TableKey, Request, ExtraSQL, Action, objCnn)
         End If
         If TableName = "ProductPrice" And MainPrice = 1 Then
-            SQLPrice = "UPDATE " & TableName & " SET MainPrice=0 WHERE ProductID=" & Request.Form("ProductID").ToString
+            SQLPrice = "UPDATE " & TableName & " SET MainPrice=0 WHERE ProductID=" & ToIdLiteral(Request.Form("ProductID").ToString)
         End If
         myTrans = objCnn.BeginTransaction(IsolationLevel.Serializable)
         Try

@@ -134,7 +134,7 @@ Public Class CMembers
             SubQuery = SubQuery & " AND SaleDate BETWEEN " & DateFrom & " AND " & DateTo
         End If
         If Trim(ExtraVar(0)) <> "" Then SubQuery = SubQuery & " AND (PaidByName LIKE '%" & Replace(ExtraVar(0), "'", "''") & "%')"
-        If Trim(ExtraVar(1)) <> "" Then SubQuery = SubQuery & " AND a.TransactionID IN (" & ExtraVar(1) & ")"
+        If Trim(ExtraVar(1)) <> "" Then SubQuery = SubQuery & " AND a.TransactionID IN (" & CPromotions.ToIDList(ExtraVar(1)) & ")"
         If IsNumeric(ExtraVar(2)) AndAlso ExtraVar(2) >= 0 Then SubQuery = SubQuery & " AND b.Paid=" & ExtraVar(2)
         If Trim(OrderParam) = "" Then OrderParam = "PaidByName"
         strQuery = "SELECT a.ShopID,a.ComputerID,a.TransactionID,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,a.SaleDate,b.PayDetailID,b.PaidByName,b.Amount,b.Paid,a.MemberDiscountID,d.MemberFirstName,d.MemberLastName,SUM(c.PayAmount) AS AmountPaid FROM OrderTransaction a LEFT OUTER JOIN PayDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID LEFT OUTER JOIN PayByCreditMoney c ON a.TransactionID=c.TransactionID AND a.ComputerID=c.ComputerID LEFT OUTER JOIN Members d ON a.MemberDiscountID=d.MemberID WHERE a.TransactionStatusID=2 AND a.ReceiptID > 0 AND b.PayTypeID=5 AND a.Deleted=0 " & SubQuery & " GROUP BY a.ComputerID,a.TransactionID,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,a.SaleDate,b.PayDetailID,b.PaidByName,b.Amount,b.Paid,a.MemberDiscountID,d.MemberFirstName,d.MemberLastName,a.ShopID Order By " & OrderParam & " LIMIT 0, 100"
@@ -199,9 +199,9 @@ Public Class CMembers
     Public Function ChangeCreditMoneyStatus(ByVal Type As Integer, ByVal SelectedItems As String, ByVal objCnn As MySqlConnection) As Boolean
         Dim strQuery As String
         If Type = 1 Then
-            strQuery = "UPDATE PayDetail SET Paid = 1 WHERE PayDetailID IN ( " & SelectedItems & " )"
+            strQuery = "UPDATE PayDetail SET Paid = 1 WHERE PayDetailID IN ( " & CPromotions.ToIDList(SelectedItems) & " )"
         ElseIf Type = 2 Then
-            strQuery = "UPDATE PayDetail SET Paid = 0 WHERE PayDetailID IN ( " & SelectedItems & " )"
+            strQuery = "UPDATE PayDetail SET Paid = 0 WHERE PayDetailID IN ( " & CPromotions.ToIDList(SelectedItems) & " )"
         Else
             Return False
         End If
@@ -382,9 +382,9 @@ Public Class CMembers
         For k = 0 To rsDyna.Rows.Count - 1
             If Trim(DynamicString(k)) <> "" Then
                 If TotalDynamic = 0 Then
-                    strQueryTmp = strQueryTmp & " AND ( (UDDID=" & rsDyna.Rows(k).Item("UDDID").ToString & " AND OptionID IN (" & DynamicString(k) & ") )"
+                    strQueryTmp = strQueryTmp & " AND ( (UDDID=" & rsDyna.Rows(k).Item("UDDID").ToString & " AND OptionID IN (" & CPromotions.ToIDList(DynamicString(k)) & ") )"
                 Else
-                    strQueryTmp = strQueryTmp & " OR (UDDID=" & rsDyna.Rows(k).Item("UDDID").ToString & " AND OptionID IN (" & DynamicString(k) & ") )"
+                    strQueryTmp = strQueryTmp & " OR (UDDID=" & rsDyna.Rows(k).Item("UDDID").ToString & " AND OptionID IN (" & CPromotions.ToIDList(DynamicString(k)) & ") )"
                 End If
                 TotalDynamic = TotalDynamic + 1
             End If
@@ -1165,7 +1165,7 @@ Public Class CMembers
     Public Function AlterPackageInfo(ByVal PackageHistoryIDList As String, ByVal PackageID As Integer, ByVal ProductLevelID As Integer, ByVal StaffID As Integer, ByVal Comment As String, ByVal objCnn As MySqlConnection) As Boolean
         If Trim(PackageHistoryIDList) <> "" Then
             Dim rs, rsHistory As DataTable
-            Dim strPHID As String() = PackageHistoryIDList.Split(",")
+            Dim strPHID As String() = Array.ConvertAll(PackageHistoryIDList.Split(","), Function(s) IntegerText(s))
             Dim strCurrentDate As String = DateTimeUtil.CurrentDateTime()
             Dim i, HistoryID As Integer
             Dim TotalCommPrice As Decimal

@@ -20,11 +20,11 @@ Partial Public Class CPromotions
             ' Check condition 
             Dim Condition As String = "", OutletCondition As String = ""
             Dim tmp1 As String = "," & RoleIDList & ","
-            If Trim(RoleIDList) <> "" AndAlso tmp1.IndexOf(",0,") = -1 Then Condition &= " AND d.StaffRoleID IN (" & RoleIDList & ")"
+            If Trim(RoleIDList) <> "" AndAlso tmp1.IndexOf(",0,") = -1 Then Condition &= " AND d.StaffRoleID IN (" & ToIDList(RoleIDList) & ")"
             Dim tmp2 As String = "," & ShopIDList & ","
             If Trim(ShopIDList) <> "" AndAlso tmp2.IndexOf(",0,") = -1 Then
-                Condition &= " AND a.ShopID IN (" & ShopIDList & ")"
-                OutletCondition &= " AND a.ShopID IN (" & ShopIDList & ")"
+                Condition &= " AND a.ShopID IN (" & ToIDList(ShopIDList) & ")"
+                OutletCondition &= " AND a.ShopID IN (" & ToIDList(ShopIDList) & ")"
             End If
             If Trim(StaffFirstName) <> "" Then Condition &= " AND d.StaffFirstName LIKE '%" & Replace(StaffFirstName, "'", "''") & "%'"
             If Trim(StaffLastName) <> "" Then Condition &= " AND d.StaffLastName LIKE '%" & Replace(StaffLastName, "'", "''") & "%'"

@@ -234,7 +234,7 @@ Partial Public Class CPromotions
 
     End Function
 
-    Private Shared Function ToIDList(ByVal IDList As String) As String
+    Friend Shared Function ToIDList(ByVal IDList As String) As String
         Dim ids As New System.Collections.Generic.List(Of String)
         Dim id As Long
         For Each s As String In If(IDList, "").Split(","c)
