@@ -229,7 +229,7 @@ Partial Public Class CCategory
                     ' Blank values are skipped, so this path cannot set a header to empty.
                     ' Non-numeric shop or type parts are skipped too.
                     If Trim(Request.Form(ListField(Index)).ToString) <> "" AndAlso IsNumeric(Value) AndAlso IsNumeric(strType) Then
-                        objDB.sqlExecute("UPDATE DocumentType SET DocumentTypeHeader='" & Replace(Trim(Request.Form(ListField(Index)).ToString), "'", "''") & "' WHERE ShopID=" & Value & " AND DocumentTypeID=" & strType, objCnn)
+                        objDB.sqlExecute("UPDATE DocumentType SET DocumentTypeHeader='" & SqlTextValue(Trim(Request.Form(ListField(Index)).ToString)) & "' WHERE ShopID=" & Value & " AND DocumentTypeID=" & strType, objCnn)
                     End If
                 End If
             Next Index

@@ -54,14 +54,14 @@ Partial Public Class SynData
                          & " AND pd.ProductDeptID IN (" & CatList & ")", objCnn)
 
         ' DestGroup collects quoted group codes and ShopName collects quoted department codes,
-        ' with quotes doubled. The delete branch uses them because IDs differ between stores.
+        ' escaped for SQL. The delete branch uses them because IDs differ between stores.
         DestGroup = ""
         ShopName = ""
         For k = 0 To PDG.Rows.Count - 1
-            DestGroup = DestGroup & ",'" & Replace(PDG.Rows(k)("ProductGroupCode"), "'", "''") & "'"
+            DestGroup = DestGroup & ",'" & SqlText(PDG.Rows(k)("ProductGroupCode")) & "'"
         Next
         For k = 0 To PDD.Rows.Count - 1
-            ShopName = ShopName & ",'" & Replace(PDD.Rows(k)("ProductDeptCode"), "'", "''") & "'"
+            ShopName = ShopName & ",'" & SqlText(PDD.Rows(k)("ProductDeptCode")) & "'"
         Next
         ' The leading '' keeps the IN lists valid when PDG or PDD has no rows.
         DestGroup = "''" & DestGroup
@@ -78,7 +78,7 @@ Partial Public Class SynData
                     For k = 0 To PDG.Rows.Count - 1
                         ' Only non-deleted groups of the destination store with the same code
                         ' count as existing.
-                        CheckGroup = objDB.List("select * from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestShopID.ToString & " And pg.ProductGroupCode='" & Replace(PDG.Rows(k)("ProductGroupCode"), "'", "''") & "'", objCnn)
+                        CheckGroup = objDB.List("select * from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestShopID.ToString & " And pg.ProductGroupCode='" & SqlText(PDG.Rows(k)("ProductGroupCode")) & "'", objCnn)
 
                         If CheckGroup.Rows.Count = 0 Then
                             If TypeID = 1 Then
@@ -91,8 +91,8 @@ Partial Public Class SynData
                                                & "values (" _
                                                & i.ToString & "," _
                                                & DestShopID.ToString & ",'" _
-                                               & Replace(PDG.Rows(k)("ProductGroupCode"), "'", "''") & "','" _
-                                               & Replace(PDG.Rows(k)("ProductGroupName"), "'", "''") & "'," _
+                                               & SqlText(PDG.Rows(k)("ProductGroupCode")) & "','" _
+                                               & SqlText(PDG.Rows(k)("ProductGroupName")) & "'," _
                                                & PDG.Rows(k)("ProductGroupActivate").ToString & "," _
                                                & PDG.Rows(k)("ProductGroupTakeAway").ToString & "," _
                                                & PDG.Rows(k)("ProductGroupOrdering").ToString & "," _
@@ -104,7 +104,7 @@ Partial Public Class SynData
                                 ' Code and store stay unchanged. When codes repeat, only the first
                                 ' match is updated.
                                 objDB.sqlExecute("update ProductGroup set " _
-                                               & "ProductGroupName='" & Replace(PDG.Rows(k)("ProductGroupName"), "'", "''") & "'," _
+                                               & "ProductGroupName='" & SqlText(PDG.Rows(k)("ProductGroupName")) & "'," _
                                                & "ProductGroupActivate=" & PDG.Rows(k)("ProductGroupActivate").ToString & "," _
                                                & "ProductGroupTakeAway=" & PDG.Rows(k)("ProductGroupTakeAway").ToString & "," _
                                                & "ProductGroupOrdering=" & PDG.Rows(k)("ProductGroupOrdering").ToString _
@@ -117,7 +117,7 @@ Partial Public Class SynData
                     For k = 0 To PDD.Rows.Count - 1
                         ' A department counts as existing if its code appears under any live group
                         ' of the destination store.
-                        CheckDept = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pg.Deleted=0 AND pd.Deleted=0 And pg.ProductLevelID=" & DestShopID.ToString & " And pd.ProductDeptCode='" & Replace(PDD.Rows(k)("ProductDeptCode"), "'", "''") & "'", objCnn)
+                        CheckDept = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pg.Deleted=0 AND pd.Deleted=0 And pg.ProductLevelID=" & DestShopID.ToString & " And pd.ProductDeptCode='" & SqlText(PDD.Rows(k)("ProductDeptCode")) & "'", objCnn)
 
                         If CheckDept.Rows.Count = 0 Then
                             If TypeID = 1 Then
@@ -125,7 +125,7 @@ Partial Public Class SynData
 
                                 ' The parent is found by the source group's code. If it is
                                 ' missing, it is created from the group columns of the PDD row.
-                                Checker = objDB.List("select pg.ProductGroupID from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestShopID.ToString & " AND pg.ProductGroupCode='" & Replace(PDD.Rows(k)("ProductGroupCode"), "'", "''") & "'", objCnn)
+                                Checker = objDB.List("select pg.ProductGroupID from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestShopID.ToString & " AND pg.ProductGroupCode='" & SqlText(PDD.Rows(k)("ProductGroupCode")) & "'", objCnn)
                                 If Checker.Rows.Count = 0 Then
                                     MaxSys = objDB.List("select MAX(ProductGroupID)+1 AS MaxID from ProductGroup", objCnn)
                                     i = MaxSys.Rows(0)("MaxID")
@@ -134,8 +134,8 @@ Partial Public Class SynData
                                                    & "values (" _
                                                    & i.ToString & "," _
                                                    & DestShopID.ToString & ",'" _
-                                                   & Replace(PDD.Rows(k)("ProductGroupCode"), "'", "''") & "','" _
-                                                   & Replace(PDD.Rows(k)("ProductGroupName"), "'", "''") & "'," _
+                                                   & SqlText(PDD.Rows(k)("ProductGroupCode")) & "','" _
+                                                   & SqlText(PDD.Rows(k)("ProductGroupName")) & "'," _
                                                    & PDD.Rows(k)("ProductGroupActivate").ToString & "," _
                                                    & PDD.Rows(k)("ProductGroupTakeAway").ToString & "," _
                                                    & PDD.Rows(k)("ProductGroupOrdering").ToString & "," _
@@ -152,8 +152,8 @@ Partial Public Class SynData
                                                & "values (" _
                                                & i.ToString & "," _
                                                & GroupID.ToString & ",'" _
-                                               & Replace(PDD.Rows(k)("ProductDeptCode"), "'", "''") & "','" _
-                                               & Replace(PDD.Rows(k)("ProductDeptName"), "'", "''") & "'," _
+                                               & SqlText(PDD.Rows(k)("ProductDeptCode")) & "','" _
+                                               & SqlText(PDD.Rows(k)("ProductDeptName")) & "'," _
                                                & PDD.Rows(k)("ProductDeptActivate").ToString & "," _
                                                & PDD.Rows(k)("ProductDeptTakeAway").ToString & "," _
                                                & PDD.Rows(k)("ProductDeptOrdering").ToString & "," _
@@ -167,13 +167,13 @@ Partial Public Class SynData
                                 ' The live same-code group of the destination, with or without
                                 ' departments. With no match, UGroup stays empty and the
                                 ' department keeps its current group.
-                                Checker = objDB.List("select pg.ProductGroupID from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestShopID.ToString & " AND pg.ProductGroupCode='" & Replace(PDD.Rows(k)("ProductGroupCode"), "'", "''") & "'", objCnn)
+                                Checker = objDB.List("select pg.ProductGroupID from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestShopID.ToString & " AND pg.ProductGroupCode='" & SqlText(PDD.Rows(k)("ProductGroupCode")) & "'", objCnn)
                                 If Checker.Rows.Count > 0 Then
                                     UGroup = ",ProductGroupID=" & Checker.Rows(0)("ProductGroupID").ToString
                                 End If
 
                                 objDB.sqlExecute("update ProductDept set " _
-                                               & "ProductDeptName='" & Replace(PDD.Rows(k)("ProductDeptName"), "'", "''") & "'," _
+                                               & "ProductDeptName='" & SqlText(PDD.Rows(k)("ProductDeptName")) & "'," _
                                                & "ProductDeptActivate=" & PDD.Rows(k)("ProductDeptActivate").ToString & "," _
                                                & "ProductDeptTakeAway=" & PDD.Rows(k)("ProductDeptTakeAway").ToString & "," _
                                                & "ProductDeptOrdering=" & PDD.Rows(k)("ProductDeptOrdering").ToString _

@@ -23,13 +23,13 @@ Partial Public Class SynData
                 If NewProductCode1.Enabled = True Then
                     If SelColList.Items(0).Value > 9000000 Then
                         voDs2 = objDB.List("select * from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND ProductDeptID=" & (SelColList.Items(0).Value - 9000000).ToString, objCnn)
-                        voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & Replace(voDs2.Rows(0)("ProductDeptCode"), "'", "''") & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
+                        voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & SqlText(voDs2.Rows(0)("ProductDeptCode")) & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
                         If voDs.Rows.Count > 0 Then
                             objDB.sqlExecute("update ProductDept set ProductDeptCode='" & MySqlHelper.EscapeString(Trim(NewProductCode1.Text)) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
                         End If
                     Else
                         voDs2 = objDB.List("select * from ProductGroup pg WHERE ProductGroupID=" & SelColList.Items(0).Value.ToString, objCnn)
-                        voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & Replace(voDs2.Rows(0)("ProductGroupCode"), "'", "''") & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
+                        voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & SqlText(voDs2.Rows(0)("ProductGroupCode")) & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
                         If voDs.Rows.Count > 0 Then
                             objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & MySqlHelper.EscapeString(Trim(NewProductCode1.Text)) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
                         End If
@@ -38,13 +38,13 @@ Partial Public Class SynData
                 If NewProductCode2.Enabled = True Then
                     If SelColList.Items(1).Value > 9000000 Then
                         voDs2 = objDB.List("select * from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND ProductDeptID=" & (SelColList.Items(1).Value - 9000000).ToString, objCnn)
-                        voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & Replace(voDs2.Rows(0)("ProductDeptCode"), "'", "''") & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
+                        voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & SqlText(voDs2.Rows(0)("ProductDeptCode")) & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
                         If voDs.Rows.Count > 0 Then
                             objDB.sqlExecute("update ProductDept set ProductDeptCode='" & MySqlHelper.EscapeString(Trim(NewProductCode2.Text)) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
                         End If
                     Else
                         voDs2 = objDB.List("select * from ProductGroup pg WHERE ProductGroupID=" & SelColList.Items(1).Value.ToString, objCnn)
-                        voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & Replace(voDs2.Rows(0)("ProductGroupCode"), "'", "''") & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
+                        voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & SqlText(voDs2.Rows(0)("ProductGroupCode")) & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
                         If voDs.Rows.Count > 0 Then
                             objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & MySqlHelper.EscapeString(Trim(NewProductCode2.Text)) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
                         End If
@@ -54,13 +54,13 @@ Partial Public Class SynData
                 If NewProductCode3.Enabled = True Then
                     If SelColList.Items(2).Value > 9000000 Then
                         voDs2 = objDB.List("select * from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND ProductDeptID=" & (SelColList.Items(2).Value - 9000000).ToString, objCnn)
-                        voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & Replace(voDs2.Rows(0)("ProductDeptCode"), "'", "''") & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
+                        voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & SqlText(voDs2.Rows(0)("ProductDeptCode")) & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
                         If voDs.Rows.Count > 0 Then
                             objDB.sqlExecute("update ProductDept set ProductDeptCode='" & MySqlHelper.EscapeString(Trim(NewProductCode3.Text)) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
                         End If
                     Else
                         voDs2 = objDB.List("select * from ProductGroup pg WHERE ProductGroupID=" & SelColList.Items(2).Value.ToString, objCnn)
-                        voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & Replace(voDs2.Rows(0)("ProductGroupCode"), "'", "''") & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
+                        voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & SqlText(voDs2.Rows(0)("ProductGroupCode")) & "' AND ProductLevelID=" & DestinationShop.Items(C1).Value.ToString, objCnn)
                         If voDs.Rows.Count > 0 Then
                             objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & MySqlHelper.EscapeString(Trim(NewProductCode3.Text)) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
                         End If
@@ -73,13 +73,13 @@ Partial Public Class SynData
             If SelColList.Items(0).Value > 9000000 Then
 
                 voDs2 = objDB.List("select * from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND ProductDeptID=" & (SelColList.Items(0).Value - 9000000).ToString, objCnn)
-                voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & Replace(voDs2.Rows(0)("ProductDeptCode"), "'", "''") & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
+                voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & SqlText(voDs2.Rows(0)("ProductDeptCode")) & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
                 If voDs.Rows.Count > 0 Then
                     objDB.sqlExecute("update ProductDept set ProductDeptCode='" & MySqlHelper.EscapeString(Trim(NewProductCode1.Text)) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
                 End If
             Else
                 voDs2 = objDB.List("select * from ProductGroup pg WHERE ProductGroupID=" & SelColList.Items(0).Value.ToString, objCnn)
-                voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & Replace(voDs2.Rows(0)("ProductGroupCode"), "'", "''") & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
+                voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & SqlText(voDs2.Rows(0)("ProductGroupCode")) & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
                 If voDs.Rows.Count > 0 Then
                     objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & MySqlHelper.EscapeString(Trim(NewProductCode1.Text)) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
                 End If
@@ -88,13 +88,13 @@ Partial Public Class SynData
         If NewProductCode2.Enabled = True Then
             If SelColList.Items(1).Value > 9000000 Then
                 voDs2 = objDB.List("select * from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND ProductDeptID=" & (SelColList.Items(1).Value - 9000000).ToString, objCnn)
-                voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & Replace(voDs2.Rows(0)("ProductDeptCode"), "'", "''") & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
+                voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & SqlText(voDs2.Rows(0)("ProductDeptCode")) & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
                 If voDs.Rows.Count > 0 Then
                     objDB.sqlExecute("update ProductDept set ProductDeptCode='" & MySqlHelper.EscapeString(Trim(NewProductCode2.Text)) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
                 End If
             Else
                 voDs2 = objDB.List("select * from ProductGroup pg WHERE ProductGroupID=" & SelColList.Items(1).Value.ToString, objCnn)
-                voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & Replace(voDs2.Rows(0)("ProductGroupCode"), "'", "''") & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
+                voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & SqlText(voDs2.Rows(0)("ProductGroupCode")) & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
                 If voDs.Rows.Count > 0 Then
                     objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & MySqlHelper.EscapeString(Trim(NewProductCode2.Text)) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
                 End If
@@ -104,13 +104,13 @@ Partial Public Class SynData
         If NewProductCode3.Enabled = True Then
             If SelColList.Items(2).Value > 9000000 Then
                 voDs2 = objDB.List("select * from ProductDept pd, ProductGroup pg WHERE pd.ProductGroupID=pg.ProductGroupID AND ProductDeptID=" & (SelColList.Items(2).Value - 9000000).ToString, objCnn)
-                voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & Replace(voDs2.Rows(0)("ProductDeptCode"), "'", "''") & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
+                voDs = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.productgroupid=pg.productgroupid AND ProductDeptCode='" & SqlText(voDs2.Rows(0)("ProductDeptCode")) & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
                 If voDs.Rows.Count > 0 Then
                     objDB.sqlExecute("update ProductDept set ProductDeptCode='" & MySqlHelper.EscapeString(Trim(NewProductCode3.Text)) & "' where ProductDeptID=" & voDs.Rows(0)("ProductDeptID").ToString, objCnn)
                 End If
             Else
                 voDs2 = objDB.List("select * from ProductGroup pg WHERE ProductGroupID=" & SelColList.Items(2).Value.ToString, objCnn)
-                voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & Replace(voDs2.Rows(0)("ProductGroupCode"), "'", "''") & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
+                voDs = objDB.List("select * from ProductGroup pg where ProductGroupCode='" & SqlText(voDs2.Rows(0)("ProductGroupCode")) & "' AND ProductLevelID=" & ShopID.ToString, objCnn)
                 If voDs.Rows.Count > 0 Then
                     objDB.sqlExecute("update ProductGroup set ProductGroupCode='" & MySqlHelper.EscapeString(Trim(NewProductCode3.Text)) & "' where ProductGroupID=" & voDs.Rows(0)("ProductGroupID").ToString, objCnn)
                 End If

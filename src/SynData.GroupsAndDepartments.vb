@@ -33,8 +33,8 @@ Partial Public Class SynData
         SourceDatatable = tmpDatatable
         ActiveProductGroupCode = ""
         For i = 0 To tmpDatatable.Rows.Count - 1
-            ' Single quotes are doubled so the code stays inside its SQL literal.
-            ActiveProductGroupCode &= ",'" & Replace(tmpDatatable.Rows(i)("ProductGroupCode"), "'", "''") & "'"
+            ' The code is escaped so it stays inside its SQL literal.
+            ActiveProductGroupCode &= ",'" & SqlText(tmpDatatable.Rows(i)("ProductGroupCode")) & "'"
         Next
         ' The leading '' keeps the NOT IN list valid. If the source shop has no groups, every
         ' destination group with a non-empty code is marked deleted.
@@ -60,7 +60,7 @@ Partial Public Class SynData
         tmpDatatable = objDB.List("select pg.ProductGroupCode from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestinationShopID.ToString(), objCnn)
         ActiveProductGroupCode = ""
         For i = 0 To tmpDatatable.Rows.Count - 1
-            ActiveProductGroupCode &= ",'" & Replace(tmpDatatable.Rows(i)("ProductGroupCode"), "'", "''") & "'"
+            ActiveProductGroupCode &= ",'" & SqlText(tmpDatatable.Rows(i)("ProductGroupCode")) & "'"
         Next
         ActiveProductGroupCode = "''" & ActiveProductGroupCode
 
@@ -78,8 +78,8 @@ Partial Public Class SynData
             ' The values follow the column order of the insert below. Numbers and flags go in
             ' unquoted. Deleted is copied from the source and is always 0 here because of the
             ' filter.
-            tmpSQL = SQLCommand & "(" & j.ToString() & "," & DestinationShopID.ToString & ",'" & Replace(tmpDatatable2.Rows(i)("ProductGroupCode"), "'", "''") & "'" & _
-                            ",'" & Replace(tmpDatatable2.Rows(i)("ProductGroupName"), "'", "''") & "'" & _
+            tmpSQL = SQLCommand & "(" & j.ToString() & "," & DestinationShopID.ToString & ",'" & SqlText(tmpDatatable2.Rows(i)("ProductGroupCode")) & "'" & _
+                            ",'" & SqlText(tmpDatatable2.Rows(i)("ProductGroupName")) & "'" & _
                             "," & tmpDatatable2.Rows(i)("ProductGroupActivate").ToString & _
                             "," & tmpDatatable2.Rows(i)("ProductGroupTakeAway").ToString & _
                             "," & tmpDatatable2.Rows(i)("ProductGroupOrdering").ToString() & _
@@ -108,9 +108,9 @@ Partial Public Class SynData
             ' This loops over the source rows read before the insert, so freshly inserted groups
             ' are rewritten with the same values. Only the first matching destination row is
             ' updated. Code and IsComment are never changed here.
-            tmpDatatable2 = objDB.List("select ProductGroupID from productgroup where Deleted=0 And ProductLevelID=" & DestinationShopID.ToString & " And ProductGroupCode='" & Replace(SourceDatatable.Rows(i)("ProductGroupCode"), "'", "''") & "'", objCnn)
+            tmpDatatable2 = objDB.List("select ProductGroupID from productgroup where Deleted=0 And ProductLevelID=" & DestinationShopID.ToString & " And ProductGroupCode='" & SqlText(SourceDatatable.Rows(i)("ProductGroupCode")) & "'", objCnn)
             If tmpDatatable2.Rows.Count > 0 Then
-                objDB.sqlExecute("update productgroup set ProductGroupName='" & Replace(SourceDatatable.Rows(i)("ProductGroupName"), "'", "''") & "',PrintDeptForSession=" & SourceDatatable.Rows(i)("PrintDeptForSession").ToString & ",ProductGroupActivate=" & SourceDatatable.Rows(i)("ProductGroupActivate").ToString & _
+                objDB.sqlExecute("update productgroup set ProductGroupName='" & SqlText(SourceDatatable.Rows(i)("ProductGroupName")) & "',PrintDeptForSession=" & SourceDatatable.Rows(i)("PrintDeptForSession").ToString & ",ProductGroupActivate=" & SourceDatatable.Rows(i)("ProductGroupActivate").ToString & _
                                  ",ProductGroupTakeAway=" & SourceDatatable.Rows(i)("ProductGroupTakeAway").ToString & _
                                  ",ProductGroupOrdering=" & SourceDatatable.Rows(i)("ProductGroupOrdering").ToString & _
                                 ",PocketPCAvailable=" & SourceDatatable.Rows(i)("PocketPCAvailable").ToString & " where productgroupid=" & tmpDatatable2.Rows(0)("ProductGroupID").ToString(), objCnn)
@@ -145,7 +145,7 @@ Partial Public Class SynData
         SourceDatatable = tmpDatatable
         ActiveProductDeptCode = ""
         For i = 0 To tmpDatatable.Rows.Count - 1
-            ActiveProductDeptCode &= ",'" & Replace(tmpDatatable.Rows(i)("ProductDeptCode"), "'", "''") & "'"
+            ActiveProductDeptCode &= ",'" & SqlText(tmpDatatable.Rows(i)("ProductDeptCode")) & "'"
         Next
         ActiveProductDeptCode = "''" & ActiveProductDeptCode
         LastProductDeptCode = ActiveProductDeptCode
@@ -166,7 +166,7 @@ Partial Public Class SynData
         tmpDatatable = objDB.List("select pd.ProductDeptCode from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pg.Deleted=0 And pg.ProductLevelID=" & DestinationShopID.ToString(), objCnn)
         ActiveProductDeptCode = ""
         For i = 0 To tmpDatatable.Rows.Count - 1
-            ActiveProductDeptCode &= ",'" & Replace(tmpDatatable.Rows(i)("ProductDeptCode"), "'", "''") & "'"
+            ActiveProductDeptCode &= ",'" & SqlText(tmpDatatable.Rows(i)("ProductDeptCode")) & "'"
         Next
         ActiveProductDeptCode = "''" & ActiveProductDeptCode
 
@@ -181,11 +181,11 @@ Partial Public Class SynData
         For i = 0 To tmpDatatable2.Rows.Count - 1
             ' The parent is the live group with the same code in the destination, with or
             ' without departments.
-            DTProductGroup = objDB.List("select pg.ProductGroupID from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestinationShopID.ToString() & " AND pg.ProductGroupCode='" & Replace(tmpDatatable2.Rows(i)("ProductGroupCode"), "'", "''") & "'", objCnn)
+            DTProductGroup = objDB.List("select pg.ProductGroupID from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestinationShopID.ToString() & " AND pg.ProductGroupCode='" & SqlText(tmpDatatable2.Rows(i)("ProductGroupCode")) & "'", objCnn)
             ' A department whose group cannot be found is skipped and uses up no id.
             If DTProductGroup.Rows.Count > 0 Then
-                tmpSQL = SQLCommand & "(" & j.ToString() & "," & DTProductGroup.Rows(0)("ProductGroupID").ToString & ",'" & Replace(tmpDatatable2.Rows(i)("ProductDeptCode"), "'", "''") & "'" & _
-                                         ",'" & Replace(tmpDatatable2.Rows(i)("ProductDeptName"), "'", "''") & "'" & _
+                tmpSQL = SQLCommand & "(" & j.ToString() & "," & DTProductGroup.Rows(0)("ProductGroupID").ToString & ",'" & SqlText(tmpDatatable2.Rows(i)("ProductDeptCode")) & "'" & _
+                                         ",'" & SqlText(tmpDatatable2.Rows(i)("ProductDeptName")) & "'" & _
                                         "," & tmpDatatable2.Rows(i)("ProductDeptActivate").ToString & _
                                        "," & tmpDatatable2.Rows(i)("ProductDeptTakeAway").ToString & _
                                        "," & tmpDatatable2.Rows(i)("ProductDeptOrdering").ToString & _
@@ -210,16 +210,16 @@ Partial Public Class SynData
             ' Reset for each row, so ProductGroupID is only set when the destination group is
             ' found.
             Dim SQLCmd As String = ""
-            tmpDatatable2 = objDB.List("select pd.ProductDeptID from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pd.Deleted=0 And pg.ProductLevelID=" & DestinationShopID.ToString() & " And ProductDeptCode='" & Replace(SourceDatatable.Rows(i)("ProductDeptCode"), "'", "''") & "'", objCnn)
+            tmpDatatable2 = objDB.List("select pd.ProductDeptID from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pd.Deleted=0 And pg.ProductLevelID=" & DestinationShopID.ToString() & " And ProductDeptCode='" & SqlText(SourceDatatable.Rows(i)("ProductDeptCode")) & "'", objCnn)
             'Update ProductGroupID
             Dim tmpDTProductGroupCode As DataTable
             Dim tmpProductGroupID As DataTable
             'Find ProductGroupCode by ProductDeptCode
-            tmpDTProductGroupCode = objDB.List("select pg.ProductGroupCode from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pg.Deleted=0 And pg.ProductLevelID=" & ShopID.ToString() & " And ProductDeptCode='" & Replace(SourceDatatable.Rows(i)("ProductDeptCode"), "'", "''") & "'", objCnn)
+            tmpDTProductGroupCode = objDB.List("select pg.ProductGroupCode from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pg.Deleted=0 And pg.ProductLevelID=" & ShopID.ToString() & " And ProductDeptCode='" & SqlText(SourceDatatable.Rows(i)("ProductDeptCode")) & "'", objCnn)
             'Find ProductGroupID where ProductGroupCode=ProductGroupCode(Sourceshop) and LevelID=DestinationShopID
             If tmpDTProductGroupCode.Rows.Count > 0 Then
                 ' The live same-code group of the destination, with or without departments.
-                tmpProductGroupID = objDB.List("select pg.ProductGroupID from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestinationShopID.ToString() & " AND pg.ProductGroupCode='" & Replace(tmpDTProductGroupCode.Rows(0)("ProductGroupCode"), "'", "''") & "'", objCnn)
+                tmpProductGroupID = objDB.List("select pg.ProductGroupID from ProductGroup pg where pg.Deleted=0 And pg.ProductLevelID=" & DestinationShopID.ToString() & " AND pg.ProductGroupCode='" & SqlText(tmpDTProductGroupCode.Rows(0)("ProductGroupCode")) & "'", objCnn)
                 If tmpProductGroupID.Rows.Count > 0 Then
                     'Update ProductGroupID From Destinationshop
                     SQLCmd = ",ProductGroupID=" & tmpProductGroupID.Rows(0)("ProductGroupID").ToString()
@@ -230,7 +230,7 @@ Partial Public Class SynData
             If tmpDatatable2.Rows.Count > 0 Then
 
 
-                objDB.sqlExecute("update ProductDept set ProductDeptName='" & Replace(SourceDatatable.Rows(i)("ProductDeptName"), "'", "''") & "'" & _
+                objDB.sqlExecute("update ProductDept set ProductDeptName='" & SqlText(SourceDatatable.Rows(i)("ProductDeptName")) & "'" & _
                                  ",ProductDeptActivate=" & SourceDatatable.Rows(i)("ProductDeptActivate").ToString & _
                                  ",ProductDeptTakeAway=" & SourceDatatable.Rows(i)("ProductDeptTakeAway").ToString & _
                                  ",ProductDeptOrdering=" & SourceDatatable.Rows(i)("ProductDeptOrdering").ToString & _

@@ -166,7 +166,7 @@ Partial Public Class SynData
                                 ' At component level 2 the materials are products, and the copied
                                 ' MaterialIDs point at source-level products. Each one is remapped
                                 ' by ProductCode to the destination level's product.
-                                If dtSelectedProduct.Rows(0)("ComponentLevel") = 2 Then
+                                If Not IsDBNull(dtSelectedProduct.Rows(0)("ComponentLevel")) AndAlso dtSelectedProduct.Rows(0)("ComponentLevel") = 2 Then
                                     Dim ProductGroup As DataTable
                                     ' After the delete above, these rows are exactly the
                                     ' components just inserted.

@@ -48,7 +48,7 @@ Partial Public Class SynData
                 DeptFrontEnd = 2
             End If
         End If
-        ProductGroupName = Replace(ProductGroupName, "'", "''")
+        ProductGroupName = SqlText(ProductGroupName)
         sqlOutOfSyn = ""
         GroupColl = ""
         ' The next ID is read once as MAX+1. It is then advanced after each insert, so the
@@ -56,25 +56,25 @@ Partial Public Class SynData
         NewPG = objDB.List("select IFNULL(MAX(ProductGroupID),0)+1 AS MaxID from ProductGroup", objCnn)
         ProductGroupID = NewPG.Rows(0).Item("MaxID")
         For i = 0 To objPG.Rows.Count - 1
-            ' Single quotes are doubled because the code is spliced into an SQL string
-            ' literal, e.g. O'Neil becomes O''Neil.
-            ProductGroupCode = "TW:" & Replace(objPG.Rows(i).Item("ProductGroupCode"), "'", "''")
+            ' The code is escaped because it is spliced into an SQL string literal, e.g.
+            ' O'Neil becomes O\'Neil.
+            ProductGroupCode = "TW:" & SqlText(objPG.Rows(i).Item("ProductGroupCode"))
             ' A copy already present in this shop is updated, which also undeletes it.
             ' Otherwise a new row is inserted.
             objOutOfSyn = objDB.List("select * from ProductGroup pg where pg.ProductGroupCode='" & ProductGroupCode & "' AND pg.ProductLevelID=" & DestinationShopID.ToString, objCnn)
             ' Every code is collected whether it was inserted or updated, so the cleanup below
             ' spares all of them.
-            GroupColl = GroupColl & ",'TW:" & Replace(objPG.Rows(i).Item("ProductGroupCode"), "'", "''") & "'"
+            GroupColl = GroupColl & ",'TW:" & SqlText(objPG.Rows(i).Item("ProductGroupCode")) & "'"
             Dim ProductName As String
             If DeptFrontEnd = 1 Then
-                ProductName = Replace(objPG.Rows(i).Item("ProductGroupName"), "'", "''") & ProductGroupName
+                ProductName = SqlText(objPG.Rows(i).Item("ProductGroupName")) & ProductGroupName
             Else
-                ProductName = ProductGroupName & Replace(objPG.Rows(i).Item("ProductGroupName"), "'", "''")
+                ProductName = ProductGroupName & SqlText(objPG.Rows(i).Item("ProductGroupName"))
             End If
             If objOutOfSyn.Rows.Count = 0 Then
                 ' The copy takes Deleted and the other flags from its source group, with
                 ' ProductGroupTakeAway forced to 1.
-                sqlNewPG = "(" & ProductGroupID.ToString & "," & DestinationShopID.ToString & ",'TW:" & Replace(objPG.Rows(i).Item("ProductGroupCode"), "'", "''") & "','" _
+                sqlNewPG = "(" & ProductGroupID.ToString & "," & DestinationShopID.ToString & ",'TW:" & SqlText(objPG.Rows(i).Item("ProductGroupCode")) & "','" _
                     & ProductName & "'," & objPG.Rows(i).Item("ProductGroupActivate").ToString _
                     & ",1," & objPG.Rows(i).Item("ProductGroupOrdering").ToString _
                     & "," & objPG.Rows(i).Item("Deleted").ToString _
@@ -144,7 +144,7 @@ Partial Public Class SynData
                 DeptFrontEnd = 2
             End If
         End If
-        ProductGroupName = Replace(ProductGroupName, "'", "''")
+        ProductGroupName = SqlText(ProductGroupName)
 
         objPD = objDB.List("select distinct(pd.ProductDeptCode),pg.ProductGroupCode,pd.* from ProductGroup pg, " _
             & "ProductDept pd, Products p where pg.ProductGroupID=pd.ProductGroupID " _
@@ -156,21 +156,21 @@ Partial Public Class SynData
         NewPD = objDB.List("select IFNULL(MAX(ProductDeptID),0)+1 AS MaxID from ProductDept", objCnn)
         ProductDeptID = NewPD.Rows(0).Item("MaxID")
         For i = 0 To objPD.Rows.Count - 1
-            ProductDeptCode = "TW:" & Replace(objPD.Rows(i).Item("ProductDeptCode"), "'", "''")
+            ProductDeptCode = "TW:" & SqlText(objPD.Rows(i).Item("ProductDeptCode"))
             ' The existing department copy is matched by code within this shop through its
             ' group.
             objOutOfSyn = objDB.List("select * from ProductGroup pg, ProductDept pd where pg.ProductGroupID=pd.ProductGroupID AND pd.ProductDeptCode='" & ProductDeptCode & "' AND pg.ProductLevelID=" & DestinationShopID.ToString, objCnn)
             ' The code is collected even when the parent group copy is missing below. Such an
             ' existing department copy is then neither updated nor marked deleted.
-            RowColl = RowColl & ",'TW:" & Replace(objPD.Rows(i).Item("ProductDeptCode"), "'", "''") & "'"
+            RowColl = RowColl & ",'TW:" & SqlText(objPD.Rows(i).Item("ProductDeptCode")) & "'"
             objNewPG = objDB.List("select * from ProductGroup where " _
-                & "ProductGroupCode='TW:" & Replace(objPD.Rows(i).Item("ProductGroupCode"), "'", "''") & "' " _
+                & "ProductGroupCode='TW:" & SqlText(objPD.Rows(i).Item("ProductGroupCode")) & "' " _
                 & "AND ProductLevelID=" & DestinationShopID.ToString, objCnn)
             Dim ProductName As String
             If DeptFrontEnd = 1 Then
-                ProductName = Replace(objPD.Rows(i).Item("ProductDeptName"), "'", "''") & ProductGroupName
+                ProductName = SqlText(objPD.Rows(i).Item("ProductDeptName")) & ProductGroupName
             Else
-                ProductName = ProductGroupName & Replace(objPD.Rows(i).Item("ProductDeptName"), "'", "''")
+                ProductName = ProductGroupName & SqlText(objPD.Rows(i).Item("ProductDeptName"))
             End If
             If objOutOfSyn.Rows.Count = 0 Then
                 ' A department without a "TW:" group copy in this shop is skipped and uses no
@@ -182,7 +182,7 @@ Partial Public Class SynData
                     sqlNewPD = "insert into ProductDept (ProductDeptID,ProductGroupID,ProductDeptCode," _
                         & "ProductDeptName,ProductDeptActivate,ProductDeptTakeAway," _
                         & "ProductDeptOrdering,Deleted,PrintProductForSession,PrintReceiptGroupingDept) values (" _
-                        & ProductDeptID.ToString & "," & ProductGroupID.ToString & ",'TW:" & Replace(objPD.Rows(i).Item("ProductDeptCode"), "'", "''") & "','" _
+                        & ProductDeptID.ToString & "," & ProductGroupID.ToString & ",'TW:" & SqlText(objPD.Rows(i).Item("ProductDeptCode")) & "','" _
                         & ProductName & "'," & objPD.Rows(i).Item("ProductDeptActivate").ToString _
                         & ",1," & objPD.Rows(i).Item("ProductDeptOrdering").ToString _
                         & ",0," & objPD.Rows(i).Item("PrintProductForSession").ToString _

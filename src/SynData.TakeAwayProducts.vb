@@ -87,7 +87,7 @@ Partial Public Class SynData
          CheckProduct = objDB.List("select * from ProductGroup pg, ProductDept pd, Products p where pg.ProductGroupID=pd.ProductGroupID AND pd.ProductDeptID=p.ProductDeptID AND p.ProductCode LIKE 'TW:%' AND p.Deleted=0 AND pg.ProductLevelID=" & DestinationShopID.ToString() & " AND p.TakeAway=" & Productdb.Rows(b)("ProductID").ToString(), objCnn)
          ' The take-away department is the one coded "TW:" plus the source department code in
          ' the same level. If there is none, the product is skipped.
-         ProductDept = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pg.ProductLevelID=" & DestinationShopID.ToString() & " AND ProductDeptCode='TW:" & Replace(Productdb.Rows(b)("ProductDeptCode"), "'", "''") & "'", objCnn)
+         ProductDept = objDB.List("select * from ProductDept pd, ProductGroup pg where pd.ProductGroupID=pg.ProductGroupID AND pg.ProductLevelID=" & DestinationShopID.ToString() & " AND ProductDeptCode='TW:" & SqlText(Productdb.Rows(b)("ProductDeptCode")) & "'", objCnn)
          If ProductDept.Rows.Count > 0 Then
             ' ScArrLength holds the take-away department ID.
             ScArrLength = CInt(ProductDept.Rows(0)("ProductDeptID"))

@@ -157,6 +157,11 @@ Public Class StockDocumentTests
         req.QueryString("ProductLevelID") = "2"
         Assert.Equal("Success|Invalid Shop ID", cat.UpdateDocHeader(req, cn) & "|" & cat.UpdateDocHeader(New FakeRequest("H_ID:2:7:a", "Z"), cn))
         Assert.Equal("1/1:NEW'RC:1,1/2:NEW'RC:1,3/1:-:-1,7/1:S2CT:0,9/1:S29:0", types(2))
+        ' A backslash in a header is kept as typed.
+        req = New FakeRequest("H_ID:2:7:a", "C:\RC")
+        req.QueryString("ProductLevelID") = "2"
+        Assert.Equal("Success", cat.UpdateDocHeader(req, cn))
+        Assert.Equal("1/1:NEW'RC:1,1/2:NEW'RC:1,3/1:-:-1,7/1:C:\RC:0,9/1:S29:0", types(2))
     End Sub
 
     <Fact>

@@ -72,6 +72,10 @@ Public Class SynDataTests
             Assert.Equal({"3|ABC|Food|", "4|ABC|Food|"}, Col(db, tree))
             Assert.Equal({"1|1", "2|1", "3|1"}, Col(db, "select ProductID,Deleted from Products"))
             Assert.Equal({"ABC"}, Col(db, "select ProductGroupCode from ProductGroup where Deleted=0 and ProductLevelID=2"))
+            ' A backslash in a name reaches the shops as it is.
+            db.Execute("UPDATE ProductGroup SET ProductGroupName='Food\\Rice' WHERE ProductGroupID=2")
+            Assert.Equal("Success", sync.SynCategory(2, 2, List({2}), shops, db.Connection))
+            Assert.Equal({"Food\Rice", "Food\Rice"}, Col(db, "select ProductGroupName from ProductGroup where ProductGroupCode='ABC' and ProductLevelID>2"))
         End Using
     End Sub
 
@@ -86,6 +90,11 @@ Public Class SynDataTests
             Assert.True(sync.SynCategoryCode(2, List({1, 9000001}), codes(0), codes(1), codes(2), List({3, 4}, {3}), db.Connection))
             Assert.Equal({"1|G9", "2|ABC", "10|G9", "11|G1"}, Col(db, "select ProductGroupID,ProductGroupCode from ProductGroup order by 1"))
             Assert.Equal({"1|D9", "2|D2", "10|D9"}, Col(db, "select ProductDeptID,ProductDeptCode from ProductDept order by 1"))
+            ' A code with a backslash is found in the shops too.
+            db.Execute("UPDATE ProductGroup SET ProductGroupCode='G\\8' WHERE ProductGroupID IN (1,10)")
+            codes(0).Text = "G7" : codes(1).Enabled = False
+            Assert.True(sync.SynCategoryCode(2, List({1}), codes(0), codes(1), codes(2), List({3}), db.Connection))
+            Assert.Equal({"1|G7", "10|G7"}, Col(db, "select ProductGroupID,ProductGroupCode from ProductGroup where ProductGroupID IN (1,10) order by 1"))
         End Using
     End Sub
 
@@ -141,6 +150,7 @@ Public Class SynDataTests
             sync.SynCopyProduct(2, List({2}), List({3}), db.Connection) ' shop 3 gets 4=ABC1
             db.Execute("UPDATE Products SET PrinterID='' WHERE ProductID=2")
             db.Execute("UPDATE ProductPrice SET PrepaidPrice=NULL WHERE ProductID=2")
+            db.Execute("UPDATE Products SET ProductSet=7 WHERE ProductID=2") ' a product type with no ProductType row
             Assert.True(sync.SynProductInfo(2, List({2}), List({0, 1, 2, 3, 4}), List({3}), db.Connection))
             Assert.Equal({"4|"}, Col(db, "select ProductID,PrinterID from Products where ProductID=4"))
             Assert.Equal({"80.0000|1|"}, Col(db, "select ProductPrice,SaleMode,PrepaidPrice from ProductPrice where ProductID=4"))
@@ -186,6 +196,10 @@ Public Class SynDataTests
             Assert.Equal("Success", run())
             Assert.Equal({"4|ABC|||", "4|G1|D1|P1|Latte", "4|G1|D1|TW:P1|Latte (TW)", "4|G1|D3||", "4|G3|D2|ABC1|Nasi", "4|G3|D2|SET|Set"}, Col(db, "select pg.ProductLevelID,pg.ProductGroupCode,pd.ProductDeptCode,p.ProductCode,p.ProductName from ProductGroup pg left join ProductDept pd on pd.ProductGroupID=pg.ProductGroupID and pd.Deleted=0 left join Products p on p.ProductDeptID=pd.ProductDeptID and p.Deleted=0 where pg.Deleted=0 and pg.ProductLevelID=4 order by 2,3,4"))
             Assert.Equal({"85.0000", "85.0000"}, Col(db, "select pp.ProductPrice from ProductPrice pp join Products p on p.ProductID=pp.ProductID where p.ProductCode='ABC1' and p.ProductID>9"))
+            ' Group and department names with a backslash reach the shops as they are.
+            db.Execute("UPDATE ProductGroup SET ProductGroupName='Meals\\Rice' WHERE ProductGroupID=3; UPDATE ProductDept SET ProductDeptName='Rice\\Bowl' WHERE ProductDeptID=2")
+            Assert.Equal("Success", run())
+            Assert.Equal({"Meals\Rice|Rice\Bowl", "Meals\Rice|Rice\Bowl"}, Col(db, "select pg.ProductGroupName,pd.ProductDeptName from ProductGroup pg join ProductDept pd on pd.ProductGroupID=pg.ProductGroupID where pd.ProductDeptCode='D2' and pg.ProductLevelID>2"))
         End Using
     End Sub
     <Fact>
@@ -233,6 +247,10 @@ Public Class SynDataTests
             Assert.Equal({"TW:G1|TA Drinks|1|TW:D1|TA Coffee|TW:P1|TA Mocha|1|2024-03-02 08:30|1|0", "TW:ABC|Food (TW)|1|TW:D2|Rice (TW)|TW:SET|Set (TW)|0||3|1"}, Col(db, copies))
             Assert.Equal({"1"}, Col(db, "select DiscountAllow from Products where ProductID=4"))
             Assert.Equal({"TW:ABC|1", "TW:D2|1"}, Col(db, "select ProductGroupCode,Deleted from ProductGroup where ProductGroupCode='TW:ABC' union all select ProductDeptCode,Deleted from ProductDept where ProductDeptCode='TW:D2'"))
+            ' A backslash in a source name reaches the copy as it is.
+            db.Execute("UPDATE ProductGroup SET ProductGroupName='Hot\\Drinks' WHERE ProductGroupID=1")
+            Assert.Equal("Success", sync.SynTakeAway(List({2}), 1, db.Connection))
+            Assert.Equal({"TA Hot\Drinks"}, Col(db, "select ProductGroupName from ProductGroup where ProductGroupCode='TW:G1'"))
         End Using
     End Sub
     <Fact>
