@@ -86,8 +86,8 @@ Partial Public Class CCategory
         End If
 
         Dim ds As DataTable
-        ds = objDB.List("select MasterShop from ProductLevel where ProductLevelID=" + ProductLevelID, objCnn)
-        ' Stays 0 when the level row is not found.
+        ds = objDB.List("select MasterShop from ProductLevel where ProductLevelID=" + If(Trim(ProductLevelID) = "", "0", ProductLevelID), objCnn)
+        ' Stays 0 when the level row is not found or no level is given.
         MasterShop = 0
         If ds.Rows.Count > 0 Then
             MasterShop = ds.Rows(0).Item("MasterShop")

@@ -43,6 +43,8 @@ Partial Public Class CCategory
             NowStep = "Get ShopIDList"
             tmpProductLevelIDList = GetNumericIDList(Request.Form("ShopIDList"))
             TempArray = Split(tmpProductLevelIDList, ",")
+            ' With no numeric shop, it goes on as when the list is not sent.
+            If tmpProductLevelIDList = "" Then tmpProductLevelIDList = "0" : ReDim TempArray(-1)
         Else 'updating Shop By Shop
             ' An empty array means no shop rows are inserted from the central product in this
             ' call.

@@ -117,6 +117,11 @@ Public Class BranchOverrideTests
             Assert.NotEqual("Success", c.ProductByBranchUpdate(Req({}, "PIDList", "100", "ShopIDList", "2,3"), db.Connection))
             Assert.Equal(3, db.Query("SELECT * FROM ProductShopOverwrite").Rows.Count)
             Assert.Equal(1, db.Query("SELECT * FROM ErrorDetail").Rows.Count)
+            ' No level lists every product; a submit with no shop ticked still saves the posted fields.
+            Assert.Equal("Success|1,2,3|100,101,102", c.ProductByBranch(shops, products, ow, shopList, pidList, "", "", "", "", db.Connection) & "|" & shopList & "|" & pidList)
+            Assert.Equal("Success", c.ProductByBranchUpdate(Req({"ProductLevelID", "1"}, "PIDList", "100", "ShopIDList", "", "VT:3:100", "2"), db.Connection))
+            Assert.Equal(3, db.Query("SELECT * FROM ProductShopOverwrite").Rows.Count)
+            Assert.Equal("2", db.Query("SELECT VATType FROM ProductShopOverwrite WHERE ProductLevelID=3 AND ProductID=100").Rows(0)(0).ToString())
         End Using
     End Sub
 
