@@ -49,9 +49,9 @@ Partial Public Class CPreferences
                 End If
                 objTrx.Commit()
             Catch myerror As Exception
-                ' The exception is not passed on, and the function still returns the ID
-                ' computed above.
+                ' Nothing is saved, and the exception is passed on to the caller.
                 objTrx.Rollback()
+                Throw
             End Try
         Else
             ' This update is outside any transaction. It leaves IsOtherReceipt and
@@ -210,8 +210,9 @@ Partial Public Class CPreferences
             End If
             objTrx.Commit()
         Catch myError As Exception
-            ' The error is not passed on, and the caller still receives newPayTypeID.
+            ' Nothing is saved, and the error is passed on to the caller.
             objTrx.Rollback()
+            Throw
 
         End Try
 

@@ -31,7 +31,7 @@ Partial Public Class CPreferences
             Dim objTrans As MySqlTransaction
             ' The PayType insert and the document type registration share one Serializable
             ' transaction. Any exception rolls both back, so an other-receipt pay type is not left
-            ' without its document type. The exception is caught here and not rethrown.
+            ' without its document type. The exception is then rethrown to the caller.
             objTrans = objCnn.BeginTransaction(IsolationLevel.Serializable)
             Try
                 ' IsSale is always written as 1 and Deleted as 0 for a new row. Columns not listed
@@ -45,6 +45,7 @@ Partial Public Class CPreferences
                 objTrans.Commit()
             Catch ex As Exception
                 objTrans.Rollback()
+                Throw
             End Try
         Else
             ' The update runs without a transaction and leaves IsOtherReceipt out of the SET list.
@@ -52,8 +53,6 @@ Partial Public Class CPreferences
             ' on this path.
             objDB.sqlExecute("update PayType set PayType='" & SqlText(PayType) & "',PayTypeGroupID=" & PayTypeGroupID.ToString & ",DisplayName='" & SqlText(DisplayName) & "',PrepaidDiscountPercent=" & SqlNumber(PrepaidDiscountPercent) & ",IsVAT=" & IsVAT.ToString & ",IsRequire=" & IsRequire.ToString & ",PayTypeOrdering=" & SqlNumber(PayTypeOrdering) & ",IsOpenDrawer=" & IsOpenDrawer.ToString & ",ConvertPayTypeTo=" & ConvertPayTypeTo.ToString & ",IsDisplayNameByOriginalPayType=" & IsDisplayNameByOriginalPayType.ToString & ",PayTypeCode='" & SqlText(PayTypeCode) & "' where TypeID=" & PayTypeID.ToString, objCnn)
         End If
-        ' Reached on every path, including after a rollback. The result therefore does not show
-        ' whether a row was written.
         Return "Success"
     End Function
     ''' <summary>
@@ -81,6 +80,7 @@ Partial Public Class CPreferences
                 objTrans.Commit()
             Catch ex As Exception
                 objTrans.Rollback()
+                Throw
             End Try
         Else
             objDB.sqlExecute("update PayType set PayType='" & SqlText(PayType) & "',PayTypeGroupID=" & PayTypeGroupID.ToString & ",DisplayName='" & SqlText(DisplayName) & "',PrepaidDiscountPercent=" & SqlNumber(PrepaidDiscountPercent) & ",IsVAT=" & IsVAT.ToString & ",IsRequire=" & IsRequire.ToString & ",PayTypeOrdering=" & SqlNumber(PayTypeOrdering) & ",IsOpenDrawer=" & IsOpenDrawer.ToString & ",ConvertPayTypeTo=" & ConvertPayTypeTo.ToString & ",IsDisplayNameByOriginalPayType=" & IsDisplayNameByOriginalPayType.ToString & ",PayTypeCode='" & SqlText(PayTypeCode) & "',DefaultPayPrice=" & SqlNumber(DefaultPayPrice) & ",IsFixPrice=" & IsFixPrice.ToString & ",MinimumCanPayPrice=" & SqlNumber(MinimumCanPayPrice) & ",MaximumCanPayPrice=" & SqlNumber(MaximumCanPayPrice) & " where TypeID=" & PayTypeID.ToString, objCnn)
@@ -118,6 +118,7 @@ Partial Public Class CPreferences
                 objTrans.Commit()
             Catch ex As Exception
                 objTrans.Rollback()
+                Throw
             End Try
         Else
             objDB.sqlExecute("update PayType set PayType='" & SqlText(PayType) & "',PayTypeGroupID=" & PayTypeGroupID.ToString & ",DisplayName='" & SqlText(DisplayName) & "',PrepaidDiscountPercent=" & SqlNumber(PrepaidDiscountPercent) & ",IsVAT=" & IsVAT.ToString & ",IsRequire=" & IsRequire.ToString & ",PayTypeOrdering=" & SqlNumber(PayTypeOrdering) & ",IsOpenDrawer=" & IsOpenDrawer.ToString & ",ConvertPayTypeTo=" & ConvertPayTypeTo.ToString & ",IsDisplayNameByOriginalPayType=" & IsDisplayNameByOriginalPayType.ToString & ",PayTypeCode='" & SqlText(PayTypeCode) & "',DefaultPayPrice=" & SqlNumber(DefaultPayPrice) & ",IsFixPrice=" & IsFixPrice.ToString & ",MinimumCanPayPrice=" & SqlNumber(MinimumCanPayPrice) & ",MaximumCanPayPrice=" & SqlNumber(MaximumCanPayPrice) & ",PrintSignatureInReceipt=" & IsSignature.ToString & ",NoPrintReceiptCopy=" & SqlNumber(NoPrintReceiptCopy) & " where TypeID=" & PayTypeID.ToString, objCnn)
@@ -155,6 +156,7 @@ Partial Public Class CPreferences
                 objTrans.Commit()
             Catch ex As Exception
                 objTrans.Rollback()
+                Throw
             End Try
         Else
             objDB.sqlExecute("update PayType set PayType='" & SqlText(PayType) & "',PayTypeGroupID=" & PayTypeGroupID.ToString & ",DisplayName='" & SqlText(DisplayName) & "',PrepaidDiscountPercent=" & SqlNumber(PrepaidDiscountPercent) & ",IsVAT=" & IsVAT.ToString & ",IsRequire=" & IsRequire.ToString & ",PayTypeOrdering=" & SqlNumber(PayTypeOrdering) & ",IsOpenDrawer=" & IsOpenDrawer.ToString & ",ConvertPayTypeTo=" & ConvertPayTypeTo.ToString & ",IsDisplayNameByOriginalPayType=" & IsDisplayNameByOriginalPayType.ToString & ",PayTypeCode='" & SqlText(PayTypeCode) & "',DefaultPayPrice=" & SqlNumber(DefaultPayPrice) & ",IsFixPrice=" & IsFixPrice.ToString & ",MinimumCanPayPrice=" & SqlNumber(MinimumCanPayPrice) & ",MaximumCanPayPrice=" & SqlNumber(MaximumCanPayPrice) & ",PrintSignatureInReceipt=" & IsSignature.ToString & ",NoPrintReceiptCopy=" & SqlNumber(NoPrintReceiptCopy) & ",PayTypeProperty='" & SqlText(PayTypeProp) & "' where TypeID=" & PayTypeID.ToString, objCnn)
@@ -175,7 +177,7 @@ Partial Public Class CPreferences
                                      ByVal objCnn As MySqlConnection) As Integer
         Dim ret As String = ""
         ' For an update, this is the caller's PayTypeID. For an insert, it becomes the generated
-        ' ID before the transaction starts. That ID is returned even if the insert is rolled back.
+        ' ID before the transaction starts.
         Dim NewTypeID As Integer = PayTypeID
         If PayTypeID = 0 Then
             Dim dtTemp As DataTable
@@ -213,6 +215,7 @@ Partial Public Class CPreferences
                 objTrans.Commit()
             Catch ex As Exception
                 objTrans.Rollback()
+                Throw
             End Try
         Else
             objDB.sqlExecute("update PayType set PayType='" & SqlText(PayType) & "',PayTypeGroupID=" & PayTypeGroupID.ToString & ",DisplayName='" & SqlText(DisplayName) & "',PrepaidDiscountPercent=" & SqlNumber(PrepaidDiscountPercent) & ",IsVAT=" & IsVAT.ToString & ",IsRequire=" & IsRequire.ToString & ",PayTypeOrdering=" & SqlNumber(PayTypeOrdering) & ",IsOpenDrawer=" & IsOpenDrawer.ToString & ",ConvertPayTypeTo=" & ConvertPayTypeTo.ToString & ",IsDisplayNameByOriginalPayType=" & IsDisplayNameByOriginalPayType.ToString & ",PayTypeCode='" & SqlText(PayTypeCode) & "',DefaultPayPrice=" & SqlNumber(DefaultPayPrice) & ",IsFixPrice=" & IsFixPrice.ToString & ",MinimumCanPayPrice=" & SqlNumber(MinimumCanPayPrice) & ",MaximumCanPayPrice=" & SqlNumber(MaximumCanPayPrice) & ",PrintSignatureInReceipt=" & IsSignature.ToString & ",NoPrintReceiptCopy=" & SqlNumber(NoPrintReceiptCopy) & ",PayTypeProperty='" & SqlText(PayTypeProp) & "',NotCheckSamePaymentDetail=" & GroupPay.ToString & " where TypeID=" & PayTypeID.ToString, objCnn)

@@ -29,10 +29,10 @@ Partial Public Class CPreferences
             Exit Function
         End If
         Dim MemberOrStaffValue As String = SqlNumber(Request.Form("MemberOrStaff").ToString)
-        ' An ID of 0 means a record that was just created. It is taken as the highest MemberID
-        ' below 100000, whichever of member or staff is being saved.
+        ' An ID of 0 means a record that was just created. For a member (MemberOrStaff 1) it is
+        ' taken as the highest MemberID below 100000, and for a staff record as the highest StaffID.
         If Request.Form("MemberStaffID") = 0 Then
-            qrList = objDB.List("SELECT MAX(MemberID) AS MaxID FROM Members WHERE MemberID < 100000", objCnn)
+            qrList = objDB.List(If(Request.Form("MemberOrStaff") = 1, "SELECT MAX(MemberID) AS MaxID FROM Members WHERE MemberID < 100000", "SELECT MAX(StaffID) AS MaxID FROM Staffs"), objCnn)
             MemberStaffID = qrList.Rows(0)("MaxID")
         Else
             MemberStaffID = CInt(Request.Form("MemberStaffID"))

@@ -89,12 +89,14 @@ Public Class CStaffRole
 
     Protected Function AddStaffPermission(ByVal mn_StaffRoleID As Integer, ByVal mn_PermissionItemID As String, ByVal objCnn As MySqlConnection) As String
         Dim sSQL As String
+        StaffRoleID = mn_StaffRoleID
         sSQL = "INSERT INTO StaffPermission(StaffRoleID,PermissionItemID) VALUES(" & StaffRoleID.ToString & "," & Integer.Parse(mn_PermissionItemID).ToString & ")"
         Return objDB.sqlExecute(sSQL, objCnn)
     End Function
 
     Protected Function AddStaffPermission(ByVal mn_StaffRoleID As Integer, ByVal mn_PermissionItemID As String, ByVal objCnn As MySqlConnection, ByVal objTrx As MySqlTransaction) As String
         Dim sSQL As String
+        StaffRoleID = mn_StaffRoleID
         sSQL = "INSERT INTO StaffPermission(StaffRoleID,PermissionItemID) VALUES(" & StaffRoleID.ToString & "," & Integer.Parse(mn_PermissionItemID).ToString & ")"
         Return objDB.sqlExecute(sSQL, objCnn, objTrx)
     End Function

@@ -227,6 +227,10 @@ Public Class PreferencesTests
             Assert.Equal("Success", p.AddUpdateUDD(req, c))
             Assert.Equal({"1:Bob's:0.0000:0", "2::42.0000:0", "3::0.0000:2"}, Column(p.UDDValueGroup(0, 5, 1, 0, 0, c), "UDDID", "UDVText", "UDVValue", "OptionID"))
             Assert.Equal("", p.AddUpdateUDD(New FakeRequest("MemberOrStaff", "x"), c))
+            ' A new staff record (ID 0) gets its own values, not the newest member.
+            db.Execute("INSERT INTO Staffs (StaffID) VALUES (7)")
+            Assert.Equal("Success", p.AddUpdateUDD(New FakeRequest("MemberOrStaff", "2", "MemberStaffID", "0", "txt_ID:1:1", "Chef"), c))
+            Assert.Equal({"7:Chef"}, Column(db.Query("SELECT CONCAT_WS(':', MemberStaffID, UDVText) AS v FROM UserDefineValue WHERE MemberOrStaff=2"), "v"))
         End Using
     End Sub
 
@@ -258,9 +262,14 @@ Public Class PreferencesTests
             Assert.Equal({"2:Card2:9:0", "105:T24:0:8", "106:T30b:0:0"}, Column(db.Query("SELECT * FROM PayType WHERE TypeID IN (2,105,106) ORDER BY TypeID"), "TypeID", "PayType", "ConvertPayTypeTo", "DefaultBankName"))
             Assert.Equal({"106:9:1:1"}, Column(db.Query("SELECT * FROM PaymentTypeMaterialDocument a, PayType b WHERE a.PayTypeID=b.TypeID AND TypeID=106"), "TypeID", "OtherReceiptPrinterID", "IsPrintOtherReceipt", "UseNoRoundingPrice"))
 
-            ' A non-numeric amount rolls the insert back; the ID is still returned.
-            Assert.Equal(107, p.AddUpdatePayType(0, 1, "Bad", "Bad", "x", 0, 0, 0, "1", 0, 0, 0, "B", "0", 0, "0", "0", 0, "1", "", 0, 0, 0, c))
+            ' A non-numeric amount rolls the insert back and the error reaches the caller.
+            Assert.ThrowsAny(Of Exception)(Function() p.AddUpdatePayType(0, 1, "Bad", "Bad", "x", 0, 0, 0, "1", 0, 0, 0, "B", "0", 0, "0", "0", 0, "1", "", 0, 0, 0, c))
             Assert.Equal(0, p.PayTypeInfo(107, c).Rows.Count)
+            ' So does an other-receipt pay type whose document types cannot be made without shop 1.
+            db.Execute("UPDATE ProductLevel SET ProductLevelID=4 WHERE ProductLevelID=1")
+            Assert.ThrowsAny(Of Exception)(Function() p.AddUpdatePayType(0, 1, "Bad", "Bad", "0", 0, 0, 1, "13", 0, 0, 0, "BD", c))
+            Assert.Equal(0, db.Query("SELECT * FROM PayType WHERE PayTypeCode='BD'").Rows.Count)
+            db.Execute("UPDATE ProductLevel SET ProductLevelID=1 WHERE ProductLevelID=4")
             Assert.True(p.DelPayType(1, c))
             Assert.Equal(12, db.Query("SELECT * FROM DocumentType WHERE DocumentTypeID IN (101,102) AND Deleted=1").Rows.Count)
         End Using

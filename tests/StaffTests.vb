@@ -81,8 +81,20 @@ Public Class StaffTests
             Assert.Equal(3, role.FrameMenu(2, 2, 2, 5, db.Connection).Rows.Count)
             Assert.Equal({"Logout", "Title"}, Column(role.FrameMenu(3, 2, 2, 5, db.Connection), "TextParamName"))
             Assert.Equal({"sale_detail", "stock_count"}, Column(role.FrameMenu(4, 2, 2, 5, db.Connection), "PermissionItemParam"))
+            ' One permission added on a fresh object goes to the role it is given for.
+            Dim page As New RolePage
+            page.Grant(3, "10", db.Connection)
+            Assert.Equal({"3"}, Column(db.Query("SELECT StaffRoleID FROM StaffPermission WHERE PermissionItemID=10"), "StaffRoleID"))
         End Using
     End Sub
+
+    ' A page class derived from CStaffRole, to reach its protected single-permission insert.
+    Private Class RolePage
+        Inherits CStaffRole
+        Public Sub Grant(roleID As Integer, itemID As String, cnn As MySqlConnection)
+            AddStaffPermission(roleID, itemID, cnn)
+        End Sub
+    End Class
 
     <Fact>
     Public Sub AccessUser_AndVendors()
