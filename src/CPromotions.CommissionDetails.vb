@@ -46,10 +46,10 @@ Partial Public Class CPromotions
             CommDetailTextValue = CommDetailTextValue & "<tr><td align=""right"" class=""text"">" & Format(TotalAmount, "##,##0.00") & "</td><td align=""right"" class=""text"">" & Format(StaffPercent, "##,##0.00") & "%</td><td align=""right"" class=""text"">" & Format(CommBonus, "##,##0.00") & "</td></tr>"
         ElseIf TypeID = 2 Then
             ' selected items only
-            objDB.sqlExecute("DROP TABLE IF EXISTS CommItem_Temp", objCnn)
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS CommItem_Temp", objCnn)
             ' CommItemDetails uses the same table name with an extra SaleDate column. So each
             ' call drops and recreates it, then drops it again once read.
-            objDB.sqlExecute("create table CommItem_Temp (CommissionID int, ProductID int, StaffID int, TotalStaff int, StaffRoleID int, StaffRoleName varchar(100), StaffFirstName varchar(100), StaffLastName varchar(100), SalePrice decimal(18,4), Amount smallint, CommValue decimal(18,4), AmountOrPercent bit, CommAmount decimal(18,2), CommPercent decimal(18,2))", objCnn)
+            objDB.sqlExecute("create temporary table CommItem_Temp (CommissionID int, ProductID int, StaffID int, TotalStaff int, StaffRoleID int, StaffRoleName varchar(100), StaffFirstName varchar(100), StaffLastName varchar(100), SalePrice decimal(18,4), Amount smallint, CommValue decimal(18,4), AmountOrPercent bit, CommAmount decimal(18,2), CommPercent decimal(18,2))", objCnn)
 
             ' INSERT ... SELECT fills the table by position, not by alias. This column order
             ' must match the CREATE TABLE above. A fixed amount is CommAmount per unit. A
@@ -71,7 +71,7 @@ Partial Public Class CPromotions
                 "where a.ProductID=b.ProductID AND CommValue is not NULL and CommAmount is not NULL group by CommissionID, StaffID, TotalStaff, StaffRoleID, StaffRoleName, StaffFirstName, StaffLastName, b.ProductName, CommAmount, CommPercent, AmountOrPercent, b.ProductID"
             objRsItemList = objDB.List(SQL, objCnn)
 
-            objDB.sqlExecute("DROP TABLE IF EXISTS CommItem_Temp", objCnn)
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS CommItem_Temp", objCnn)
 
             For i = 0 To objRsItemList.Rows.Count - 1 Step 1
                 ' The bit column is compared both as 1 and as True, so either representation
@@ -307,10 +307,10 @@ Partial Public Class CPromotions
             WhereString = WhereString + " AND SessionID='" & Replace(Replace(SessionIDValue, "\", "\\"), "'", "''") & "'"
         End If
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS CommItem_Temp", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS CommItem_Temp", objCnn)
         ' SaleDate comes first here because the SELECT below starts with a.SaleDate. The
         ' insert maps by position.
-        objDB.sqlExecute("create table CommItem_Temp (SaleDate datetime, CommissionID int, ProductID int, StaffID int, TotalStaff int, StaffRoleID int, StaffRoleName varchar(100), StaffFirstName varchar(100), StaffLastName varchar(100), SalePrice decimal(18,4), Amount smallint, CommValue decimal(18,4), AmountOrPercent bit, CommAmount decimal(18,2), CommPercent decimal(18,2))", objCnn)
+        objDB.sqlExecute("create temporary table CommItem_Temp (SaleDate datetime, CommissionID int, ProductID int, StaffID int, TotalStaff int, StaffRoleID int, StaffRoleName varchar(100), StaffFirstName varchar(100), StaffLastName varchar(100), SalePrice decimal(18,4), Amount smallint, CommValue decimal(18,4), AmountOrPercent bit, CommAmount decimal(18,2), CommPercent decimal(18,2))", objCnn)
         ' Unlike CommDetailText, CommValue here is not multiplied by Amount.
         SQL = "SELECT a.SaleDate, b.CommissionID, a.ProductID, StaffID, TotalStaff, StaffRoleID, StaffRoleName, StaffFirstName, StaffLastName, SalePrice as SubTotalSale, Amount AS TotalAmount, IF(AmountOrPercent=1,CommAmount/TotalStaff,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),(CommPercent*SalePrice/100)/TotalStaff,c.MiniMumAmount/TotalStaff)) AS CommValue, " & _
                 "IF(b.AmountOrPercent=1,b.AmountOrPercent,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),0,1)) AS AmountOrPercent, IF(b.AmountOrPercent=1,b.CommAmount,IF((CommPercent*SalePrice/100) >= IF(c.MinimumAmount is NULL,0,c.MinimumAmount),b.CommAmount,c.MinimumAmount)) AS CommAmount, " & _
@@ -325,7 +325,7 @@ Partial Public Class CPromotions
         CommItemDetails = objDB.List(SQL, objCnn)
         ' The table is dropped after reading. A later call drops it first anyway, in case an
         ' earlier call failed before this point.
-        objDB.sqlExecute("DROP TABLE IF EXISTS CommItem_Temp", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS CommItem_Temp", objCnn)
     End Function
 
 #End Region

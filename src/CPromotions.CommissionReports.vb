@@ -64,8 +64,8 @@ Partial Public Class CPromotions
                                   "AND z.CommStaffType=1 " + OutletCondition + " " + _
                                   "GROUP BY a.TransactionID,a.ComputerID,b.OrderDetailID,cs.CommissionID,b.ProductID"
 
-            objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReportForComm0", objCnn)
-            objDB.sqlExecute("create table DummySaleReportForComm0 " & _
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReportForComm0", objCnn)
+            objDB.sqlExecute("create temporary table DummySaleReportForComm0 " & _
                                 "(TransactionID int, " & _
                                 "ComputerID int, " & _
                                 "OrderDetailID int, " & _
@@ -84,8 +84,8 @@ Partial Public Class CPromotions
                         "AND b.TransactionID=e.TransactionID AND b.ComputerID=e.ComputerID AND b.OrderDetailID=e.OrderDetailID " & _
                         "AND cp.CommissionID=e.CommissionID " & _
                         "AND b.ProductID=e.ProductID"
-            objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReportForComm", objCnn)
-            objDB.sqlExecute("create table DummySaleReportForComm " & _
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReportForComm", objCnn)
+            objDB.sqlExecute("create temporary table DummySaleReportForComm " & _
                                 "(TransactionID int, " & _
                                 "ComputerID int, " & _
                                 "OrderDetailID int, " & _
@@ -123,8 +123,8 @@ Partial Public Class CPromotions
                         "WHERE a.ReceiptID > 0 " & _
                         "AND a.TransactionStatusID=2 " + OutletCondition + " " + _
                         "GROUP BY a.TransactionID,a.ComputerID"
-            objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReportForSaleComm", objCnn)
-            objDB.sqlExecute("create table DummySaleReportForSaleComm " & _
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReportForSaleComm", objCnn)
+            objDB.sqlExecute("create temporary table DummySaleReportForSaleComm " & _
                                 "(TransactionID int, " & _
                                 "ComputerID int, " & _
                                 "TotalStaff int)", objCnn)
@@ -138,8 +138,8 @@ Partial Public Class CPromotions
                         "AND b.ProductSetType NOT IN (-1,-3,14,16) " + OutletCondition + " " + _
                         "GROUP BY a.TransactionID,a.ComputerID,b.VATType,NoCustomer"
 
-            objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReportForComm1", objCnn)
-            objDB.sqlExecute("create table DummySaleReportForComm1 " & _
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReportForComm1", objCnn)
+            objDB.sqlExecute("create temporary table DummySaleReportForComm1 " & _
                         "(TransactionID int, " & _
                         "ComputerID int, " & _
                         "VATType tinyint, " & _
@@ -163,10 +163,10 @@ Partial Public Class CPromotions
                             "ProductID,Amount,SaleDate,StartTime,DurationTime,SessionID) " & strSearch
             objDB.sqlExecute(strSearch, objCnn)
 
-            objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReportForComm1", objCnn)
-            objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReportForComm0", objCnn)
-            objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReportForComm", objCnn)
-            objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReportForSaleComm", objCnn)
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReportForComm1", objCnn)
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReportForComm0", objCnn)
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReportForComm", objCnn)
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReportForSaleComm", objCnn)
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyFreeProductForComm", objCnn)
             Return True
         Catch ex As Exception

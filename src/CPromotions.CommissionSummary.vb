@@ -186,6 +186,8 @@ Partial Public Class CPromotions
                         ' search and the last-level fallback depend on that order.
                         CommSQL = "SELECT * FROM CommissionLevels WHERE CommissionID=" & CommissionID.ToString & " Order By CommLevelStart"
                         objLevelList = objDB.List(CommSQL, objCnn)
+                        ' With no levels defined there is no rate, so no staff member gets a row.
+                        If objLevelList.Rows.Count = 0 Then Exit For
                         i = 0
                         Percentage = 0
                         SaveOK = False

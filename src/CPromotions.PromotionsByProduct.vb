@@ -279,7 +279,8 @@ Partial Public Class CPromotions
                         objTmp = objTmp.Append(",ProductCode" & objDT.Rows(j)("ProductLevelID").ToString & "='" & MySqlHelper.EscapeString(objDT.Rows(j)("ProductCode").ToString) & "'")
                     End If
                 Next
-                objDB.sqlExecute("update DummyPromoProductSummary SET " & objTmp.ToString & " where ProductCode='" & MySqlHelper.EscapeString(objPromoPInvSummary.Rows(a)("ProductCode").ToString) & "'", objCnn)
+                ' A code with no row under any active level keeps its empty columns.
+                If objTmp.Length > 0 Then objDB.sqlExecute("update DummyPromoProductSummary SET " & objTmp.ToString & " where ProductCode='" & MySqlHelper.EscapeString(objPromoPInvSummary.Rows(a)("ProductCode").ToString) & "'", objCnn)
             Next
             objDB.sqlExecute("SET AUTOCOMMIT=1", objCnn)
             SQL = "select * from DummyPromoProductSummary order by ProductName"

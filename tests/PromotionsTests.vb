@@ -135,6 +135,11 @@ Public Class PromotionsTests
         Assert.Equal({"1:Shop 1"}, Column(shops, "ShopID", "ProductLevelName"))
         ' A promotion with no linked products lists none
         Assert.Equal(0, promo.PromotionDetails(shops, 3, 2, c).Rows.Count)
+        ' A linked product whose department is deleted is listed with no shop code
+        db.Execute("INSERT INTO ProductDept (ProductDeptID, ProductDeptCode, ProductGroupID, Deleted) VALUES (3, '3', 2, 1)")
+        db.Execute("INSERT INTO Products (ProductID, ProductCode, ProductName, ProductDeptID, ProductSet, Deleted) VALUES (6, '14', 'Tea', 3, 0, 0)")
+        db.Execute("INSERT INTO PromotionDiscount (PriceGroupID, ProductID) VALUES (2, 6)")
+        Assert.Equal({"Burger:10", "Cola:11", "Tea:"}, Column(promo.PromotionDetails(shops, 2, 2, c), "ProductName", "ProductCode1"))
     End Sub
 
     <Fact>
@@ -357,6 +362,10 @@ Public Class PromotionsTests
         Assert.Equal(expected, Q(String.Format(summary, "S2")))
         Assert.Equal(expected, Q(String.Format(summary, "S1")))
         Assert.False(promo.GenCommSummary("S1", 99, True, False, 0, 0, "", c))
+        ' A tiered commission with no levels gives no row
+        db.Execute("DELETE FROM CommissionLevels")
+        BuildReport("S3")
+        Assert.Equal(expected.Where(Function(x) Not x.StartsWith("3:")).ToArray(), Q(String.Format(summary, "S3")))
         Ok(promo.ClearTempComm(c))
         Assert.Empty(Q("SELECT StaffID FROM CommReports UNION ALL SELECT StaffID FROM CommSummary"))
     End Sub
@@ -367,6 +376,11 @@ Public Class PromotionsTests
 
     <Fact>
     Public Sub CommissionReport_ReadAndRender()
+        ' Tables of the same names that another session is filling are left alone
+        Dim scratch As String() = {"DummySaleReportForComm0", "DummySaleReportForComm", "DummySaleReportForSaleComm", "DummySaleReportForComm1", "CommItem_Temp"}
+        For Each name As String In scratch
+            db.Execute("CREATE TABLE " & name & " (Other int); INSERT INTO " & name & " VALUES (7)")
+        Next
         SeedSales("S1")
         Dim sums, commissions As DataTable
         Assert.Equal({"1", "3", "5"}, Column(promo.FinalCommReports(sums, commissions, "S1", c), "StaffID"))
@@ -391,6 +405,7 @@ Public Class PromotionsTests
         Dim total As Double
         Assert.Equal("Burger|150.00|3.00|0.00|0.00|/Total|150.00|-|0.00|0.00|/", Cells(promo.NoCommText("2", "S1", "3", 0, total, c)))
         Assert.Equal(150, total)
+        Assert.All(scratch, Sub(name) Assert.Equal({"7"}, Q("SELECT Other FROM " & name)))
     End Sub
 
     <Fact>
