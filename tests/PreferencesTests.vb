@@ -261,6 +261,15 @@ Public Class PreferencesTests
             Assert.Equal(106, p.AddUpdatePayType(106, 1, "C30", "T30b", "T30", 12D, 0D, 0, 0, 1, 1, 0, 0, 1, 0, 0D, 0, 0D, 0D, 1, 0, 9, 0, 1, "1", "", 0, 0, 0, c))
             Assert.Equal({"2:Card2:9:0", "105:T24:0:8", "106:T30b:0:0"}, Column(db.Query("SELECT * FROM PayType WHERE TypeID IN (2,105,106) ORDER BY TypeID"), "TypeID", "PayType", "ConvertPayTypeTo", "DefaultBankName"))
             Assert.Equal({"106:9:1:1"}, Column(db.Query("SELECT * FROM PaymentTypeMaterialDocument a, PayType b WHERE a.PayTypeID=b.TypeID AND TypeID=106"), "TypeID", "OtherReceiptPrinterID", "IsPrintOtherReceipt", "UseNoRoundingPrice"))
+            ' Fractional amounts are written the same under a comma-decimal culture.
+            Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Try
+                Assert.Equal(106, p.AddUpdatePayType(106, 1, "C30", "T30b", "T30", 12D, 1.5D, 0, 0, 1, 1, 0, 0, 1, 0, 2.5D, 0, 0.5D, 99.5D, 1, 0, 9, 0, 1, "1", "", 0, 0, 0, c))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
+            Assert.Equal({"1.5:2.5:0.5:99.5"}, Column(db.Query("SELECT PrepaidDiscountPercent + 0e0 AS a, DefaultPayPrice + 0e0 AS b, MinimumCanPayPrice + 0e0 AS c, MaximumCanPayPrice + 0e0 AS d FROM PayType WHERE TypeID=106"), "a", "b", "c", "d"))
 
             ' A non-numeric amount rolls the insert back and the error reaches the caller.
             Assert.ThrowsAny(Of Exception)(Function() p.AddUpdatePayType(0, 1, "Bad", "Bad", "x", 0, 0, 0, "1", 0, 0, 0, "B", "0", 0, "0", "0", 0, "1", "", 0, 0, 0, c))
