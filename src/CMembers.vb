@@ -1138,7 +1138,8 @@ Public Class CMembers
 
         If CanDelete = True And CommToChange > 0 Then
             rsProduct = objDB.List("select a.*,p.VATType,p.ProductID,pl.CompanyVAT,IF(p.VATType=0 Or p.VATType=2,pp.ProductPrice,pp.ProductPrice*100/(100+pl.CompanyVAT)) AS MainPriceBeforeVAT from PackageHistory a left outer join Products p ON a.ProductCode=p.ProductCode left outer join ProductPrice pp ON p.ProductID=pp.ProductID left outer join ProductDept pd ON p.ProductDeptID=pd.ProductDeptID left outer join ProductGroup pg ON pd.ProductGroupID=pg.ProductGroupID  left outer join CompanyProfile pl ON pg.ProductLevelID=pl.CompanyID where pp.MainPrice=1 AND a.PackageStatus=0 AND pg.ProductLevelID=" & ProductLevelID.ToString & " AND a.PackageID=" & PackageID.ToString, objCnn)
-            If rsProduct.Rows.Count > 0 Then
+            ' Shared by main price: with no priced item the commissions are left as they are.
+            If rsProduct.Select("MainPriceBeforeVAT > 0").Length > 0 Then
                 objDB.sqlExecute("update PackageHistory set CommissionPrice=0, CommissionPriceVAT=0 where PackageStatus=0 AND PackageID=" & PackageID.ToString & " AND ProductLevelID=" & ProductLevelID.ToString, objCnn)
                 For i = 0 To rsProduct.Rows.Count - 1
                     If Not IsDBNull(rsProduct.Rows(i).Item("MainPriceBeforeVAT")) Then

@@ -365,6 +365,12 @@ Public Class MembersTests
             t = m.PackageHistoryData(1, 1, db.Connection)
             Assert.Equal({"-2:18:Eve Poe", "-2:18:Eve Poe", "0:18:Dee Roe", "0:18:Dee Roe"}, t.AsEnumerable().Select(Function(r) r("HistoryStatus").ToString & ":" & CDec(r("CommissionPrice")).ToString("0.##") & ":" & r("StaffName").ToString).OrderBy(Function(x) x, StringComparer.Ordinal).ToArray())
             Assert.True(m.ReCalculatePackage(1, 1, 1, 1, db.Connection))
+            ' With no price to share by (a free service), the unused commission stays where it was
+            db.Execute("INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName, ProductSet, VATType) VALUES (24,1,'S3','Sauna',3,0)")
+            db.Execute("INSERT INTO ProductPrice (ProductPriceID, ProductID, ProductPrice, MainPrice, FromDate, ToDate) VALUES (4,24,0,1,'2024-01-01','2030-01-01')")
+            db.Execute("INSERT INTO PackageHistory (PackageID, ProductLevelID, PackageHistoryID, ProductCode, PackageStatus, CommissionPrice, CommissionPriceVAT) VALUES (3,1,1,'S3',0,20,0)")
+            Assert.True(m.AddServiceToPackage(24, 3, 1, 1, 4, "extra", db.Connection))
+            Assert.Equal({"3:1:20", "3:2:0"}, db.Query("SELECT PackageID, PackageHistoryID, CommissionPrice FROM PackageHistory WHERE PackageID>2 ORDER BY 1, 2").AsEnumerable().Select(Function(r) r(0).ToString & ":" & r(1).ToString & ":" & CDec(r(2)).ToString("0.##")).ToArray())
         End Using
     End Sub
 
